@@ -22,5 +22,26 @@ Namespace DAL_WELNONO
             objGen.FnChngEntColValues(ColnEntVar, "evRecStatus", If(strStatus = "", "A", If(strStatus = "R", "R", "U")))
             Return New String() {"-1", ""}
         End Function
+
+        ''' <summary>
+        ''' The items of a list (TT_tListItem) as a table with the columns ItemID and ItemDesc, in
+        ''' their order. Where collections are given, the IDs and the descriptions are added to them.
+        ''' The list runs on a connection of its own, since screens ask for it after their action's
+        ''' connection is closed.
+        ''' </summary>
+        Public Function FnRtnListItem(ByVal strUnqID As String, ByVal strPurpose As String, Optional ByVal ColnIDs As Collection = Nothing, Optional ByVal ColnDescs As Collection = Nothing) As DataSet
+            Dim strListID As String = "LIST" & Guid.NewGuid().ToString("N")
+            objDA.FuncCreateConnection(strListID, GetCnStr())
+            Try
+                Dim dsList As DataSet = objDA.FuncExecDataset(strListID, "SELECT ItemID, ItemDesc FROM TT_tListItem WHERE Purpose = @p0 ORDER BY SeqOrder, ItemID", strPurpose)
+                For Each drItem As DataRow In dsList.Tables(0).Rows
+                    If ColnIDs IsNot Nothing Then ColnIDs.Add(drItem("ItemID"))
+                    If ColnDescs IsNot Nothing Then ColnDescs.Add(drItem("ItemDesc"))
+                Next
+                Return dsList
+            Finally
+                objDA.FuncCloseConnection(strListID)
+            End Try
+        End Function
     End Class
 End Namespace
