@@ -4,9 +4,13 @@
 ''' where those files exist), calls the function with the request file's XML and prints the answer.
 ''' Usage: host &lt;screen class&gt; &lt;function&gt; &lt;request file&gt; [ctrl event | purpose]
 ''' FnRtnListItem takes the purpose first and the XML second; every other function takes the
-''' XML first and then the control and event. Parameters left over get their defaults.
+''' XML first and then the control and event. Parameters left over get their defaults. A
+''' function whose first parameter is the unique ID (strunqid) gets the file's text as that ID,
+''' with a connection opened under it for the call.
 ''' </summary>
 Module Program
+    Private ReadOnly objDA As New TTDataAccess.FRW.TTDataAccess.DAComCon
+
     Function Main(ByVal args() As String) As Integer
         If args.Length < 3 Then
             Console.Error.WriteLine("usage: host <screen class> <function> <request file> [ctrl event | purpose]")
@@ -40,7 +44,20 @@ Module Program
                 arrCall(IT) = Activator.CreateInstance(arrParams(IT).ParameterType)
             End If
         Next
-        Dim objRtn As Object = objMethod.Invoke(objScreen, arrCall)
+        ' A function that takes the caller's unique ID first (FuncGenAcctID) runs on the connection
+        ' of that ID, which the component manager opens: the file holds the ID.
+        Dim strUnqID As String = Nothing
+        If arrParams.Length > 0 AndAlso String.Equals(arrParams(0).Name, "strunqid", StringComparison.OrdinalIgnoreCase) Then
+            strUnqID = strXml.Trim()
+            arrCall(0) = strUnqID
+            objDA.FuncCreateConnection(strUnqID, New WELNONOFRW.FRW.CBS_Config.CBS_Config().GetCnStr())
+        End If
+        Dim objRtn As Object
+        Try
+            objRtn = objMethod.Invoke(objScreen, arrCall)
+        Finally
+            If strUnqID IsNot Nothing Then objDA.FuncCloseConnection(strUnqID)
+        End Try
         If TypeOf objRtn Is String() Then
             Console.WriteLine(objRtn(0))
             Console.WriteLine(objRtn(1))

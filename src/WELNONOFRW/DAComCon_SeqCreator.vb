@@ -5,7 +5,7 @@ Namespace Global.WELNONOFRW.FRW.TTSeqCreator
         Private objStrManip As New WELNONOFRW.FRW.TTDeveloper.StrManip
 
         ''' <summary>The next value as a table with the column Value; no row where the purpose has no sequence. Nothing is advanced.</summary>
-        Public Function GetNextValue(ByVal strUnqID As String, ByVal strPurpose As String, ByVal strBrID As String) As String
+        Public Function GetNextValue(ByVal strUnqID As String, ByVal strPurpose As String, Optional ByVal strBrID As String = "") As String
             Return objStrManip.FnDSToXML(objDA.FuncExecDataset(strUnqID, "SELECT NextVal AS Value FROM TT_tSequence WHERE Purpose = @p0 AND BrID = @p1", strPurpose, strBrID))
         End Function
 

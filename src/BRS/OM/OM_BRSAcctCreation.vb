@@ -168,7 +168,7 @@ Public Class OM_BRSAcctCreation
                     If ds.Tables(0).Rows(0)("AcctID") <> stracctid Then
                         ds.Tables(0).Rows(0)("AcctID") = (CStr(stracctid))
                         strscreenxml = objthedll.FnDSToXML(ds)
-                        strScrMnVal = ds.Tables(0).Rows(0)("AcctID")
+                        strScrMnVal = strbrid & "|" & ds.Tables(0).Rows(0)("PrdID") & "|" & stracctid
                         Dim StrCaption As String = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnReadCaption(ScrXmlCaption, strTblName, "AcctID")
                         StrCaption = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(StrCaption & "|" & StrCaption, objthedll.FNReadResource("P010", strlang, "MSG"))
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P010", "PROCESS", StrCaption & " : " & stracctid, "")
@@ -192,7 +192,7 @@ Public Class OM_BRSAcctCreation
                         FnAssignToDS(dsby, "LSTMODBY", strCrtdBy)
 
                         'Inserting XML DATA to BRS_tInstEnt table in DB
-                        StrLclRet = objdal.FuncBRS_sINSAcctCreation(struniqueid, strXml, allowoverride)
+                        StrLclRet = objdal.FuncBRS_sINSAcctCreation(struniqueid, objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg), allowoverride)
                         If (StrLclRet(0) = "0") Then EFlag = True
                         strerrmsg = StrLclRet(1)
                         If StrLclRet(0) = "-1" Then
@@ -232,7 +232,7 @@ Public Class OM_BRSAcctCreation
                                 stradd = Replace(stradd, "<NewDataSet>", "")
                                 stradd = Replace(stradd, "</NewDataSet>", "")
                                 stradd = "<NewDataSet>" & stradd & "</NewDataSet>"
-                                StrAddRet = objadd.FuncSetToDB(strScrMnVal, stradd, "N", "")
+                                StrAddRet = objadd.FuncSetToDB(struniqueid, stradd, "N", "")
                                 If StrAddRet(0) <> "-1" Then
                                     StrCommitFld = "0"
                                 End If
@@ -253,7 +253,7 @@ Public Class OM_BRSAcctCreation
                             End If
                         End If
                     Else
-                        StrLclRet = objdal.FuncBRS_sINSAcctCreation(struniqueid, strXml, allowoverride)
+                        StrLclRet = objdal.FuncBRS_sINSAcctCreation(struniqueid, objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg), allowoverride)
                         If (StrLclRet(0) = "0") Then EFlag = True
                         If StrLclRet(0) = "-1" Then
                             dsAddUpd = ds.Copy
