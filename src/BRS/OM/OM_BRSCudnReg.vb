@@ -296,10 +296,10 @@ Namespace BRS.OM
                         StrLclRet = objDAL.FuncSAM_sUPDCudnReg(struniqueid, strXml, allowoverride)
 
                         If Not StrLclRet(0) = "0" Then
-                            GoTo LL
+                            GoTo LM
                         Else
                             EFlag = True
-                            GoTo LL
+                            GoTo LM
                         End If
 
                     End If
@@ -353,6 +353,7 @@ Namespace BRS.OM
                         End If
                     End If
 
+LM:
                     ' P001 on success, otherwise E001. Both messages are read in the user's
                     ' language strlang.
                     If StrLclRet(0) = "-1" Then
@@ -547,7 +548,7 @@ LL:
             Try
                 Dim colBRSTxnList As New Collection
                 Dim dsSavTmpTbl As DataSet
-                Dim strBrId, strPrdID, strAcctId, strcdnregid As String
+                Dim strPrdID, strAcctId, strcdnregid As String
                 Dim mode As String
                 Dim dtDraft As New DataTable
                 dsSavTmpTbl = New DataSet
