@@ -6,7 +6,7 @@
 ''' FnRtnListItem takes the purpose first and the XML second; every other function takes the
 ''' XML first and then the control and event. Parameters left over get their defaults. A
 ''' function whose first parameter is the unique ID (strunqid) gets the file's text as that ID,
-''' with a connection opened under it for the call.
+''' with a connection opened under it for the call. Calls joined by "+" run on one screen object.
 ''' </summary>
 Module Program
     Private ReadOnly objDA As New TTDataAccess.FRW.TTDataAccess.DAComCon
@@ -21,49 +21,58 @@ Module Program
         Dim strScreens As String = IO.Path.Combine(AppContext.BaseDirectory, "screens", args(0))
         If IO.File.Exists(strScreens & ".schema.xml") Then objScreen.ScrXmlSchema = IO.File.ReadAllText(strScreens & ".schema.xml")
         If IO.File.Exists(strScreens & ".caption.xml") Then objScreen.ScrXmlCaption = IO.File.ReadAllText(strScreens & ".caption.xml")
-        Dim strXml As String = IO.File.ReadAllText(args(2))
-        Dim lstArgs As New List(Of Object)
-        If args(1) = "FnRtnListItem" Then
-            lstArgs.Add(If(args.Length > 3, args(3), ""))
-            lstArgs.Add(strXml)
-        Else
-            lstArgs.Add(strXml)
-            lstArgs.AddRange(args.Skip(3))
-        End If
-        Dim objMethod As Reflection.MethodInfo = objType.GetMethod(args(1))
-        Dim arrParams() As Reflection.ParameterInfo = objMethod.GetParameters()
-        Dim arrCall(arrParams.Length - 1) As Object
-        For IT As Integer = 0 To arrParams.Length - 1
-            If IT < lstArgs.Count Then
-                arrCall(IT) = Convert.ChangeType(lstArgs(IT), arrParams(IT).ParameterType)
-            ElseIf arrParams(IT).IsOptional Then
-                arrCall(IT) = arrParams(IT).DefaultValue
-            ElseIf arrParams(IT).ParameterType Is GetType(String) Then
-                arrCall(IT) = ""
+        ' Calls joined by "+" run one after another on the same screen object, as the component
+        ' manager keeps it for a session: host <screen class> <function> <file> [args] + <function> <file> [args] ...
+        Dim lstCalls As New List(Of String()) From {New String() {args(0)}}
+        For Each strArg As String In args.Skip(1)
+            If strArg = "+" Then lstCalls.Add(New String() {args(0)}) Else lstCalls(lstCalls.Count - 1) = lstCalls(lstCalls.Count - 1).Append(strArg).ToArray()
+        Next
+        For Each arrCall1() As String In lstCalls
+            args = arrCall1
+            Dim strXml As String = IO.File.ReadAllText(args(2))
+            Dim lstArgs As New List(Of Object)
+            If args(1) = "FnRtnListItem" Then
+                lstArgs.Add(If(args.Length > 3, args(3), ""))
+                lstArgs.Add(strXml)
             Else
-                arrCall(IT) = Activator.CreateInstance(arrParams(IT).ParameterType)
+                lstArgs.Add(strXml)
+                lstArgs.AddRange(args.Skip(3))
+            End If
+            Dim objMethod As Reflection.MethodInfo = objType.GetMethod(args(1))
+            Dim arrParams() As Reflection.ParameterInfo = objMethod.GetParameters()
+            Dim arrCall(arrParams.Length - 1) As Object
+            For IT As Integer = 0 To arrParams.Length - 1
+                If IT < lstArgs.Count Then
+                    arrCall(IT) = Convert.ChangeType(lstArgs(IT), arrParams(IT).ParameterType)
+                ElseIf arrParams(IT).IsOptional Then
+                    arrCall(IT) = arrParams(IT).DefaultValue
+                ElseIf arrParams(IT).ParameterType Is GetType(String) Then
+                    arrCall(IT) = ""
+                Else
+                    arrCall(IT) = Activator.CreateInstance(arrParams(IT).ParameterType)
+                End If
+            Next
+            ' A function that takes the caller's unique ID first (FuncGenAcctID) runs on the connection
+            ' of that ID, which the component manager opens: the file holds the ID.
+            Dim strUnqID As String = Nothing
+            If arrParams.Length > 0 AndAlso String.Equals(arrParams(0).Name, "strunqid", StringComparison.OrdinalIgnoreCase) Then
+                strUnqID = strXml.Trim()
+                arrCall(0) = strUnqID
+                objDA.FuncCreateConnection(strUnqID, New WELNONOFRW.FRW.CBS_Config.CBS_Config().GetCnStr())
+            End If
+            Dim objRtn As Object
+            Try
+                objRtn = objMethod.Invoke(objScreen, arrCall)
+            Finally
+                If strUnqID IsNot Nothing Then objDA.FuncCloseConnection(strUnqID)
+            End Try
+            If TypeOf objRtn Is String() Then
+                Console.WriteLine(objRtn(0))
+                Console.WriteLine(objRtn(1))
+            Else
+                Console.WriteLine(objRtn)
             End If
         Next
-        ' A function that takes the caller's unique ID first (FuncGenAcctID) runs on the connection
-        ' of that ID, which the component manager opens: the file holds the ID.
-        Dim strUnqID As String = Nothing
-        If arrParams.Length > 0 AndAlso String.Equals(arrParams(0).Name, "strunqid", StringComparison.OrdinalIgnoreCase) Then
-            strUnqID = strXml.Trim()
-            arrCall(0) = strUnqID
-            objDA.FuncCreateConnection(strUnqID, New WELNONOFRW.FRW.CBS_Config.CBS_Config().GetCnStr())
-        End If
-        Dim objRtn As Object
-        Try
-            objRtn = objMethod.Invoke(objScreen, arrCall)
-        Finally
-            If strUnqID IsNot Nothing Then objDA.FuncCloseConnection(strUnqID)
-        End Try
-        If TypeOf objRtn Is String() Then
-            Console.WriteLine(objRtn(0))
-            Console.WriteLine(objRtn(1))
-        Else
-            Console.WriteLine(objRtn)
-        End If
         Return 0
     End Function
 End Module
