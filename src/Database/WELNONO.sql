@@ -23,3 +23,7 @@ CREATE TABLE DEP_tInstruInvStatus (BrID VARCHAR(20), PrdID VARCHAR(20), AcctID V
 CREATE TABLE DEP_tInstruInvStatus_H (PKID INT AUTO_INCREMENT PRIMARY KEY, BrID VARCHAR(20), PrdID VARCHAR(20), AcctID VARCHAR(40), InvID VARCHAR(20), SlNo VARCHAR(10), InstrType VARCHAR(20), InstrNo VARCHAR(40), InstrAmt DECIMAL(18,2), CrtdBy VARCHAR(50), CrtdDt VARCHAR(30), LstModBy VARCHAR(50), LstModDt VARCHAR(30), LstApprvdBy VARCHAR(50), LstApprvdDt VARCHAR(30), SendToEdit CHAR(1));
 -- Outward clearing instruments (filled by the outward clearing screens; other issues may add columns).
 CREATE TABLE IF NOT EXISTS BRS_tOWClrEntrydtl (BrID VARCHAR(20), BatchID VARCHAR(20), SubBatchID VARCHAR(20), InstrNo VARCHAR(40), IssueDate VARCHAR(30), TxnAmount DECIMAL(18,2));
+-- Batch opening: country codes and other-bank accounts (the batch open/close screen keeps them too), clearing runs
+CREATE TABLE IF NOT EXISTS SAM_tCountryMaster (CouCode VARCHAR(20) PRIMARY KEY, CouName VARCHAR(100), Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdDt VARCHAR(30), CrtdBy VARCHAR(50), ApprvdDt VARCHAR(30), ApprvdBy VARCHAR(50), LstApprvdDt VARCHAR(30), LstApprvdBy VARCHAR(50), LstModDt VARCHAR(30), LstModBy VARCHAR(50));
+CREATE TABLE IF NOT EXISTS CUS_tOthBnkAcct (BrID VARCHAR(20), CusId VARCHAR(40), DCusId VARCHAR(200), SendToEdit CHAR(1), PRIMARY KEY (BrID, CusId));
+CREATE TABLE BRS_tClrProcessStatus (PKID INT AUTO_INCREMENT PRIMARY KEY, BrID VARCHAR(20), TxnDate VARCHAR(30), BusnsDt VARCHAR(30), ClrOptn VARCHAR(20), ClrType VARCHAR(20), Status CHAR(1));
