@@ -26,4 +26,4 @@ CREATE TABLE IF NOT EXISTS BRS_tOWClrEntrydtl (BrID VARCHAR(20), BatchID VARCHAR
 -- Batch opening: country codes and other-bank accounts (the batch open/close screen keeps them too), clearing runs
 CREATE TABLE IF NOT EXISTS SAM_tCountryMaster (CouCode VARCHAR(20) PRIMARY KEY, CouName VARCHAR(100), Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdDt VARCHAR(30), CrtdBy VARCHAR(50), ApprvdDt VARCHAR(30), ApprvdBy VARCHAR(50), LstApprvdDt VARCHAR(30), LstApprvdBy VARCHAR(50), LstModDt VARCHAR(30), LstModBy VARCHAR(50));
 CREATE TABLE IF NOT EXISTS CUS_tOthBnkAcct (BrID VARCHAR(20), CusId VARCHAR(40), DCusId VARCHAR(200), SendToEdit CHAR(1), PRIMARY KEY (BrID, CusId));
-CREATE TABLE BRS_tClrProcessStatus (PKID INT AUTO_INCREMENT PRIMARY KEY, BrID VARCHAR(20), TxnDate VARCHAR(30), BusnsDt VARCHAR(30), ClrOptn VARCHAR(20), ClrType VARCHAR(20), Status CHAR(1));
+CREATE TABLE BRS_tClrProcessStatus (PKID INT AUTO_INCREMENT PRIMARY KEY, BrID VARCHAR(20), Purpose VARCHAR(30), BusnsDt VARCHAR(30), ClrOptn VARCHAR(20), ClrType VARCHAR(20), Status CHAR(1));

@@ -36,10 +36,10 @@ Namespace BRS.DAL
             Return New String() {If(intRows > 0, "-1", "0"), ""}
         End Function
 
-        ''' <summary>Records that the clearing of strTxnDate ran for the branch, with the option and type of the screen's TBLCONTROL.</summary>
-        Public Function FnBRS_sInsClrProcessStatus(ByVal strUnqID As String, ByVal strBrID As String, ByVal strXml As String, ByVal strTxnDate As String) As String()
+        ''' <summary>Records that the clearing of the screen's TBLCONTROL (business date, option, type) ran for the branch and purpose.</summary>
+        Public Function FnBRS_sInsClrProcessStatus(ByVal strUnqID As String, ByVal strBrID As String, ByVal strXml As String, ByVal strPurpose As String) As String()
             Dim drCtl As DataRow = objTDll.FnXMLToDS(strXml, "").Tables("TBLCONTROL").Rows(0)
-            objDA.FuncExecNonQuery(strUnqID, "INSERT INTO BRS_tClrProcessStatus (BrID, TxnDate, BusnsDt, ClrOptn, ClrType, Status) VALUES (@p0, @p1, @p2, @p3, @p4, 'P')", strBrID, strTxnDate, drCtl("BusnsDt"), drCtl("ClrOptn"), drCtl("ClrType"))
+            objDA.FuncExecNonQuery(strUnqID, "INSERT INTO BRS_tClrProcessStatus (BrID, Purpose, BusnsDt, ClrOptn, ClrType, Status) VALUES (@p0, @p1, @p2, @p3, @p4, 'P')", strBrID, strPurpose, drCtl("BusnsDt"), drCtl("ClrOptn"), drCtl("ClrType"))
             Return New String() {"-1", ""}
         End Function
 
