@@ -4,7 +4,7 @@
 ''' where those files exist), calls the function with the request file's XML and prints the answer.
 ''' Usage: host &lt;screen class&gt; &lt;function&gt; &lt;request file&gt; [ctrl event | purpose]
 ''' FnRtnListItem takes the purpose first and the XML second; every other function takes the
-''' XML first and then the control and event. Parameters left over get their defaults.
+''' XML first and then the control and event. Other parameters get their defaults.
 ''' </summary>
 Module Program
     Function Main(ByVal args() As String) As Integer
@@ -30,8 +30,8 @@ Module Program
         Dim arrParams() As Reflection.ParameterInfo = objMethod.GetParameters()
         Dim arrCall(arrParams.Length - 1) As Object
         For IT As Integer = 0 To arrParams.Length - 1
-            If IT < lstArgs.Count Then
-                arrCall(IT) = Convert.ChangeType(lstArgs(IT), arrParams(IT).ParameterType)
+            If IT < lstArgs.Count AndAlso arrParams(IT).ParameterType Is GetType(String) Then
+                arrCall(IT) = lstArgs(IT)
             ElseIf arrParams(IT).IsOptional Then
                 arrCall(IT) = arrParams(IT).DefaultValue
             ElseIf arrParams(IT).ParameterType Is GetType(String) Then
