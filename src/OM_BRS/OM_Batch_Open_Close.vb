@@ -81,7 +81,7 @@ Public Class OM_Batch_Open_Close
     Dim objdal As New DAL_Batch_Open_Close
     Dim objbr As New ClsBRValidation
     Dim objBSGen As New clsWELNONOGEN
-    Dim objBConfg As New CBS_Config.CBS_Config
+    Dim objBConfg As New WELNONOFRW.FRW.CBS_Config.CBS_Config
     Dim objDATxn As New TTDataAccess.FRW.TTDataAccess.DAComCon
     Dim objbl As New BL_Batch_Open_CLose
     Dim objadd As New DAL_Address

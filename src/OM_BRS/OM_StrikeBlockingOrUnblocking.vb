@@ -64,14 +64,14 @@ Public Class OM_StrikeBlockingOrUnblocking
     Dim objtheysdll As New TTDeveloper.StrManip
     Dim objdraft As New TTDraft.DAL_Draft
     Dim objuna As New TTUnAuthorized.TTUnAuthorized
-    Dim objDATxn As New TTDataAccess.DAComCon
+    Dim objDATxn As New TTDataAccess.FRW.TTDataAccess.DAComCon
     Dim objthedll As New TTDeveloper.StrManip
     Dim objconfig As New CBS_Config.CBS_Config
     Dim objbl As New BL_BRS.BL_StrikeBlockingOrUnblocking
     Dim objSeqGen As New TTSeqCreator.DAComCon_SeqCreator
     Dim strLang As String
     Dim objbr As New ClsBRValidation
-    Dim objtxn As New TTDataAccess.DAComCon
+    Dim objtxn As New TTDataAccess.FRW.TTDataAccess.DAComCon
     Dim dss, dssnew As New DataSet
 
 #End Region

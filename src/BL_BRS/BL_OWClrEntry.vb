@@ -1,0 +1,4 @@
+Namespace BL_BRS
+    Public Class BL_OWClrEntry
+    End Class
+End Namespace
