@@ -208,7 +208,7 @@ Public Class OM_StrikeBlockingOrUnblocking
             End Select
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             StrRet(1) = StrLclRet(1)
-            Return (StrRet)
+            Return (StrLclRet)
         Catch ex As Exception
         Finally
             ' The Finally block rolls back only if a transaction is still flagged open. The
@@ -260,7 +260,7 @@ Public Class OM_StrikeBlockingOrUnblocking
             End If
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             StrRet(1) = StrLclRet(1)
-            Return (StrRet)
+            Return (StrLclRet)
         Catch ex As Exception
         Finally
             If Not TxnFlag Then
