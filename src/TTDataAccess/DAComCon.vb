@@ -26,10 +26,7 @@ Namespace Global.TTDataAccess.FRW.TTDataAccess
         Private Shared ReadOnly ColnConn As New Dictionary(Of String, MySqlConnection)
         Private Shared ReadOnly ColnTxn As New Dictionary(Of String, MySqlTransaction)
 
-        ''' <summary>
-        ''' Opens a connection under strUnqID; an ID that is already open keeps its connection, and
-        ''' no ID (Nothing) opens none.
-        ''' </summary>
+        ''' <summary>Opens a connection under strUnqID; an ID that is already open keeps its connection. No ID opens none.</summary>
         Public Function FuncCreateConnection(ByVal strUnqID As String, ByVal strConn As String) As Boolean
             If strUnqID Is Nothing Then Return False
             SyncLock ColnConn
