@@ -10,7 +10,7 @@ Public Class OM_CleanTally1Tests
 
     <Fact>
     Public Sub ViewButtonListsTheBatchesAndViewFetchTalliesThem()
-        Sql("INSERT INTO BRS_tOWClrEntrydtl (BrID, BatchID, InstrNo, IssueDate, TxnAmount) VALUES ('001', 'B1', 'C1', @p0, 100), ('001', 'B1', 'C2', @p0, 50), ('001', 'B2', 'C3', @p0, 70)", strDate)
+        Sql("INSERT INTO BRS_tOWClrEntrydtl (BrID, BatchID, InstrNo, IssueDate, TxnAmount) VALUES ('001', 'B1', CONCAT(@p0, 1), @p0, 100), ('001', 'B1', CONCAT(@p0, 2), @p0, 50), ('001', 'B2', CONCAT(@p0, 3), @p0, 70)", strDate)
         Dim objScreen As New OM_CleanTally1
         Dim arrRtn() As String = objScreen.FnCallFrmUIEvent(TallyReq("V"), "BTNView", "OnClick")
         Assert.Equal("-1", arrRtn(0))
