@@ -5,9 +5,9 @@ Namespace BRS.DAL
     ''' </summary>
     Public Class DAL_BRSAcctCreation
         Protected objDA As New Global.TTDataAccess.FRW.TTDataAccess.DAComCon
-        Protected objXMLMsg As New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage
+        Private objXMLMsg As New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage
         Protected objTDll As New WELNONOFRW.FRW.TTDeveloper.StrManip
-        Protected objGen As New WELNONOGEN.clsWELNONOGEN
+        Private objGen As New WELNONOGEN.clsWELNONOGEN
         Public Property ScrXmlSchema As String
         Private Const strCols As String = "BrID, PrdID, AcctID, OBnkID, OBrID, AcctName, SigAuthority, BnkAcctID, AcctOpeningDate, Status"
         Private Const strKey As String = "BrID = @p0 AND PrdID = @p1 AND AcctID = @p2"
@@ -99,7 +99,7 @@ Namespace BRS.DAL
             Return lstVal.ToArray()
         End Function
 
-        Protected Function FnRowsXml(ByVal ds As DataSet) As String
+        Private Function FnRowsXml(ByVal ds As DataSet) As String
             If ds.Tables(0).Rows.Count = 0 Then Return ""
             Return objTDll.FnDSToXML(ds)
         End Function
