@@ -1,0 +1,180 @@
+Imports WELNONO.OM_BRS
+
+''' <summary>
+''' The BRS posting screens (OM_BRSPosting, _BRS, _CCC): picking instruments builds the grid, and
+''' the posting run (mode E) writes the ledger rows that the screen builds.
+''' </summary>
+Public Class OM_BRSPostingTests
+    ''' <summary>The keys of one instrument realised to a savings account.</summary>
+    Private Class Instr
+        Public SBPrd, BRSPrd, Opr, BRSAcct, SBAcct, InstrNo As String
+        Public BRDID As String
+    End Class
+
+    ''' <summary>
+    ''' A savings product and a BRS product with GL heads for a fresh operation (customer side
+    ''' strCustCD, contra side D), and one realised instrument of 10000 deposited on 2026-12-14.
+    ''' </summary>
+    Private Shared Function NewInstr(Optional ByVal dblComm As Double = 0, Optional ByVal blnHeads As Boolean = True, Optional ByVal strCustCD As String = "C") As Instr
+        Dim objI As New Instr With {.SBPrd = NewKey("S"), .BRSPrd = NewKey("B"), .Opr = NewKey("O"), .BRSAcct = NewKey("A"), .SBAcct = NewKey("C"), .InstrNo = NewKey("N")}
+        Sql("INSERT INTO SAM_tProduct VALUES (@p0, 'Savings', 'SB', 'DEP'), (@p1, 'Bills', 'BRS', 'BRS')", objI.SBPrd, objI.BRSPrd)
+        Sql("INSERT INTO SAM_tOperation VALUES (@p0, 'Credit', 'Credit')", objI.Opr)
+        If blnHeads Then
+            Sql("INSERT INTO SAM_tOprsOptions (OprID, PrdID, SetlmntOptnID, SetlmntOptnName, OptnTypeID, OptnType, GLHeadID, GLHeadName, GLHeadIDCD, MainHead, SeqOrder) VALUES " &
+                "(@p0, @p1, 'BCHK', 'Collection', '1', 'Principal', 'SBDEP', 'Deposits', @p3, 'Y', 1), (@p0, @p1, 'BCHK', 'Collection', '2', 'Interest', 'SBINT', 'Interest', @p3, 'N', 2), " &
+                "(@p0, @p2, 'BCHK', 'Collection', '1', 'Principal', 'BRSCLR', 'Bills clearing', 'D', 'Y', 1)", objI.Opr, objI.SBPrd, objI.BRSPrd, strCustCD)
+        End If
+        Sql("INSERT IGNORE INTO TT_tSequence (Purpose, BrID, NextVal) VALUES ('IGRP', '001', 1)")
+        Sql("INSERT IGNORE INTO BRS_tCommSetup VALUES ('BRSComm', 1, '', 'BRSCOMM', 'COMM', 'Debit', 'BRS', '3', 'Commission', 'BRSCLR', 'Bills clearing', 'BCHK', 'Collection', 'D', 'JV', 'Commission'), " &
+            "('BRSComm', 2, 'GLCOMM', 'COMMINC', 'COMM', 'Credit', 'GL', '3', 'Commission', 'COMMINC', 'Commission income', 'BCHK', 'Collection', 'C', 'JV', 'Commission')")
+        Sql("INSERT INTO BRS_tBillsReceivDet (BrID, BRSPrdId, BRSAcctID, InstrDepDt, InstrNo, InstrDt, InstrAmt, DrawnBnk, DrawnBr, JVNo, InstrStat, InstrStatDt, CommAmt, OthBnkChrg, WaiveOthBnkChrg) VALUES ('001', @p0, @p1, '2026-12-14', @p2, '2026-12-10', 10000, 'Other Bank', 'Main Road', 'JV1', 'R', '2026-12-15', @p3, 0, 'N')", objI.BRSPrd, objI.BRSAcct, objI.InstrNo, dblComm)
+        objI.BRDID = Scalar("SELECT BRDID FROM BRS_tBillsReceivDet WHERE BRSAcctID = @p0", objI.BRSAcct)
+        Sql("INSERT INTO BRS_tInstrAcctLink (BRDID, BrID, PrdID, AcctID, OprtnId, AcctRealzAmt) VALUES (@p0, '001', @p1, @p2, @p3, 10000)", objI.BRDID, objI.SBPrd, objI.SBAcct, objI.Opr)
+        Return objI
+    End Function
+
+    Private Shared Function Tables(ByVal objI As Instr, Optional ByVal strPick As String = Nothing) As String
+        Dim strMulti As String = Security.SecurityElement.Escape("<NewDataSet><ITEMDET BRDID=""" & If(strPick, objI.BRDID) & """ /></NewDataSet>")
+        Return "<BRS_tBillsReceivDet><BrID>001</BrID><BRSPrdId>" & objI.BRSPrd & "</BRSPrdId><BRSAcctID>" & objI.BRSAcct & "</BRSAcctID><InstrDepDt>2026-12-14</InstrDepDt></BRS_tBillsReceivDet>" &
+            "<TBLCONTROLDEF><HDU_PK_ID>0</HDU_PK_ID></TBLCONTROLDEF><TBLCONTROL><OprBrID>001</OprBrID><Multiselect>" & strMulti & "</Multiselect><GrdStatUpd_GrdXml /></TBLCONTROL>"
+    End Function
+
+    Private Shared Function Screen(ByVal strClass As String) As Object
+        Return Activator.CreateInstance(GetType(OM_BRSPosting).Assembly.GetType("WELNONO.OM_BRS." & strClass))
+    End Function
+
+    ''' <summary>Picks the instrument (UI event) and posts the grid that the pick built (mode E).</summary>
+    Private Shared Function Post(ByVal strClass As String, ByVal objI As Instr) As String()
+        Dim arrGrid() As String = Screen(strClass).FnCallFrmUIEvent(Req("E", "MAKER", Tables(objI), "BRSMPost"), "Multiselect", "OnChange", False)
+        Return Screen(strClass).FnSetToDB(arrGrid(1), False)
+    End Function
+
+    Private Shared Function GrpOf(ByVal objI As Instr) As String
+        Return Scalar("SELECT InsGrpID FROM INT_tInstLdgrHdr WHERE AcctID = @p0", objI.SBAcct)
+    End Function
+
+    <Theory>
+    <InlineData("OM_BRSPosting")>
+    <InlineData("OM_BRSPosting_BRS")>
+    <InlineData("OM_BRSPosting_CCC")>
+    Public Sub PostingRunLeavesLedgerRowsAndMarksInstrumentPosted(ByVal strClass As String)
+        Dim objI As Instr = NewInstr()
+        Dim arrRtn() As String = Post(strClass, objI)
+        Assert.Equal("-1", arrRtn(0))
+        Dim strGrp As String = GrpOf(objI)
+        Assert.Contains("ID=""P020""", arrRtn(1))
+        Assert.Contains("posted under group ID " & strGrp & ".", arrRtn(1))
+        Dim dtDet As DataTable = Sql("SELECT h.AcctID, d.OptnID, d.Amount, d.TxnType, d.TxnChqNo FROM INT_tInstLdgrHdr h JOIN INT_tInstLdgrDet d ON d.HdrPKID = h.PKID WHERE h.InsGrpID = @p0 AND h.AcctID IN (@p1, @p2) ORDER BY h.PKID", strGrp, objI.SBAcct, objI.BRSAcct)
+        Assert.Equal(2, dtDet.Rows.Count)
+        Assert.Equal({objI.SBAcct, "SBDEP", "10000.00", "C", objI.InstrNo}, dtDet.Rows(0).ItemArray.Select(Function(o) CStr(o)).ToArray())
+        Assert.Equal({objI.BRSAcct, "BRSCLR", "10000.00", "D", objI.InstrNo}, dtDet.Rows(1).ItemArray.Select(Function(o) CStr(o)).ToArray())
+        Assert.Equal("10000.00|10000.00", Scalar("SELECT CONCAT(SUM(DrAmt), '|', SUM(CrAmt)) FROM FAS_tTxnDetails WHERE InsGrpID = @p0 AND AcctID IN (@p1, @p2)", strGrp, objI.SBAcct, objI.BRSAcct))
+        Assert.Equal("Y", Scalar("SELECT PostStat FROM BRS_tBillsReceivDet WHERE BRDID = @p0", objI.BRDID))
+        Assert.Equal("1", Scalar("SELECT COUNT(*) FROM INT_tLdgrScrTxn WHERE FASTxnID = @p0 AND MnuID = 'BRSMPost' AND BrID = '001'", strGrp))
+    End Sub
+
+    <Theory>
+    <InlineData("OM_BRSPosting")>
+    <InlineData("OM_BRSPosting_BRS")>
+    <InlineData("OM_BRSPosting_CCC")>
+    Public Sub InstrumentWithoutGLHeadsIsListedAsFailedAndNothingPosted(ByVal strClass As String)
+        Dim objI As Instr = NewInstr(blnHeads:=False)
+        Dim arrRtn() As String = Post(strClass, objI)
+        Assert.Contains("ID=""P037""", arrRtn(1))
+        Assert.Contains("Posting failed for " & objI.InstrNo, arrRtn(1))
+        Assert.Equal("0", Scalar("SELECT COUNT(*) FROM INT_tInstLdgrHdr WHERE AcctID IN (@p0, @p1)", objI.SBAcct, objI.BRSAcct))
+        Assert.Equal("N", Scalar("SELECT PostStat FROM BRS_tBillsReceivDet WHERE BRDID = @p0", objI.BRDID))
+    End Sub
+
+    <Fact>
+    Public Sub UnbalancedVouchersAreRefusedAndRolledBack()
+        Dim objI As Instr = NewInstr(strCustCD:="D")
+        Dim arrRtn() As String = Post("OM_BRSPosting", objI)
+        Assert.Contains("ID=""V702""", arrRtn(1))
+        Assert.Contains("Posting failed for " & objI.InstrNo, arrRtn(1))
+        Assert.Equal("0", Scalar("SELECT COUNT(*) FROM INT_tInstLdgrHdr WHERE AcctID IN (@p0, @p1)", objI.SBAcct, objI.BRSAcct))
+    End Sub
+
+    <Fact>
+    Public Sub CommissionPostsBothSidesAndTheirVoucherLines()
+        Dim objI As Instr = NewInstr(dblComm:=150)
+        Assert.Equal("-1", Post("OM_BRSPosting", objI)(0))
+        Dim strGrp As String = GrpOf(objI)
+        Dim dtComm As DataTable = Sql("SELECT h.AcctID, d.Amount, d.TxnType FROM INT_tInstLdgrHdr h JOIN INT_tInstLdgrDet d ON d.HdrPKID = h.PKID WHERE h.InsGrpID = @p0 AND h.BrID = '001' AND d.OptnType = 'Commission' AND d.TxnChqNo = @p1 ORDER BY h.PKID", strGrp, objI.InstrNo)
+        Assert.Equal("BRSCOMM 150.00 D|COMMINC 150.00 C", String.Join("|", dtComm.Rows.Cast(Of DataRow).Select(Function(dr) dr(0) & " " & dr(1) & " " & dr(2))))
+        Assert.Equal("10150.00|10150.00", Scalar("SELECT CONCAT(SUM(DrAmt), '|', SUM(CrAmt)) FROM FAS_tTxnDetails WHERE InsGrpID = @p0 AND OprtngBrID = '001'", strGrp))
+    End Sub
+
+    <Fact>
+    Public Sub RealisedAmountPaysWhatTheAccountOwesFirst()
+        Dim objI As Instr = NewInstr()
+        Sql("INSERT INTO SAM_tAcctDue VALUES ('001', @p0, @p1, '2', 300)", objI.SBPrd, objI.SBAcct)
+        Assert.Equal("-1", Post("OM_BRSPosting", objI)(0))
+        Dim dtDet As DataTable = Sql("SELECT d.OptnType, d.Amount FROM INT_tInstLdgrHdr h JOIN INT_tInstLdgrDet d ON d.HdrPKID = h.PKID WHERE h.AcctID = @p0 ORDER BY d.PKID", objI.SBAcct)
+        Assert.Equal("Interest 300.00|Principal 9700.00", String.Join("|", dtDet.Rows.Cast(Of DataRow).Select(Function(dr) dr(0) & " " & dr(1))))
+    End Sub
+
+    <Fact>
+    Public Sub PreClosureChargeIsPostedAsItsOwnRow()
+        Dim objI As Instr = NewInstr()
+        Sql("INSERT INTO SAM_tOprsOptions (OprID, PrdID, SetlmntOptnID, SetlmntOptnName, OptnTypeID, OptnType, GLHeadID, GLHeadName, GLHeadIDCD, MainHead, SeqOrder) VALUES (@p0, @p1, 'BCHK', 'Collection', '15', 'Preclosure', 'PCCHG', 'Pre-closure charge', 'C', 'N', 3)", objI.Opr, objI.SBPrd)
+        ' 50 for every 30 days of 5 months: 250.
+        Sql("INSERT INTO SAM_tPrdChrg VALUES (@p0, @p1, @p2, 'BCHK', '2026-01-01', 50, 0, 5, 0, 30, '15')", NewKey("PC"), objI.SBPrd, objI.Opr)
+        Assert.Equal("-1", Post("OM_BRSPosting", objI)(0))
+        Dim dtDet As DataTable = Sql("SELECT d.OptnID, d.Amount, d.Ldgr FROM INT_tInstLdgrHdr h JOIN INT_tInstLdgrDet d ON d.HdrPKID = h.PKID WHERE h.AcctID = @p0 ORDER BY d.PKID", objI.SBAcct)
+        Assert.Equal("SBDEP 9750.00 SB|PCCHG 250.00 LON", String.Join("|", dtDet.Rows.Cast(Of DataRow).Select(Function(dr) dr(0) & " " & dr(1) & " " & dr(2))))
+        Assert.Equal("250.00", Scalar("SELECT CrAmt FROM FAS_tTxnDetails WHERE GLHeadID = 'PCCHG' AND AcctID = @p0", objI.SBAcct))
+    End Sub
+
+    <Fact>
+    Public Sub PickingInstrumentsNestsTheirAccountsInTheGrid()
+        Dim objI As Instr = NewInstr()
+        Dim ds As DataSet = Reply(New OM_BRSPosting().FnCallFrmUIEvent(Req("E", "MAKER", Tables(objI), "BRSMPost"), "Multiselect", "OnChange", False)(1))
+        Dim dsGrid As DataSet = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(Cell(ds, "TBLCONTROL", "GrdStatUpd_GrdXml"))
+        Assert.Equal(objI.InstrNo, Cell(dsGrid, "ITEMDET", "InstrNo"))
+        Dim dsAcct As DataSet = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(Cell(dsGrid, "ITEMDET", "hdnaccdet"))
+        Assert.Equal(objI.SBAcct, Cell(dsAcct, "ITEMDET", "AcctID"))
+        Assert.Equal("SB", Cell(dsAcct, "ITEMDET", "PrdType"))
+    End Sub
+
+    <Fact>
+    Public Sub PostedInstrumentCannotBePickedAgain()
+        Dim objI As Instr = NewInstr()
+        Post("OM_BRSPosting", objI)
+        Assert.ThrowsAny(Of Exception)(Sub() Post("OM_BRSPosting", objI))
+    End Sub
+
+    <Fact>
+    Public Sub FetchAnswersTheScreenWhileInstrumentsWaitAndV002WhenNone()
+        Dim objI As Instr = NewInstr()
+        Assert.Equal("-1", New OM_BRSPosting().FnFetchFrmDB(Req("N", "MAKER", Tables(objI), "BRSMPost"), False)(0))
+        Post("OM_BRSPosting", objI)
+        Dim arrRtn() As String = New OM_BRSPosting().FnFetchFrmDB(Req("N", "MAKER", Tables(objI), "BRSMPost"), False)
+        Assert.Equal("1", arrRtn(0))
+        Assert.Contains("ID=""V002""", arrRtn(1))
+    End Sub
+
+    <Fact>
+    Public Sub FetchReturnsTheQueuedScreenOrP010FromAnotherBranch()
+        Dim objI As Instr = NewInstr()
+        Dim strKey As String = "001|" & objI.BRSPrd & "|" & objI.BRSAcct & "|2026-12-14"
+        Dim strQueued As String = "<DETAIL><BRS_tBillsReceivDet><BrID>001</BrID><BRSAcctID>QUEUED</BRSAcctID></BRS_tBillsReceivDet></DETAIL>"
+        Dim strMnu As String = NewKey("M")
+        Sql("INSERT INTO TT_tUnAuth (MnuID, KeyVal, BrID, ScrXML, Status) VALUES (@p0, @p1, '001', @p2, 'P')", strMnu, strKey, strQueued)
+        Assert.Equal("QUEUED", Cell(Reply(New OM_BRSPosting().FnFetchFrmDB(Req("N", "MAKER", Tables(objI), strMnu), False)(1)), "BRS_tBillsReceivDet", "BRSAcctID"))
+        Sql("UPDATE TT_tUnAuth SET BrID = '002' WHERE MnuID = @p0", strMnu)
+        Assert.Contains("ID=""P010""", New OM_BRSPosting().FnFetchFrmDB(Req("N", "MAKER", Tables(objI), strMnu), False)(1))
+    End Sub
+
+    <Fact>
+    Public Sub InitPageSetsTheUsersBranchAndListsComeFromListItems()
+        Dim strReq As String = Req("N", "MAKER", "<BRS_tBillsReceivDet><BrID /></BRS_tBillsReceivDet><TBLCONTROL><OprBrID /></TBLCONTROL>", "BRSMPost")
+        Dim ds As DataSet = Reply(New OM_BRSPosting().FnInitPage(strReq, False)(1))
+        Assert.Equal("001", Cell(ds, "BRS_tBillsReceivDet", "BrID"))
+        Assert.Equal("001", Cell(ds, "TBLCONTROL", "OprBrID"))
+        Dim strPurpose As String = NewKey("L")
+        Sql("INSERT INTO TT_tListItem VALUES (@p0, 'R', 'Realised', 1)", strPurpose)
+        Assert.Contains("<ItemID>R</ItemID>", New OM_BRSPosting().FnRtnListItem(strPurpose, strReq))
+        Assert.Null(New OM_BRSPosting().FnDeleteFrmDB(strReq, False))
+    End Sub
+End Class
