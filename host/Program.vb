@@ -1,7 +1,7 @@
 ''' <summary>
 ''' The start: does the component manager's part. Creates WELNONO.&lt;screen class&gt; by name, hands
 ''' it ScrXmlSchema and ScrXmlCaption (from host/screens/&lt;screen class&gt;.schema.xml and .caption.xml
-''' where those files exist), calls the function with the request file's XML and prints the answer.
+''' where those files exist), calls the function with the request file's XML and prints the answer (a DataSet as its XML).
 ''' Usage: host &lt;screen class&gt; &lt;function&gt; &lt;request file&gt; [ctrl event | purpose]
 ''' FnRtnListItem takes the purpose first and the XML second; every other function takes the
 ''' XML first and then the control and event. Parameters left over get their defaults.
@@ -44,6 +44,8 @@ Module Program
         If TypeOf objRtn Is String() Then
             Console.WriteLine(objRtn(0))
             Console.WriteLine(objRtn(1))
+        ElseIf TypeOf objRtn Is System.Data.DataSet Then
+            Console.WriteLine(CType(objRtn, System.Data.DataSet).GetXml())
         Else
             Console.WriteLine(objRtn)
         End If

@@ -846,7 +846,7 @@ Public Class OM_IW_EntryScreen
 
             End If
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
-            strXMLAppnd(1) = StrLclRet(1)
+            strXMLAppnd = StrLclRet
 
             Return strXMLAppnd
 

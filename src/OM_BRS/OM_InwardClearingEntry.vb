@@ -755,7 +755,7 @@ Public Class OM_InwardClearingEntry
             End If
 
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
-            StrOpt(1) = StrLclRet(1)
+            StrOpt = StrLclRet
             Return StrOpt
         Catch ex As Exception
         Finally

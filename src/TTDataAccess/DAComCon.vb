@@ -26,8 +26,9 @@ Namespace Global.TTDataAccess.FRW.TTDataAccess
         Private Shared ReadOnly ColnConn As New Dictionary(Of String, MySqlConnection)
         Private Shared ReadOnly ColnTxn As New Dictionary(Of String, MySqlTransaction)
 
-        ''' <summary>Opens a connection under strUnqID; an ID that is already open keeps its connection.</summary>
+        ''' <summary>Opens a connection under strUnqID; an ID that is already open keeps its connection. No ID opens none.</summary>
         Public Function FuncCreateConnection(ByVal strUnqID As String, ByVal strConn As String) As Boolean
+            If strUnqID Is Nothing Then Return False
             SyncLock ColnConn
                 If ColnConn.ContainsKey(strUnqID) Then Return True
                 Dim objConn As New MySqlConnection(strConn)

@@ -1,0 +1,75 @@
+Namespace DAL_BRS
+    ''' <summary>
+    ''' The inward entry enquiry: the inward instruments (BRS_tIWClrEntry) that its filters select,
+    ''' and the countries (SAM_tCountryMaster) and other banks' accounts (CUS_tOthBnkAcct) that it
+    ''' keeps like OM_Batch_Open_Close.
+    ''' </summary>
+    Public Class DAL_InwardEntryEnquiry
+        Private objDA As New Global.TTDataAccess.FRW.TTDataAccess.DAComCon
+        Private objXMLMsg As New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage
+        Private objTDll As New WELNONOFRW.FRW.TTDeveloper.StrManip
+
+        ''' <summary>The country for change: "-1" with CouCode and CouName, or "0" where it is not stored.</summary>
+        Public Function FuncCUS_sSelEnt(ByVal strUnqID As String, ByVal strCouCode As String) As String()
+            Return FnRows(objDA.FuncExecDataset(strUnqID, "SELECT CouCode, CouName FROM SAM_tCountryMaster WHERE CouCode = @p0", strCouCode))
+        End Function
+
+        ''' <summary>The country for viewing, with who changed and approved it last; "0" where it is not stored.</summary>
+        Public Function FuncCUS_sView(ByVal strUnqID As String, ByVal strCouCode As String) As String()
+            Return FnRows(objDA.FuncExecDataset(strUnqID, "SELECT CouCode, CouName, LstModBy, LstModDt, LstApprvdBy, LstApprvdDt FROM SAM_tCountryMaster WHERE CouCode = @p0", strCouCode))
+        End Function
+
+        ''' <summary>Stores the posted country, approved by ApprvdBy at ApprvdDt; "0" with V003 where its code is stored.</summary>
+        Public Function FuncCUS_sInsNGO(ByVal strUnqID As String, ByVal strXml As String, ByVal AllowOverride As String) As String()
+            Dim drCou As DataRow = objTDll.FnXMLToDS(strXml).Tables("SAM_tCountryMaster").Rows(0)
+            If objDA.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM SAM_tCountryMaster WHERE CouCode = @p0", drCou("CouCode")) <> "0" Then
+                Return New String() {"0", objXMLMsg.FuncAppendMessage("", "V003", "VALIDATION", WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(drCou("CouCode"), objTDll.FNReadResource("V003", "en-US", "MSG")))}
+            End If
+            objDA.FuncExecNonQuery(strUnqID, "INSERT INTO SAM_tCountryMaster (CouCode, CouName, LstApprvdBy, LstApprvdDt) VALUES (@p0, @p1, @p2, @p3)", drCou("CouCode"), drCou("CouName"), drCou("ApprvdBy"), drCou("ApprvdDt"))
+            Return New String() {"-1", ""}
+        End Function
+
+        ''' <summary>Writes the posted country's name and its change and approval stamps; "0" where it is not stored.</summary>
+        Public Function FuncCUS_sUpdEnt(ByVal strUnqID As String, ByVal strXml As String, ByVal AllowOverride As String) As String()
+            Dim drCou As DataRow = objTDll.FnXMLToDS(strXml).Tables("SAM_tCountryMaster").Rows(0)
+            Dim intRows As Integer = objDA.FuncExecNonQuery(strUnqID, "UPDATE SAM_tCountryMaster SET CouName = @p1, LstModBy = @p2, LstModDt = @p3, LstApprvdBy = @p4, LstApprvdDt = @p5 WHERE CouCode = @p0", drCou("CouCode"), drCou("CouName"), drCou("LstModBy"), drCou("LstModDt"), drCou("LstApprvdBy"), drCou("LstApprvdDt"))
+            Return New String() {If(intRows > 0, "-1", "0"), ""}
+        End Function
+
+        ''' <summary>"-1" where the other bank's account was sent back for editing (so its maker may delete it), else "0".</summary>
+        Public Function FnOthBnkseditChk(ByVal strUnqID As String, ByVal strBrID As String, ByVal strCusID As String) As String
+            Return If(objDA.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM CUS_tOthBnkAcct WHERE BrID = @p0 AND CusId = @p1 AND SendToEdit = 'Y'", strBrID, strCusID) = "0", "0", "-1")
+        End Function
+
+        ''' <summary>Deletes the other bank's account of the branch and customer; "0" with V017 where there is none.</summary>
+        Public Function FnDelOthBnkAcct(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strXml As String, ByVal strMode As String, ByVal strBrID As String, ByVal strCusID As String, ByVal strLang As String) As String()
+            If objDA.FuncExecNonQuery(strUnqID, "DELETE FROM CUS_tOthBnkAcct WHERE BrID = @p0 AND CusId = @p1", strBrID, strCusID) > 0 Then Return New String() {"-1", ""}
+            Return New String() {"0", objXMLMsg.FuncAppendMessage("", "V017", "VALIDATION", objTDll.FNReadResource("V017", strLang, "MSG"))}
+        End Function
+
+        ''' <summary>
+        ''' The inward instruments that the filters select, each filter left empty selecting all: the
+        ''' branch, instrument type, status, the lodgement (or business) date from and to, the
+        ''' account, the cheque number, the clearing type and the amount. "-1" with them, or "0".
+        ''' </summary>
+        Public Function FnBRS_sSELGridDetail(ByVal strUnqID As String, ByVal strBrID As String, ByVal strInstrType As String, ByVal strStatus As String, ByVal strFrmDate As String, ByVal strToDate As String, ByVal strAcctBrID As String, ByVal strAcctPrID As String, ByVal strAcctID As String, ByVal strChqNo As String, ByVal strClrType As String, ByVal strAmount As String) As String()
+            Return FnRows(objDA.FuncExecDataset(strUnqID, "SELECT BrID, COALESCE(LodgementDate, BusnsDt) AS LodgementDate, BatchID, Rownum, AcctBrID, AcctPrID, AcctID, InstrNo, InstrDate, InstrType, ClrType, TxnAmount, Status FROM BRS_tIWClrEntry" &
+                " WHERE (@p0 = '' OR BrID = @p0) AND (@p1 = '' OR InstrType = @p1) AND (@p2 = '' OR Status = @p2) AND (@p3 = '' OR COALESCE(LodgementDate, BusnsDt) >= @p3) AND (@p4 = '' OR COALESCE(LodgementDate, BusnsDt) <= @p4)" &
+                " AND (@p5 = '' OR AcctBrID = @p5) AND (@p6 = '' OR AcctPrID = @p6) AND (@p7 = '' OR AcctID = @p7) AND (@p8 = '' OR InstrNo = @p8) AND (@p9 = '' OR ClrType = @p9) AND (@p10 = '' OR TxnAmount = @p10)" &
+                " ORDER BY LodgementDate, BrID, BatchID, Rownum", strBrID, strInstrType, strStatus, strFrmDate, strToDate, strAcctBrID, strAcctPrID, strAcctID, strChqNo, strClrType, strAmount))
+        End Function
+
+        ''' <summary>
+        ''' The instruments of one batch (branch, lodgement or business date, batch) drawn on one account
+        ''' (branch, product, account), with all their details: "-1" with them, or "0".
+        ''' </summary>
+        Public Function FnBRS_sSELGrid2Detail(ByVal strUnqID As String, ByVal strBrID As String, ByVal strLodgementDt As String, ByVal strBatchID As String, ByVal strAcctBrID As String, ByVal strAcctPrID As String, ByVal strAcctID As String) As String()
+            Return FnRows(objDA.FuncExecDataset(strUnqID, "SELECT * FROM BRS_tIWClrEntry WHERE BrID = @p0 AND COALESCE(LodgementDate, BusnsDt) = @p1 AND BatchID = @p2 AND AcctBrID = @p3 AND AcctPrID = @p4 AND AcctID = @p5 ORDER BY Rownum", strBrID, strLodgementDt, strBatchID, strAcctBrID, strAcctPrID, strAcctID))
+        End Function
+
+        Private Function FnRows(ByVal ds As DataSet) As String()
+            If ds.Tables(0).Rows.Count = 0 Then Return New String() {"0", ""}
+            Return New String() {"-1", objTDll.FnDSToXML(ds)}
+        End Function
+    End Class
+End Namespace
