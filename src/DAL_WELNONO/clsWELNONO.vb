@@ -17,7 +17,7 @@ Namespace DAL_WELNONO
         ''' change of the key waits for approval, "R" while it was rejected back to its maker, and
         ''' "A" otherwise.
         ''' </summary>
-        Public Function FnReturnRecStatusEnt(ByVal strUnqID As String, ByVal strLang As String, ByVal strMnuID As String, ByVal strKey As String, ByRef ColnEntVar() As Collection, ByVal strMode As String, ByVal strBrID As String, ByVal strFlag1 As String, ByVal strFlag2 As String) As String()
+        Public Function FnReturnRecStatusEnt(ByVal strUnqID As String, ByVal strLang As String, ByVal strMnuID As String, ByVal strKey As String, ByRef ColnEntVar() As Collection, ByVal strMode As String, ByVal strBrID As String, Optional ByVal strFlag1 As String = "", Optional ByVal strFlag2 As String = "") As String()
             Dim strStatus As String = objDA.FuncExecScalar(strUnqID, "SELECT Status FROM TT_tUnAuth WHERE MnuID = @p0 AND KeyVal = @p1", strMnuID, strKey)
             objGen.FnChngEntColValues(ColnEntVar, "evRecStatus", If(strStatus = "", "A", If(strStatus = "R", "R", "U")))
             Return New String() {"-1", ""}

@@ -46,7 +46,7 @@ Namespace Global.WELNONOFRW.FRW.TTDeveloper
         End Function
 
         ''' <summary>The text of message strCode; strKind names the kind of resource and only "MSG" is kept.</summary>
-        Public Function FNReadResource(ByVal strCode As String, ByVal strLang As String, ByVal strKind As String) As String
+        Public Function FNReadResource(ByVal strCode As String, Optional ByVal strLang As String = "", Optional ByVal strKind As String = "MSG") As String
             If dsMessages Is Nothing Then
                 Dim dsRead As New DataSet
                 Using objStream As IO.Stream = GetType(StrManip).Assembly.GetManifestResourceStream("WELNONO.Messages.xml")

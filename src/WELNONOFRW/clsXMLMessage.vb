@@ -98,7 +98,7 @@ Namespace Global.WELNONOFRW.FRW.TTXMLMessage
         ''' The caption of a field from the screen's caption XML (&lt;CAPTION&gt;&lt;Table Field="Caption"/&gt;&lt;/CAPTION&gt;),
         ''' or the field name where there is none.
         ''' </summary>
-        Public Function FnReadCaption(ByVal strCaptionXml As String, ByVal strTable As String, ByVal strField As String) As String
+        Public Shared Function FnReadCaption(ByVal strCaptionXml As String, ByVal strTable As String, ByVal strField As String) As String
             If strCaptionXml Is Nothing OrElse strCaptionXml.Trim() = "" Then Return strField
             Dim xmlDoc As New XmlDocument
             xmlDoc.LoadXml(strCaptionXml)
