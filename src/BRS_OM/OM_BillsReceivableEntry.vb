@@ -318,8 +318,9 @@ Namespace BRS_OM
                 objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
 
                 If Ctrl = "TXTAcctID" Then
-                    ' Uses strUnqID and strConn left by an earlier call on this instance; this
-                    ' method does not set them.
+                    ' The connection is named from this request, as in the other calls.
+                    strUnqID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evMnuId") & objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrId") & objBSyGen.FnRtnEntColValue(ColnEntVar, "evDateTime")
+                    strConn = objBConfg.GetCnStr
                     objTxn.FuncCreateConnection(strUnqID, strConn)
                     Try
                         ' Each table needs row 0, and each lookup must return a row, or the
@@ -558,8 +559,7 @@ Namespace BRS_OM
                     If valDet1(0) = "0" Then
                         ' FnChkApprv "0" stores the row already approved by "Auto"; otherwise it
                         ' is stored unapproved with SENDTOEDIT Y. The later "-1" check at
-                        ' FnChkApprv then writes the unauthorized copy. The client's record table
-                        ' must not already carry these columns, because FnAssignToDS adds them.
+                        ' FnChkApprv then writes the unauthorized copy.
                         FnAssignToDS(dsDB, "LSTAPPRVDBY", "Auto") 'Added in the deptt file 
                         FnAssignToDS(dsDB, "LSTAPPRVDDT", strLogDt)  'Added in the deptt file 
                         FnAssignToDS(dsDB, "APPROVE", "Y")
@@ -729,12 +729,12 @@ Namespace BRS_OM
                         dsOM = dsTemp.Copy 'Original Data
                         dsAdv_tTDRecModYN = dsTemp.Copy 'Data after approve
                         ' Starts at 1 to skip the nested XML column. A name already present in the
-                        ' record table would make FnAssignToDS throw.
+                        ' record table (the copy of a new bill carries the status columns) is set
+                        ' in place.
                         For lp = 1 To dsADV_tTD_RecMod.Tables(0).Columns.Count - 1
                             FnAssignToDS(dsAdv_tTDRecModYN, dsADV_tTD_RecMod.Tables(0).Columns(lp).ToString, dsADV_tTD_RecMod.Tables(0).Rows(0).Item(lp))
                         Next
-                        ' An existing Approve column is set in place, because adding it again
-                        ' would throw.
+                        ' An existing Approve column is set in place.
                         If Not dsAdv_tTDRecModYN.Tables(0).Columns.Contains("Approve") Then
                             FnAssignToDS(dsAdv_tTDRecModYN, "APPROVE", "Y")
                             FnAssignToDS(dsAdv_tTDRecModYN, "SENDTOEDIT", "N")
@@ -898,14 +898,13 @@ Namespace BRS_OM
         End Function
 
         ''' <summary>
-        ''' Adds a new string column to Tables(0) only and fills every row of it.
-        ''' DataColumnCollection.Add throws if the name already exists, so each name can be assigned
-        ''' once per dataset, and Tables(0) must be the record table. An empty value still adds the
-        ''' column but leaves it DBNull. There is no return type, so the result is Nothing.
+        ''' Adds a string column to Tables(0) only, where it has none of that name, and fills every
+        ''' row of it. Tables(0) must be the record table. An empty value still adds the column but
+        ''' leaves it DBNull. There is no return type, so the result is Nothing.
         ''' </summary>
         Private Function FnAssignToDS(ByRef DSet As DataSet, ByVal ItmName As String, ByVal ItmVal As String)
             Try
-                DSet.Tables(0).Columns.Add(ItmName, System.Type.GetType("System.String"))
+                If Not DSet.Tables(0).Columns.Contains(ItmName) Then DSet.Tables(0).Columns.Add(ItmName, System.Type.GetType("System.String"))
                 For i As Integer = 0 To DSet.Tables(0).Rows.Count - 1
                     If ItmVal <> "" Then
                         DSet.Tables(0).Rows(i).Item(ItmName) = ItmVal.ToString

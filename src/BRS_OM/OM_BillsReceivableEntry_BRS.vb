@@ -354,8 +354,7 @@ Public Class OM_BillsReceivableEntry_BRS
     End Function
 
     ''' <summary>
-    ''' Uses strUnqID and strConn left in the fields by an earlier call on this instance; neither is
-    ''' set here.
+    ''' The connection for the lookups is named from this request, as in the other calls.
     ''' </summary>
     Public Function FnCallFrmUIEvent(ByVal XMLStr As String, ByVal Ctrl As String, ByVal EventName As String, Optional ByVal AllowOverride As Boolean = False) As String()
 
@@ -371,6 +370,8 @@ Public Class OM_BillsReceivableEntry_BRS
             ' Every event from TXTAcctID refreshes the display names from lookups. The first row
             ' of each lookup result is read, so an empty result raises an exception.
             If Ctrl = "TXTAcctID" Then
+                strUnqID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evMnuId") & objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrId") & objBSyGen.FnRtnEntColValue(ColnEntVar, "evDateTime")
+                strConn = objBConfg.GetCnStr
                 objTxn.FuncCreateConnection(strUnqID, strConn)
                 Try
 
@@ -816,8 +817,7 @@ Public Class OM_BillsReceivableEntry_BRS
 
                     Next
                     ' Columns.Contains ignores case, so this also finds an APPROVE column carried
-                    ' over from the queue row, where adding it again through FnAssignToDS would
-                    ' throw. SENDTOEDIT is taken to exist whenever Approve does.
+                    ' over from the queue row. SENDTOEDIT is taken to exist whenever Approve does.
                     If dsTD.Tables(0).Columns.Contains("Approve") = False Then
                         Call FnAssignToDS(dsTD, "APPROVE", "Y")
                         Call FnAssignToDS(dsTD, "SENDTOEDIT", "N")
@@ -986,17 +986,16 @@ Public Class OM_BillsReceivableEntry_BRS
     End Function
 
     ''' <summary>
-    ''' Adds ItmName as a new string column on Tables(0) and fills it in every row.
-    ''' DataColumnCollection.Add throws DuplicateNameException if a column of that name already
-    ''' exists, ignoring case, so each name can be assigned only once per dataset. An empty ItmVal
-    ''' still adds the column but leaves every row DBNull, so "" and "not set" end up stored the
-    ''' same way.
+    ''' Adds ItmName as a string column on Tables(0), where it has none of that name (ignoring
+    ''' case), and fills it in every row; the queued copy of a new bill already carries the status
+    ''' columns. An empty ItmVal still adds the column but leaves every row DBNull, so "" and "not
+    ''' set" end up stored the same way.
     ''' </summary>
     Private Function FnAssignToDS(ByRef DSet As DataSet, ByVal ItmName As String, ByVal ItmVal As String)
 
         Try
             Dim intCount As Integer
-            DSet.Tables(0).Columns.Add(ItmName, System.Type.GetType("System.String"))
+            If Not DSet.Tables(0).Columns.Contains(ItmName) Then DSet.Tables(0).Columns.Add(ItmName, System.Type.GetType("System.String"))
 
             For intCount = 0 To DSet.Tables(0).Rows.Count - 1
                 If ItmVal <> "" Then
