@@ -848,7 +848,7 @@ Namespace BRS_OM
         End Function
 
         ''' <summary>
-        ''' Relies on strMnuID, strUsrID, strLogDt, strTName and strOprBrID set by FnSetToDB. The
+        ''' Reads the request's event values like FnSetToDB, so it also runs on its own. The
         ''' whole dataset, control tables included, is stored as the draft.
         ''' </summary>
         Public Function FnSetDraft(ByVal Xmlstr As String) As String()
@@ -856,6 +856,12 @@ Namespace BRS_OM
             Dim strKey As String
             Try
                 objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
+                strUsrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrId")
+                strMnuID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evMnuId")
+                strLogDt = objBSyGen.FnRtnEntColValue(ColnEntVar, "evDateTime")
+                strLang = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrBrwLang")
+                strOprBrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evBrId")
+                strTName = "BRS_tBillsReceivDet"
                 strConn = objBConfg.GetCnStr
                 strUnqID = strMnuID & strUsrID & strLogDt
                 objTxn.FuncCreateConnection(strUnqID, strConn)

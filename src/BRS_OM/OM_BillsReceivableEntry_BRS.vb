@@ -931,7 +931,8 @@ Public Class OM_BillsReceivableEntry_BRS
     ''' <summary>
     ''' Saves the whole screen dataset as draft XML with no record validation. An empty HDU_PK_ID
     ''' inserts a new draft; any other value updates the draft with that key. P005 follows a commit,
-    ''' P026 a rollback.
+    ''' P026 a rollback. The request's event values are read as in FnSetToDB, so it also runs on
+    ''' its own.
     ''' </summary>
     Public Function FnSetDraft(ByVal Xmlstr As String) As String()
 
@@ -942,6 +943,12 @@ Public Class OM_BillsReceivableEntry_BRS
 
         Try
             objXMLMsg.FuncGetXMLString(Xmlstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
+            strUsrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrId")
+            strMnuID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evMnuId")
+            strLogDt = objBSyGen.FnRtnEntColValue(ColnEntVar, "evDateTime")
+            strLang = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrBrwLang")
+            strOprBrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evBrId")
+            strTName = "BRS_tBillsReceivDet"
             strConn = objBConfg.GetCnStr
             strUnqID = strMnuID & strUsrID & strLogDt
             objTxn.FuncCreateConnection(strUnqID, strConn)

@@ -1,0 +1,11 @@
+-- Rows the tries of the bills receivable entry read: approval for its menu, the BRDID sequence
+-- of branch 001, the names the account lookup shows, a list for FnRtnListItem.
+INSERT INTO TT_tMnuApprv VALUES ('BILLREC', 'Y');
+INSERT INTO TT_tSequence VALUES ('BRDID', '001', 1);
+INSERT INTO SAM_tBrMst VALUES ('001', 'Main branch');
+INSERT INTO SAM_tOprtn VALUES ('SB', 'Savings');
+INSERT INTO SAM_tAcctMst VALUES ('001', 'SB', '5001', 'R Kumar');
+INSERT INTO SAM_tPrdMst VALUES ('BR1', 'Bills receivable', 'BR');
+INSERT INTO BRS_tInstEnt (BrID, PrdID, AcctID, AcctName) VALUES ('001', 'BR1', '9001', 'Bills receivable account');
+INSERT INTO BRS_tOBanks (BnkID, BnkName) VALUES ('SBI', 'State Bank');
+INSERT INTO TT_tListItem VALUES ('DRAWNBNK', 'SBI', 'State Bank', 1);
