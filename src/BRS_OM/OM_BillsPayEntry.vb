@@ -356,7 +356,7 @@ Public Class OM_BillsPayEntry
                 strFrmDt = dsOM.Tables("TBLCONTROL").Rows(0).Item("FrmDt")
                 strToDt = dsOM.Tables("TBLCONTROL").Rows(0).Item("ToDt")
                 ColLSGrd = objDAL.FnBRS_sSelBillsPayView(strUnqID, strBrID, strBRSPrdId, strBRSAcctId, strFrmDt, strToDt)
-                If ColLSGrd(0) <> "-1" Then
+                If ColLSGrd(0) = "-1" Then
                     'to form xml format to fill the grid
                     dsResult = objTTDepr.FnXMLToDS(ColLSGrd(1), "")
 
