@@ -572,6 +572,10 @@ Namespace OM_BRS
                 End Select
             Catch
                 Throw
+            Finally
+                ' Closing the connection also rolls back a transaction left open, as where
+                ' FnChkApprv ends the modify.
+                objTxn.FuncCloseConnection(strUnqID)
             End Try
         End Function
         ''' <summary>
