@@ -9,7 +9,6 @@ Namespace BRS.DAL
         Private objXMLMsg As New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage
         Private objTDll As New WELNONOFRW.FRW.TTDeveloper.StrManip
         Private objGen As New WELNONOGEN.clsWELNONOGEN
-        Public Property ScrXmlSchema As String
 
         Private Shared ReadOnly arrEntCols() As String = {"PrdID", "AcctID", "DraweeName", "DraweeBnk", "DraweeBr", "BnkAddr1", "BnkAddr2", "BnkPinCode", "Tenure", "InstrNo", "InstrDt", "InstrAmt", "LRNo", "LRDt", "TransOprName", "RealizedAmt", "CommissionAmt", "DueDt", "Condition", "Narration"}
 
@@ -81,7 +80,7 @@ Namespace BRS.DAL
             Dim xmlDoc As New XmlDocument
             xmlDoc.LoadXml(strXml)
             Dim ds As New DataSet
-            objXMLMsg.FuncGetXMLString(xmlDoc.DocumentElement.FirstChild.OuterXml, ColnEntVar, ds, "", ScrXmlSchema)
+            objXMLMsg.FuncGetXMLString(xmlDoc.DocumentElement.FirstChild.OuterXml, ColnEntVar, ds, "")
             Return ds.Tables("BRS_tBCBookEnt").Rows(0)
         End Function
 
