@@ -4,7 +4,9 @@
 ''' where those files exist), calls the function with the request file's XML and prints the answer.
 ''' Usage: host &lt;screen class&gt; &lt;function&gt; &lt;request file&gt; [ctrl event | purpose]
 ''' FnRtnListItem takes the purpose first and the XML second; every other function takes the
-''' XML first and then the control and event. Other parameters get their defaults.
+''' XML first and then the control and event. A DataSet parameter gets the request's DataSet (so
+''' FnGetFldValues takes the request, then the table and field names); other parameters get
+''' their defaults.
 ''' </summary>
 Module Program
     Function Main(ByVal args() As String) As Integer
@@ -32,6 +34,10 @@ Module Program
         For IT As Integer = 0 To arrParams.Length - 1
             If IT < lstArgs.Count AndAlso arrParams(IT).ParameterType Is GetType(String) Then
                 arrCall(IT) = lstArgs(IT)
+            ElseIf arrParams(IT).ParameterType Is GetType(System.Data.DataSet) Then
+                Dim ds As System.Data.DataSet = Nothing, ColnEntVar() As Collection = Nothing
+                Call New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage().FuncGetXMLString(strXml, ColnEntVar, ds, "")
+                arrCall(IT) = ds
             ElseIf arrParams(IT).IsOptional Then
                 arrCall(IT) = arrParams(IT).DefaultValue
             ElseIf arrParams(IT).ParameterType Is GetType(String) Then

@@ -24,6 +24,16 @@ Namespace DAL_WELNONO
         End Function
 
         ''' <summary>
+        ''' Puts a transaction's status into the event collection from its ledger flags: evRecStatus
+        ''' is "A" where it is approved (strApprove "Y"), "R" where it was rejected (strReject "Y"),
+        ''' and "U" while it waits. strTxnXml is kept for the callers' form.
+        ''' </summary>
+        Public Function FnReturnRecStatusTxn(ByVal strUnqID As String, ByVal strLang As String, ByVal strTxnXml As String, ByRef ColnEntVar() As Collection, ByVal strApprove As String, ByVal strReject As String) As String()
+            objGen.FnChngEntColValues(ColnEntVar, "evRecStatus", If(strApprove = "Y", "A", If(strReject = "Y", "R", "U")))
+            Return New String() {"-1", ""}
+        End Function
+
+        ''' <summary>
         ''' The items of a list (TT_tListItem) as a table with the columns ItemID and ItemDesc, in
         ''' their order. Where collections are given, the IDs and the descriptions are added to them.
         ''' The list runs on a connection of its own, since screens ask for it after their action's

@@ -46,3 +46,31 @@ CREATE TABLE FAS_tTxnDetails (PKID INT AUTO_INCREMENT PRIMARY KEY, InsGrpID VARC
 CREATE TABLE INT_tLdgrScrTxn (PKID INT AUTO_INCREMENT PRIMARY KEY, MnuID VARCHAR(50), TxnSrc VARCHAR(5), TxnAmt DECIMAL(18,2), BrID VARCHAR(20), BusnDt VARCHAR(10), CrtdBy VARCHAR(50), CrtdDt VARCHAR(30), FASTxnID VARCHAR(20));
 -- Clearing entries waiting for the automatic ledger posting (FNAutoLdgrPost), filled by the clearing screens.
 CREATE TABLE BRS_tAutoLdgr (PKID INT AUTO_INCREMENT PRIMARY KEY, BrID VARCHAR(20), BusnDt VARCHAR(10), ClrOptn VARCHAR(20), ClrType VARCHAR(50), Purpose VARCHAR(30), InstrNo VARCHAR(30), InstrDt VARCHAR(10), Amount DECIMAL(18,2), DrPrdID VARCHAR(20), DrAcctID VARCHAR(30), DrGLHeadID VARCHAR(20), CrPrdID VARCHAR(20), CrAcctID VARCHAR(30), CrGLHeadID VARCHAR(20), Posted CHAR(1) DEFAULT 'N', InsGrpID VARCHAR(20));
+
+-- IBT register (issue 12)
+-- The register of inter-branch transactions: the originating side fills the IBT (number, operation,
+-- account, amount); the response of the branch that takes it up is recorded beside it (RestTxnId:
+-- its ledger group; RespStat U waiting for approval, A approved, R rejected).
+CREATE TABLE IBT_tRegister (PKID INT AUTO_INCREMENT PRIMARY KEY, IBTNo VARCHAR(30) UNIQUE, OprtnName VARCHAR(100), OptionType VARCHAR(20), MainBrId VARCHAR(20), MainPrdId VARCHAR(20), MainAcctId VARCHAR(30), TxnAmt DECIMAL(18,2), ValueDt VARCHAR(10), Remarks VARCHAR(200), RestTxnId VARCHAR(20), OppBOOprId VARCHAR(20), OppBOPrdId VARCHAR(20), OprBrId VARCHAR(20), BusnsDt VARCHAR(10), AppTag CHAR(1), RespStat CHAR(1), RespBy VARCHAR(50), ApprvdBy VARCHAR(50));
+-- Responses waiting for approval, with the BO rows they were posted with.
+CREATE TABLE IBT_tRegisterUnAuth (PKID INT AUTO_INCREMENT PRIMARY KEY, IBTNo VARCHAR(30), OprBrId VARCHAR(20), OrgOprID VARCHAR(20), OrgTxnId VARCHAR(20), BusnsDt VARCHAR(10), MainPrdId VARCHAR(20), MainAcctId VARCHAR(30), BOXML LONGTEXT, CrtdBy VARCHAR(50));
+-- Settings: the operation, product and account a branch responds to an IBT with, per BO name (IBT_<OptionType>).
+CREATE TABLE IBT_tAutoBO (BrID VARCHAR(20), BOName VARCHAR(50), MainBOID VARCHAR(20), MainPrdID VARCHAR(20), MainAcctID VARCHAR(30), PRIMARY KEY (BrID, BOName));
+-- Accounts and branches (filled by other modules); a product may need a DDC number.
+CREATE TABLE SAM_tBranch (BrID VARCHAR(20) PRIMARY KEY, BrName VARCHAR(200));
+CREATE TABLE SAM_tAccount (BrID VARCHAR(20), PrdID VARCHAR(20), AcctID VARCHAR(30), AccountName VARCHAR(200), CusID VARCHAR(20), AcctStatus CHAR(1), DepAmt DECIMAL(18,2), PRIMARY KEY (BrID, PrdID, AcctID));
+ALTER TABLE SAM_tProduct ADD COLUMN IsDDCReq CHAR(1);
+-- Settings: the BO row that reverses excess interest of a head (option type) on preclosure.
+CREATE TABLE SAM_tXsIntRevBO (MnuID VARCHAR(50), OprID VARCHAR(20), OptnTypeID VARCHAR(10), PrdID VARCHAR(20), AOprtnID VARCHAR(20), SetlmntID VARCHAR(20), HeadName VARCHAR(100), GLHeadGrp VARCHAR(20), VchType VARCHAR(10), GLType CHAR(1), GLHead VARCHAR(20), AutoCr CHAR(1), IDHID VARCHAR(20), PRIMARY KEY (MnuID, OprID, OptnTypeID, PrdID));
+-- Settings: the parameters of a report, in order (ParamSection D screen field, H event value, X XML, V fixed value).
+CREATE TABLE RPT_tReportParam (RptCode VARCHAR(30), ParamOrder INT, ParameterName VARCHAR(50), ParamTblName VARCHAR(100), ParameterField VARCHAR(100), ParamSection CHAR(1), ParamValue VARCHAR(200), PRIMARY KEY (RptCode, ParamOrder));
+-- Amounts of products 1115 to 1129 approved on the register, for their DIV1 journal.
+CREATE TABLE IBT_tJLPostingDIV1 (PKID INT AUTO_INCREMENT PRIMARY KEY, BrID VARCHAR(20), BusnDt VARCHAR(10), PrdID VARCHAR(20), AcctID VARCHAR(30), TxnAmt DECIMAL(18,2), CrtdBy VARCHAR(50));
+-- The ledger detail rows keep the BO row they were posted from.
+ALTER TABLE INT_tInstLdgrDet ADD COLUMN BrID VARCHAR(20), ADD COLUMN PrdID VARCHAR(20), ADD COLUMN AcctID VARCHAR(30), ADD COLUMN HeadName VARCHAR(100), ADD COLUMN TxnAmount DECIMAL(18,2), ADD COLUMN TxnBranch VARCHAR(20), ADD COLUMN TxnProduct VARCHAR(20), ADD COLUMN TxnInFavour VARCHAR(100), ADD COLUMN GLType CHAR(1), ADD COLUMN GLHead VARCHAR(20), ADD COLUMN `Option` VARCHAR(20), ADD COLUMN IDHID VARCHAR(20), ADD COLUMN AutoCr CHAR(1), ADD COLUMN GLHeadGrp VARCHAR(20), ADD COLUMN VchType VARCHAR(10), ADD COLUMN AOprtnID VARCHAR(20), ADD COLUMN IsIDH CHAR(1), ADD COLUMN TokenNo VARCHAR(20), ADD COLUMN TmpVch VARCHAR(20), ADD COLUMN OprID VARCHAR(20), ADD COLUMN CyID VARCHAR(5), ADD COLUMN DDCID VARCHAR(20);
+ALTER TABLE INT_tInstLdgrDet MODIFY GrdRecStatus VARCHAR(5);
+-- History of ledger entries: a copy of the header (HPKID) and of its detail rows (HdrHPKID) each time.
+CREATE TABLE INT_tInstLdgrHdr_H LIKE INT_tInstLdgrHdr;
+ALTER TABLE INT_tInstLdgrHdr_H MODIFY PKID INT, DROP PRIMARY KEY, ADD COLUMN HPKID INT AUTO_INCREMENT PRIMARY KEY FIRST;
+CREATE TABLE INT_tInstLdgrDet_H LIKE INT_tInstLdgrDet;
+ALTER TABLE INT_tInstLdgrDet_H MODIFY PKID INT, DROP PRIMARY KEY, ADD COLUMN HPKID INT AUTO_INCREMENT PRIMARY KEY FIRST, ADD COLUMN HdrHPKID INT AFTER HPKID;

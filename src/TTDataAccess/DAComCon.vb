@@ -38,7 +38,7 @@ Namespace Global.TTDataAccess.FRW.TTDataAccess
             End SyncLock
         End Function
 
-        Public Function FuncBeginTransaction(ByVal strUnqID As String, ByVal udtLevel As UdtTransactionLevel) As Boolean
+        Public Function FuncBeginTransaction(ByVal strUnqID As String, Optional ByVal udtLevel As UdtTransactionLevel = UdtTransactionLevel.ReadCommitted) As Boolean
             SyncLock ColnConn
                 If ColnTxn.ContainsKey(strUnqID) Then Return True
                 ColnTxn(strUnqID) = ColnConn(strUnqID).BeginTransaction(CType(udtLevel, IsolationLevel))

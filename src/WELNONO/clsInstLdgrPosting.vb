@@ -203,7 +203,7 @@ Public Class clsInstLdgrPosting
         For IT As Integer = 0 To lstNames.Count - 1
             arrParams(IT) = "@p" & IT
         Next
-        Return objDA.FuncExecScalar(strUnqID, "INSERT INTO " & strTable & " (" & String.Join(", ", lstNames) & ") VALUES (" & String.Join(", ", arrParams) & "); SELECT LAST_INSERT_ID()", lstVals.ToArray())
+        Return objDA.FuncExecScalar(strUnqID, "INSERT INTO " & strTable & " (`" & String.Join("`, `", lstNames) & "`) VALUES (" & String.Join(", ", arrParams) & "); SELECT LAST_INSERT_ID()", lstVals.ToArray())
     End Function
 
     ''' <summary>A message in the ERRMSG part and the "0" answer.</summary>

@@ -80,5 +80,31 @@ Namespace Global.WELNONOFRW.FRW.TTUnAuthorized
             objDA.FuncExecNonQuery(strUnqID, "DELETE FROM TT_tUnAuth WHERE MnuID = @p0 AND KeyVal = @p1", strMnuID, strKey)
             Return New String() {"-1", ""}
         End Function
+
+        ''' <summary>
+        ''' Transactions use the same queue. A transaction is the HeaderDetail row of strTxnXml (ScrID,
+        ''' BrID, InsGrpID, BusnDt, CrtdBy, CrtdDt, ...), kept under the menu ScrID, the branch BrID and
+        ''' the key "InsGrpID|BusnDt". "-1" where the menu's transactions wait for approval, "0" where
+        ''' they are posted at once.
+        ''' </summary>
+        Public Function FnChkApprvTXN(ByVal strUnqID As String, ByVal strTxnXml As String) As String()
+            Return FnChkApprv(strUnqID, FnTxnRow(strTxnXml)("ScrID"))
+        End Function
+
+        ''' <summary>Queues a transaction with its XML; answers "-1" and the ID of the entry.</summary>
+        Public Function FnInsertUnauthTxn(ByVal strUnqID As String, ByVal strTxnXml As String) As String()
+            Dim drTxn As DataRow = FnTxnRow(strTxnXml)
+            Return FnInsertUnAuth(strUnqID, drTxn("ScrID"), drTxn("InsGrpID") & "|" & drTxn("BusnDt"), drTxn("BrID"), "", drTxn("CrtdBy"), drTxn("CrtdDt"), strTxnXml)
+        End Function
+
+        ''' <summary>Sends a queued transaction back to its maker; "0" where it is not queued.</summary>
+        Public Function FnRejectTXN(ByVal strUnqID As String, ByVal strTxnXml As String) As String()
+            Dim drTxn As DataRow = FnTxnRow(strTxnXml)
+            Return FnReject(strUnqID, drTxn("ScrID"), drTxn("InsGrpID") & "|" & drTxn("BusnDt"), drTxn("BrID"))
+        End Function
+
+        Private Function FnTxnRow(ByVal strTxnXml As String) As DataRow
+            Return objStrManip.FnXMLToDS(strTxnXml).Tables("HeaderDetail").Rows(0)
+        End Function
     End Class
 End Namespace
