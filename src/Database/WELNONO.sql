@@ -28,7 +28,7 @@ CREATE TABLE BRS_tOWClrEntrydtl (BrID VARCHAR(20), BatchID VARCHAR(20), InstrNo 
 
 -- issue 8: the instrument ledger, charges and the BRS posting
 -- Products, operations and their GL heads per settlement option (filled by other modules).
-CREATE TABLE SAM_tProduct (PrdID VARCHAR(20) PRIMARY KEY, PrdName VARCHAR(200), PrdType VARCHAR(10), PrdCatgy VARCHAR(20));
+CREATE TABLE SAM_tProduct (PrdID VARCHAR(20) PRIMARY KEY, PrdName VARCHAR(200), PrdType VARCHAR(10), PrdCatgy VARCHAR(20), IsDDCReq CHAR(1));
 CREATE TABLE SAM_tOperation (OprID VARCHAR(20) PRIMARY KEY, OprName VARCHAR(200), OprType VARCHAR(20));
 CREATE TABLE SAM_tOprsOptions (PKID INT AUTO_INCREMENT PRIMARY KEY, OprID VARCHAR(20), PrdID VARCHAR(20), SetlmntOptnID VARCHAR(20), SetlmntOptnName VARCHAR(100), OptnTypeID VARCHAR(10), OptnType VARCHAR(50), GLHeadID VARCHAR(20), GLHeadName VARCHAR(100), GLHeadIDCD CHAR(1), MainHead CHAR(1), SeqOrder INT);
 -- What an account owes under each head (interest, charges, ...), and the charges of an operation.
@@ -39,7 +39,7 @@ CREATE TABLE BRS_tCommSetup (Purpose VARCHAR(30), SlNo INT, PrdID VARCHAR(20), A
 -- Instruments received and the accounts they are realised to.
 -- The instrument ledger: headers, their detail rows, the voucher lines and the screen rows of a posting.
 CREATE TABLE INT_tInstLdgrHdr (PKID INT AUTO_INCREMENT PRIMARY KEY, InsGrpID VARCHAR(20), BrID VARCHAR(20), PrdID VARCHAR(20), AcctID VARCHAR(30), OprBrID VARCHAR(20), TxnID VARCHAR(30), FASTxnID VARCHAR(20), JVNo VARCHAR(30), OprType VARCHAR(20), OprID VARCHAR(20), BusnsDt VARCHAR(10), BusnDt VARCHAR(10), GrdRecStatus CHAR(1), CyFK VARCHAR(5), CyID VARCHAR(5), LstApprvdBy VARCHAR(50), LstApprvdDt VARCHAR(30), Approve VARCHAR(1), Reject VARCHAR(1), SendToEdit VARCHAR(1), HdrUnqID VARCHAR(5), MnLdgrInsGrpID VARCHAR(20), MnLdgrInsGrpSlNo VARCHAR(10), FrmIDH VARCHAR(1), Ldgr VARCHAR(10), TxnSrc VARCHAR(5), CrtdDt VARCHAR(30), CrtdBy VARCHAR(50), RVersion VARCHAR(10), SunRevBrId VARCHAR(20), SunRevBusnsDt VARCHAR(10), SunRevTxnId VARCHAR(30), SunReversed VARCHAR(1));
-CREATE TABLE INT_tInstLdgrDet (PKID INT AUTO_INCREMENT PRIMARY KEY, HdrPKID INT, InsGrpID VARCHAR(20), TxnIDSubSlNo VARCHAR(5), OptnType VARCHAR(50), OptnTypeID VARCHAR(10), OptnName VARCHAR(100), OptnID VARCHAR(20), SetlmntID VARCHAR(20), SetlmntOptnName VARCHAR(100), Amount DECIMAL(18,2), TxnID VARCHAR(30), FASTxnID VARCHAR(20), ContraOprtnID VARCHAR(20), BRDID VARCHAR(20), TxnBrID VARCHAR(20), TxnPrdID VARCHAR(20), TxnACNo VARCHAR(30), TxnJVNo VARCHAR(30), TxnChqNo VARCHAR(30), TxnChqDt VARCHAR(10), TxnDraweeBnk VARCHAR(100), TxnDraweeBrn VARCHAR(100), TxnInFavourof VARCHAR(100), ValueDt VARCHAR(10), AvailDt VARCHAR(10), Narration VARCHAR(200), Realised VARCHAR(10), RealisedDt VARCHAR(10), GrdRecStatus CHAR(1), HdrUnqID VARCHAR(5), InsGrpSlNo VARCHAR(10), MnLdgrInsGrpID VARCHAR(20), MnLdgrInsGrpSlNo VARCHAR(10), Ldgr VARCHAR(10), TxnType CHAR(1));
+CREATE TABLE INT_tInstLdgrDet (PKID INT AUTO_INCREMENT PRIMARY KEY, HdrPKID INT, InsGrpID VARCHAR(20), TxnIDSubSlNo VARCHAR(5), OptnType VARCHAR(50), OptnTypeID VARCHAR(10), OptnName VARCHAR(100), OptnID VARCHAR(20), SetlmntID VARCHAR(20), SetlmntOptnName VARCHAR(100), Amount DECIMAL(18,2), TxnID VARCHAR(30), FASTxnID VARCHAR(20), ContraOprtnID VARCHAR(20), BRDID VARCHAR(20), TxnBrID VARCHAR(20), TxnPrdID VARCHAR(20), TxnACNo VARCHAR(30), TxnJVNo VARCHAR(30), TxnChqNo VARCHAR(30), TxnChqDt VARCHAR(10), TxnDraweeBnk VARCHAR(100), TxnDraweeBrn VARCHAR(100), TxnInFavourof VARCHAR(100), ValueDt VARCHAR(10), AvailDt VARCHAR(10), Narration VARCHAR(200), Realised VARCHAR(10), RealisedDt VARCHAR(10), GrdRecStatus VARCHAR(5), HdrUnqID VARCHAR(5), InsGrpSlNo VARCHAR(10), MnLdgrInsGrpID VARCHAR(20), MnLdgrInsGrpSlNo VARCHAR(10), Ldgr VARCHAR(10), TxnType CHAR(1), BrID VARCHAR(20), PrdID VARCHAR(20), AcctID VARCHAR(30), HeadName VARCHAR(100), TxnAmount DECIMAL(18,2), TxnBranch VARCHAR(20), TxnProduct VARCHAR(20), TxnInFavour VARCHAR(100), GLType CHAR(1), GLHead VARCHAR(20), `Option` VARCHAR(20), IDHID VARCHAR(20), AutoCr CHAR(1), GLHeadGrp VARCHAR(20), VchType VARCHAR(10), AOprtnID VARCHAR(20), IsIDH CHAR(1), TokenNo VARCHAR(20), TmpVch VARCHAR(20), OprID VARCHAR(20), CyID VARCHAR(5), DDCID VARCHAR(20));
 CREATE TABLE FAS_tTxnDetails (PKID INT AUTO_INCREMENT PRIMARY KEY, InsGrpID VARCHAR(20), OprtngBrID VARCHAR(20), VchType VARCHAR(10), VchNo VARCHAR(20), PrdID VARCHAR(20), GLHeadID VARCHAR(20), AcctID VARCHAR(30), AcctBrID VARCHAR(20), ValDt VARCHAR(10), AvalDt VARCHAR(10), TxnType CHAR(1), DrAmt DECIMAL(18,2), CrAmt DECIMAL(18,2), CyID VARCHAR(5), Narration VARCHAR(200), InitFrom VARCHAR(10));
 CREATE TABLE INT_tLdgrScrTxn (PKID INT AUTO_INCREMENT PRIMARY KEY, MnuID VARCHAR(50), TxnSrc VARCHAR(5), TxnAmt DECIMAL(18,2), BrID VARCHAR(20), BusnDt VARCHAR(10), CrtdBy VARCHAR(50), CrtdDt VARCHAR(30), FASTxnID VARCHAR(20));
 -- Clearing entries waiting for the automatic ledger posting (FNAutoLdgrPost), filled by the clearing screens.
@@ -85,3 +85,28 @@ CREATE TABLE SAM_tBrMst (BrID VARCHAR(20) PRIMARY KEY, BrName VARCHAR(200));
 CREATE TABLE SAM_tOprtn (OprtnID VARCHAR(20) PRIMARY KEY, OprtnName VARCHAR(200));
 CREATE TABLE SAM_tAcctMst (BrID VARCHAR(20), OprtnID VARCHAR(20), AcctID VARCHAR(40), CusName VARCHAR(200), PRIMARY KEY (BrID, OprtnID, AcctID));
 CREATE TABLE SAM_tPrdMst (PrdID VARCHAR(20) PRIMARY KEY, PrdDesc VARCHAR(200), GroupID VARCHAR(20));
+
+-- IBT register (issue 12)
+-- The register of inter-branch transactions: the originating side fills the IBT (number, operation,
+-- account, amount); the response of the branch that takes it up is recorded beside it (RestTxnId:
+-- its ledger group; RespStat U waiting for approval, A approved, R rejected).
+CREATE TABLE IBT_tRegister (PKID INT AUTO_INCREMENT PRIMARY KEY, IBTNo VARCHAR(30) UNIQUE, OprtnName VARCHAR(100), OptionType VARCHAR(20), MainBrId VARCHAR(20), MainPrdId VARCHAR(20), MainAcctId VARCHAR(30), TxnAmt DECIMAL(18,2), ValueDt VARCHAR(10), Remarks VARCHAR(200), RestTxnId VARCHAR(20), OppBOOprId VARCHAR(20), OppBOPrdId VARCHAR(20), OprBrId VARCHAR(20), BusnsDt VARCHAR(10), AppTag CHAR(1), RespStat CHAR(1), RespBy VARCHAR(50), ApprvdBy VARCHAR(50));
+-- Responses waiting for approval, with the BO rows they were posted with.
+CREATE TABLE IBT_tRegisterUnAuth (PKID INT AUTO_INCREMENT PRIMARY KEY, IBTNo VARCHAR(30), OprBrId VARCHAR(20), OrgOprID VARCHAR(20), OrgTxnId VARCHAR(20), BusnsDt VARCHAR(10), MainPrdId VARCHAR(20), MainAcctId VARCHAR(30), BOXML LONGTEXT, CrtdBy VARCHAR(50));
+-- Settings: the operation, product and account a branch responds to an IBT with, per BO name (IBT_<OptionType>).
+CREATE TABLE IBT_tAutoBO (BrID VARCHAR(20), BOName VARCHAR(50), MainBOID VARCHAR(20), MainPrdID VARCHAR(20), MainAcctID VARCHAR(30), PRIMARY KEY (BrID, BOName));
+-- Accounts and branches (filled by other modules); a product may need a DDC number.
+CREATE TABLE SAM_tBranch (BrID VARCHAR(20) PRIMARY KEY, BrName VARCHAR(200));
+CREATE TABLE SAM_tAccount (BrID VARCHAR(20), PrdID VARCHAR(20), AcctID VARCHAR(30), AccountName VARCHAR(200), CusID VARCHAR(20), AcctStatus CHAR(1), DepAmt DECIMAL(18,2), PRIMARY KEY (BrID, PrdID, AcctID));
+-- Settings: the BO row that reverses excess interest of a head (option type) on preclosure.
+CREATE TABLE SAM_tXsIntRevBO (MnuID VARCHAR(50), OprID VARCHAR(20), OptnTypeID VARCHAR(10), PrdID VARCHAR(20), AOprtnID VARCHAR(20), SetlmntID VARCHAR(20), HeadName VARCHAR(100), GLHeadGrp VARCHAR(20), VchType VARCHAR(10), GLType CHAR(1), GLHead VARCHAR(20), AutoCr CHAR(1), IDHID VARCHAR(20), PRIMARY KEY (MnuID, OprID, OptnTypeID, PrdID));
+-- Settings: the parameters of a report, in order (ParamSection D screen field, H event value, X XML, V fixed value).
+CREATE TABLE RPT_tReportParam (RptCode VARCHAR(30), ParamOrder INT, ParameterName VARCHAR(50), ParamTblName VARCHAR(100), ParameterField VARCHAR(100), ParamSection CHAR(1), ParamValue VARCHAR(200), PRIMARY KEY (RptCode, ParamOrder));
+-- Amounts of products 1115 to 1129 approved on the register, for their DIV1 journal.
+CREATE TABLE IBT_tJLPostingDIV1 (PKID INT AUTO_INCREMENT PRIMARY KEY, BrID VARCHAR(20), BusnDt VARCHAR(10), PrdID VARCHAR(20), AcctID VARCHAR(30), TxnAmt DECIMAL(18,2), CrtdBy VARCHAR(50));
+-- The ledger detail rows keep the BO row they were posted from.
+-- History of ledger entries: a copy of the header (HPKID) and of its detail rows (HdrHPKID) each time.
+CREATE TABLE INT_tInstLdgrHdr_H LIKE INT_tInstLdgrHdr;
+ALTER TABLE INT_tInstLdgrHdr_H MODIFY PKID INT, DROP PRIMARY KEY, ADD COLUMN HPKID INT AUTO_INCREMENT PRIMARY KEY FIRST;
+CREATE TABLE INT_tInstLdgrDet_H LIKE INT_tInstLdgrDet;
+ALTER TABLE INT_tInstLdgrDet_H MODIFY PKID INT, DROP PRIMARY KEY, ADD COLUMN HPKID INT AUTO_INCREMENT PRIMARY KEY FIRST, ADD COLUMN HdrHPKID INT AFTER HPKID;
