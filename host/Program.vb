@@ -1,10 +1,11 @@
 ''' <summary>
 ''' The start: does the component manager's part. Creates WELNONO.&lt;screen class&gt; by name, hands
 ''' it ScrXmlSchema and ScrXmlCaption (from host/screens/&lt;screen class&gt;.schema.xml and .caption.xml
-''' where those files exist), calls the function with the request file's XML and prints the answer.
+''' where those files exist), calls the function with the request file's XML and prints the answer (a DataSet as its XML).
 ''' Usage: host &lt;screen class&gt; &lt;function&gt; &lt;request file&gt; [ctrl event | purpose]
 ''' FnRtnListItem takes the purpose first and the XML second; every other function takes the
-''' XML first and then the control and event. Other parameters get their defaults.
+''' XML first and then the control and event. Other parameters get their defaults; a Boolean
+''' one (AllowOverride) takes the word True or False from the command where it is given.
 ''' </summary>
 Module Program
     Function Main(ByVal args() As String) As Integer
@@ -32,6 +33,8 @@ Module Program
         For IT As Integer = 0 To arrParams.Length - 1
             If IT < lstArgs.Count AndAlso arrParams(IT).ParameterType Is GetType(String) Then
                 arrCall(IT) = lstArgs(IT)
+            ElseIf IT < lstArgs.Count AndAlso arrParams(IT).ParameterType Is GetType(Boolean) Then
+                arrCall(IT) = Boolean.Parse(lstArgs(IT))
             ElseIf arrParams(IT).IsOptional Then
                 arrCall(IT) = arrParams(IT).DefaultValue
             ElseIf arrParams(IT).ParameterType Is GetType(String) Then
@@ -44,6 +47,8 @@ Module Program
         If TypeOf objRtn Is String() Then
             Console.WriteLine(objRtn(0))
             Console.WriteLine(objRtn(1))
+        ElseIf TypeOf objRtn Is System.Data.DataSet Then
+            Console.WriteLine(CType(objRtn, System.Data.DataSet).GetXml())
         Else
             Console.WriteLine(objRtn)
         End If

@@ -46,3 +46,13 @@ CREATE TABLE FAS_tTxnDetails (PKID INT AUTO_INCREMENT PRIMARY KEY, InsGrpID VARC
 CREATE TABLE INT_tLdgrScrTxn (PKID INT AUTO_INCREMENT PRIMARY KEY, MnuID VARCHAR(50), TxnSrc VARCHAR(5), TxnAmt DECIMAL(18,2), BrID VARCHAR(20), BusnDt VARCHAR(10), CrtdBy VARCHAR(50), CrtdDt VARCHAR(30), FASTxnID VARCHAR(20));
 -- Clearing entries waiting for the automatic ledger posting (FNAutoLdgrPost), filled by the clearing screens.
 CREATE TABLE BRS_tAutoLdgr (PKID INT AUTO_INCREMENT PRIMARY KEY, BrID VARCHAR(20), BusnDt VARCHAR(10), ClrOptn VARCHAR(20), ClrType VARCHAR(50), Purpose VARCHAR(30), InstrNo VARCHAR(30), InstrDt VARCHAR(10), Amount DECIMAL(18,2), DrPrdID VARCHAR(20), DrAcctID VARCHAR(30), DrGLHeadID VARCHAR(20), CrPrdID VARCHAR(20), CrAcctID VARCHAR(30), CrGLHeadID VARCHAR(20), Posted CHAR(1) DEFAULT 'N', InsGrpID VARCHAR(20));
+
+-- issue 11: ECS processing and ECS file generation
+-- The ECS records of a branch, per purpose and value date, until they are processed (Status Y).
+CREATE TABLE BRS_tECSRcds (PKID INT AUTO_INCREMENT PRIMARY KEY, BrID VARCHAR(20), Purpose VARCHAR(20), ValueDate VARCHAR(10), PrdID VARCHAR(20), AcctID VARCHAR(30), AcctName VARCHAR(200), Amount DECIMAL(18,2), Status CHAR(1) DEFAULT 'N', PrcsdBy VARCHAR(50));
+-- Accounts whose instruments are collected by ECS, with their sponsor bank (filled by other modules).
+CREATE TABLE BRS_tECSAcct (BrID VARCHAR(20), PrdID VARCHAR(20), AcctID VARCHAR(30), SpncrBnkNme VARCHAR(100), PRIMARY KEY (BrID, PrdID, AcctID));
+-- An ECS file's process (its accounts in BRS_tECSProcessDet) and the earlier versions of its header.
+CREATE TABLE BRS_tECSProcess (BrID VARCHAR(20), ECSID VARCHAR(20), SpncrBnkNme VARCHAR(100), EcsFrmDt VARCHAR(10), EcsToDt VARCHAR(10), ProcessDt VARCHAR(10), Status VARCHAR(10), PrcsDtTime VARCHAR(30), ECSStatus VARCHAR(10), Draft VARCHAR(10), LstModBy VARCHAR(50), PRIMARY KEY (BrID, ECSID));
+CREATE TABLE BRS_tECSProcess_H (PKID INT AUTO_INCREMENT PRIMARY KEY, BrID VARCHAR(20), ECSID VARCHAR(20), SpncrBnkNme VARCHAR(100), EcsFrmDt VARCHAR(10), EcsToDt VARCHAR(10), ProcessDt VARCHAR(10), Status VARCHAR(10), PrcsDtTime VARCHAR(30), ECSStatus VARCHAR(10), Draft VARCHAR(10), LstModBy VARCHAR(50));
+CREATE TABLE BRS_tECSProcessDet (PKID INT AUTO_INCREMENT PRIMARY KEY, BrID VARCHAR(20), ECSID VARCHAR(20), BRSPrdId VARCHAR(20), BRSAcctID VARCHAR(30), NoOfChq INT, Amount DECIMAL(18,2));

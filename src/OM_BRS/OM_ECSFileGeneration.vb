@@ -596,7 +596,7 @@ Public Class OM_ECSFileGeneration
             End If
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             LcStrRet(1) = StrLclRet(1)
-            Return LcStrRet
+            Return StrLclRet
 
 
         Catch ex As Exception
