@@ -4,8 +4,9 @@
 ''' where those files exist), calls the function with the request file's XML and prints the answer (a DataSet as its XML).
 ''' Usage: host &lt;screen class&gt; &lt;function&gt; &lt;request file&gt; [ctrl event | purpose]
 ''' FnRtnListItem takes the purpose first and the XML second; every other function takes the
-''' XML first and then the control and event. A DataSet parameter gets the request's DataSet; other
-''' parameters get their defaults. A
+''' XML first and then the control and event. A Boolean parameter (AllowOverride) takes the word
+''' True or False from the command where it is given; a DataSet parameter gets the request's
+''' DataSet; other parameters get their defaults. A
 ''' function whose first parameter is the unique ID (strunqid) gets the file's text as that ID,
 ''' with a connection opened under it for the call. Calls joined by "+" run on one screen object.
 ''' </summary>
@@ -45,6 +46,8 @@ Module Program
             For IT As Integer = 0 To arrParams.Length - 1
                 If IT < lstArgs.Count AndAlso arrParams(IT).ParameterType Is GetType(String) Then
                     arrCall(IT) = lstArgs(IT)
+                ElseIf IT < lstArgs.Count AndAlso arrParams(IT).ParameterType Is GetType(Boolean) Then
+                    arrCall(IT) = Boolean.Parse(lstArgs(IT))
                 ElseIf arrParams(IT).ParameterType Is GetType(System.Data.DataSet) Then
                     Dim ds As System.Data.DataSet = Nothing, ColnEntVar() As Collection = Nothing
                     Call New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage().FuncGetXMLString(strXml, ColnEntVar, ds, "")
