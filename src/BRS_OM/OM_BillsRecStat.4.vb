@@ -129,6 +129,7 @@ Namespace BRS_OM
                 StrFASPost = ""
                 ' The transaction starts before the group number is drawn, so that number is taken
                 ' inside it.
+                objDATxn.FuncCreateConnection(strunqid, strconn)
                 Call objDATxn.FuncBeginTransaction(strunqid, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.IsolationLevel_ReadCommitted)
                 ' One group ID covers the whole batch and is written as FASTxnID on every ITEMDET.
                 strInsGrpID = FnSetAutoNum(strunqid, "IGRP", StrOprBrId)
@@ -466,6 +467,7 @@ Namespace BRS_OM
                 Call ProcClearDS(dsnew)
                 StrXMLPost = ""
                 StrFASPost = ""
+                objDATxn.FuncCloseConnection(strunqid)
 
             End Try
         End Function

@@ -105,6 +105,7 @@ Partial Public Class OM_BillsRecStat_CCC
                 StrXMLPost = ""
                 StrFASPost = ""
                 '* Begin Transaction for Instrument based
+                objDATxn.FuncCreateConnection(strunqid, strconn)
                 objDATxn.FuncBeginTransaction(strunqid, DAComCon.UdtTransactionLevel.REPEATABLEREAD)
                 strInsGrpID = CType(FnSetAutoNum(strunqid, "IGRP", StrOprBrId), String)
 
@@ -482,6 +483,7 @@ Partial Public Class OM_BillsRecStat_CCC
             ProcClearDS(dsnew)
             StrXMLPost = ""
             StrFASPost = ""
+            objDATxn.FuncCloseConnection(strunqid)
         End Try
 
     End Function

@@ -93,6 +93,7 @@ Namespace BRS_OM
                 StrFASPost = ""
                 ' The transaction is opened once for all rows. Each row that posts is committed at
                 ' the end of its pass, and every rollback uses the same strunqid.
+                objDATxn.FuncCreateConnection(strunqid, strconn)
                 objDATxn.FuncBeginTransaction(strunqid, DAComCon.UdtTransactionLevel.ReadCommitted)
                 ' One instrument group ID serves every row and is written as FASTxnID on each
                 ' ITEMDET record.
@@ -360,6 +361,7 @@ Namespace BRS_OM
                 ProcClearDS(dsnew)
                 StrXMLPost = ""
                 StrFASPost = ""
+                objDATxn.FuncCloseConnection(strunqid)
             End Try
         End Function
         ''' <summary>
