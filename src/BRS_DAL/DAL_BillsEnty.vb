@@ -236,7 +236,7 @@ Namespace BRS_DAL
                         If FnVal(drRow, "ColltApprove") <> "Y" Then Continue For
                         objDA.FuncExecNonQuery(strUnqID, "INSERT INTO BRS_tBillsPayableDet_H (BrID, BRDID, BRSPrdID, BRSAcctId, InstrNo, InstrAmt, InstrDt, IssuedBnk, IssuedBr, InstrStat, InstrStatDt, ColltApprove, ColltReject, ColltSendToEdit, ColltLstApprvdBy, ColltLstApprvdDt) SELECT BrID, BRDID, BRSPrdID, BRSAcctId, InstrNo, InstrAmt, InstrDt, IssuedBnk, IssuedBr, InstrStat, InstrStatDt, ColltApprove, ColltReject, ColltSendToEdit, ColltLstApprvdBy, ColltLstApprvdDt FROM BRS_tBillsPayableDet WHERE BRDID = @p0 AND BrID = @p1", FnVal(drRow, "BRDID"), FnRowBr(drRow, strBrID))
                     Next
-                    Dim StrRet() As String = FnSetFlags(strUnqID, "BRS_tBillsPayableDet", arrColltCols, arrRows, Nothing, strBrID)
+                    Dim StrRet() As String = FnSetFlags(strUnqID, "BRS_tBillsPayableDet", arrColltCols, arrRows, Nothing, strBrID, "InstrStat", "InstrStatDt")
                     For Each drAcct As DataRow In FnRows(FnVal(drCtl, "GrdAccDet_GrdXml"))
                         If FnVal(drAcct, "RealzApprove") <> "Y" Then Continue For
                         objDA.FuncExecNonQuery(strUnqID, "UPDATE BRS_tInstrAcctLink SET AcctRealzAmt = @p3 WHERE BRID_BRS_tInstrAcctLink = @p0 AND BRDID_BRS_tInstrAcctLink = @p1 AND AcctID = @p2", FnRowBr(drAcct, strBrID, "BRID_BRS_tInstrAcctLink"), FnVal(drAcct, "BRDID_BRS_tInstrAcctLink"), FnVal(drAcct, "AcctID"), If(FnVal(drAcct, "AcctRealzAmt") = "", Nothing, FnVal(drAcct, "AcctRealzAmt")))
@@ -257,10 +257,11 @@ Namespace BRS_DAL
 
         ''' <summary>
         ''' Writes the approval columns arrCols (the first is the approval flag) of each approved row
-        ''' on its bill in strTable; the row of colnMod with the same BRDID gives those the row lacks.
-        ''' "-1", or "0" where a bill is not stored.
+        ''' on its bill in strTable, and the columns arrStat where the row gives a value; the row of
+        ''' colnMod with the same BRDID gives the approval columns the row lacks. "-1", or "0" where a
+        ''' bill is not stored.
         ''' </summary>
-        Private Function FnSetFlags(ByVal strUnqID As String, ByVal strTable As String, ByVal arrCols() As String, ByVal arrRows() As DataRow, ByVal colnMod As Dictionary(Of String, DataRow), ByVal strBrID As String) As String()
+        Private Function FnSetFlags(ByVal strUnqID As String, ByVal strTable As String, ByVal arrCols() As String, ByVal arrRows() As DataRow, ByVal colnMod As Dictionary(Of String, DataRow), ByVal strBrID As String, ByVal ParamArray arrStat() As String) As String()
             Dim strRet As String = "-1"
             For Each drRow As DataRow In arrRows
                 If FnVal(drRow, arrCols(0)) <> "Y" Then Continue For
@@ -274,6 +275,11 @@ Namespace BRS_DAL
                     If strVal = "" AndAlso Not drRow.Table.Columns.Contains(strCol) Then Continue For
                     lstSet.Add(strCol & " = @p" & lstVal.Count)
                     lstVal.Add(If(strVal = "", Nothing, strVal))
+                Next
+                For Each strCol As String In arrStat
+                    If FnVal(drRow, strCol) = "" Then Continue For
+                    lstSet.Add(strCol & " = @p" & lstVal.Count)
+                    lstVal.Add(FnVal(drRow, strCol))
                 Next
                 If objDA.FuncExecNonQuery(strUnqID, "UPDATE " & strTable & " SET " & String.Join(", ", lstSet) & " WHERE BRDID = @p0 AND BrID = @p1", lstVal.ToArray()) = 0 Then strRet = "0"
             Next
