@@ -46,3 +46,13 @@ CREATE TABLE FAS_tTxnDetails (PKID INT AUTO_INCREMENT PRIMARY KEY, InsGrpID VARC
 CREATE TABLE INT_tLdgrScrTxn (PKID INT AUTO_INCREMENT PRIMARY KEY, MnuID VARCHAR(50), TxnSrc VARCHAR(5), TxnAmt DECIMAL(18,2), BrID VARCHAR(20), BusnDt VARCHAR(10), CrtdBy VARCHAR(50), CrtdDt VARCHAR(30), FASTxnID VARCHAR(20));
 -- Clearing entries waiting for the automatic ledger posting (FNAutoLdgrPost), filled by the clearing screens.
 CREATE TABLE BRS_tAutoLdgr (PKID INT AUTO_INCREMENT PRIMARY KEY, BrID VARCHAR(20), BusnDt VARCHAR(10), ClrOptn VARCHAR(20), ClrType VARCHAR(50), Purpose VARCHAR(30), InstrNo VARCHAR(30), InstrDt VARCHAR(10), Amount DECIMAL(18,2), DrPrdID VARCHAR(20), DrAcctID VARCHAR(30), DrGLHeadID VARCHAR(20), CrPrdID VARCHAR(20), CrAcctID VARCHAR(30), CrGLHeadID VARCHAR(20), Posted CHAR(1) DEFAULT 'N', InsGrpID VARCHAR(20));
+
+-- issue 5: outward clearing entry, cheque discounting, return marking, inward clearing rejection
+-- Outward clearing batches: who made and approved each (AuthStat A approved, U waiting, R rejected)
+-- and the header as it was before each change.
+ALTER TABLE BRS_tOWClrEntryHdr ADD COLUMN AuthStat CHAR(1), ADD COLUMN CrtdBy VARCHAR(50), ADD COLUMN CrtdDt VARCHAR(30), ADD COLUMN LstModBy VARCHAR(50), ADD COLUMN LstModDt VARCHAR(30), ADD COLUMN LstApprvdBy VARCHAR(50), ADD COLUMN LstApprvdDt VARCHAR(30);
+CREATE TABLE BRS_tOWClrEntryHdr_H (PKID INT AUTO_INCREMENT PRIMARY KEY, BrID VARCHAR(20), BatchID VARCHAR(20), Lodgementdate VARCHAR(10), Type VARCHAR(50), AuthStat CHAR(1), CrtdBy VARCHAR(50), CrtdDt VARCHAR(30), LstModBy VARCHAR(50), LstModDt VARCHAR(30), LstApprvdBy VARCHAR(50), LstApprvdDt VARCHAR(30));
+-- Outward instruments: sub-batch, the account credited, discounting (DiscStat U waiting, A discounted,
+-- R rejected) and return marking (RetStat U waiting, A returned; GenNum the marking's reference).
+ALTER TABLE BRS_tOWClrEntrydtl ADD COLUMN SubBatchID INT DEFAULT 1, ADD COLUMN DrawBankBranchCode VARCHAR(20), ADD COLUMN PrdID VARCHAR(20), ADD COLUMN AcctID VARCHAR(30), ADD COLUMN DAcctID VARCHAR(30), ADD COLUMN BatchTotalAmount DECIMAL(18,2),
+  ADD COLUMN DiscountAmt DECIMAL(18,2), ADD COLUMN DiscStat CHAR(1), ADD COLUMN ReturnDate VARCHAR(10), ADD COLUMN ReturnReason VARCHAR(200), ADD COLUMN ReturnCharge DECIMAL(18,2), ADD COLUMN GenNum VARCHAR(20), ADD COLUMN RetStat CHAR(1);

@@ -933,7 +933,7 @@ Namespace OM_BRS
 
                 StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                 StrRet(1) = StrLclRet(1)
-                Return StrRet
+                Return StrLclRet
 
             Catch objExp As Exception
 
