@@ -12,6 +12,11 @@ Public Module Screen
         Return "<SCREEN><EVENT evScrId=""" & strMnu & """ evMnuId=""" & strMnu & """ evUsrId=""" & strUsr & """ evOprtnTag=""" & strTag & """ evBrId=""001"" evLogDt=""2026-12-15"" evBusnsDt=""2026-12-15"" evDateTime=""" & Now.Ticks & "-" & intSeq & """ evUsrBrwLang=""en-US"" /><DETAIL>" & strTables & "</DETAIL></SCREEN>"
     End Function
 
+    ''' <summary>A request as Req makes it, with evLogTime besides (the screens that read it).</summary>
+    Public Function ReqLog(ByVal strTag As String, ByVal strUsr As String, ByVal strTables As String, Optional ByVal strMnu As String = "MNU01") As String
+        Return Req(strTag, strUsr, strTables, strMnu).Replace(" evLogDt=", " evLogTime=""10:00"" evLogDt=")
+    End Function
+
     ''' <summary>A fresh key for a test's rows.</summary>
     Public Function NewKey(ByVal strPrefix As String) As String
         Return strPrefix & Guid.NewGuid().ToString("N").Substring(0, 8).ToUpper()
