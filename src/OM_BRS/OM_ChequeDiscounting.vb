@@ -284,7 +284,7 @@ Public Class OM_ChequeDiscounting
             End Select
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             StrRet(1) = StrLclRet(1)
-            Return StrRet
+            Return StrLclRet
         Catch ex As Exception
         Finally
 
