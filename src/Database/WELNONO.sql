@@ -56,3 +56,10 @@ CREATE TABLE BRS_tOWClrEntryHdr_H (PKID INT AUTO_INCREMENT PRIMARY KEY, BrID VAR
 -- R rejected) and return marking (RetStat U waiting, A returned; GenNum the marking's reference).
 ALTER TABLE BRS_tOWClrEntrydtl ADD COLUMN SubBatchID INT DEFAULT 1, ADD COLUMN DrawBankBranchCode VARCHAR(20), ADD COLUMN PrdID VARCHAR(20), ADD COLUMN AcctID VARCHAR(30), ADD COLUMN DAcctID VARCHAR(30), ADD COLUMN BatchTotalAmount DECIMAL(18,2),
   ADD COLUMN DiscountAmt DECIMAL(18,2), ADD COLUMN DiscStat CHAR(1), ADD COLUMN ReturnDate VARCHAR(10), ADD COLUMN ReturnReason VARCHAR(200), ADD COLUMN ReturnCharge DECIMAL(18,2), ADD COLUMN GenNum VARCHAR(20), ADD COLUMN RetStat CHAR(1);
+-- Inward clearing instruments, as issue 6 defines them (the first definition in the file stands), and
+-- their rejection: type, reason, charge, RetStat U waiting or A approved, who made and approved it.
+CREATE TABLE IF NOT EXISTS BRS_tIWClrEntry (BrID VARCHAR(20), BusnsDt VARCHAR(10), LodgementDate VARCHAR(10), BatchID VARCHAR(20), Rownum INT, AcctBrID VARCHAR(20), AcctPrID VARCHAR(20), AcctID VARCHAR(20), DAcctID VARCHAR(20), InstrNo VARCHAR(20), InstrDate VARCHAR(10), InstrType VARCHAR(20), ClrType VARCHAR(20), TxnAmount DECIMAL(18,2), Favouring VARCHAR(200), DrawBankCode VARCHAR(20), DrawBankBranchCode VARCHAR(20), FileSNo VARCHAR(20), FileBatchNo VARCHAR(20), FileSortCode VARCHAR(20), FileTC VARCHAR(20), Status CHAR(1), CrtdBy VARCHAR(50), CrtdDt VARCHAR(30), LstModBy VARCHAR(50), LstModDt VARCHAR(30), LstApprvdBy VARCHAR(50), LstApprvdDt VARCHAR(30));
+ALTER TABLE BRS_tIWClrEntry ADD COLUMN IF NOT EXISTS RetType VARCHAR(30), ADD COLUMN IF NOT EXISTS ReturnReason VARCHAR(200), ADD COLUMN IF NOT EXISTS ReturnCharge DECIMAL(18,2), ADD COLUMN IF NOT EXISTS RetStat CHAR(1),
+  ADD COLUMN IF NOT EXISTS RetBy VARCHAR(50), ADD COLUMN IF NOT EXISTS RetDt VARCHAR(30), ADD COLUMN IF NOT EXISTS RetApprvdBy VARCHAR(50), ADD COLUMN IF NOT EXISTS RetApprvdDt VARCHAR(30);
+-- Account holders (filled by the customer module).
+CREATE TABLE SAM_tAcctHolder (BrID VARCHAR(20), PrdID VARCHAR(20), AcctID VARCHAR(30), ApplntLName VARCHAR(200), PRIMARY KEY (BrID, PrdID, AcctID));

@@ -543,7 +543,7 @@ Public Class OM_InwClrEntryRejection
             End Select
             StrLclRet(1) = objXMLMsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             StrRet(1) = StrLclRet(1)
-            Return StrRet
+            Return StrLclRet
         Catch ex As Exception
         Finally
             If TxnFlag Then
