@@ -12,7 +12,7 @@ Namespace DAL_BRS
         Private objClr As New DAL_ClrCommon
         Public Property ScrXmlSchema As String
 
-        Private Const strWhere As String = " WHERE e.BrID = @p0 AND COALESCE(NULLIF(e.BusnsDt, ''), e.LodgementDate) = @p1 AND e.InstrNo = @p2 AND COALESCE(e.Status, 'A') = 'A' AND COALESCE(e.RetType, '') IN ('', @p3) AND COALESCE(e.RetStat, '') <> 'A'"
+        Private Const strWhere As String = " WHERE e.BrID = @p0 AND (e.BusnsDt = @p1 OR e.LodgementDate = @p1) AND e.InstrNo = @p2 AND COALESCE(e.Status, 'A') = 'A' AND COALESCE(e.RetType, '') IN ('', @p3) AND COALESCE(e.RetStat, '') <> 'A'"
 
         ''' <summary>
         ''' The approved inward instrument of the branch, date and cheque number whose rejection is
@@ -21,9 +21,9 @@ Namespace DAL_BRS
         ''' </summary>
         Public Function FnBRS_sChqretdet(ByVal strUnqID As String, ByVal strType As String, ByVal strBrID As String, ByVal strDate As String, ByVal strChqNo As String) As String()
             Dim dsRtn As DataSet = objDA.FuncExecDataset(strUnqID, "SELECT e.FileBatchNo AS filebatchno, e.FileSNo AS filesno, COALESCE(b.BnkName, '') AS bnkname, e.TxnAmount AS txnamount, COALESCE(o.OBBrName, '') AS brname, COALESCE(p.PrdName, '') AS PrdName, " &
-                "CONCAT_WS('/', e.AcctBrID, e.AcctPrID, e.AcctID) AS details, COALESCE(a.ApplntLName, '') AS ApplntLName, e.InstrNo FROM BRS_tIWClrEntry e LEFT JOIN BRS_tOBanks b ON b.BnkID = e.DrawBankCode " &
+                "CONCAT_WS('/', e.AcctBrID, e.AcctPrID, e.AcctID) AS details, COALESCE(a.AccountName, '') AS ApplntLName, e.InstrNo FROM BRS_tIWClrEntry e LEFT JOIN BRS_tOBanks b ON b.BnkID = e.DrawBankCode " &
                 "LEFT JOIN BRS_tOBBranches o ON o.OBnkID = e.DrawBankCode AND o.OBBrID = e.DrawBankBranchCode LEFT JOIN SAM_tProduct p ON p.PrdID = e.AcctPrID " &
-                "LEFT JOIN SAM_tAcctHolder a ON a.BrID = e.AcctBrID AND a.PrdID = e.AcctPrID AND a.AcctID = e.AcctID" & strWhere, strBrID, strDate, strChqNo, strType)
+                "LEFT JOIN SAM_tAccount a ON a.BrID = e.AcctBrID AND a.PrdID = e.AcctPrID AND a.AcctID = e.AcctID" & strWhere, strBrID, strDate, strChqNo, strType)
             If dsRtn.Tables(0).Rows.Count = 0 Then Return New String() {"0", ""}
             Return New String() {"-1", objTDll.FnDSToXML(dsRtn)}
         End Function

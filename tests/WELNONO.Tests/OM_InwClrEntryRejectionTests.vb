@@ -13,7 +13,7 @@ Public Class OM_InwClrEntryRejectionTests
         Sql("INSERT INTO BRS_tIWClrEntry (BrID, BusnsDt, InstrNo, InstrDate, ClrType, AcctBrID, AcctPrID, AcctID, TxnAmount, DrawBankCode, DrawBankBranchCode, FileBatchNo, FileSNo, Status) VALUES ('001', '2026-12-15', @p0, '2026-12-12', 'GeneralClearing', '001', 'SB', 'SB200', 5000, 'HDFCR', 'HD01', 'F1', '7', 'A')", strChq)
         Sql("INSERT IGNORE INTO BRS_tOBanks (BnkID, BnkName) VALUES ('HDFCR', 'HDFC Bank')")
         Sql("INSERT IGNORE INTO BRS_tOBBranches (OBnkID, OBBrID, OBBrName) VALUES ('HDFCR', 'HD01', 'Fort')")
-        Sql("INSERT IGNORE INTO SAM_tAcctHolder (BrID, PrdID, AcctID, ApplntLName) VALUES ('001', 'SB', 'SB200', 'Kumar')")
+        Sql("INSERT IGNORE INTO SAM_tAccount (BrID, PrdID, AcctID, AccountName) VALUES ('001', 'SB', 'SB200', 'Kumar')")
         Sql("INSERT IGNORE INTO BRS_tCommSetup (Purpose, SlNo, PrdID, AcctID, GLHeadID) VALUES ('Returned', 1, 'GL', 'INWCLR', 'GL300'), ('Returned', 2, '', '', 'GL100')")
         Return strChq
     End Function

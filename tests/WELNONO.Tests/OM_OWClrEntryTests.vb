@@ -241,7 +241,7 @@ Public Class OM_OWClrEntryTests
     <Fact>
     Public Sub ViewListsAndTotalsTheBillsUpToTheDate()
         Dim strAcct As String = NewKey("A")
-        Sql("INSERT INTO BRS_tBillsReceivDet (BrID, BRSPrdId, BRSAcctID, InstrNo, InstrDt, InstrAmt) VALUES ('001', 'BRS', @p0, '1', '2026-12-05', 1000), ('001', 'BRS', @p0, '2', '2026-12-15', 250.50), ('001', 'BRS', @p0, '3', '2026-12-16', 99)", strAcct)
+        Sql("INSERT INTO BRS_tBillsReceivDet (BrID, BRDID, BRSPrdId, BRSAcctID, InstrNo, InstrDt, InstrAmt) VALUES ('001', CONCAT(@p0, '1'), 'BRS', @p0, '1', '2026-12-05', 1000), ('001', CONCAT(@p0, '2'), 'BRS', @p0, '2', '2026-12-15', 250.50), ('001', CONCAT(@p0, '3'), 'BRS', @p0, '3', '2026-12-16', 99)", strAcct)
         Dim strCtl As String = "<BrID>001</BrID><ProcessDt>2026-12-15</ProcessDt><FromChqDt>2026-12-01</FromChqDt><ToChqDt>2026-12-15</ToChqDt>"
         Dim ds As DataSet = Reply(Fetch("V", Tables("001", "1", strCtl:=strCtl) & Bills(strAcct))(1))
         Assert.Equal("1250.50", Cell(ds, "BRS_tBillsReceivDet", "TotalChequeAmount"))
