@@ -1,3 +1,6 @@
+' The screens' transactions lock the rows they read, as the bank's do; tests run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Drives a screen as the host does, and reads and writes the test's own rows. Each test uses
 ''' keys of its own, so tests share the database without meeting.
@@ -6,15 +9,20 @@ Public Module Screen
     Private ReadOnly objDA As New TTDataAccess.FRW.TTDataAccess.DAComCon
     Private intSeq As Integer
 
+    Sub New()
+        ' Every ledger posting of branch 001 takes its group from sequence IGRP.
+        Sql("INSERT IGNORE INTO TT_tSequence (Purpose, BrID, NextVal) VALUES ('IGRP', '001', 1)")
+    End Sub
+
     ''' <summary>A request: the event values with tag, user and branch, and the screen's tables.</summary>
     Public Function Req(ByVal strTag As String, ByVal strUsr As String, ByVal strTables As String, Optional ByVal strMnu As String = "MNU01") As String
-        intSeq += 1
-        Return "<SCREEN><EVENT evScrId=""" & strMnu & """ evMnuId=""" & strMnu & """ evUsrId=""" & strUsr & """ evOprtnTag=""" & strTag & """ evBrId=""001"" evLogDt=""2026-12-15"" evBusnsDt=""2026-12-15"" evDateTime=""" & Now.Ticks & "-" & intSeq & """ evUsrBrwLang=""en-US"" /><DETAIL>" & strTables & "</DETAIL></SCREEN>"
+        Dim intNo As Integer = Threading.Interlocked.Increment(intSeq)
+        Return "<SCREEN><EVENT evScrId=""" & strMnu & """ evMnuId=""" & strMnu & """ evUsrId=""" & strUsr & """ evOprtnTag=""" & strTag & """ evBrId=""001"" evLogDt=""2026-12-15"" evBusnsDt=""2026-12-15"" evDateTime=""" & Now.Ticks & "-" & intNo & """ evUsrBrwLang=""en-US"" /><DETAIL>" & strTables & "</DETAIL></SCREEN>"
     End Function
 
     ''' <summary>A request as Req makes it, with evLogTime besides (the screens that read it).</summary>
     Public Function ReqLog(ByVal strTag As String, ByVal strUsr As String, ByVal strTables As String, Optional ByVal strMnu As String = "MNU01") As String
-        Return Req(strTag, strUsr, strTables, strMnu).Replace(" evLogDt=", " evLogTime=""10:00"" evLogDt=")
+        Return Req(strTag, strUsr, strTables, strMnu).Replace(" evLogDt=", " evLogTime=""10:00:" & Threading.Interlocked.Increment(intSeq) & """ evLogDt=")
     End Function
 
     ''' <summary>A fresh key for a test's rows.</summary>
