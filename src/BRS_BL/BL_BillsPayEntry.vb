@@ -11,7 +11,7 @@ Namespace BRS_BL
         ''' <summary>
         ''' Branch, BRS product and BRS account (BRS_tBillsPayableDet) and the period (TBLCONTROL
         ''' FrmDt, ToDt) must be entered (V005). Where the screen has a group (strGroupID), the
-        ''' product must be of that group (SAM_tPrdMst.GroupID), else V002.
+        ''' product must be of that group (SAM_tProduct.GroupID), else V002.
         ''' </summary>
         Public Function FnKeyFiledValdtion(ByVal strUnqID As String, ByVal strXml As String, ByVal strGroupID As String) As String()
             Dim ColnEntVar() As Collection = Nothing
@@ -25,7 +25,7 @@ Namespace BRS_BL
             For Each strCol As String In New String() {"FrmDt", "ToDt"}
                 If FnVal(ds.Tables("TBLCONTROL").Rows(0), strCol) = "" Then Return FnFail(ColnEntVar, ds, strErrMsg, "V005", "TBLCONTROL", strCol)
             Next
-            If strGroupID <> "" AndAlso objDA.FuncExecScalar(strUnqID, "SELECT GroupID FROM SAM_tPrdMst WHERE PrdID = @p0", FnVal(drPay, "BRSPrdID")) <> strGroupID Then
+            If strGroupID <> "" AndAlso objDA.FuncExecScalar(strUnqID, "SELECT GroupID FROM SAM_tProduct WHERE PrdID = @p0", FnVal(drPay, "BRSPrdID")) <> strGroupID Then
                 Return FnFail(ColnEntVar, ds, strErrMsg, "V002", "BRS_tBillsPayableDet", "BRSPrdID")
             End If
             Return New String() {"-1", ""}

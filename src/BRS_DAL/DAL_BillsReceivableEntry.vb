@@ -94,12 +94,12 @@ Namespace BRS_DAL
 
         ''' <summary>The names of the linked account's branch, operation and customer ("" where unknown), in one row.</summary>
         Public Function FnBRS_sGetOprCusName(ByVal strUnqID As String, ByVal strBrID As String, ByVal strOprtnID As String, ByVal strAcctID As String) As DataSet
-            Return objDA.FuncExecDataset(strUnqID, "SELECT IFNULL((SELECT BrName FROM SAM_tBrMst WHERE BrID = @p0), '') AS BrName, IFNULL((SELECT OprtnName FROM SAM_tOprtn WHERE OprtnID = @p1), '') AS OprtnName, IFNULL((SELECT CusName FROM SAM_tAcctMst WHERE BrID = @p0 AND OprtnID = @p1 AND AcctID = @p2), '') AS CusName", strBrID, strOprtnID, strAcctID)
+            Return objDA.FuncExecDataset(strUnqID, "SELECT IFNULL((SELECT BrName FROM SAM_tBrMst WHERE BrID = @p0), '') AS BrName, IFNULL((SELECT OprName FROM SAM_tOperation WHERE OprID = @p1), '') AS OprtnName, IFNULL((SELECT CusName FROM SAM_tAcctMst WHERE BrID = @p0 AND OprtnID = @p1 AND AcctID = @p2), '') AS CusName", strBrID, strOprtnID, strAcctID)
         End Function
 
         ''' <summary>The names of the bill's branch, BRS product, BRS account and drawee bank ("" where unknown), in one row.</summary>
         Public Function FnBRS_sRecEntryDetls(ByVal strUnqID As String, ByVal strBrID As String, ByVal strBRSPrdId As String, ByVal strBRSAcctID As String, ByVal strDrawnBnk As String) As DataSet
-            Return objDA.FuncExecDataset(strUnqID, "SELECT IFNULL((SELECT BrName FROM SAM_tBrMst WHERE BrID = @p0), '') AS BrName, IFNULL((SELECT PrdDesc FROM SAM_tPrdMst WHERE PrdID = @p1), '') AS BRSPrdDesc, IFNULL((SELECT AcctName FROM BRS_tInstEnt WHERE BrID = @p0 AND PrdID = @p1 AND AcctID = @p2), '') AS BRSAcctName, IFNULL((SELECT BnkName FROM BRS_tOBanks WHERE BnkID = @p3), '') AS BankName", strBrID, strBRSPrdId, strBRSAcctID, strDrawnBnk)
+            Return objDA.FuncExecDataset(strUnqID, "SELECT IFNULL((SELECT BrName FROM SAM_tBrMst WHERE BrID = @p0), '') AS BrName, IFNULL((SELECT PrdName FROM SAM_tProduct WHERE PrdID = @p1), '') AS BRSPrdDesc, IFNULL((SELECT AcctName FROM BRS_tInstEnt WHERE BrID = @p0 AND PrdID = @p1 AND AcctID = @p2), '') AS BRSAcctName, IFNULL((SELECT BnkName FROM BRS_tOBanks WHERE BnkID = @p3), '') AS BankName", strBrID, strBRSPrdId, strBRSAcctID, strDrawnBnk)
         End Function
 
         ''' <summary>

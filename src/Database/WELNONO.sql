@@ -27,8 +27,9 @@ CREATE TABLE BRS_tOWClrEntryHdr (BrID VARCHAR(20), BatchID VARCHAR(20), Lodgemen
 CREATE TABLE BRS_tOWClrEntrydtl (BrID VARCHAR(20), BatchID VARCHAR(20), InstrNo VARCHAR(20), InstrType VARCHAR(20), TxnAmount DECIMAL(18,2), Drawername VARCHAR(200), DrawBankCode VARCHAR(20), IssueDate VARCHAR(10), BlckType CHAR(1) DEFAULT 'U', PRIMARY KEY (BrID, BatchID, InstrNo));
 
 -- issue 8: the instrument ledger, charges and the BRS posting
--- Products, operations and their GL heads per settlement option (filled by other modules).
-CREATE TABLE SAM_tProduct (PrdID VARCHAR(20) PRIMARY KEY, PrdName VARCHAR(200), PrdType VARCHAR(10), PrdCatgy VARCHAR(20));
+-- Products (with their group), operations and their GL heads per settlement option (filled by
+-- other modules). The bills screens read them too.
+CREATE TABLE SAM_tProduct (PrdID VARCHAR(20) PRIMARY KEY, PrdName VARCHAR(200), PrdType VARCHAR(10), PrdCatgy VARCHAR(20), GroupID VARCHAR(20));
 CREATE TABLE SAM_tOperation (OprID VARCHAR(20) PRIMARY KEY, OprName VARCHAR(200), OprType VARCHAR(20));
 CREATE TABLE SAM_tOprsOptions (PKID INT AUTO_INCREMENT PRIMARY KEY, OprID VARCHAR(20), PrdID VARCHAR(20), SetlmntOptnID VARCHAR(20), SetlmntOptnName VARCHAR(100), OptnTypeID VARCHAR(10), OptnType VARCHAR(50), GLHeadID VARCHAR(20), GLHeadName VARCHAR(100), GLHeadIDCD CHAR(1), MainHead CHAR(1), SeqOrder INT);
 -- What an account owes under each head (interest, charges, ...), and the charges of an operation.
@@ -36,7 +37,6 @@ CREATE TABLE SAM_tAcctDue (BrID VARCHAR(20), PrdID VARCHAR(20), AcctID VARCHAR(3
 CREATE TABLE SAM_tPrdChrg (PrdChrgID VARCHAR(20), PrdID VARCHAR(20), OprID VARCHAR(20), SetlmntOptnID VARCHAR(20), EffDt VARCHAR(10), Amt DECIMAL(18,2), Yrs INT, Mnths INT, Days INT, CalcDays INT, OptnTypeID VARCHAR(10), PRIMARY KEY (PrdChrgID, PrdID));
 -- The two sides of a commission or charge entry, per purpose (SlNo 1 charged, 2 credited).
 CREATE TABLE BRS_tCommSetup (Purpose VARCHAR(30), SlNo INT, PrdID VARCHAR(20), AcctID VARCHAR(30), OprID VARCHAR(20), OprType VARCHAR(20), Ldgr VARCHAR(10), OptnTypeID VARCHAR(10), OptnType VARCHAR(50), GLHeadID VARCHAR(20), GLHeadName VARCHAR(100), SetlmntID VARCHAR(20), SetlmntOptnName VARCHAR(100), TxnType CHAR(1), VchType VARCHAR(10), Narration VARCHAR(200), PRIMARY KEY (Purpose, SlNo));
--- Instruments received and the accounts they are realised to.
 -- The instrument ledger: headers, their detail rows, the voucher lines and the screen rows of a posting.
 CREATE TABLE INT_tInstLdgrHdr (PKID INT AUTO_INCREMENT PRIMARY KEY, InsGrpID VARCHAR(20), BrID VARCHAR(20), PrdID VARCHAR(20), AcctID VARCHAR(30), OprBrID VARCHAR(20), TxnID VARCHAR(30), FASTxnID VARCHAR(20), JVNo VARCHAR(30), OprType VARCHAR(20), OprID VARCHAR(20), BusnsDt VARCHAR(10), BusnDt VARCHAR(10), GrdRecStatus CHAR(1), CyFK VARCHAR(5), CyID VARCHAR(5), LstApprvdBy VARCHAR(50), LstApprvdDt VARCHAR(30), Approve VARCHAR(1), Reject VARCHAR(1), SendToEdit VARCHAR(1), HdrUnqID VARCHAR(5), MnLdgrInsGrpID VARCHAR(20), MnLdgrInsGrpSlNo VARCHAR(10), FrmIDH VARCHAR(1), Ldgr VARCHAR(10), TxnSrc VARCHAR(5), CrtdDt VARCHAR(30), CrtdBy VARCHAR(50), RVersion VARCHAR(10), SunRevBrId VARCHAR(20), SunRevBusnsDt VARCHAR(10), SunRevTxnId VARCHAR(30), SunReversed VARCHAR(1));
 CREATE TABLE INT_tInstLdgrDet (PKID INT AUTO_INCREMENT PRIMARY KEY, HdrPKID INT, InsGrpID VARCHAR(20), TxnIDSubSlNo VARCHAR(5), OptnType VARCHAR(50), OptnTypeID VARCHAR(10), OptnName VARCHAR(100), OptnID VARCHAR(20), SetlmntID VARCHAR(20), SetlmntOptnName VARCHAR(100), Amount DECIMAL(18,2), TxnID VARCHAR(30), FASTxnID VARCHAR(20), ContraOprtnID VARCHAR(20), BRDID VARCHAR(20), TxnBrID VARCHAR(20), TxnPrdID VARCHAR(20), TxnACNo VARCHAR(30), TxnJVNo VARCHAR(30), TxnChqNo VARCHAR(30), TxnChqDt VARCHAR(10), TxnDraweeBnk VARCHAR(100), TxnDraweeBrn VARCHAR(100), TxnInFavourof VARCHAR(100), ValueDt VARCHAR(10), AvailDt VARCHAR(10), Narration VARCHAR(200), Realised VARCHAR(10), RealisedDt VARCHAR(10), GrdRecStatus CHAR(1), HdrUnqID VARCHAR(5), InsGrpSlNo VARCHAR(10), MnLdgrInsGrpID VARCHAR(20), MnLdgrInsGrpSlNo VARCHAR(10), Ldgr VARCHAR(10), TxnType CHAR(1));
@@ -79,9 +79,8 @@ CREATE TABLE BRS_tBCBookEnt (BrID VARCHAR(20), BCID VARCHAR(20), PrdID VARCHAR(2
 -- Setting: the group of each screen (DAL_BillsEnty.FnFetchGroupID); the bills payable entry
 -- takes only products of its screen's group.
 CREATE TABLE BRS_tScrGrp (ScrID VARCHAR(50) PRIMARY KEY, GroupID VARCHAR(20));
--- Masters that other modules fill: branches, operations, customer accounts, products (with
--- their group), other banks (as issue 4 has it), BRS accounts (as issue 3 has it).
+-- Masters that other modules fill: branches, customer accounts (by the operation, SAM_tOperation.OprID);
+-- products and operations are SAM_tProduct and SAM_tOperation (issue 8), other banks as issue 4 has
+-- them, BRS accounts as issue 3 has them.
 CREATE TABLE SAM_tBrMst (BrID VARCHAR(20) PRIMARY KEY, BrName VARCHAR(200));
-CREATE TABLE SAM_tOprtn (OprtnID VARCHAR(20) PRIMARY KEY, OprtnName VARCHAR(200));
 CREATE TABLE SAM_tAcctMst (BrID VARCHAR(20), OprtnID VARCHAR(20), AcctID VARCHAR(40), CusName VARCHAR(200), PRIMARY KEY (BrID, OprtnID, AcctID));
-CREATE TABLE SAM_tPrdMst (PrdID VARCHAR(20) PRIMARY KEY, PrdDesc VARCHAR(200), GroupID VARCHAR(20));

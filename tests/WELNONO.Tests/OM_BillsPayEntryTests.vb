@@ -54,7 +54,7 @@ Public Class OM_BillsPayEntryTests
         Dim strScr As String = NewKey("S")
         Dim strGrp As String = NewKey("G")
         Dim strPrd As String = NewKey("P")
-        Sql("INSERT INTO BRS_tScrGrp VALUES (@p0, @p1); INSERT INTO SAM_tPrdMst VALUES (@p2, 'Bills receivable', 'BR')", strScr, strGrp, strPrd)
+        Sql("INSERT INTO BRS_tScrGrp VALUES (@p0, @p1); INSERT INTO SAM_tProduct (PrdID, PrdName, GroupID) VALUES (@p2, 'Bills receivable', 'BR')", strScr, strGrp, strPrd)
         Assert.Contains("BRSPrdID is not valid", View(Tables(Items(), strPrd), strScr)(1))
     End Sub
 
