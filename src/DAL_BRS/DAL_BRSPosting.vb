@@ -12,28 +12,31 @@ Namespace DAL_BRS
 
         ''' <summary>
         ''' The selected instruments. strMultiselect is XML whose rows carry the BRDID of each chosen
-        ''' instrument (BRS_tBillsReceivDet). Answers "1" with three tables: the instruments that are
-        ''' not yet posted (their BRDID as BRDID_BRS_tBillsReceivDet), Table1 their linked accounts
-        ''' (BRS_tInstrAcctLink, with the branch as BRID_BRS_tInstrAcctLink, the operation's OprType
-        ''' and the product's PrdType), Table2 the BRDIDs that have linked accounts; "0" where none
-        ''' of the chosen instruments waits for posting.
+        ''' bill (BRS_tBillsReceivDet, keyed by BrID and BRDID, as the bills receivable entry writes
+        ''' it); a row that carries no BrID takes strBrID, the branch the posting screen works in.
+        ''' Answers "1" with three tables: the bills that are not yet posted (their BRDID as
+        ''' BRDID_BRS_tBillsReceivDet), Table1 their linked accounts (BRS_tInstrAcctLink, with the
+        ''' bill's BRDID as BRDID, the operation's OprType and the product's PrdType), Table2 the
+        ''' BRDIDs that have linked accounts; "0" where none of the chosen bills waits for posting.
         ''' </summary>
-        Public Function FnBRS_sBillsRecevdpost_Sel(ByVal strUnqID As String, ByVal strMultiselect As String) As String()
+        Public Function FnBRS_sBillsRecevdpost_Sel(ByVal strUnqID As String, ByVal strMultiselect As String, ByVal strBrID As String) As String()
             Try
                 Dim dsSel As DataSet = objStrManip.FnXMLToDS(strMultiselect)
-                Dim lstIDs As New List(Of String)
+                Dim lstKeys As New List(Of String)
                 If dsSel.Tables.Count > 0 AndAlso dsSel.Tables(0).Columns.Contains("BRDID") Then
                     For Each drSel As DataRow In dsSel.Tables(0).Rows
-                        lstIDs.Add(CStr(drSel("BRDID")))
+                        Dim strRowBrID As String = If(dsSel.Tables(0).Columns.Contains("BrID"), Convert.ToString(drSel("BrID")), "")
+                        lstKeys.Add(If(strRowBrID = "", strBrID, strRowBrID))
+                        lstKeys.Add(CStr(drSel("BRDID")))
                     Next
                 End If
-                If lstIDs.Count = 0 Then Return New String() {"0", ""}
-                Dim strIDs As String = String.Join(",", Enumerable.Range(0, lstIDs.Count).Select(Function(IT) "@p" & IT))
-                Dim strPend As String = "SELECT BRDID FROM BRS_tBillsReceivDet WHERE BRDID IN (" & strIDs & ") AND COALESCE(PostStat, 'N') <> 'Y'"
+                If lstKeys.Count = 0 Then Return New String() {"0", ""}
+                Dim strKeys As String = String.Join(",", Enumerable.Range(0, lstKeys.Count \ 2).Select(Function(IT) "(@p" & 2 * IT & ", @p" & 2 * IT + 1 & ")"))
+                Dim strPend As String = "SELECT BrID, BRDID FROM BRS_tBillsReceivDet WHERE (BrID, BRDID) IN (" & strKeys & ") AND COALESCE(PostStat, 'N') <> 'Y'"
                 Dim dsRtn As DataSet = objDA.FuncExecDataset(strUnqID,
-                    "SELECT d.BRDID AS BRDID_BRS_tBillsReceivDet, d.BrID, d.BRSPrdId, d.BRSAcctID, d.InstrNo, d.InstrDt, d.InstrAmt, d.DrawnBnk, d.DrawnBr, d.JVNo, d.InstrStat, d.InstrStatDt, COALESCE(d.CommAmt, 0) AS CommAmt, COALESCE(d.OthBnkChrg, 0) AS OthBnkChrg, COALESCE(d.WaiveOthBnkChrg, 'N') AS WaiveOthBnkChrg FROM BRS_tBillsReceivDet d WHERE d.BRDID IN (" & strPend & ") ORDER BY d.BRDID;" &
-                    "SELECT l.BRDID, l.BrID AS BRID_BRS_tInstrAcctLink, l.PrdID, l.AcctID, l.OprtnId, o.OprType, p.PrdType, l.AcctRealzAmt FROM BRS_tInstrAcctLink l LEFT JOIN SAM_tOperation o ON o.OprID = l.OprtnId LEFT JOIN SAM_tProduct p ON p.PrdID = l.PrdID WHERE l.BRDID IN (" & strPend & ") ORDER BY l.BRDID, l.PKID;" &
-                    "SELECT DISTINCT BRDID FROM BRS_tInstrAcctLink WHERE BRDID IN (" & strPend & ") ORDER BY BRDID", lstIDs.ToArray())
+                    "SELECT d.BRDID AS BRDID_BRS_tBillsReceivDet, d.BrID, d.BRSPrdId, d.BRSAcctID, d.InstrNo, d.InstrDt, d.InstrAmt, d.DrawnBnk, d.DrawnBr, d.JVNo, d.InstrStat, d.InstrStatDt, COALESCE(d.CommAmt, 0) AS CommAmt, COALESCE(d.OthBnkChrg, 0) AS OthBnkChrg, COALESCE(d.WaiveOthBnkChrg, 'N') AS WaiveOthBnkChrg FROM BRS_tBillsReceivDet d WHERE (d.BrID, d.BRDID) IN (" & strPend & ") ORDER BY d.BrID, d.BRDID;" &
+                    "SELECT l.BRDID_BRS_tInstrAcctLink AS BRDID, l.BRID_BRS_tInstrAcctLink, l.PrdID, l.AcctID, l.OprtnID AS OprtnId, o.OprType, p.PrdType, l.AcctRealzAmt FROM BRS_tInstrAcctLink l LEFT JOIN SAM_tOperation o ON o.OprID = l.OprtnID LEFT JOIN SAM_tProduct p ON p.PrdID = l.PrdID WHERE (l.BRID_BRS_tInstrAcctLink, l.BRDID_BRS_tInstrAcctLink) IN (" & strPend & ") ORDER BY l.BRDID_BRS_tInstrAcctLink, l.PKID;" &
+                    "SELECT DISTINCT BRDID_BRS_tInstrAcctLink AS BRDID FROM BRS_tInstrAcctLink WHERE (BRID_BRS_tInstrAcctLink, BRDID_BRS_tInstrAcctLink) IN (" & strPend & ") ORDER BY BRDID", lstKeys.ToArray())
                 If dsRtn.Tables(0).Rows.Count = 0 Then Return New String() {"0", ""}
                 Return New String() {"1", objStrManip.FnDSToXML(dsRtn)}
             Catch
@@ -41,11 +44,11 @@ Namespace DAL_BRS
             End Try
         End Function
 
-        ''' <summary>Marks instrument strBRDID and its accounts linked in branch strBrID as posted (PostStat "Y").</summary>
+        ''' <summary>Marks bill strBRDID of branch strBrID and its linked accounts as posted (PostStat "Y").</summary>
         Public Function FnBRS_sUpdInstrStatus(ByVal strUnqID As String, ByVal strBrID As String, ByVal strBRDID As String) As String()
             Try
-                objDA.FuncExecNonQuery(strUnqID, "UPDATE BRS_tInstrAcctLink SET PostStat = 'Y' WHERE BRDID = @p0 AND BrID = @p1", strBRDID, strBrID)
-                Dim intRows As Integer = objDA.FuncExecNonQuery(strUnqID, "UPDATE BRS_tBillsReceivDet SET PostStat = 'Y' WHERE BRDID = @p0", strBRDID)
+                objDA.FuncExecNonQuery(strUnqID, "UPDATE BRS_tInstrAcctLink SET PostStat = 'Y' WHERE BRDID_BRS_tInstrAcctLink = @p0 AND BRID_BRS_tInstrAcctLink = @p1", strBRDID, strBrID)
+                Dim intRows As Integer = objDA.FuncExecNonQuery(strUnqID, "UPDATE BRS_tBillsReceivDet SET PostStat = 'Y' WHERE BRDID = @p0 AND BrID = @p1", strBRDID, strBrID)
                 Return New String() {If(intRows > 0, "-1", "0"), ""}
             Catch
                 Throw

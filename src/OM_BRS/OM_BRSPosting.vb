@@ -1838,7 +1838,7 @@ Partial Public Class OM_BRSPosting
             Multiselect = dsobj.Tables("TBLCONTROL").Rows(0).Item("Multiselect")
 
             If Multiselect <> "" Then
-                StrLclRet = objdal.FnBRS_sBillsRecevdpost_Sel(strunqid, Multiselect)
+                StrLclRet = objdal.FnBRS_sBillsRecevdpost_Sel(strunqid, Multiselect, StrOprBrId)
                 ' "1" is the success value of this selection call.
                 If StrLclRet(0) = "1" Then
                     dsxmlstr = objthedll.FnXMLToDS(StrLclRet(1), "")

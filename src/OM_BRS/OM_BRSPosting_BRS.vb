@@ -1853,7 +1853,7 @@ Partial Public Class OM_BRSPosting_BRS
             ' An empty Multiselect returns the screen unchanged.
             If strMultselvalue <> "" Then
                 'Sending the values of multiselect to picktransaction value function to get values
-                StrLclRet = objdal.FnBRS_sBillsRecevdpost_Sel(strunqid, strMultselvalue)
+                StrLclRet = objdal.FnBRS_sBillsRecevdpost_Sel(strunqid, strMultselvalue, StrOprBrId)
                 ' This call signals success with "1", unlike the "-1" used by most calls here.
                 If StrLclRet(0) = "1" Then
                     dsMultiSelval = objthedll.FnXMLToDS(StrLclRet(1))

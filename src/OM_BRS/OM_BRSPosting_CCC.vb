@@ -1457,7 +1457,7 @@ TRID:
             '---getting the instruments shown in grid only when picked from multiselect
             If StrMultiselect <> "" Then
                 ''bringing the Appropriate Ledger details based on Instrument number
-                StrLclRet = objdal.FnBRS_sBillsRecevdpost_Sel(strunqid, StrMultiselect)
+                StrLclRet = objdal.FnBRS_sBillsRecevdpost_Sel(strunqid, StrMultiselect, StrOprBrId)
                 If StrLclRet(0) = "1" Then
                     dsMulti = objthedll.FnXMLToDS(StrLclRet(1), "")
                     dtGrid = dsMulti.Tables(0).Copy

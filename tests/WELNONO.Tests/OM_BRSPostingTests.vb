@@ -13,11 +13,12 @@ Public Class OM_BRSPostingTests
 
     ''' <summary>
     ''' A savings product and a BRS product with GL heads for a fresh operation (customer side
-    ''' strCustCD, contra side D), and one realised instrument of 10000 deposited on 2026-12-14.
+    ''' strCustCD, contra side D), and one bill of 10000 deposited on 2026-12-14 in branch 001,
+    ''' entered through the bills receivable entry and realised to a savings account.
     ''' </summary>
     Private Shared Function NewInstr(Optional ByVal dblComm As Double = 0, Optional ByVal blnHeads As Boolean = True, Optional ByVal strCustCD As String = "C") As Instr
         Dim objI As New Instr With {.SBPrd = NewKey("S"), .BRSPrd = NewKey("B"), .Opr = NewKey("O"), .BRSAcct = NewKey("A"), .SBAcct = NewKey("C"), .InstrNo = NewKey("N")}
-        Sql("INSERT INTO SAM_tProduct VALUES (@p0, 'Savings', 'SB', 'DEP'), (@p1, 'Bills', 'BRS', 'BRS')", objI.SBPrd, objI.BRSPrd)
+        Sql("INSERT INTO SAM_tProduct (PrdID, PrdName, PrdType, PrdCatgy) VALUES (@p0, 'Savings', 'SB', 'DEP'), (@p1, 'Bills', 'BRS', 'BRS')", objI.SBPrd, objI.BRSPrd)
         Sql("INSERT INTO SAM_tOperation VALUES (@p0, 'Credit', 'Credit')", objI.Opr)
         If blnHeads Then
             Sql("INSERT INTO SAM_tOprsOptions (OprID, PrdID, SetlmntOptnID, SetlmntOptnName, OptnTypeID, OptnType, GLHeadID, GLHeadName, GLHeadIDCD, MainHead, SeqOrder) VALUES " &
@@ -27,10 +28,24 @@ Public Class OM_BRSPostingTests
         Sql("INSERT IGNORE INTO TT_tSequence (Purpose, BrID, NextVal) VALUES ('IGRP', '001', 1)")
         Sql("INSERT IGNORE INTO BRS_tCommSetup VALUES ('BRSComm', 1, '', 'BRSCOMM', 'COMM', 'Debit', 'BRS', '3', 'Commission', 'BRSCLR', 'Bills clearing', 'BCHK', 'Collection', 'D', 'JV', 'Commission'), " &
             "('BRSComm', 2, 'GLCOMM', 'COMMINC', 'COMM', 'Credit', 'GL', '3', 'Commission', 'COMMINC', 'Commission income', 'BCHK', 'Collection', 'C', 'JV', 'Commission')")
-        Sql("INSERT INTO BRS_tBillsReceivDet (BrID, BRSPrdId, BRSAcctID, InstrDepDt, InstrNo, InstrDt, InstrAmt, DrawnBnk, DrawnBr, JVNo, InstrStat, InstrStatDt, CommAmt, OthBnkChrg, WaiveOthBnkChrg) VALUES ('001', @p0, @p1, '2026-12-14', @p2, '2026-12-10', 10000, 'Other Bank', 'Main Road', 'JV1', 'R', '2026-12-15', @p3, 0, 'N')", objI.BRSPrd, objI.BRSAcct, objI.InstrNo, dblComm)
-        objI.BRDID = Scalar("SELECT BRDID FROM BRS_tBillsReceivDet WHERE BRSAcctID = @p0", objI.BRSAcct)
-        Sql("INSERT INTO BRS_tInstrAcctLink (BRDID, BrID, PrdID, AcctID, OprtnId, AcctRealzAmt) VALUES (@p0, '001', @p1, @p2, @p3, 10000)", objI.BRDID, objI.SBPrd, objI.SBAcct, objI.Opr)
+        objI.BRDID = EnterBill("001", "1", objI, dblComm)
         Return objI
+    End Function
+
+    ''' <summary>
+    ''' Enters the bill of objI in branch strBrID through the bills receivable entry (the next BRDID
+    ''' of the branch from strBRDID on) and realises it as the realisation screen would: the bill's
+    ''' status and charges, its account's product and realised amount. Answers its BRDID.
+    ''' </summary>
+    Private Shared Function EnterBill(ByVal strBrID As String, ByVal strBRDID As String, ByVal objI As Instr, Optional ByVal dblComm As Double = 0) As String
+        Dim strTables As String = "<BRS_tBillsReceivDet><BrID>" & strBrID & "</BrID><BRDID>" & strBRDID & "</BRDID><InstrNo>" & objI.InstrNo & "</InstrNo><InstrAmt>10000</InstrAmt><InstrDt>2026-12-10</InstrDt><InstrDepDt>2026-12-14</InstrDepDt><DrawnBnk>Other Bank</DrawnBnk><DrawnBr>Main Road</DrawnBr><BRSPrdId>" & objI.BRSPrd & "</BRSPrdId><BRSAcctID>" & objI.BRSAcct & "</BRSAcctID></BRS_tBillsReceivDet>" &
+            "<BRS_tInstrAcctLink><BRID_BRS_tInstrAcctLink>" & strBrID & "</BRID_BRS_tInstrAcctLink><OprtnID>" & objI.Opr & "</OprtnID><AcctID>" & objI.SBAcct & "</AcctID></BRS_tInstrAcctLink>" &
+            "<TBLCONTROLDEF><HDU_PK_ID></HDU_PK_ID><DynTlBrChange /></TBLCONTROLDEF><TBLOMTASK><CTLID /></TBLOMTASK><TBLCONTROL><OprBrID /><BusDt /><GrdActDet_GrdXml /></TBLCONTROL>"
+        Assert.Equal("-1", New WELNONO.BRS_OM.OM_BillsReceivableEntry().FnSetToDB(Req("NC", "MAKER", strTables), False)(0))
+        Dim strID As String = Scalar("SELECT BRDID FROM BRS_tBillsReceivDet WHERE BrID = @p0 AND BRSAcctID = @p1", strBrID, objI.BRSAcct)
+        Sql("UPDATE BRS_tBillsReceivDet SET JVNo = 'JV1', InstrStat = 'R', InstrStatDt = '2026-12-15', CommAmt = @p2, OthBnkChrg = 0, WaiveOthBnkChrg = 'N' WHERE BrID = @p0 AND BRDID = @p1; " &
+            "UPDATE BRS_tInstrAcctLink SET PrdID = @p3, AcctRealzAmt = 10000 WHERE BRID_BRS_tInstrAcctLink = @p0 AND BRDID_BRS_tInstrAcctLink = @p1", strBrID, strID, dblComm, objI.SBPrd)
+        Return strID
     End Function
 
     Private Shared Function Tables(ByVal objI As Instr, Optional ByVal strPick As String = Nothing) As String
@@ -69,7 +84,7 @@ Public Class OM_BRSPostingTests
         Assert.Equal({objI.SBAcct, "SBDEP", "10000.00", "C", objI.InstrNo}, dtDet.Rows(0).ItemArray.Select(Function(o) CStr(o)).ToArray())
         Assert.Equal({objI.BRSAcct, "BRSCLR", "10000.00", "D", objI.InstrNo}, dtDet.Rows(1).ItemArray.Select(Function(o) CStr(o)).ToArray())
         Assert.Equal("10000.00|10000.00", Scalar("SELECT CONCAT(SUM(DrAmt), '|', SUM(CrAmt)) FROM FAS_tTxnDetails WHERE InsGrpID = @p0 AND AcctID IN (@p1, @p2)", strGrp, objI.SBAcct, objI.BRSAcct))
-        Assert.Equal("Y", Scalar("SELECT PostStat FROM BRS_tBillsReceivDet WHERE BRDID = @p0", objI.BRDID))
+        Assert.Equal("Y", Scalar("SELECT PostStat FROM BRS_tBillsReceivDet WHERE BrID = '001' AND BRDID = @p0", objI.BRDID))
         Assert.Equal("1", Scalar("SELECT COUNT(*) FROM INT_tLdgrScrTxn WHERE FASTxnID = @p0 AND MnuID = 'BRSMPost' AND BrID = '001'", strGrp))
     End Sub
 
@@ -83,7 +98,7 @@ Public Class OM_BRSPostingTests
         Assert.Contains("ID=""P037""", arrRtn(1))
         Assert.Contains("Posting failed for " & objI.InstrNo, arrRtn(1))
         Assert.Equal("0", Scalar("SELECT COUNT(*) FROM INT_tInstLdgrHdr WHERE AcctID IN (@p0, @p1)", objI.SBAcct, objI.BRSAcct))
-        Assert.Equal("N", Scalar("SELECT PostStat FROM BRS_tBillsReceivDet WHERE BRDID = @p0", objI.BRDID))
+        Assert.Equal("N", Scalar("SELECT PostStat FROM BRS_tBillsReceivDet WHERE BrID = '001' AND BRDID = @p0", objI.BRDID))
     End Sub
 
     <Fact>
@@ -135,6 +150,17 @@ Public Class OM_BRSPostingTests
         Dim dsAcct As DataSet = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(Cell(dsGrid, "ITEMDET", "hdnaccdet"))
         Assert.Equal(objI.SBAcct, Cell(dsAcct, "ITEMDET", "AcctID"))
         Assert.Equal("SB", Cell(dsAcct, "ITEMDET", "PrdType"))
+    End Sub
+
+    <Fact>
+    Public Sub PickTakesTheBillOfTheScreensBranchWhereAnotherBranchHasTheSameBRDID()
+        Dim objI As Instr = NewInstr()
+        Dim strBr As String = NewKey("B")
+        Assert.Equal(objI.BRDID, EnterBill(strBr, objI.BRDID, objI))
+        Assert.Equal("-1", Post("OM_BRSPosting", objI)(0))
+        Assert.Equal("1", Scalar("SELECT COUNT(*) FROM INT_tInstLdgrHdr WHERE AcctID = @p0", objI.SBAcct))
+        Assert.Equal("Y", Scalar("SELECT PostStat FROM BRS_tBillsReceivDet WHERE BrID = '001' AND BRDID = @p0", objI.BRDID))
+        Assert.Equal("N N", Scalar("SELECT CONCAT(d.PostStat, ' ', l.PostStat) FROM BRS_tBillsReceivDet d JOIN BRS_tInstrAcctLink l ON l.BRID_BRS_tInstrAcctLink = d.BrID AND l.BRDID_BRS_tInstrAcctLink = d.BRDID WHERE d.BrID = @p0", strBr))
     End Sub
 
     <Fact>
