@@ -50,7 +50,7 @@ Public Class OM_BatchOpeningTests
         Assert.Equal("-1", arrRtn(0))
         Assert.Contains("ID=""V446""", arrRtn(1))
         Dim strGrp As String = Scalar("SELECT InsGrpID FROM BRS_tAutoLdgr WHERE Purpose = @p0 AND Posted = 'Y'", strPurpose)
-        Assert.Equal("100.00", Scalar("SELECT SUM(DrAmt) FROM FAS_tTxnDetails WHERE InsGrpID = @p0", strGrp))
+        Assert.Equal("100.00", Scalar("SELECT SUM(DrAmt) FROM FAS_tTxnDetails WHERE InsGrpID = @p0 AND OprtngBrID = '001'", strGrp))
         Assert.Equal("001|OUTWARD|CLG|P", Scalar("SELECT CONCAT(BrID, '|', ClrOptn, '|', ClrType, '|', Status) FROM BRS_tClrProcessStatus WHERE Purpose = @p0", strPurpose))
     End Sub
 

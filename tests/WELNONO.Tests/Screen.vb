@@ -1,3 +1,6 @@
+' The tests share one database, and test classes run at once meet in its locks (deadlocks): run them one after another.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Drives a screen as the host does, and reads and writes the test's own rows. Each test uses
 ''' keys of its own, so tests share the database without meeting.
