@@ -1,4 +1,4 @@
-' The screens' transactions lock the rows they read, as the bank's do; tests run one at a time.
+' The tests share one database, and test classes run at once meet in its locks (deadlocks): run them one after another.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
