@@ -2,8 +2,7 @@ Imports WELNONOFRW
 Imports WELNONO.DAL_BRS
 Namespace BRS_OM
 Partial Public Class OM_BillsDepDetls
-    Private strCrtdDt, strUsrID, strBusnDt, strInputDate, strTxnPrdID, strTxnAcctID, InstrNo, _
-    strTxnBrID, strTxnID, strInsGrpID As String
+    Private strCrtdDt As String
     ''' <summary>
     ''' Builds the single header row for the instrument at row j of dsnew. Any exception is
     ''' swallowed: the instrument is marked failed and False is returned, so callers must check the
