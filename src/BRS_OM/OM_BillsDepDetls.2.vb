@@ -109,13 +109,13 @@ Partial Public Class OM_BillsDepDetls
                             FnAssignToDS(dsrecptsmnew, "RealzSendToEdit", "N")
 
                             For I = 0 To dsrecptList.Tables(0).Rows.Count - 1
-                                Strtable = Replace(Strtable, "<NewDataSet>", "")
+                                Strtable = Replace(Strtable & dsobj.Tables("TBLCONTROL").Rows(0).Item("GrdActDet_GrdXml"), "<NewDataSet>", "")
                                 Strtable = Replace(Strtable, "</NewDataSet>", "")
                             Next
                             strstring1 = "<NewDataSet>" + Strtable + "</NewDataSet>"
                             dsrecptListnew = objthedll.FnXMLToDS(strstring1, "")
 
-                            FnAssignToDS(dsrecptsmnew, "APPROVE", "N")
+                            FnAssignToDS(dsrecptListnew, "APPROVE", "N")
                             FnAssignToDS(dsrecptListnew, "RealzLstApprvdBy", "")
                             FnAssignToDS(dsrecptListnew, "RealzLstApprvdDt", "")
                             FnAssignToDS(dsrecptListnew, "RealzApprove", "Y")
@@ -188,9 +188,9 @@ Partial Public Class OM_BillsDepDetls
                                     FnAssignToDS(dsEntry, "RealzLstModDt", strCrtdDt)
                                 End If
 
-                                ' The queue key is branch|BRDID|Acctid. The same key is used to
+                                ' The queue key is branch|BRDID. The same key is used to
                                 ' fetch, insert and update the queued entry.
-                                strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + objDSDetail.Tables(0).Rows(0).Item("BRDID") + "|" + objDSDetail.Tables(0).Rows(0).Item("Acctid")
+                                strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + objDSDetail.Tables(0).Rows(0).Item("BRDID")
                                 StrDispFldName = objDSDetail.Tables(0).Rows(0).Item("OprType") + "|" + objDSDetail.Tables(0).Rows(0).Item("InstrNo")
 
                                 dsEntry.Tables("TBLCONTROL").Rows(0).Item("DataGrid1") = strxml
@@ -369,13 +369,13 @@ Partial Public Class OM_BillsDepDetls
                         dsrecptList = objthedll.FnXMLToDS(strxml, "")
                         For I = 0 To dsrecptList.Tables(0).Rows.Count - 1
 
-                            strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + dsrecptList.Tables(0).Rows(I).Item("BRDID") + "|" + dsrecptList.Tables(0).Rows(I).Item("Acctid")
+                            strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + dsrecptList.Tables(0).Rows(I).Item("BRDID")
                             StrDispFldName = dsrecptList.Tables(0).Rows(I).Item("OprType") + "|" + dsrecptList.Tables(0).Rows(I).Item("InstrNo")
                             ' Each row is approved, then removed from the approval queue, under
-                            ' the key branch|BRDID|Acctid.
+                            ' the key branch|BRDID.
                             AthrztnRqrd = objuna.FnApprove(strunqid, strMnuID, strScrMVal, StrOprBrId, strUsrID, strCrtdDt)
 
-                            strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + dsrecptList.Tables(0).Rows(I).Item("BRDID") + "|" + dsrecptList.Tables(0).Rows(I).Item("Acctid")
+                            strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + dsrecptList.Tables(0).Rows(I).Item("BRDID")
                             StrDispFldName = dsrecptList.Tables(0).Rows(I).Item("InstrNo") + "|" + dsrecptList.Tables(0).Rows(I).Item("InstrDepDt") + "|" + dsrecptList.Tables(0).Rows(I).Item("InstrAmt") + "|" + dsrecptList.Tables(0).Rows(I).Item("InstrDepDt")
                             AthrtzCltn = objuna.FnDeleteUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrId)
                         Next
@@ -413,7 +413,7 @@ Partial Public Class OM_BillsDepDetls
 
                     For intRej = 0 To ds1.Tables(0).Rows.Count - 1
 
-                        ' Rejection uses the key branch|BRDID, without Acctid. Each FnReject
+                        ' Rejection uses the key branch|BRDID. Each FnReject
                         ' result is overwritten, first by the next row and then by the update
                         ' below.
                         strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + ds1.Tables(0).Rows(intRej).Item("BRDID")

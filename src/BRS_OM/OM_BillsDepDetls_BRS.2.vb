@@ -131,12 +131,12 @@ Namespace BRS_OM
                             FnAssignToDS(dsScrxml, "RealzReject", "N")
                             FnAssignToDS(dsScrxml, "RealzSendToEdit", "N")
                             For k = 0 To dschkcheq.Tables(0).Rows.Count - 1
-                                strGrdXml = Replace(strGrdXml, "<NewDataSet>", "")
+                                strGrdXml = Replace(strGrdXml & dsobj.Tables("TBLCONTROL").Rows(0)("GrdActDet_GrdXml"), "<NewDataSet>", "")
                                 strGrdXml = Replace(strGrdXml, "</NewDataSet>", "")
                             Next
                             strSetXml = "<NewDataSet>" & strGrdXml & "</NewDataSet>"
                             dsGrdModRow = objthedll.FnXMLToDS(strSetXml, "")
-                            FnAssignToDS(dsScrxml, "APPROVE", "N")
+                            FnAssignToDS(dsGrdModRow, "APPROVE", "N")
                             FnAssignToDS(dsGrdModRow, "RealzLstApprvdBy", "")
                             FnAssignToDS(dsGrdModRow, "RealzLstApprvdDt", "")
                             FnAssignToDS(dsGrdModRow, "RealzApprove", "Y")
@@ -201,9 +201,9 @@ Namespace BRS_OM
                                     FnAssignToDS(dsnew1, "RealzLstModDt", strCrtdDt)
                                 End If
 
-                                ' Key for the unauthorised queue in the form branch|BRDID|Acctid,
-                                ' e.g. branch "001", BRDID "45" and Acctid "A1" give "001|45|A1".
-                                strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + dsAcctmod.Tables(0).Rows(0)("BRDID") + "|" + dsAcctmod.Tables(0).Rows(0)("Acctid")
+                                ' Key for the unauthorised queue in the form branch|BRDID,
+                                ' e.g. branch "001" and BRDID "45" give "001|45".
+                                strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + dsAcctmod.Tables(0).Rows(0)("BRDID")
                                 StrDispFldName = dsAcctmod.Tables(0).Rows(0)("OprType") + "|" + dsAcctmod.Tables(0).Rows(0)("InstrNo")
 
                                 dsnew1.Tables("TBLCONTROL").Rows(0)("DataGrid1") = strItemXml
@@ -295,8 +295,7 @@ Namespace BRS_OM
                         strxml = dsobj.Tables("TBLCONTROL").Rows(0)("DataGrid1")
                         dsScreenxml = objthedll.FnXMLToDS(strxml, "")
                         ' Two-part key branch|BRDID, taken from the first grid row because
-                        ' IntSetCnt is still 0 here. The loop below uses the three-part
-                        ' branch|BRDID|Acctid.
+                        ' IntSetCnt is still 0 here. The loop below uses the same key per row.
                         strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + dsScreenxml.Tables(0).Rows(IntSetCnt)("BRDID")
                         StrDispFldName = dsScreenxml.Tables(0).Rows(0)("OprType") + "|" + dsScreenxml.Tables(0).Rows(0)("InstrNo")
                         ' The result code picks the outcome. "2" to "5" set a message with
@@ -371,11 +370,11 @@ Namespace BRS_OM
                             ' strStck1 holds only the last row's delete result when it is checked
                             ' below.
                             For IntSetCnt = 0 To dsScreenxml.Tables(0).Rows.Count - 1
-                                strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + dsScreenxml.Tables(0).Rows(IntSetCnt)("BRDID") + "|" + dsScreenxml.Tables(0).Rows(IntSetCnt)("Acctid")
+                                strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + dsScreenxml.Tables(0).Rows(IntSetCnt)("BRDID")
                                 StrDispFldName = dsScreenxml.Tables(0).Rows(IntSetCnt)("OprType") + "|" + dsScreenxml.Tables(0).Rows(IntSetCnt)("InstrNo")
                                 strStck = objuna.FnApprove(strunqid, strMnuID, strScrMVal, StrOprBrId, strUsrID, strCrtdDt)
 
-                                strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + dsScreenxml.Tables(0).Rows(IntSetCnt)("BRDID") + "|" + dsScreenxml.Tables(0).Rows(IntSetCnt)("Acctid")
+                                strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + dsScreenxml.Tables(0).Rows(IntSetCnt)("BRDID")
 
                                 StrDispFldName = dsScreenxml.Tables(0).Rows(IntSetCnt)("InstrNo") + "|" + dsScreenxml.Tables(0).Rows(IntSetCnt)("InstrDepDt") + "|" + dsScreenxml.Tables(0).Rows(IntSetCnt)("InstrAmt") + "|" + dsScreenxml.Tables(0).Rows(IntSetCnt)("InstrDepDt")
                                 strStck1 = objuna.FnDeleteUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrId)
