@@ -89,7 +89,7 @@ Namespace BRS_DAL
         End Function
 
         ''' <summary>
-        ''' Writes the bills of the screen's grid (TBLCONTROL.DataGrid1, rows with BRDID): each
+        ''' Writes the bills of the screen's grid (TBLCONTROL.DataGrid1, rows with BrID and BRDID): each
         ''' deposit column (InstrDepDt, Deposited, InstrStat, InstrStatDt, CommAmt, OthBnkChrg,
         ''' WaiveOthBnkChrg and the Realz* approval columns) takes the grid row's value, else the
         ''' value of the screen's first table, and is left as it is where neither has it. The bill's
@@ -106,7 +106,7 @@ Namespace BRS_DAL
             Dim strRet As String = "-1"
             If dsGrid.Tables.Count > 0 Then
                 For Each drBill As DataRow In dsGrid.Tables(0).Rows
-                    Dim lstSet As New List(Of String), lstVal As New List(Of Object) From {FnVal(drBill, "BRDID")}
+                    Dim lstSet As New List(Of String), lstVal As New List(Of Object) From {FnVal(drBill, "BRDID"), FnVal(drBill, "BrID")}
                     For Each strCol As String In arrDepCols
                         Dim objVal As String = FnGiven(drBill, strCol)
                         If objVal Is Nothing AndAlso drHdr IsNot Nothing Then objVal = FnGiven(drHdr, strCol)
@@ -114,8 +114,8 @@ Namespace BRS_DAL
                         lstVal.Add(If(objVal = "", Nothing, objVal))
                         lstSet.Add(strCol & " = @p" & (lstVal.Count - 1))
                     Next
-                    objDA.FuncExecNonQuery(strUnqID, "INSERT INTO BRS_tBillsDepDetls_H (BRDID, BrID, BRSPrdId, BRSAcctID, InstrNo, InstrDt, InstrAmt, DrawnBnk, DrawnBr, " & String.Join(", ", arrDepCols) & ") SELECT BRDID, BrID, BRSPrdId, BRSAcctID, InstrNo, InstrDt, InstrAmt, DrawnBnk, DrawnBr, " & String.Join(", ", arrDepCols) & " FROM BRS_tBillsReceivDet WHERE BRDID = @p0", lstVal(0))
-                    Dim intRows As Integer = If(lstSet.Count = 0, CInt(objDA.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM BRS_tBillsReceivDet WHERE BRDID = @p0", lstVal(0))), objDA.FuncExecNonQuery(strUnqID, "UPDATE BRS_tBillsReceivDet SET " & String.Join(", ", lstSet) & " WHERE BRDID = @p0", lstVal.ToArray()))
+                    objDA.FuncExecNonQuery(strUnqID, "INSERT INTO BRS_tBillsDepDetls_H (BRDID, BrID, BRSPrdId, BRSAcctID, InstrNo, InstrDt, InstrAmt, DrawnBnk, DrawnBr, " & String.Join(", ", arrDepCols) & ") SELECT BRDID, BrID, BRSPrdId, BRSAcctID, InstrNo, InstrDt, InstrAmt, DrawnBnk, DrawnBr, " & String.Join(", ", arrDepCols) & " FROM BRS_tBillsReceivDet WHERE BRDID = @p0 AND BrID = @p1", lstVal(0), lstVal(1))
+                    Dim intRows As Integer = If(lstSet.Count = 0, CInt(objDA.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM BRS_tBillsReceivDet WHERE BRDID = @p0 AND BrID = @p1", lstVal(0), lstVal(1))), objDA.FuncExecNonQuery(strUnqID, "UPDATE BRS_tBillsReceivDet SET " & String.Join(", ", lstSet) & " WHERE BRDID = @p0 AND BrID = @p1", lstVal.ToArray()))
                     If intRows = 0 Then strRet = "0"
                 Next
             End If
@@ -132,13 +132,17 @@ Namespace BRS_DAL
             Return New String() {strRet, ""}
         End Function
 
-        ''' <summary>Puts the bills of the grid (rows with BRDID) in BRS account strAcctID of product strPrdID.</summary>
+        ''' <summary>Puts the bills of the grid (rows with BrID and BRDID) in BRS account strAcctID of product strPrdID.</summary>
         Public Function FnBRS_sUpdateBRSAcctID(ByVal strUnqID As String, ByVal strGridXml As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
-            Dim arrIDs() As Object = FnColValues(strGridXml, "BRDID")
-            If arrIDs.Length = 0 Then Return New String() {"0", ""}
-            Dim lstVal As New List(Of Object) From {strPrdID, strAcctID}
-            lstVal.AddRange(arrIDs)
-            objDA.FuncExecNonQuery(strUnqID, "UPDATE BRS_tBillsReceivDet SET BRSPrdId = @p0, BRSAcctID = @p1 WHERE BRDID IN (" & FnParams(2, arrIDs.Length) & ")", lstVal.ToArray())
+            Dim arrIDs() As Object = FnColValues(strGridXml, "BRDID"), arrBrs() As Object = FnColValues(strGridXml, "BrID")
+            If arrIDs.Length = 0 OrElse arrBrs.Length = 0 Then Return New String() {"0", ""}
+            Dim lstVal As New List(Of Object) From {strPrdID, strAcctID}, lstKeys As New List(Of String)
+            For IT As Integer = 0 To arrIDs.Length - 1
+                lstKeys.Add("(@p" & lstVal.Count & ", @p" & (lstVal.Count + 1) & ")")
+                lstVal.Add(arrBrs(IT))
+                lstVal.Add(arrIDs(IT))
+            Next
+            objDA.FuncExecNonQuery(strUnqID, "UPDATE BRS_tBillsReceivDet SET BRSPrdId = @p0, BRSAcctID = @p1 WHERE (BrID, BRDID) IN (" & String.Join(", ", lstKeys) & ")", lstVal.ToArray())
             Return New String() {"-1", ""}
         End Function
 

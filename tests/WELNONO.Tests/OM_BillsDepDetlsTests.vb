@@ -118,6 +118,17 @@ Public Class OM_BillsDepDetlsTests
         Assert.Equal({objB.InstrNo}, GridRows(arrRtn(1)).Rows.Cast(Of DataRow).Select(Function(r) CStr(r("InstrNo"))).ToArray())
     End Sub
 
+    <Theory>
+    <InlineData("OM_BillsDepDetls")>
+    <InlineData("OM_BillsDepDetls_BRS")>
+    Public Sub ModifyFetchShowsAnEntryPendingForTheAccount(ByVal strClass As String)
+        Dim objB As Bill = NewBill()
+        Sql("INSERT INTO TT_tUnAuth (MnuID, KeyVal, BrID, ScrXML, CrtdBy, Status) VALUES ('MNU01', @p0, '001', '<NewDataSet><TBLCONTROL><DataGrid1>pending</DataGrid1></TBLCONTROL></NewDataSet>', 'MAKER', 'P')", "001|" & objB.BRSPrd & "|" & objB.BRSAcct & "|2026-12-15")
+        Dim arrRtn() As String = Fetch(strClass, "M", Tables(objB))
+        Assert.Equal("-1", arrRtn(0))
+        Assert.Equal("pending", Cell(Reply(arrRtn(1)), "TBLCONTROL", "DataGrid1"))
+    End Sub
+
     <Fact>
     Public Sub ModifyFetchTakesBillsUpToTheDateThatAreNotPostedNorDepositedOnAnotherDay()
         Dim objB As Bill = NewBill()
