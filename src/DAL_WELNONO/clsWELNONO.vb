@@ -17,9 +17,19 @@ Namespace DAL_WELNONO
         ''' change of the key waits for approval, "R" while it was rejected back to its maker, and
         ''' "A" otherwise.
         ''' </summary>
-        Public Function FnReturnRecStatusEnt(ByVal strUnqID As String, ByVal strLang As String, ByVal strMnuID As String, ByVal strKey As String, ByRef ColnEntVar() As Collection, ByVal strMode As String, ByVal strBrID As String, ByVal strFlag1 As String, ByVal strFlag2 As String) As String()
+        Public Function FnReturnRecStatusEnt(ByVal strUnqID As String, ByVal strLang As String, ByVal strMnuID As String, ByVal strKey As String, ByRef ColnEntVar() As Collection, ByVal strMode As String, ByVal strBrID As String, Optional ByVal strFlag1 As String = "", Optional ByVal strFlag2 As String = "") As String()
             Dim strStatus As String = objDA.FuncExecScalar(strUnqID, "SELECT Status FROM TT_tUnAuth WHERE MnuID = @p0 AND KeyVal = @p1", strMnuID, strKey)
             objGen.FnChngEntColValues(ColnEntVar, "evRecStatus", If(strStatus = "", "A", If(strStatus = "R", "R", "U")))
+            Return New String() {"-1", ""}
+        End Function
+
+        ''' <summary>
+        ''' Puts a transaction's status into the event collection from its ledger flags: evRecStatus
+        ''' is "A" where it is approved (strApprove "Y"), "R" where it was rejected (strReject "Y"),
+        ''' and "U" while it waits. strTxnXml is kept for the callers' form.
+        ''' </summary>
+        Public Function FnReturnRecStatusTxn(ByVal strUnqID As String, ByVal strLang As String, ByVal strTxnXml As String, ByRef ColnEntVar() As Collection, ByVal strApprove As String, ByVal strReject As String) As String()
+            objGen.FnChngEntColValues(ColnEntVar, "evRecStatus", If(strApprove = "Y", "A", If(strReject = "Y", "R", "U")))
             Return New String() {"-1", ""}
         End Function
 
