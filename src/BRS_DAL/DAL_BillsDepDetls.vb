@@ -1,29 +1,25 @@
 Namespace BRS_DAL
     ''' <summary>
-    ''' The deposit details of bills received (BRS_tBillsReceivDet): their deposit into a BRS
-    ''' account, their realisation and its approval, with the accounts each bill is realised to
-    ''' (BRS_tInstrAcctLink) and the earlier states of a bill's details (BRS_tBillsDepDetls_H).
-    ''' A list of bills answers three tables: the bills (with OprType, the operation type of the
-    ''' bill's first linked account), Table1 their linked accounts (with the bill as
-    ''' BRDID_BRS_tInstrAcctLink and the account's branch as BRID_BRS_tInstrAcctLink) and Table2
-    ''' the BRDIDs that have linked accounts.
+    ''' The deposit details of bills received (BRS_tBillsReceivDet, keyed by BrID and BRDID): their
+    ''' deposit into a BRS account, their realisation and its approval, with the accounts each bill
+    ''' is realised to (BRS_tInstrAcctLink, keyed to the bill by BRID_BRS_tInstrAcctLink and
+    ''' BRDID_BRS_tInstrAcctLink) and the earlier states of a bill's details (BRS_tBillsDepDetls_H).
+    ''' A list of bills answers three tables: the bills (with OprType, the operation type
+    ''' (SAM_tOperation) of the bill's first linked account), Table1 their linked accounts and
+    ''' Table2 the BRDIDs that have linked accounts.
     ''' </summary>
     Public Class DAL_BillsDepDetls
+        Inherits DAL_BillsEnty
         Protected objDA As New Global.TTDataAccess.FRW.TTDataAccess.DAComCon
         Protected objTDll As New WELNONOFRW.FRW.TTDeveloper.StrManip
         Private objXMLMsg As New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage
         Public Property ScrXmlSchema As String
 
         Protected Const strBillCols As String = "d.BRDID, d.BrID, d.BRSPrdId, d.BRSAcctID, d.InstrNo, d.InstrDt, d.InstrAmt, d.DrawnBnk, d.DrawnBr, d.InstrDepDt, d.Deposited, d.InstrStat, d.InstrStatDt, COALESCE(d.CommAmt, 0) AS CommAmt, COALESCE(d.OthBnkChrg, 0) AS OthBnkChrg, COALESCE(d.WaiveOthBnkChrg, 'N') AS WaiveOthBnkChrg, " &
-            "COALESCE((SELECT o.OprType FROM BRS_tInstrAcctLink l JOIN SAM_tOperation o ON o.OprID = l.OprtnId WHERE l.BRDID = d.BRDID ORDER BY l.PKID LIMIT 1), '') AS OprType"
+            "COALESCE((SELECT o.OprType FROM BRS_tInstrAcctLink l JOIN SAM_tOperation o ON o.OprID = l.OprtnID WHERE l.BRID_BRS_tInstrAcctLink = d.BrID AND l.BRDID_BRS_tInstrAcctLink = d.BRDID ORDER BY l.PKID LIMIT 1), '') AS OprType"
 
         ''' <summary>The columns of a bill that a save writes from the screen.</summary>
         Private ReadOnly arrDepCols() As String = {"InstrDepDt", "Deposited", "InstrStat", "InstrStatDt", "CommAmt", "OthBnkChrg", "WaiveOthBnkChrg", "RealzApprove", "RealzReject", "RealzSendToEdit", "RealzLstApprvdBy", "RealzLstApprvdDt", "RealzLstModBy", "RealzLstModDt"}
-
-        ''' <summary>The group of the screen strScrID (setting BRS_tScrGrp), or "" where it has none.</summary>
-        Public Function FnFetchGroupID(ByVal strUnqID As String, ByVal strScrID As String) As String
-            Return objDA.FuncExecScalar(strUnqID, "SELECT GroupID FROM BRS_tScrGrp WHERE ScrID = @p0", strScrID)
-        End Function
 
         ''' <summary>
         ''' The bills of BRS account strAcctID in branch strBrID for the deposit of date strDepDt:
@@ -36,12 +32,19 @@ Namespace BRS_DAL
 
         ''' <summary>
         ''' The bills of the pending entries chosen (strSelXml: rows with PK_ID, the ID of the entry
-        ''' in TT_tUnAuth, whose key ends in the bill's BRDID). One table ITEMDET.
+        ''' in TT_tUnAuth): those of the grid (DataGrid1, rows with BrID and BRDID) of each entry's
+        ''' queued screen. One table ITEMDET; none where they name no bill.
         ''' </summary>
         Public Function FnBRS_sfetchRecStatDetls(ByVal strUnqID As String, ByVal strSelXml As String) As DataSet
-            Dim arrIDs() As Object = FnColValues(strSelXml, "PK_ID")
-            If arrIDs.Length = 0 Then Return New DataSet
-            Return FnBillsGrid(strUnqID, "d.BRDID IN (SELECT SUBSTRING_INDEX(KeyVal, '|', -1) FROM TT_tUnAuth WHERE PKID IN (" & FnParams(0, arrIDs.Length) & "))", arrIDs)
+            Dim strGrids As String = ""
+            For Each objPKID As Object In FnColValues(strSelXml, "PK_ID")
+                Dim dsScr As DataSet = objTDll.FnXMLToDS(objDA.FuncExecScalar(strUnqID, "SELECT ScrXML FROM TT_tUnAuth WHERE PKID = @p0", objPKID), "")
+                If dsScr.Tables.Contains("TBLCONTROL") Then strGrids &= Replace(Replace(FnVal(dsScr.Tables("TBLCONTROL").Rows(0), "DataGrid1"), "<NewDataSet>", ""), "</NewDataSet>", "")
+            Next
+            Dim lstVal As New List(Of Object)
+            Dim strKeys As String = FnKeys("<NewDataSet>" & strGrids & "</NewDataSet>", lstVal)
+            If strKeys = "" Then Return New DataSet
+            Return FnBillsGrid(strUnqID, "(d.BrID, d.BRDID) IN (" & strKeys & ")", lstVal.ToArray())
         End Function
 
         ''' <summary>
@@ -61,13 +64,14 @@ Namespace BRS_DAL
         End Function
 
         ''' <summary>
-        ''' The chosen bills (strSelXml: rows with Brdid) that are not yet posted: "1" with the three
-        ''' tables, "0" where there are none.
+        ''' The chosen bills (strSelXml: rows with BrID and Brdid) that are not yet posted: "1" with
+        ''' the three tables, "0" where there are none.
         ''' </summary>
         Public Function FnBRS_sBillsRecevd_Sel(ByVal strUnqID As String, ByVal strSelXml As String) As String()
-            Dim arrIDs() As Object = FnColValues(strSelXml, "BRDID")
-            If arrIDs.Length = 0 Then Return New String() {"0", ""}
-            Dim StrRet() As String = FnBillsXml(strUnqID, "BRS_tBillsReceivDet", "d.BRDID IN (" & FnParams(0, arrIDs.Length) & ") AND COALESCE(d.PostStat, 'N') <> 'Y'", arrIDs)
+            Dim lstVal As New List(Of Object)
+            Dim strKeys As String = FnKeys(strSelXml, lstVal)
+            If strKeys = "" Then Return New String() {"0", ""}
+            Dim StrRet() As String = FnBillsXml(strUnqID, "BRS_tBillsReceivDet", "(d.BrID, d.BRDID) IN (" & strKeys & ") AND COALESCE(d.PostStat, 'N') <> 'Y'", lstVal.ToArray())
             Return New String() {If(StrRet(0) = "-1", "1", "0"), If(StrRet(0) = "-1", StrRet(1), "")}
         End Function
 
@@ -94,8 +98,8 @@ Namespace BRS_DAL
         ''' WaiveOthBnkChrg and the Realz* approval columns) takes the grid row's value, else the
         ''' value of the screen's first table, and is left as it is where neither has it. The bill's
         ''' old state is kept in the history first. The account rows of GrdActDet_GrdXml
-        ''' (BRDID_BRS_tInstrAcctLink, PrdID, AcctID) take their AcctRealzAmt. "-1" where every bill
-        ''' of the grid is stored, else "0".
+        ''' (BRID_BRS_tInstrAcctLink, BRDID_BRS_tInstrAcctLink, OprtnID, AcctID) take their
+        ''' AcctRealzAmt. "-1" where every bill of the grid is stored, else "0".
         ''' </summary>
         Public Function FnBRS_sBillsEntry_Upd(ByVal strUnqID As String, ByVal strXml As String, ByVal strGroupID As String, ByVal AllowOverride As Boolean) As String()
             Dim ColnEntVar() As Collection = Nothing
@@ -125,7 +129,7 @@ Namespace BRS_DAL
                     For Each drAcct As DataRow In dsAcct.Tables(0).Rows
                         Dim objAmt As String = FnGiven(drAcct, "AcctRealzAmt")
                         If objAmt Is Nothing Then Continue For
-                        objDA.FuncExecNonQuery(strUnqID, "UPDATE BRS_tInstrAcctLink SET AcctRealzAmt = @p3 WHERE BRDID = @p0 AND PrdID = @p1 AND AcctID = @p2", FnVal(drAcct, "BRDID_BRS_tInstrAcctLink"), FnVal(drAcct, "PrdID"), FnVal(drAcct, "AcctID"), If(objAmt = "", Nothing, objAmt))
+                        objDA.FuncExecNonQuery(strUnqID, "UPDATE BRS_tInstrAcctLink SET AcctRealzAmt = @p4 WHERE BRID_BRS_tInstrAcctLink = @p0 AND BRDID_BRS_tInstrAcctLink = @p1 AND COALESCE(OprtnID, '') = @p2 AND AcctID = @p3", FnVal(drAcct, "BRID_BRS_tInstrAcctLink"), FnVal(drAcct, "BRDID_BRS_tInstrAcctLink"), FnVal(drAcct, "OprtnID"), FnVal(drAcct, "AcctID"), If(objAmt = "", Nothing, objAmt))
                     Next
                 End If
             End If
@@ -134,43 +138,38 @@ Namespace BRS_DAL
 
         ''' <summary>Puts the bills of the grid (rows with BrID and BRDID) in BRS account strAcctID of product strPrdID.</summary>
         Public Function FnBRS_sUpdateBRSAcctID(ByVal strUnqID As String, ByVal strGridXml As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
-            Dim arrIDs() As Object = FnColValues(strGridXml, "BRDID"), arrBrs() As Object = FnColValues(strGridXml, "BrID")
-            If arrIDs.Length = 0 OrElse arrBrs.Length = 0 Then Return New String() {"0", ""}
-            Dim lstVal As New List(Of Object) From {strPrdID, strAcctID}, lstKeys As New List(Of String)
-            For IT As Integer = 0 To arrIDs.Length - 1
-                lstKeys.Add("(@p" & lstVal.Count & ", @p" & (lstVal.Count + 1) & ")")
-                lstVal.Add(arrBrs(IT))
-                lstVal.Add(arrIDs(IT))
-            Next
-            objDA.FuncExecNonQuery(strUnqID, "UPDATE BRS_tBillsReceivDet SET BRSPrdId = @p0, BRSAcctID = @p1 WHERE (BrID, BRDID) IN (" & String.Join(", ", lstKeys) & ")", lstVal.ToArray())
+            Dim lstVal As New List(Of Object) From {strPrdID, strAcctID}
+            Dim strKeys As String = FnKeys(strGridXml, lstVal)
+            If strKeys = "" Then Return New String() {"0", ""}
+            objDA.FuncExecNonQuery(strUnqID, "UPDATE BRS_tBillsReceivDet SET BRSPrdId = @p0, BRSAcctID = @p1 WHERE (BrID, BRDID) IN (" & strKeys & ")", lstVal.ToArray())
             Return New String() {"-1", ""}
         End Function
 
         ''' <summary>
-        ''' For the posting: the operation type (OprType) and ledger (PrdType) of the first account
-        ''' linked in branch strBrID to bill strBRDID, and the bill's branch as OprtngBrID: "-1" with
-        ''' them as XML, "0" where the bill has no account in that branch.
+        ''' For the posting: the operation type (OprType, SAM_tOperation) and ledger (PrdType,
+        ''' SAM_tProduct) of the first account linked to bill strBRDID of branch strBrID, and the
+        ''' bill's branch as OprtngBrID: "-1" with them as XML, "0" where the bill has no account.
         ''' </summary>
         Public Function FnFetchIDS(ByVal strUnqID As String, ByVal strBrID As String, ByVal strBRDID As String) As String()
-            Dim dsRtn As DataSet = objDA.FuncExecDataset(strUnqID, "SELECT o.OprType, p.PrdType, d.BrID AS OprtngBrID FROM BRS_tInstrAcctLink l JOIN BRS_tBillsReceivDet d ON d.BRDID = l.BRDID LEFT JOIN SAM_tOperation o ON o.OprID = l.OprtnId LEFT JOIN SAM_tProduct p ON p.PrdID = l.PrdID WHERE l.BrID = @p0 AND l.BRDID = @p1 ORDER BY l.PKID LIMIT 1", strBrID, strBRDID)
+            Dim dsRtn As DataSet = objDA.FuncExecDataset(strUnqID, "SELECT o.OprType, p.PrdType, d.BrID AS OprtngBrID FROM BRS_tInstrAcctLink l JOIN BRS_tBillsReceivDet d ON d.BrID = l.BRID_BRS_tInstrAcctLink AND d.BRDID = l.BRDID_BRS_tInstrAcctLink LEFT JOIN SAM_tOperation o ON o.OprID = l.OprtnID LEFT JOIN SAM_tProduct p ON p.PrdID = l.PrdID WHERE l.BRID_BRS_tInstrAcctLink = @p0 AND l.BRDID_BRS_tInstrAcctLink = @p1 ORDER BY l.PKID LIMIT 1", strBrID, strBRDID)
             If dsRtn.Tables(0).Rows.Count = 0 Then Return New String() {"0", ""}
             Return New String() {"-1", objTDll.FnDSToXML(dsRtn)}
         End Function
 
         ''' <summary>The bills (alias d) that meet strWhere, as one table ITEMDET.</summary>
         Protected Function FnBillsGrid(ByVal strUnqID As String, ByVal strWhere As String, ByVal ParamArray arrParam() As Object) As DataSet
-            Dim dsRtn As DataSet = objDA.FuncExecDataset(strUnqID, "SELECT " & strBillCols & " FROM BRS_tBillsReceivDet d WHERE " & strWhere & " ORDER BY d.BRDID", arrParam)
+            Dim dsRtn As DataSet = objDA.FuncExecDataset(strUnqID, "SELECT " & strBillCols & " FROM BRS_tBillsReceivDet d WHERE " & strWhere & " ORDER BY d.BrID, d.BRDID", arrParam)
             dsRtn.Tables(0).TableName = "ITEMDET"
             Return dsRtn
         End Function
 
         ''' <summary>The bills of table strSource (alias d) that meet strWhere in the three tables: "-1", or "0" where there are none.</summary>
         Private Function FnBillsXml(ByVal strUnqID As String, ByVal strSource As String, ByVal strWhere As String, ByVal ParamArray arrParam() As Object) As String()
-            Dim strIDs As String = "SELECT d.BRDID FROM " & strSource & " d WHERE " & strWhere
+            Dim strIDs As String = "SELECT d.BrID, d.BRDID FROM " & strSource & " d WHERE " & strWhere
             Dim dsRtn As DataSet = objDA.FuncExecDataset(strUnqID,
-                "SELECT " & strBillCols & " FROM " & strSource & " d WHERE " & strWhere & " ORDER BY d.BRDID;" &
-                "SELECT l.BRDID AS BRDID_BRS_tInstrAcctLink, l.BrID AS BRID_BRS_tInstrAcctLink, l.PrdID, l.AcctID, l.OprtnId, l.AcctRealzAmt FROM BRS_tInstrAcctLink l WHERE l.BRDID IN (" & strIDs & ") ORDER BY l.BRDID, l.PKID;" &
-                "SELECT DISTINCT l.BRDID FROM BRS_tInstrAcctLink l WHERE l.BRDID IN (" & strIDs & ") ORDER BY l.BRDID", arrParam)
+                "SELECT " & strBillCols & " FROM " & strSource & " d WHERE " & strWhere & " ORDER BY d.BrID, d.BRDID;" &
+                "SELECT l.BRDID_BRS_tInstrAcctLink, l.BRID_BRS_tInstrAcctLink, l.PrdID, l.AcctID, l.OprtnID, l.AcctRealzAmt FROM BRS_tInstrAcctLink l WHERE (l.BRID_BRS_tInstrAcctLink, l.BRDID_BRS_tInstrAcctLink) IN (" & strIDs & ") ORDER BY l.BRID_BRS_tInstrAcctLink, l.BRDID_BRS_tInstrAcctLink, l.PKID;" &
+                "SELECT DISTINCT l.BRDID_BRS_tInstrAcctLink AS BRDID FROM BRS_tInstrAcctLink l WHERE (l.BRID_BRS_tInstrAcctLink, l.BRDID_BRS_tInstrAcctLink) IN (" & strIDs & ") ORDER BY l.BRDID_BRS_tInstrAcctLink", arrParam)
             Return New String() {If(dsRtn.Tables(0).Rows.Count = 0, "0", "-1"), objTDll.FnDSToXML(dsRtn)}
         End Function
 
@@ -186,9 +185,20 @@ Namespace BRS_DAL
             Return lstVal.ToArray()
         End Function
 
-        ''' <summary>@pN, ... for intCount values from intFirst.</summary>
-        Protected Function FnParams(ByVal intFirst As Integer, ByVal intCount As Integer) As String
-            Return String.Join(", ", Enumerable.Range(intFirst, intCount).Select(Function(IT) "@p" & IT))
+        ''' <summary>
+        ''' The bills' keys of the first table of strXml (rows with BrID and BRDID, any case) as
+        ''' "(@pN, @pN+1), ...", their values added to lstVal; "" where it names none.
+        ''' </summary>
+        Protected Function FnKeys(ByVal strXml As String, ByVal lstVal As List(Of Object)) As String
+            Dim arrIDs() As Object = FnColValues(strXml, "BRDID"), arrBrs() As Object = FnColValues(strXml, "BrID")
+            If arrIDs.Length = 0 OrElse arrBrs.Length = 0 Then Return ""
+            Dim lstKeys As New List(Of String)
+            For IT As Integer = 0 To arrIDs.Length - 1
+                lstKeys.Add("(@p" & lstVal.Count & ", @p" & (lstVal.Count + 1) & ")")
+                lstVal.Add(arrBrs(IT))
+                lstVal.Add(arrIDs(IT))
+            Next
+            Return String.Join(", ", lstKeys)
         End Function
 
         Private Function FnVal(ByVal drRow As DataRow, ByVal strCol As String) As String

@@ -16,8 +16,8 @@ Public Class OM_BillsDepDetlsTests
     ''' </summary>
     Private Shared Function NewBill(Optional ByVal strBrID As String = "001", Optional ByVal blnHeads As Boolean = True) As Bill
         Dim objB As New Bill With {.SBPrd = NewKey("S"), .BRSPrd = NewKey("B"), .Opr = NewKey("O"), .BRSAcct = NewKey("A")}
-        Sql("INSERT INTO SAM_tProduct VALUES (@p0, 'Savings', 'SB', 'DEP'), (@p1, 'Bills', 'BRS', 'BRS')", objB.SBPrd, objB.BRSPrd)
-        Sql("INSERT INTO SAM_tOperation VALUES (@p0, 'Credit', 'Credit')", objB.Opr)
+        Sql("INSERT INTO SAM_tProduct (PrdID, PrdName, PrdType, PrdCatgy) VALUES (@p0, 'Savings', 'SB', 'DEP'), (@p1, 'Bills', 'BRS', 'BRS')", objB.SBPrd, objB.BRSPrd)
+        Sql("INSERT INTO SAM_tOperation (OprID, OprName, OprType) VALUES (@p0, 'Credit', 'Credit')", objB.Opr)
         If blnHeads Then
             Sql("INSERT INTO SAM_tOprsOptions (OprID, PrdID, SetlmntOptnID, SetlmntOptnName, OptnTypeID, OptnType, GLHeadID, GLHeadName, GLHeadIDCD, MainHead, SeqOrder) VALUES " &
                 "(@p0, @p1, 'BCHK', 'Collection', '1', 'Principal', 'SBDEP', 'Deposits', 'C', 'Y', 1), (@p0, @p1, 'BCHK', 'Collection', '3', 'Charges', 'SBCHG', 'Charges', 'C', 'N', 2), " &
@@ -29,14 +29,17 @@ Public Class OM_BillsDepDetlsTests
         Return objB
     End Function
 
-    ''' <summary>Another realised bill of 10000 on the account; answers its BRDID.</summary>
-    Private Shared Function AddBill(ByVal objB As Bill, ByVal strBrID As String, ByVal strInstrDt As String, Optional ByRef strInstrNo As String = "", Optional ByRef strSBAcct As String = "", Optional ByVal strSet As String = "") As String
+    ''' <summary>
+    ''' Another realised bill of 10000 on the account, numbered strBRDID in its branch (a fresh
+    ''' number where none is given), linked to a fresh savings account; answers its BRDID.
+    ''' </summary>
+    Private Shared Function AddBill(ByVal objB As Bill, ByVal strBrID As String, ByVal strInstrDt As String, Optional ByRef strInstrNo As String = "", Optional ByRef strSBAcct As String = "", Optional ByVal strSet As String = "", Optional ByVal strBRDID As String = "") As String
         strInstrNo = NewKey("N")
         strSBAcct = NewKey("C")
-        Sql("INSERT INTO BRS_tBillsReceivDet (BrID, BRSPrdId, BRSAcctID, InstrNo, InstrDt, InstrAmt, DrawnBnk, DrawnBr, InstrStat, InstrStatDt) VALUES (@p0, @p1, @p2, @p3, @p4, 10000, 'Other Bank', 'Main Road', 'R', '2026-12-15')", strBrID, objB.BRSPrd, objB.BRSAcct, strInstrNo, strInstrDt)
-        Dim strID As String = Scalar("SELECT BRDID FROM BRS_tBillsReceivDet WHERE InstrNo = @p0", strInstrNo)
-        If strSet <> "" Then Sql("UPDATE BRS_tBillsReceivDet SET " & strSet & " WHERE BRDID = @p0", strID)
-        Sql("INSERT INTO BRS_tInstrAcctLink (BRDID, BrID, PrdID, AcctID, OprtnId, AcctRealzAmt) VALUES (@p0, @p1, @p2, @p3, @p4, 10000)", strID, strBrID, objB.SBPrd, strSBAcct, objB.Opr)
+        Dim strID As String = If(strBRDID <> "", strBRDID, CStr(Random.Shared.Next(100000000, Integer.MaxValue)))
+        Sql("INSERT INTO BRS_tBillsReceivDet (BrID, BRDID, BRSPrdId, BRSAcctID, InstrNo, InstrDt, InstrAmt, DrawnBnk, DrawnBr, InstrStat, InstrStatDt) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, 10000, 'Other Bank', 'Main Road', 'R', '2026-12-15')", strBrID, strID, objB.BRSPrd, objB.BRSAcct, strInstrNo, strInstrDt)
+        If strSet <> "" Then Sql("UPDATE BRS_tBillsReceivDet SET " & strSet & " WHERE BrID = @p0 AND BRDID = @p1", strBrID, strID)
+        Sql("INSERT INTO BRS_tInstrAcctLink (BRID_BRS_tInstrAcctLink, BRDID_BRS_tInstrAcctLink, PrdID, AcctID, OprtnID, AcctRealzAmt) VALUES (@p0, @p1, @p2, @p3, @p4, 10000)", strBrID, strID, objB.SBPrd, strSBAcct, objB.Opr)
         Return strID
     End Function
 
@@ -52,7 +55,7 @@ Public Class OM_BillsDepDetlsTests
 
     ''' <summary>The bill's linked account as the screen sends it, realised for strAmt.</summary>
     Private Shared Function Accts(ByVal objB As Bill, Optional ByVal strAmt As String = "10000") As String
-        Return "<NewDataSet><ITEMDET BRDID_BRS_tInstrAcctLink=""" & objB.BRDID & """ BRID_BRS_tInstrAcctLink=""001"" PrdID=""" & objB.SBPrd & """ AcctID=""" & objB.SBAcct & """ OprtnId=""" & objB.Opr & """ AcctRealzAmt=""" & strAmt & """ /></NewDataSet>"
+        Return "<NewDataSet><ITEMDET BRDID_BRS_tInstrAcctLink=""" & objB.BRDID & """ BRID_BRS_tInstrAcctLink=""001"" PrdID=""" & objB.SBPrd & """ AcctID=""" & objB.SBAcct & """ OprtnID=""" & objB.Opr & """ AcctRealzAmt=""" & strAmt & """ /></NewDataSet>"
     End Function
 
     ''' <summary>The screen's tables for the bill's BRS account, its grids and (the BRS variant) its branch range.</summary>
@@ -84,8 +87,13 @@ Public Class OM_BillsDepDetlsTests
         Return strMnu
     End Function
 
-    Private Shared Function BillCol(ByVal strCol As String, ByVal strBRDID As String) As String
-        Return Scalar("SELECT " & strCol & " FROM BRS_tBillsReceivDet WHERE BRDID = @p0", strBRDID)
+    Private Shared Function BillCol(ByVal strCol As String, ByVal strBRDID As String, Optional ByVal strBrID As String = "001") As String
+        Return Scalar("SELECT " & strCol & " FROM BRS_tBillsReceivDet WHERE BrID = @p0 AND BRDID = @p1", strBrID, strBRDID)
+    End Function
+
+    ''' <summary>The pick list's choice of bill strBRDID of branch 001.</summary>
+    Private Shared Function Picked(ByVal strBRDID As String) As String
+        Return "<NewDataSet><ITEMDET BrID=""001"" Brdid=""" & strBRDID & """ /></NewDataSet>"
     End Function
 
     ''' <summary>The rows of the reply's grid (DataGrid1).</summary>
@@ -138,7 +146,7 @@ Public Class OM_BillsDepDetlsTests
         AddBill(objB, "001", "2026-12-10", strOther, , "InstrDepDt = '2026-12-14'")
         AddBill(objB, "001", "2026-12-10", strSameDay, , "InstrDepDt = '2026-12-15'")
         Dim arrRtn() As String = Fetch("OM_BillsDepDetls", "M", Tables(objB))
-        Assert.Equal({objB.InstrNo, strSameDay}, GridRows(arrRtn(1)).Rows.Cast(Of DataRow).Select(Function(r) CStr(r("InstrNo"))).ToArray())
+        Assert.Equal({objB.InstrNo, strSameDay}.Order(), GridRows(arrRtn(1)).Rows.Cast(Of DataRow).Select(Function(r) CStr(r("InstrNo"))).Order())
     End Sub
 
     <Fact>
@@ -165,8 +173,7 @@ Public Class OM_BillsDepDetlsTests
     <InlineData("OM_BillsDepDetls_BRS")>
     Public Sub PickingBillsFillsTheGridWithEachBillsAccounts(ByVal strClass As String)
         Dim objB As Bill = NewBill()
-        Dim strMulti As String = "<NewDataSet><ITEMDET Brdid=""" & objB.BRDID & """ /></NewDataSet>"
-        Dim arrRtn() As String = Screen(strClass).FnCallFrmUIEvent(Req("M", "U1", Tables(objB, strMulti:=strMulti)), "Multiselect", "Change", False)
+        Dim arrRtn() As String = Screen(strClass).FnCallFrmUIEvent(Req("M", "U1", Tables(objB, strMulti:=Picked(objB.BRDID))), "Multiselect", "Change", False)
         Assert.Equal("-1", arrRtn(0))
         Dim drRow As DataRow = GridRows(arrRtn(1)).Rows(0)
         Assert.Equal(objB.InstrNo, CStr(drRow("InstrNo")))
@@ -174,13 +181,25 @@ Public Class OM_BillsDepDetlsTests
     End Sub
 
     <Fact>
+    Public Sub ABillIsPickedAndSavedByItsBranchAndNumber()
+        Dim objB As Bill = NewBill()
+        Dim strNo As String = "", strAcct As String = ""
+        AddBill(objB, "002", "2026-12-10", strNo, strAcct, strBRDID:=objB.BRDID)
+        Dim arrRtn() As String = New OM_BillsDepDetls().FnCallFrmUIEvent(Req("M", "U1", Tables(objB, strMulti:=Picked(objB.BRDID))), "Multiselect", "Change", False)
+        Dim dtGrid As DataTable = GridRows(arrRtn(1))
+        Assert.Equal({objB.InstrNo}, dtGrid.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("InstrNo"))).ToArray())
+        Assert.DoesNotContain(strAcct, CStr(dtGrid.Rows(0)("hdnaccdet")))
+        SetToDB("OM_BillsDepDetls", "MC", "MAKER", Tables(objB, Grid(objB), Accts(objB, "9000")))
+        Assert.Equal("|10000.00", BillCol("COALESCE(Deposited, '')", objB.BRDID, "002") & "|" & Scalar("SELECT AcctRealzAmt FROM BRS_tInstrAcctLink WHERE BRID_BRS_tInstrAcctLink = '002' AND BRDID_BRS_tInstrAcctLink = @p0", objB.BRDID))
+    End Sub
+
+    <Fact>
     Public Sub PickingAPostedBillShowsItsPendingEntry()
         Dim objB As Bill = NewBill()
         Dim strMnu As String = ApprovalMenu()
         SetToDB("OM_BillsDepDetls", "MC", "MAKER", Tables(objB, Grid(objB), Accts(objB)), strMnu)
-        Sql("UPDATE BRS_tBillsReceivDet SET PostStat = 'Y' WHERE BRDID = @p0", objB.BRDID)
-        Dim strMulti As String = "<NewDataSet><ITEMDET Brdid=""" & objB.BRDID & """ /></NewDataSet>"
-        Dim arrRtn() As String = New OM_BillsDepDetls().FnCallFrmUIEvent(Req("M", "U1", Tables(objB, strMulti:=strMulti), strMnu), "Multiselect", "Change", False)
+        Sql("UPDATE BRS_tBillsReceivDet SET PostStat = 'Y' WHERE BrID = '001' AND BRDID = @p0", objB.BRDID)
+        Dim arrRtn() As String = New OM_BillsDepDetls().FnCallFrmUIEvent(Req("M", "U1", Tables(objB, strMulti:=Picked(objB.BRDID)), strMnu), "Multiselect", "Change", False)
         Assert.Equal("Yes", CStr(GridRows(arrRtn(1)).Rows(0)("Deposited")))
     End Sub
 
@@ -193,7 +212,7 @@ Public Class OM_BillsDepDetlsTests
         Assert.Equal("-1", arrRtn(0))
         Assert.Contains("ID=""P006""", arrRtn(1))
         Assert.Equal("Yes|2026-12-15|Auto", BillCol("CONCAT(Deposited, '|', InstrDepDt, '|', RealzLstApprvdBy)", objB.BRDID))
-        Assert.Equal("9000.00", Scalar("SELECT AcctRealzAmt FROM BRS_tInstrAcctLink WHERE BRDID = @p0", objB.BRDID))
+        Assert.Equal("9000.00", Scalar("SELECT AcctRealzAmt FROM BRS_tInstrAcctLink WHERE BRID_BRS_tInstrAcctLink = '001' AND BRDID_BRS_tInstrAcctLink = @p0", objB.BRDID))
         Assert.Equal("", Scalar("SELECT COALESCE(Deposited, '') FROM BRS_tBillsDepDetls_H WHERE BRDID = @p0", objB.BRDID))
         Assert.Equal("", Queued("MNU01", objB.BRDID))
     End Sub
@@ -285,11 +304,11 @@ Public Class OM_BillsDepDetlsTests
     <InlineData("OM_BillsDepDetls_BRS")>
     Public Sub ViewListsTheBillsOfTheAccountOrAnswersV017(ByVal strClass As String)
         Dim objB As Bill = NewBill()
-        Sql("UPDATE BRS_tBillsReceivDet SET PostStat = 'Y' WHERE BRDID = @p0", objB.BRDID)
+        Sql("UPDATE BRS_tBillsReceivDet SET PostStat = 'Y' WHERE BrID = '001' AND BRDID = @p0", objB.BRDID)
         Dim arrRtn() As String = Fetch(strClass, "V", Tables(objB))
         Assert.Equal("-1", arrRtn(0))
         Assert.Equal(objB.InstrNo, CStr(GridRows(arrRtn(1)).Rows(0)("InstrNo")))
-        Sql("UPDATE BRS_tBillsReceivDet SET InstrDt = '2026-12-16' WHERE BRDID = @p0", objB.BRDID)
+        Sql("UPDATE BRS_tBillsReceivDet SET InstrDt = '2026-12-16' WHERE BrID = '001' AND BRDID = @p0", objB.BRDID)
         arrRtn = Fetch(strClass, "V", Tables(objB))
         Assert.Equal("0", arrRtn(0))
         Assert.Contains("ID=""V017""", arrRtn(1))
@@ -320,7 +339,7 @@ Public Class OM_BillsDepDetlsTests
         Assert.Contains("posted under group ID " & strGrp & ".", arrRtn(1))
         Dim dtFAS As DataTable = Sql("SELECT AcctID, GLHeadID, DrAmt, CrAmt FROM FAS_tTxnDetails WHERE InsGrpID = @p0 AND AcctID IN (@p1, @p2) ORDER BY PKID", strGrp, objB.SBAcct, objB.BRSAcct)
         Assert.Equal({objB.SBAcct & " SBDEP 0.00 10000.00", objB.BRSAcct & " BRSCLR 10000.00 0.00"}, dtFAS.Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray)).ToArray())
-        Assert.Equal("Y|Y", Scalar("SELECT CONCAT(d.PostStat, '|', l.PostStat) FROM BRS_tBillsReceivDet d JOIN BRS_tInstrAcctLink l ON l.BRDID = d.BRDID WHERE d.BRDID = @p0", objB.BRDID))
+        Assert.Equal("Y|Y", Scalar("SELECT CONCAT(d.PostStat, '|', l.PostStat) FROM BRS_tBillsReceivDet d JOIN BRS_tInstrAcctLink l ON l.BRID_BRS_tInstrAcctLink = d.BrID AND l.BRDID_BRS_tInstrAcctLink = d.BRDID WHERE d.BrID = '001' AND d.BRDID = @p0", objB.BRDID))
         Assert.Equal("", Cell(Reply(arrRtn(1)), "BRS_tBillsReceivDet", "BRSAcctID"))
     End Sub
 
