@@ -24,7 +24,6 @@ Public Class OM_BillsDepDetlsTests
                 "(@p0, @p2, 'BCHK', 'Collection', '1', 'Principal', 'BRSCLR', 'Bills clearing', 'D', 'Y', 1)", objB.Opr, objB.SBPrd, objB.BRSPrd)
         End If
         Sql("INSERT INTO BRS_tInstEnt (BrID, PrdID, AcctID, Status, SendToEdit) VALUES ('001', @p0, @p1, 'A', 'N')", objB.BRSPrd, objB.BRSAcct)
-        Sql("INSERT IGNORE INTO TT_tSequence (Purpose, BrID, NextVal) VALUES ('IGRP', '001', 1)")
         objB.BRDID = AddBill(objB, strBrID, "2026-12-10", objB.InstrNo, objB.SBAcct)
         Return objB
     End Function
