@@ -16,7 +16,7 @@ Namespace BRS_BL
         ''' Before a fetch: for the history (strMode "H") the history row (TBLCONTROLDEF HDU_PK_ID)
         ''' must be given; otherwise the branch, BRS product and BRS account of the screen's first
         ''' table must be (V005), and where the screen has a group (strGroupID) the product must be of
-        ''' that group (SAM_tPrdMst.GroupID), else V002.
+        ''' that group (SAM_tProduct.GroupID), else V002.
         ''' </summary>
         Public Function FnchkStat(ByVal strUnqID As String, ByVal strXml As String, ByVal strGroupID As String, Optional ByVal strMode As String = "") As String()
             Dim ColnEntVar() As Collection = Nothing
@@ -31,7 +31,7 @@ Namespace BRS_BL
             For Each strCol As String In New String() {"BrID", "BRSPrdId", "BRSAcctID"}
                 If FnVal(dtBill, strCol) = "" Then Return FnFail(ColnEntVar, ds, strErrMsg, "V005", dtBill.TableName, strCol)
             Next
-            If strGroupID <> "" AndAlso objDA.FuncExecScalar(strUnqID, "SELECT GroupID FROM SAM_tPrdMst WHERE PrdID = @p0", FnVal(dtBill, "BRSPrdId")) <> strGroupID Then
+            If strGroupID <> "" AndAlso objDA.FuncExecScalar(strUnqID, "SELECT GroupID FROM SAM_tProduct WHERE PrdID = @p0", FnVal(dtBill, "BRSPrdId")) <> strGroupID Then
                 Return FnFail(ColnEntVar, ds, strErrMsg, "V002", dtBill.TableName, "BRSPrdId")
             End If
             Return New String() {"-1", ""}

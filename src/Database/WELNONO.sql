@@ -23,12 +23,13 @@ CREATE TABLE BRS_tOBanks (BnkID VARCHAR(20) PRIMARY KEY, BnkName VARCHAR(200), B
 CREATE TABLE BRS_tOBanks_H (PKID INT AUTO_INCREMENT PRIMARY KEY, BnkID VARCHAR(20), BnkName VARCHAR(200), BnkType VARCHAR(20), CrtdBy VARCHAR(50), CrtdDt VARCHAR(30), LstModBy VARCHAR(50), LstModDt VARCHAR(30), LstApprvdBy VARCHAR(50), LstApprvdDt VARCHAR(30), AuthStat CHAR(1));
 CREATE TABLE BRS_tOBBranches (OBnkID VARCHAR(20), OBBrID VARCHAR(20), OBBrName VARCHAR(200), MICRNo VARCHAR(20), SeqNo INT, LstModBy VARCHAR(50), LstModDt VARCHAR(30), LstApprvdBy VARCHAR(50), LstApprvdDt VARCHAR(30), AuthStat CHAR(1), PRIMARY KEY (OBnkID, OBBrID));
 CREATE TABLE BRS_tOBBranches_H (PKID INT AUTO_INCREMENT PRIMARY KEY, OBnkID VARCHAR(20), OBBrID VARCHAR(20), OBBrName VARCHAR(200), MICRNo VARCHAR(20), SeqNo INT, LstModBy VARCHAR(50), LstModDt VARCHAR(30), LstApprvdBy VARCHAR(50), LstApprvdDt VARCHAR(30), AuthStat CHAR(1));
-CREATE TABLE BRS_tOWClrEntryHdr (BrID VARCHAR(20), BatchID VARCHAR(20), Lodgementdate VARCHAR(10), Type VARCHAR(50), PRIMARY KEY (BrID, BatchID));
-CREATE TABLE BRS_tOWClrEntrydtl (BrID VARCHAR(20), BatchID VARCHAR(20), InstrNo VARCHAR(20), InstrType VARCHAR(20), TxnAmount DECIMAL(18,2), Drawername VARCHAR(200), DrawBankCode VARCHAR(20), IssueDate VARCHAR(10), BlckType CHAR(1) DEFAULT 'U', PRIMARY KEY (BrID, BatchID, InstrNo));
+CREATE TABLE BRS_tOWClrEntryHdr (BrID VARCHAR(20), BatchID VARCHAR(20), Lodgementdate VARCHAR(10), Type VARCHAR(50), AuthStat CHAR(1), CrtdBy VARCHAR(50), CrtdDt VARCHAR(30), LstModBy VARCHAR(50), LstModDt VARCHAR(30), LstApprvdBy VARCHAR(50), LstApprvdDt VARCHAR(30), PRIMARY KEY (BrID, BatchID));
+CREATE TABLE BRS_tOWClrEntrydtl (BrID VARCHAR(20), BatchID VARCHAR(20), InstrNo VARCHAR(20), InstrType VARCHAR(20), TxnAmount DECIMAL(18,2), Drawername VARCHAR(200), DrawBankCode VARCHAR(20), IssueDate VARCHAR(10), BlckType CHAR(1) DEFAULT 'U', SubBatchID INT DEFAULT 1, DrawBankBranchCode VARCHAR(20), PrdID VARCHAR(20), AcctID VARCHAR(30), DAcctID VARCHAR(30), BatchTotalAmount DECIMAL(18,2), DiscountAmt DECIMAL(18,2), DiscStat CHAR(1), ReturnDate VARCHAR(10), ReturnReason VARCHAR(200), ReturnCharge DECIMAL(18,2), GenNum VARCHAR(20), RetStat CHAR(1), PRIMARY KEY (BrID, BatchID, InstrNo));
 
 -- issue 8: the instrument ledger, charges and the BRS posting
--- Products, operations and their GL heads per settlement option (filled by other modules).
-CREATE TABLE SAM_tProduct (PrdID VARCHAR(20) PRIMARY KEY, PrdName VARCHAR(200), PrdType VARCHAR(10), PrdCatgy VARCHAR(20), IsDDCReq CHAR(1));
+-- Products (with their group), operations and their GL heads per settlement option (filled by
+-- other modules). The bills screens read them too; a product may need a DDC number.
+CREATE TABLE SAM_tProduct (PrdID VARCHAR(20) PRIMARY KEY, PrdName VARCHAR(200), PrdType VARCHAR(10), PrdCatgy VARCHAR(20), GroupID VARCHAR(20), IsDDCReq CHAR(1));
 CREATE TABLE SAM_tOperation (OprID VARCHAR(20) PRIMARY KEY, OprName VARCHAR(200), OprType VARCHAR(20));
 CREATE TABLE SAM_tOprsOptions (PKID INT AUTO_INCREMENT PRIMARY KEY, OprID VARCHAR(20), PrdID VARCHAR(20), SetlmntOptnID VARCHAR(20), SetlmntOptnName VARCHAR(100), OptnTypeID VARCHAR(10), OptnType VARCHAR(50), GLHeadID VARCHAR(20), GLHeadName VARCHAR(100), GLHeadIDCD CHAR(1), MainHead CHAR(1), SeqOrder INT);
 -- What an account owes under each head (interest, charges, ...), and the charges of an operation.
@@ -36,7 +37,6 @@ CREATE TABLE SAM_tAcctDue (BrID VARCHAR(20), PrdID VARCHAR(20), AcctID VARCHAR(3
 CREATE TABLE SAM_tPrdChrg (PrdChrgID VARCHAR(20), PrdID VARCHAR(20), OprID VARCHAR(20), SetlmntOptnID VARCHAR(20), EffDt VARCHAR(10), Amt DECIMAL(18,2), Yrs INT, Mnths INT, Days INT, CalcDays INT, OptnTypeID VARCHAR(10), PRIMARY KEY (PrdChrgID, PrdID));
 -- The two sides of a commission or charge entry, per purpose (SlNo 1 charged, 2 credited).
 CREATE TABLE BRS_tCommSetup (Purpose VARCHAR(30), SlNo INT, PrdID VARCHAR(20), AcctID VARCHAR(30), OprID VARCHAR(20), OprType VARCHAR(20), Ldgr VARCHAR(10), OptnTypeID VARCHAR(10), OptnType VARCHAR(50), GLHeadID VARCHAR(20), GLHeadName VARCHAR(100), SetlmntID VARCHAR(20), SetlmntOptnName VARCHAR(100), TxnType CHAR(1), VchType VARCHAR(10), Narration VARCHAR(200), PRIMARY KEY (Purpose, SlNo));
--- Instruments received and the accounts they are realised to.
 -- The instrument ledger: headers, their detail rows, the voucher lines and the screen rows of a posting.
 CREATE TABLE INT_tInstLdgrHdr (PKID INT AUTO_INCREMENT PRIMARY KEY, InsGrpID VARCHAR(20), BrID VARCHAR(20), PrdID VARCHAR(20), AcctID VARCHAR(30), OprBrID VARCHAR(20), TxnID VARCHAR(30), FASTxnID VARCHAR(20), JVNo VARCHAR(30), OprType VARCHAR(20), OprID VARCHAR(20), BusnsDt VARCHAR(10), BusnDt VARCHAR(10), GrdRecStatus CHAR(1), CyFK VARCHAR(5), CyID VARCHAR(5), LstApprvdBy VARCHAR(50), LstApprvdDt VARCHAR(30), Approve VARCHAR(1), Reject VARCHAR(1), SendToEdit VARCHAR(1), HdrUnqID VARCHAR(5), MnLdgrInsGrpID VARCHAR(20), MnLdgrInsGrpSlNo VARCHAR(10), FrmIDH VARCHAR(1), Ldgr VARCHAR(10), TxnSrc VARCHAR(5), CrtdDt VARCHAR(30), CrtdBy VARCHAR(50), RVersion VARCHAR(10), SunRevBrId VARCHAR(20), SunRevBusnsDt VARCHAR(10), SunRevTxnId VARCHAR(30), SunReversed VARCHAR(1));
 CREATE TABLE INT_tInstLdgrDet (PKID INT AUTO_INCREMENT PRIMARY KEY, HdrPKID INT, InsGrpID VARCHAR(20), TxnIDSubSlNo VARCHAR(5), OptnType VARCHAR(50), OptnTypeID VARCHAR(10), OptnName VARCHAR(100), OptnID VARCHAR(20), SetlmntID VARCHAR(20), SetlmntOptnName VARCHAR(100), Amount DECIMAL(18,2), TxnID VARCHAR(30), FASTxnID VARCHAR(20), ContraOprtnID VARCHAR(20), BRDID VARCHAR(20), TxnBrID VARCHAR(20), TxnPrdID VARCHAR(20), TxnACNo VARCHAR(30), TxnJVNo VARCHAR(30), TxnChqNo VARCHAR(30), TxnChqDt VARCHAR(10), TxnDraweeBnk VARCHAR(100), TxnDraweeBrn VARCHAR(100), TxnInFavourof VARCHAR(100), ValueDt VARCHAR(10), AvailDt VARCHAR(10), Narration VARCHAR(200), Realised VARCHAR(10), RealisedDt VARCHAR(10), GrdRecStatus VARCHAR(5), HdrUnqID VARCHAR(5), InsGrpSlNo VARCHAR(10), MnLdgrInsGrpID VARCHAR(20), MnLdgrInsGrpSlNo VARCHAR(10), Ldgr VARCHAR(10), TxnType CHAR(1), BrID VARCHAR(20), PrdID VARCHAR(20), AcctID VARCHAR(30), HeadName VARCHAR(100), TxnAmount DECIMAL(18,2), TxnBranch VARCHAR(20), TxnProduct VARCHAR(20), TxnInFavour VARCHAR(100), GLType CHAR(1), GLHead VARCHAR(20), `Option` VARCHAR(20), IDHID VARCHAR(20), AutoCr CHAR(1), GLHeadGrp VARCHAR(20), VchType VARCHAR(10), AOprtnID VARCHAR(20), IsIDH CHAR(1), TokenNo VARCHAR(20), TmpVch VARCHAR(20), OprID VARCHAR(20), CyID VARCHAR(5), DDCID VARCHAR(20));
@@ -63,13 +63,13 @@ CREATE TABLE SAM_tClaimMst (RefiID VARCHAR(20), EligiId VARCHAR(20), RefiAc VARC
 -- One row per inward instrument of a batch. OM_InwardClearingEntry keys its batches by BrID, BusnsDt
 -- and BatchID, OM_IW_EntryScreen by BrID, LodgementDate and BatchID. Status: A approved, P waiting
 -- for approval, R rejected. The _H table keeps each row as it was before a change.
-CREATE TABLE BRS_tIWClrEntry (BrID VARCHAR(20), BusnsDt VARCHAR(10), LodgementDate VARCHAR(10), BatchID VARCHAR(20), Rownum INT, AcctBrID VARCHAR(20), AcctPrID VARCHAR(20), AcctID VARCHAR(20), DAcctID VARCHAR(20), InstrNo VARCHAR(20), InstrDate VARCHAR(10), InstrType VARCHAR(20), ClrType VARCHAR(20), TxnAmount DECIMAL(18,2), Favouring VARCHAR(200), DrawBankCode VARCHAR(20), DrawBankBranchCode VARCHAR(20), FileSNo VARCHAR(20), FileBatchNo VARCHAR(20), FileSortCode VARCHAR(20), FileTC VARCHAR(20), Status CHAR(1), CrtdBy VARCHAR(50), CrtdDt VARCHAR(30), LstModBy VARCHAR(50), LstModDt VARCHAR(30), LstApprvdBy VARCHAR(50), LstApprvdDt VARCHAR(30));
+CREATE TABLE BRS_tIWClrEntry (BrID VARCHAR(20), BusnsDt VARCHAR(10), LodgementDate VARCHAR(10), BatchID VARCHAR(20), Rownum INT, AcctBrID VARCHAR(20), AcctPrID VARCHAR(20), AcctID VARCHAR(20), DAcctID VARCHAR(20), InstrNo VARCHAR(20), InstrDate VARCHAR(10), InstrType VARCHAR(20), ClrType VARCHAR(20), TxnAmount DECIMAL(18,2), Favouring VARCHAR(200), DrawBankCode VARCHAR(20), DrawBankBranchCode VARCHAR(20), FileSNo VARCHAR(20), FileBatchNo VARCHAR(20), FileSortCode VARCHAR(20), FileTC VARCHAR(20), Status CHAR(1), CrtdBy VARCHAR(50), CrtdDt VARCHAR(30), LstModBy VARCHAR(50), LstModDt VARCHAR(30), LstApprvdBy VARCHAR(50), LstApprvdDt VARCHAR(30), RetType VARCHAR(30), ReturnReason VARCHAR(200), ReturnCharge DECIMAL(18,2), RetStat CHAR(1), RetBy VARCHAR(50), RetDt VARCHAR(30), RetApprvdBy VARCHAR(50), RetApprvdDt VARCHAR(30));
 CREATE TABLE BRS_tIWClrEntry_H (PKID INT AUTO_INCREMENT PRIMARY KEY, BrID VARCHAR(20), BusnsDt VARCHAR(10), LodgementDate VARCHAR(10), BatchID VARCHAR(20), Rownum INT, AcctBrID VARCHAR(20), AcctPrID VARCHAR(20), AcctID VARCHAR(20), DAcctID VARCHAR(20), InstrNo VARCHAR(20), InstrDate VARCHAR(10), InstrType VARCHAR(20), ClrType VARCHAR(20), TxnAmount DECIMAL(18,2), Favouring VARCHAR(200), DrawBankCode VARCHAR(20), DrawBankBranchCode VARCHAR(20), FileSNo VARCHAR(20), FileBatchNo VARCHAR(20), FileSortCode VARCHAR(20), FileTC VARCHAR(20), Status CHAR(1), CrtdBy VARCHAR(50), CrtdDt VARCHAR(30), LstModBy VARCHAR(50), LstModDt VARCHAR(30), LstApprvdBy VARCHAR(50), LstApprvdDt VARCHAR(30));
 
 -- issue 7: bills receivable entry (and _BRS), bills payable entry, bills for collection
 -- Bills receivable, their history, and the customer accounts linked to a bill (BRS_tInstrAcctLink,
 -- keyed by the bill's branch and BRDID; the bills payable items use it alike).
-CREATE TABLE BRS_tBillsReceivDet (BrID VARCHAR(20), BRDID VARCHAR(20), InstrNo VARCHAR(40), InstrAmt DECIMAL(18,2), InstrDt VARCHAR(10), InstrDepDt VARCHAR(10), DrawnBnk VARCHAR(20), DrawnBr VARCHAR(20), BRSPrdId VARCHAR(20), BRSAcctID VARCHAR(40), CrtdBy VARCHAR(50), CrtdDt VARCHAR(30), LstModBy VARCHAR(50), LstModDt VARCHAR(30), LstApprvdBy VARCHAR(50), LstApprvdDt VARCHAR(30), Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), JVNo VARCHAR(30), InstrStat VARCHAR(10), InstrStatDt VARCHAR(10), CommAmt DECIMAL(18,2), OthBnkChrg DECIMAL(18,2), WaiveOthBnkChrg CHAR(1), PostStat CHAR(1) DEFAULT 'N', PRIMARY KEY (BrID, BRDID));
+CREATE TABLE BRS_tBillsReceivDet (BrID VARCHAR(20), BRDID VARCHAR(20), InstrNo VARCHAR(40), InstrAmt DECIMAL(18,2), InstrDt VARCHAR(10), InstrDepDt VARCHAR(10), DrawnBnk VARCHAR(20), DrawnBr VARCHAR(20), BRSPrdId VARCHAR(20), BRSAcctID VARCHAR(40), CrtdBy VARCHAR(50), CrtdDt VARCHAR(30), LstModBy VARCHAR(50), LstModDt VARCHAR(30), LstApprvdBy VARCHAR(50), LstApprvdDt VARCHAR(30), Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), JVNo VARCHAR(30), InstrStat VARCHAR(10), InstrStatDt VARCHAR(10), CommAmt DECIMAL(18,2), OthBnkChrg DECIMAL(18,2), WaiveOthBnkChrg CHAR(1), PostStat CHAR(1) DEFAULT 'N', Deposited VARCHAR(5), RealzApprove CHAR(1), RealzReject CHAR(1), RealzSendToEdit CHAR(1), RealzLstApprvdBy VARCHAR(50), RealzLstApprvdDt VARCHAR(30), RealzLstModBy VARCHAR(50), RealzLstModDt VARCHAR(30), PRIMARY KEY (BrID, BRDID));
 CREATE TABLE BRS_tBillsReceivDet_H (PKID INT AUTO_INCREMENT PRIMARY KEY, BrID VARCHAR(20), BRDID VARCHAR(20), InstrNo VARCHAR(40), InstrAmt DECIMAL(18,2), InstrDt VARCHAR(10), InstrDepDt VARCHAR(10), DrawnBnk VARCHAR(20), DrawnBr VARCHAR(20), BRSPrdId VARCHAR(20), BRSAcctID VARCHAR(40), CrtdBy VARCHAR(50), CrtdDt VARCHAR(30), LstModBy VARCHAR(50), LstModDt VARCHAR(30), LstApprvdBy VARCHAR(50), LstApprvdDt VARCHAR(30), Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1));
 CREATE TABLE BRS_tInstrAcctLink (PKID INT AUTO_INCREMENT PRIMARY KEY, BRID_BRS_tInstrAcctLink VARCHAR(20), BRDID_BRS_tInstrAcctLink VARCHAR(20), PrdID VARCHAR(20), OprtnID VARCHAR(20), AcctID VARCHAR(40), AcctRealzAmt DECIMAL(18,2), PostStat CHAR(1) DEFAULT 'N');
 -- Bills payable items, filled by other modules.
@@ -79,12 +79,11 @@ CREATE TABLE BRS_tBCBookEnt (BrID VARCHAR(20), BCID VARCHAR(20), PrdID VARCHAR(2
 -- Setting: the group of each screen (DAL_BillsEnty.FnFetchGroupID); the bills payable entry
 -- takes only products of its screen's group.
 CREATE TABLE BRS_tScrGrp (ScrID VARCHAR(50) PRIMARY KEY, GroupID VARCHAR(20));
--- Masters that other modules fill: branches, operations, customer accounts, products (with
--- their group), other banks (as issue 4 has it), BRS accounts (as issue 3 has it).
+-- Masters that other modules fill: branches, customer accounts (by the operation, SAM_tOperation.OprID);
+-- products and operations are SAM_tProduct and SAM_tOperation (issue 8), other banks as issue 4 has
+-- them, BRS accounts as issue 3 has them.
 CREATE TABLE SAM_tBrMst (BrID VARCHAR(20) PRIMARY KEY, BrName VARCHAR(200));
-CREATE TABLE SAM_tOprtn (OprtnID VARCHAR(20) PRIMARY KEY, OprtnName VARCHAR(200));
 CREATE TABLE SAM_tAcctMst (BrID VARCHAR(20), OprtnID VARCHAR(20), AcctID VARCHAR(40), CusName VARCHAR(200), PRIMARY KEY (BrID, OprtnID, AcctID));
-CREATE TABLE SAM_tPrdMst (PrdID VARCHAR(20) PRIMARY KEY, PrdDesc VARCHAR(200), GroupID VARCHAR(20));
 
 -- IBT register (issue 12)
 -- The register of inter-branch transactions: the originating side fills the IBT (number, operation,
@@ -95,7 +94,7 @@ CREATE TABLE IBT_tRegister (PKID INT AUTO_INCREMENT PRIMARY KEY, IBTNo VARCHAR(3
 CREATE TABLE IBT_tRegisterUnAuth (PKID INT AUTO_INCREMENT PRIMARY KEY, IBTNo VARCHAR(30), OprBrId VARCHAR(20), OrgOprID VARCHAR(20), OrgTxnId VARCHAR(20), BusnsDt VARCHAR(10), MainPrdId VARCHAR(20), MainAcctId VARCHAR(30), BOXML LONGTEXT, CrtdBy VARCHAR(50));
 -- Settings: the operation, product and account a branch responds to an IBT with, per BO name (IBT_<OptionType>).
 CREATE TABLE IBT_tAutoBO (BrID VARCHAR(20), BOName VARCHAR(50), MainBOID VARCHAR(20), MainPrdID VARCHAR(20), MainAcctID VARCHAR(30), PRIMARY KEY (BrID, BOName));
--- Accounts and branches (filled by other modules); a product may need a DDC number.
+-- Accounts and branches (filled by other modules).
 CREATE TABLE SAM_tBranch (BrID VARCHAR(20) PRIMARY KEY, BrName VARCHAR(200));
 CREATE TABLE SAM_tAccount (BrID VARCHAR(20), PrdID VARCHAR(20), AcctID VARCHAR(30), AccountName VARCHAR(200), CusID VARCHAR(20), AcctStatus CHAR(1), DepAmt DECIMAL(18,2), PRIMARY KEY (BrID, PrdID, AcctID));
 -- Settings: the BO row that reverses excess interest of a head (option type) on preclosure.
@@ -121,14 +120,30 @@ CREATE TABLE BRS_tECSProcess (BrID VARCHAR(20), ECSID VARCHAR(20), SpncrBnkNme V
 CREATE TABLE BRS_tECSProcess_H (PKID INT AUTO_INCREMENT PRIMARY KEY, BrID VARCHAR(20), ECSID VARCHAR(20), SpncrBnkNme VARCHAR(100), EcsFrmDt VARCHAR(10), EcsToDt VARCHAR(10), ProcessDt VARCHAR(10), Status VARCHAR(10), PrcsDtTime VARCHAR(30), ECSStatus VARCHAR(10), Draft VARCHAR(10), LstModBy VARCHAR(50));
 CREATE TABLE BRS_tECSProcessDet (PKID INT AUTO_INCREMENT PRIMARY KEY, BrID VARCHAR(20), ECSID VARCHAR(20), BRSPrdId VARCHAR(20), BRSAcctID VARCHAR(30), NoOfChq INT, Amount DECIMAL(18,2));
 
+-- issue 5: outward clearing entry, cheque discounting, return marking, inward clearing rejection
+-- Columns added in their tables: BRS_tOWClrEntryHdr (AuthStat A approved, U waiting, R rejected; who
+-- made, changed and approved the batch); BRS_tOWClrEntrydtl (sub-batch, the account credited,
+-- discounting: DiscStat U waiting, A discounted, R rejected; return marking: RetStat U waiting,
+-- A returned, GenNum the marking's reference); BRS_tIWClrEntry (rejection type, reason, charge,
+-- RetStat U waiting or A approved, who made and approved it).
+-- The outward batch header as it was before each change.
+CREATE TABLE BRS_tOWClrEntryHdr_H (PKID INT AUTO_INCREMENT PRIMARY KEY, BrID VARCHAR(20), BatchID VARCHAR(20), Lodgementdate VARCHAR(10), Type VARCHAR(50), AuthStat CHAR(1), CrtdBy VARCHAR(50), CrtdDt VARCHAR(30), LstModBy VARCHAR(50), LstModDt VARCHAR(30), LstApprvdBy VARCHAR(50), LstApprvdDt VARCHAR(30));
+
+-- issue 10: bills deposit details (OM_BillsDepDetls, OM_BillsDepDetls_BRS)
+-- A bill's deposit into a BRS account, its realisation and the approval of both are columns of
+-- BRS_tBillsReceivDet (Deposited, Realz*). The earlier deposit details of a bill, kept by each
+-- save (the history fetch reads them by PKID):
+CREATE TABLE BRS_tBillsDepDetls_H (PKID INT AUTO_INCREMENT PRIMARY KEY, BrID VARCHAR(20), BRDID VARCHAR(20), BRSPrdId VARCHAR(20), BRSAcctID VARCHAR(40), InstrNo VARCHAR(40), InstrDt VARCHAR(10), InstrAmt DECIMAL(18,2), DrawnBnk VARCHAR(20), DrawnBr VARCHAR(20), InstrDepDt VARCHAR(10), Deposited VARCHAR(5), InstrStat VARCHAR(10), InstrStatDt VARCHAR(10), CommAmt DECIMAL(18,2), OthBnkChrg DECIMAL(18,2), WaiveOthBnkChrg CHAR(1), RealzApprove CHAR(1), RealzReject CHAR(1), RealzSendToEdit CHAR(1), RealzLstApprvdBy VARCHAR(50), RealzLstApprvdDt VARCHAR(30), RealzLstModBy VARCHAR(50), RealzLstModDt VARCHAR(30));
+
 -- issue 9: bills receivable and payable status (realisation)
 -- The realisation of a bill: its status (InstrStat, e.g. Realised or Returned) and date, the
 -- commission and other bank's charge, the accounts' realised amounts (BRS_tInstrAcctLink) and the
--- approval of the realisation (Realz*). CMPID: the company a bill is from (the EMP screen's filter).
-ALTER TABLE BRS_tBillsReceivDet ADD COLUMN IF NOT EXISTS RealzApprove CHAR(1), ADD COLUMN IF NOT EXISTS RealzReject CHAR(1), ADD COLUMN IF NOT EXISTS RealzSendToEdit CHAR(1), ADD COLUMN IF NOT EXISTS RealzLstApprvdBy VARCHAR(50), ADD COLUMN IF NOT EXISTS RealzLstApprvdDt VARCHAR(30), ADD COLUMN IF NOT EXISTS RealzLstModBy VARCHAR(50), ADD COLUMN IF NOT EXISTS RealzLstModDt VARCHAR(30), ADD COLUMN IF NOT EXISTS CMPID VARCHAR(20);
+-- approval of the realisation (Realz*) are columns of BRS_tBillsReceivDet; CMPID: the company a bill
+-- is from (the EMP screen's filter).
+ALTER TABLE BRS_tBillsReceivDet ADD COLUMN CMPID VARCHAR(20);
 -- The history keeps a bill's realisation as it was before each change.
-ALTER TABLE BRS_tBillsReceivDet_H ADD COLUMN IF NOT EXISTS InstrStat VARCHAR(10), ADD COLUMN IF NOT EXISTS InstrStatDt VARCHAR(10), ADD COLUMN IF NOT EXISTS CommAmt DECIMAL(18,2), ADD COLUMN IF NOT EXISTS OthBnkChrg DECIMAL(18,2), ADD COLUMN IF NOT EXISTS WaiveOthBnkChrg CHAR(1), ADD COLUMN IF NOT EXISTS RealzApprove CHAR(1), ADD COLUMN IF NOT EXISTS RealzReject CHAR(1), ADD COLUMN IF NOT EXISTS RealzSendToEdit CHAR(1), ADD COLUMN IF NOT EXISTS RealzLstApprvdBy VARCHAR(50), ADD COLUMN IF NOT EXISTS RealzLstApprvdDt VARCHAR(30);
+ALTER TABLE BRS_tBillsReceivDet_H ADD COLUMN InstrStat VARCHAR(10), ADD COLUMN InstrStatDt VARCHAR(10), ADD COLUMN CommAmt DECIMAL(18,2), ADD COLUMN OthBnkChrg DECIMAL(18,2), ADD COLUMN WaiveOthBnkChrg CHAR(1), ADD COLUMN RealzApprove CHAR(1), ADD COLUMN RealzReject CHAR(1), ADD COLUMN RealzSendToEdit CHAR(1), ADD COLUMN RealzLstApprvdBy VARCHAR(50), ADD COLUMN RealzLstApprvdDt VARCHAR(30);
 -- Bills payable: the issuing bank and branch, the status of the item and the approval of its
 -- collection (Collt*); the history keeps each item as it was before a change of status.
-ALTER TABLE BRS_tBillsPayableDet ADD COLUMN IF NOT EXISTS IssuedBnk VARCHAR(20), ADD COLUMN IF NOT EXISTS IssuedBr VARCHAR(20), ADD COLUMN IF NOT EXISTS InstrStat VARCHAR(10), ADD COLUMN IF NOT EXISTS InstrStatDt VARCHAR(10), ADD COLUMN IF NOT EXISTS ColltApprove CHAR(1), ADD COLUMN IF NOT EXISTS ColltReject CHAR(1), ADD COLUMN IF NOT EXISTS ColltSendToEdit CHAR(1), ADD COLUMN IF NOT EXISTS ColltLstApprvdBy VARCHAR(50), ADD COLUMN IF NOT EXISTS ColltLstApprvdDt VARCHAR(30), ADD COLUMN IF NOT EXISTS ColltLstModBy VARCHAR(50), ADD COLUMN IF NOT EXISTS ColltLstModDt VARCHAR(30);
+ALTER TABLE BRS_tBillsPayableDet ADD COLUMN IssuedBnk VARCHAR(20), ADD COLUMN IssuedBr VARCHAR(20), ADD COLUMN InstrStat VARCHAR(10), ADD COLUMN InstrStatDt VARCHAR(10), ADD COLUMN ColltApprove CHAR(1), ADD COLUMN ColltReject CHAR(1), ADD COLUMN ColltSendToEdit CHAR(1), ADD COLUMN ColltLstApprvdBy VARCHAR(50), ADD COLUMN ColltLstApprvdDt VARCHAR(30), ADD COLUMN ColltLstModBy VARCHAR(50), ADD COLUMN ColltLstModDt VARCHAR(30);
 CREATE TABLE BRS_tBillsPayableDet_H (PKID INT AUTO_INCREMENT PRIMARY KEY, BrID VARCHAR(20), BRDID VARCHAR(20), BRSPrdID VARCHAR(20), BRSAcctId VARCHAR(40), InstrNo VARCHAR(40), InstrAmt DECIMAL(18,2), InstrDt VARCHAR(10), IssuedBnk VARCHAR(20), IssuedBr VARCHAR(20), InstrStat VARCHAR(10), InstrStatDt VARCHAR(10), ColltApprove CHAR(1), ColltReject CHAR(1), ColltSendToEdit CHAR(1), ColltLstApprvdBy VARCHAR(50), ColltLstApprvdDt VARCHAR(30));

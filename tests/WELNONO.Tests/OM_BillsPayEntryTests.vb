@@ -13,7 +13,7 @@ Public Class OM_BillsPayEntryTests
     ''' <summary>Items 51 and 52 in December, 53 in January; 51 linked to account 5001.</summary>
     Private Shared Function Items() As String
         Dim strBr As String = NewKey("B")
-        Sql("INSERT INTO BRS_tBillsPayableDet VALUES (@p0, '51', 'BP1', '9101', 'DD001', 2500, '2026-12-05'), (@p0, '52', 'BP1', '9101', 'DD002', 900, '2026-12-20'), (@p0, '53', 'BP1', '9101', 'DD003', 100, '2027-01-02'); " &
+        Sql("INSERT INTO BRS_tBillsPayableDet (BrID, BRDID, BRSPrdID, BRSAcctId, InstrNo, InstrAmt, InstrDt) VALUES (@p0, '51', 'BP1', '9101', 'DD001', 2500, '2026-12-05'), (@p0, '52', 'BP1', '9101', 'DD002', 900, '2026-12-20'), (@p0, '53', 'BP1', '9101', 'DD003', 100, '2027-01-02'); " &
             "INSERT INTO BRS_tInstrAcctLink (BRID_BRS_tInstrAcctLink, BRDID_BRS_tInstrAcctLink, OprtnID, AcctID) VALUES (@p0, '51', 'SB', '5001')", strBr)
         Return strBr
     End Function
@@ -54,7 +54,7 @@ Public Class OM_BillsPayEntryTests
         Dim strScr As String = NewKey("S")
         Dim strGrp As String = NewKey("G")
         Dim strPrd As String = NewKey("P")
-        Sql("INSERT INTO BRS_tScrGrp VALUES (@p0, @p1); INSERT INTO SAM_tPrdMst VALUES (@p2, 'Bills receivable', 'BR')", strScr, strGrp, strPrd)
+        Sql("INSERT INTO BRS_tScrGrp VALUES (@p0, @p1); INSERT INTO SAM_tProduct (PrdID, PrdName, GroupID) VALUES (@p2, 'Bills receivable', 'BR')", strScr, strGrp, strPrd)
         Assert.Contains("BRSPrdID is not valid", View(Tables(Items(), strPrd), strScr)(1))
     End Sub
 
