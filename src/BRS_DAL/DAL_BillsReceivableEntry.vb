@@ -92,9 +92,9 @@ Namespace BRS_DAL
             Return New String() {"-1", strErrMsg}
         End Function
 
-        ''' <summary>The names of the linked account's branch, operation and customer ("" where unknown), in one row.</summary>
+        ''' <summary>The names of the linked account's branch, operation and customer ("" where unknown), in one row; the account is found by its product, which is the operation's code.</summary>
         Public Function FnBRS_sGetOprCusName(ByVal strUnqID As String, ByVal strBrID As String, ByVal strOprtnID As String, ByVal strAcctID As String) As DataSet
-            Return objDA.FuncExecDataset(strUnqID, "SELECT IFNULL((SELECT BrName FROM SAM_tBrMst WHERE BrID = @p0), '') AS BrName, IFNULL((SELECT OprName FROM SAM_tOperation WHERE OprID = @p1), '') AS OprtnName, IFNULL((SELECT CusName FROM SAM_tAcctMst WHERE BrID = @p0 AND OprtnID = @p1 AND AcctID = @p2), '') AS CusName", strBrID, strOprtnID, strAcctID)
+            Return objDA.FuncExecDataset(strUnqID, "SELECT IFNULL((SELECT BrName FROM SAM_tBrMst WHERE BrID = @p0), '') AS BrName, IFNULL((SELECT OprName FROM SAM_tOperation WHERE OprID = @p1), '') AS OprtnName, IFNULL((SELECT AccountName FROM SAM_tAccount WHERE BrID = @p0 AND PrdID = @p1 AND AcctID = @p2), '') AS CusName", strBrID, strOprtnID, strAcctID)
         End Function
 
         ''' <summary>The names of the bill's branch, BRS product, BRS account and drawee bank ("" where unknown), in one row.</summary>

@@ -79,11 +79,14 @@ CREATE TABLE BRS_tBCBookEnt (BrID VARCHAR(20), BCID VARCHAR(20), PrdID VARCHAR(2
 -- Setting: the group of each screen (DAL_BillsEnty.FnFetchGroupID); the bills payable entry
 -- takes only products of its screen's group.
 CREATE TABLE BRS_tScrGrp (ScrID VARCHAR(50) PRIMARY KEY, GroupID VARCHAR(20));
--- Masters that other modules fill: branches, customer accounts (by the operation, SAM_tOperation.OprID);
--- products and operations are SAM_tProduct and SAM_tOperation (issue 8), other banks as issue 4 has
--- them, BRS accounts as issue 3 has them.
+-- Masters that other modules fill: branches, and customer accounts, by branch, product and
+-- account (PrdID; the bills screens look an account up by the operation of its link,
+-- BRS_tInstrAcctLink.OprtnID, which for an account is its product's code); AccountName is the
+-- holder's name, AcctStatus C closed, DepAmt the deposit amount. Products and operations are
+-- SAM_tProduct and SAM_tOperation (issue 8), other banks as issue 4 has them, BRS accounts as
+-- issue 3 has them.
 CREATE TABLE SAM_tBrMst (BrID VARCHAR(20) PRIMARY KEY, BrName VARCHAR(200));
-CREATE TABLE SAM_tAcctMst (BrID VARCHAR(20), OprtnID VARCHAR(20), AcctID VARCHAR(40), CusName VARCHAR(200), PRIMARY KEY (BrID, OprtnID, AcctID));
+CREATE TABLE SAM_tAccount (BrID VARCHAR(20), PrdID VARCHAR(20), AcctID VARCHAR(40), AccountName VARCHAR(200), CusID VARCHAR(20), AcctStatus CHAR(1), DepAmt DECIMAL(18,2), PRIMARY KEY (BrID, PrdID, AcctID));
 
 -- IBT register (issue 12)
 -- The register of inter-branch transactions: the originating side fills the IBT (number, operation,
@@ -94,9 +97,6 @@ CREATE TABLE IBT_tRegister (PKID INT AUTO_INCREMENT PRIMARY KEY, IBTNo VARCHAR(3
 CREATE TABLE IBT_tRegisterUnAuth (PKID INT AUTO_INCREMENT PRIMARY KEY, IBTNo VARCHAR(30), OprBrId VARCHAR(20), OrgOprID VARCHAR(20), OrgTxnId VARCHAR(20), BusnsDt VARCHAR(10), MainPrdId VARCHAR(20), MainAcctId VARCHAR(30), BOXML LONGTEXT, CrtdBy VARCHAR(50));
 -- Settings: the operation, product and account a branch responds to an IBT with, per BO name (IBT_<OptionType>).
 CREATE TABLE IBT_tAutoBO (BrID VARCHAR(20), BOName VARCHAR(50), MainBOID VARCHAR(20), MainPrdID VARCHAR(20), MainAcctID VARCHAR(30), PRIMARY KEY (BrID, BOName));
--- Accounts and branches (filled by other modules).
-CREATE TABLE SAM_tBranch (BrID VARCHAR(20) PRIMARY KEY, BrName VARCHAR(200));
-CREATE TABLE SAM_tAccount (BrID VARCHAR(20), PrdID VARCHAR(20), AcctID VARCHAR(30), AccountName VARCHAR(200), CusID VARCHAR(20), AcctStatus CHAR(1), DepAmt DECIMAL(18,2), PRIMARY KEY (BrID, PrdID, AcctID));
 -- Settings: the BO row that reverses excess interest of a head (option type) on preclosure.
 CREATE TABLE SAM_tXsIntRevBO (MnuID VARCHAR(50), OprID VARCHAR(20), OptnTypeID VARCHAR(10), PrdID VARCHAR(20), AOprtnID VARCHAR(20), SetlmntID VARCHAR(20), HeadName VARCHAR(100), GLHeadGrp VARCHAR(20), VchType VARCHAR(10), GLType CHAR(1), GLHead VARCHAR(20), AutoCr CHAR(1), IDHID VARCHAR(20), PRIMARY KEY (MnuID, OprID, OptnTypeID, PrdID));
 -- Settings: the parameters of a report, in order (ParamSection D screen field, H event value, X XML, V fixed value).

@@ -187,7 +187,7 @@ Public Class OM_BillsReceivableEntryTests
     Public Sub AccountEventFillsNamesAndWarnsOfAnOldDeposit(ByVal blnBRS As Boolean)
         Dim strBr As String = NewKey("B")
         Dim strOp As String = NewKey("O")
-        Sql("INSERT INTO SAM_tBrMst VALUES (@p0, 'North'); INSERT INTO SAM_tOperation (OprID, OprName) VALUES (@p1, 'Savings'); INSERT INTO SAM_tAcctMst VALUES (@p0, @p1, '5001', 'R Kumar')", strBr, strOp)
+        Sql("INSERT INTO SAM_tBrMst VALUES (@p0, 'North'); INSERT INTO SAM_tOperation (OprID, OprName) VALUES (@p1, 'Savings'); INSERT INTO SAM_tAccount (BrID, PrdID, AcctID, AccountName) VALUES (@p0, @p1, '5001', 'R Kumar')", strBr, strOp)
         Dim strTables As String = Bill(strBr, "1").Replace("<OprtnID>SB<", "<OprtnID>" & strOp & "<")
         Dim arrRtn() As String = Scr(blnBRS).FnCallFrmUIEvent(Req("M", "U1", strTables), "TXTAcctID", "TextChanged")
         Assert.Equal("-1", arrRtn(0))

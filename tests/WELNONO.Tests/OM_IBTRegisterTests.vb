@@ -9,7 +9,7 @@ Public Class OM_IBTRegisterTests
     Private Shared Function NewCtx(Optional ByVal blnApproval As Boolean = True, Optional ByVal strOprType As String = "RECEIPTS", Optional ByVal strPrd As String = Nothing) As Ctx
         Dim c As New Ctx With {.Mnu = NewKey("M"), .Opr = NewKey("O"), .Prd = If(strPrd, NewKey("P")), .Acct = NewKey("A"), .Ibt = NewKey("I"), .OptType = NewKey("T")}
         If blnApproval Then Sql("INSERT INTO TT_tMnuApprv VALUES (@p0, 'Y')", c.Mnu)
-        Sql("INSERT IGNORE INTO SAM_tBranch VALUES ('001', 'Main Branch')")
+        Sql("INSERT IGNORE INTO SAM_tBrMst VALUES ('001', 'Main Branch')")
         Sql("INSERT IGNORE INTO SAM_tProduct (PrdID, PrdName, IsDDCReq) VALUES (@p0, 'Savings', 'N')", c.Prd)
         Sql("INSERT INTO SAM_tOperation VALUES (@p0, 'IBT response', @p1)", c.Opr, strOprType)
         Sql("INSERT INTO SAM_tOprsOptions (OprID, PrdID, SetlmntOptnID, OptnTypeID, OptnType, GLHeadName, GLHeadIDCD, MainHead, SeqOrder) VALUES (@p0, @p1, 'TTFR', '1', 'Principal', 'Principal', 'C', 'Y', 1), (@p0, @p1, 'TTFR', '2', 'Interest', 'Interest', 'C', 'N', 2)", c.Opr, c.Prd)

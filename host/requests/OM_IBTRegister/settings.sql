@@ -1,7 +1,7 @@
 -- Rows the tries of OM_IBTRegister need (a fresh schema): branches, products, operations and their
 -- GL heads, an account with dues, the auto BO of IBT_TTFR, two registered IBTs, the menu's approval,
 -- lists, the excess interest reversal BO and the report parameters.
-INSERT INTO SAM_tBranch VALUES ('001', 'Main Branch'), ('101', 'Town Branch');
+INSERT INTO SAM_tBrMst VALUES ('001', 'Main Branch'), ('101', 'Town Branch');
 INSERT INTO SAM_tProduct (PrdID, PrdName, PrdType, IsDDCReq) VALUES ('20', 'Savings', 'DEP', 'N');
 INSERT INTO SAM_tOperation VALUES ('IBTRSP', 'IBT response', 'RECEIPTS'), ('PRECL', 'Preclosure', 'PRECLOSURE');
 INSERT INTO SAM_tOprsOptions (OprID, PrdID, SetlmntOptnID, SetlmntOptnName, OptnTypeID, OptnType, GLHeadID, GLHeadName, GLHeadIDCD, MainHead, SeqOrder) VALUES

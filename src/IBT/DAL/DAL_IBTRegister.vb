@@ -59,7 +59,7 @@ Namespace IBT.DAL
 
         ''' <summary>The branch name and account name (BrName, AccountName) as XML, or "" where the account is not kept.</summary>
         Public Function FnGetDescFld(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
-            Return New String() {"-1", FnRowsXml(objDA.FuncExecDataset(strUnqID, "SELECT COALESCE(b.BrName, '') AS BrName, a.AccountName FROM SAM_tAccount a LEFT JOIN SAM_tBranch b ON b.BrID = a.BrID WHERE a.BrID = @p0 AND a.PrdID = @p1 AND a.AcctID = @p2", strBrID, strPrdID, strAcctID))}
+            Return New String() {"-1", FnRowsXml(objDA.FuncExecDataset(strUnqID, "SELECT COALESCE(b.BrName, '') AS BrName, a.AccountName FROM SAM_tAccount a LEFT JOIN SAM_tBrMst b ON b.BrID = a.BrID WHERE a.BrID = @p0 AND a.PrdID = @p1 AND a.AcctID = @p2", strBrID, strPrdID, strAcctID))}
         End Function
 
         ''' <summary>Whether the product needs a DDC number (IsDDCReq "Y"): "-1" with the row, "0" where the product is not kept.</summary>
