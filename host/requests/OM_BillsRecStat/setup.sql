@@ -6,7 +6,7 @@
 INSERT INTO BRS_tInstEnt (BrID, PrdID, AcctID, AcctName) VALUES ('001', 'BR1', '9001', 'Bills receivable account');
 INSERT INTO TT_tSequence VALUES ('BRDID', '001', 1);
 INSERT INTO TT_tSequence VALUES ('IGRP', '001', 1);
-INSERT INTO SAM_tAcctMst VALUES ('001', 'SB', '5001', 'R Kumar');
+INSERT INTO SAM_tAccount (BrID, PrdID, AcctID, AccountName) VALUES ('001', 'SB', '5001', 'R Kumar');
 INSERT INTO SAM_tOperation VALUES ('SB', 'Savings', 'Deposit');
 INSERT INTO SAM_tProduct (PrdID, PrdName, PrdType, PrdCatgy) VALUES ('SB1', 'Savings bank', 'SB', 'DEP'), ('BR1', 'Bills receivable', 'BRS', 'BRS');
 INSERT INTO SAM_tOprsOptions (OprID, PrdID, SetlmntOptnID, SetlmntOptnName, OptnTypeID, OptnType, GLHeadID, GLHeadName, GLHeadIDCD, MainHead, SeqOrder) VALUES ('SB', 'SB1', 'BCHK', 'By cheque', '1', 'Principal', 'GL100', 'Savings deposits', 'C', 'Y', 1);
