@@ -38,9 +38,9 @@ Public Class OM_BillsRecStatTests
     End Function
 
     ''' <summary>The grid of the realisation: the bill with its status and its accounts (hdnaccdet) in an element.</summary>
-    Private Shared Function Grid(ByVal b As Bill, Optional ByVal strStat As String = "Realised", Optional ByVal strAmt As String = "1500", Optional ByVal intRows As Integer = 1) As String
+    Private Shared Function Grid(ByVal b As Bill, Optional ByVal strStat As String = "Realised", Optional ByVal strAmt As String = "1500", Optional ByVal intRows As Integer = 1, Optional ByVal strComm As String = "0") As String
         Dim strRow As String = "<ITEMDET><BrID>" & b.Br & "</BrID><BRDID>1</BRDID><BRSPrdId>" & b.BRSPrd & "</BRSPrdId><BRSAcctID>" & b.BRSAcct & "</BRSAcctID><AccountName>Bills account</AccountName><InstrNo>" & b.InstrNo & "</InstrNo><InstrDt>2026-12-10</InstrDt><InstrAmt>1500.00</InstrAmt><InstrDepDt>2026-12-14</InstrDepDt><DrawnBnk>SBI</DrawnBnk><DrawnBr>MAIN</DrawnBr>" &
-            "<InstrStat>" & strStat & "</InstrStat><InstrStatDt>2026-12-15</InstrStatDt><CommAmt>0</CommAmt><OthBnkChrg>0</OthBnkChrg><WaiveOthBnkChrg>N</WaiveOthBnkChrg><hdnaccdet><![CDATA[" & Accts(b, strAmt) & "]]></hdnaccdet></ITEMDET>"
+            "<InstrStat>" & strStat & "</InstrStat><InstrStatDt>2026-12-15</InstrStatDt><CommAmt>" & strComm & "</CommAmt><OthBnkChrg>0</OthBnkChrg><WaiveOthBnkChrg>N</WaiveOthBnkChrg><hdnaccdet><![CDATA[" & Accts(b, strAmt) & "]]></hdnaccdet></ITEMDET>"
         Return "<NewDataSet>" & String.Concat(Enumerable.Repeat(strRow, intRows)) & "</NewDataSet>"
     End Function
 
@@ -139,6 +139,19 @@ Public Class OM_BillsRecStatTests
         Assert.Equal({b.SBAcct, "SB", "SBDEP", "1500.00", "C", b.InstrNo}, dtDet.Rows(0).ItemArray.Select(Function(o) CStr(o)).ToArray())
         Assert.Equal({b.BRSAcct, "BRS", "BRSCLR", "1500.00", "D", b.InstrNo}, dtDet.Rows(1).ItemArray.Select(Function(o) CStr(o)).ToArray())
         Assert.Equal("1500.00|1500.00", Scalar("SELECT CONCAT(SUM(DrAmt), '|', SUM(CrAmt)) FROM FAS_tTxnDetails WHERE InsGrpID = @p0 AND AcctID IN (@p1, @p2)", strGrp, b.SBAcct, b.BRSAcct))
+    End Sub
+
+    <Theory, InlineData("OM_BillsRecStat"), InlineData("OM_BillsRecStat_CCC"), InlineData("OM_BillsRecStat_EMP")>
+    Public Sub CommissionIsTakenFromTheAccountAndPostedOnItsTwoSides(ByVal strClass As String)
+        Dim b As Bill = NewBill()
+        Sql("INSERT IGNORE INTO BRS_tCommSetup VALUES ('BRSComm', 1, '', 'BRSCOMM', 'COMM', 'Debit', 'BRS', '3', 'Commission', 'BRSCLR', 'Bills clearing', 'BCHK', 'Collection', 'D', 'JV', 'Commission'), " &
+            "('BRSComm', 2, 'GLCOMM', 'COMMINC', 'COMM', 'Credit', 'GL', '3', 'Commission', 'COMMINC', 'Commission income', 'BCHK', 'Collection', 'C', 'JV', 'Commission')")
+        Dim arrRtn() As String = Scr(strClass).FnPostSetToDB(Req("MC", "MAKER", Tables(b, Grid(b, strComm:="100")), "BILLSTAT"), False)
+        Assert.Equal("-1", arrRtn(0))
+        Dim strGrp As String = Scalar("SELECT InsGrpID FROM INT_tInstLdgrHdr WHERE AcctID = @p0", b.SBAcct)
+        Dim dtDet As DataTable = Sql("SELECT h.AcctID, d.Amount, d.TxnType FROM INT_tInstLdgrHdr h JOIN INT_tInstLdgrDet d ON d.HdrPKID = h.PKID WHERE h.InsGrpID = @p0 AND d.TxnChqNo = @p1 ORDER BY h.PKID", strGrp, b.InstrNo)
+        Assert.Equal(b.SBAcct & " 1400.00 C|BRSCOMM 100.00 D|" & b.BRSAcct & " 1400.00 D|COMMINC 100.00 C", String.Join("|", dtDet.Rows.Cast(Of DataRow).Select(Function(dr) dr(0) & " " & dr(1) & " " & dr(2))))
+        Assert.Equal("1500.00|1500.00", Scalar("SELECT CONCAT(SUM(DrAmt), '|', SUM(CrAmt)) FROM FAS_tTxnDetails WHERE InsGrpID = @p0 AND OprtngBrID = @p1", strGrp, b.Br))
     End Sub
 
     <Theory, InlineData("OM_BillsRecStat"), InlineData("OM_BillsRecStat_CCC"), InlineData("OM_BillsRecStat_EMP")>
