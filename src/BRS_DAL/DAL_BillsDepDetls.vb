@@ -9,11 +9,15 @@ Namespace BRS_DAL
     ''' Table2 the BRDIDs that have linked accounts.
     ''' </summary>
     Public Class DAL_BillsDepDetls
-        Inherits DAL_BillsEnty
         Protected objDA As New Global.TTDataAccess.FRW.TTDataAccess.DAComCon
         Protected objTDll As New WELNONOFRW.FRW.TTDeveloper.StrManip
         Private objXMLMsg As New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage
         Public Property ScrXmlSchema As String
+
+        ''' <summary>The group of the screen strScrID, as the bills status screens read it.</summary>
+        Public Function FnFetchGroupID(ByVal strUnqID As String, ByVal strScrID As String) As String
+            Return New DAL_BillsEnty().FnFetchGroupID(strUnqID, strScrID)
+        End Function
 
         Protected Const strBillCols As String = "d.BRDID, d.BrID, d.BRSPrdId, d.BRSAcctID, d.InstrNo, d.InstrDt, d.InstrAmt, d.DrawnBnk, d.DrawnBr, d.InstrDepDt, d.Deposited, d.InstrStat, d.InstrStatDt, COALESCE(d.CommAmt, 0) AS CommAmt, COALESCE(d.OthBnkChrg, 0) AS OthBnkChrg, COALESCE(d.WaiveOthBnkChrg, 'N') AS WaiveOthBnkChrg, " &
             "COALESCE((SELECT o.OprType FROM BRS_tInstrAcctLink l JOIN SAM_tOperation o ON o.OprID = l.OprtnID WHERE l.BRID_BRS_tInstrAcctLink = d.BrID AND l.BRDID_BRS_tInstrAcctLink = d.BRDID ORDER BY l.PKID LIMIT 1), '') AS OprType"
