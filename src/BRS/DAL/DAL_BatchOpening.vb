@@ -8,10 +8,11 @@ Namespace BRS.DAL
         Private objDA As New Global.TTDataAccess.FRW.TTDataAccess.DAComCon
         Private objXMLMsg As New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage
         Private objTDll As New WELNONOFRW.FRW.TTDeveloper.StrManip
+        Private objBOC As New DAL_BRS.DAL_Batch_Open_Close
 
         ''' <summary>"-1" with the country's code and name, or "0" where it is not stored.</summary>
         Public Function FuncCUS_sSelEnt(ByVal strUnqID As String, ByVal strCouCode As String) As String()
-            Return FnRtn(objDA.FuncExecDataset(strUnqID, "SELECT CouCode, CouName FROM SAM_tCountryMaster WHERE CouCode = @p0", strCouCode))
+            Return objBOC.FuncCUS_sSelEnt(strUnqID, strCouCode)
         End Function
 
         ''' <summary>"-1" with the country and who made, changed and approved it, or "0" where it is not stored.</summary>
@@ -31,9 +32,7 @@ Namespace BRS.DAL
 
         ''' <summary>Updates the country of the DataSet XML with its approval and change columns; "0" where it is not stored.</summary>
         Public Function FuncCUS_sUpdEnt(ByVal strUnqID As String, ByVal strXml As String, ByVal AllowOverride As String) As String()
-            Dim drCou As DataRow = objTDll.FnXMLToDS(strXml, "").Tables("SAM_tCountryMaster").Rows(0)
-            Dim intRows As Integer = objDA.FuncExecNonQuery(strUnqID, "UPDATE SAM_tCountryMaster SET CouName = @p1, LstApprvdDt = @p2, LstApprvdBy = @p3, LstModDt = @p4, LstModBy = @p5 WHERE CouCode = @p0", drCou("CouCode"), drCou("CouName"), drCou("LstApprvdDt"), drCou("LstApprvdBy"), drCou("LstModDt"), drCou("LstModBy"))
-            Return New String() {If(intRows > 0, "-1", "0"), ""}
+            Return objBOC.FuncCUS_sUpdEnt(strUnqID, strXml, AllowOverride)
         End Function
 
         ''' <summary>Records that the clearing of the screen's TBLCONTROL (business date, option, type) ran for the branch and purpose.</summary>
@@ -45,8 +44,7 @@ Namespace BRS.DAL
 
         ''' <summary>Deletes the customer's other-bank account; "0" with V017 where it is not stored.</summary>
         Public Function FnDelOthBnkAcct(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strXml As String, ByVal strOprtn As String, ByVal strBrID As String, ByVal strCusID As String, ByVal strLang As String) As String()
-            If objDA.FuncExecNonQuery(strUnqID, "DELETE FROM CUS_tOthBnkAcct WHERE BrID = @p0 AND CusId = @p1", strBrID, strCusID) > 0 Then Return New String() {"-1", ""}
-            Return New String() {"0", objXMLMsg.FuncAppendMessage("", "V017", "VALIDATION", objTDll.FNReadResource("V017", strLang, "MSG"))}
+            Return objBOC.FnDelOthBnkAcct(strUnqID, strMnuID, strXml, strOprtn, strBrID, strCusID, strLang)
         End Function
 
         ''' <summary>"-1" where the customer's other-bank account is stored, approved or not; else "0".</summary>
