@@ -4,9 +4,9 @@ Namespace DAL_BRS
     ''' closed), countries (SAM_tCountryMaster) and other banks' accounts (CUS_tOthBnkAcct).
     ''' </summary>
     Public Class DAL_Batch_Open_Close
-        Private objDA As New Global.TTDataAccess.FRW.TTDataAccess.DAComCon
-        Private objXMLMsg As New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage
-        Private objTDll As New WELNONOFRW.FRW.TTDeveloper.StrManip
+        Protected objDA As New Global.TTDataAccess.FRW.TTDataAccess.DAComCon
+        Protected objXMLMsg As New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage
+        Protected objTDll As New WELNONOFRW.FRW.TTDeveloper.StrManip
 
         ''' <summary>The country for change: "-1" with CouCode and CouName, or "0" where it is not stored.</summary>
         Public Function FuncCUS_sSelEnt(ByVal strUnqID As String, ByVal strCouCode As String) As String()
@@ -51,7 +51,8 @@ Namespace DAL_BRS
             Return New String() {"0", objXMLMsg.FuncAppendMessage("", "V017", "VALIDATION", objTDll.FNReadResource("V017", strLang, "MSG"))}
         End Function
 
-        Private Function FnRows(ByVal ds As DataSet) As String()
+        ''' <summary>"-1" with the rows as XML, or "0" where the first table has none.</summary>
+        Protected Function FnRows(ByVal ds As DataSet) As String()
             If ds.Tables(0).Rows.Count = 0 Then Return New String() {"0", ""}
             Return New String() {"-1", objTDll.FnDSToXML(ds)}
         End Function

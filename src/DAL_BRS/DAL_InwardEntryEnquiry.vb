@@ -6,9 +6,6 @@ Namespace DAL_BRS
     ''' </summary>
     Public Class DAL_InwardEntryEnquiry
         Inherits DAL_Batch_Open_Close
-        Private objDA As New Global.TTDataAccess.FRW.TTDataAccess.DAComCon
-        Private objXMLMsg As New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage
-        Private objTDll As New WELNONOFRW.FRW.TTDeveloper.StrManip
 
         ''' <summary>Stores the posted country, approved by ApprvdBy at ApprvdDt; "0" with V003 where its code is stored.</summary>
         Public Function FuncCUS_sInsNGO(ByVal strUnqID As String, ByVal strXml As String, ByVal AllowOverride As String) As String()
@@ -38,11 +35,6 @@ Namespace DAL_BRS
         ''' </summary>
         Public Function FnBRS_sSELGrid2Detail(ByVal strUnqID As String, ByVal strBrID As String, ByVal strLodgementDt As String, ByVal strBatchID As String, ByVal strAcctBrID As String, ByVal strAcctPrID As String, ByVal strAcctID As String) As String()
             Return FnRows(objDA.FuncExecDataset(strUnqID, "SELECT * FROM BRS_tIWClrEntry WHERE BrID = @p0 AND COALESCE(LodgementDate, BusnsDt) = @p1 AND BatchID = @p2 AND AcctBrID = @p3 AND AcctPrID = @p4 AND AcctID = @p5 ORDER BY Rownum", strBrID, strLodgementDt, strBatchID, strAcctBrID, strAcctPrID, strAcctID))
-        End Function
-
-        Private Function FnRows(ByVal ds As DataSet) As String()
-            If ds.Tables(0).Rows.Count = 0 Then Return New String() {"0", ""}
-            Return New String() {"-1", objTDll.FnDSToXML(ds)}
         End Function
     End Class
 End Namespace
