@@ -64,8 +64,7 @@ Namespace BRS_BL
 
         ''' <summary>"0" with the screen XML and the message strMsgID about the field's caption.</summary>
         Private Function FnFail(ByVal ColnEntVar() As Collection, ByVal ds As DataSet, ByVal strErrMsg As String, ByVal strMsgID As String, ByVal strTable As String, ByVal strField As String) As String()
-            Dim strCaption As String = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnReadCaption(ScrXmlCaption, strTable, strField)
-            Dim strMsg As String = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strCaption, objTDll.FNReadResource(strMsgID, objGen.FnRtnEntColValue(ColnEntVar, "evUsrBrwLang"), "MSG"))
+            Dim strMsg As String = objXMLMsg.FnGetMsg(strMsgID, objGen.FnRtnEntColValue(ColnEntVar, "evUsrBrwLang"), strField, strTable, ScrXmlCaption)
             Return New String() {"0", objXMLMsg.FuncSetXMLString(ColnEntVar, ds, objXMLMsg.FuncAppendMessage(strErrMsg, strMsgID, "VALIDATION", strMsg))}
         End Function
     End Class

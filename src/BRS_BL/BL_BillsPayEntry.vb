@@ -3,7 +3,6 @@ Namespace BRS_BL
     Public Class BL_BillsPayEntry
         Private objDA As New Global.TTDataAccess.FRW.TTDataAccess.DAComCon
         Private objXMLMsg As New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage
-        Private objTDll As New WELNONOFRW.FRW.TTDeveloper.StrManip
         Private objGen As New WELNONOGEN.clsWELNONOGEN
         Public Property ScrXmlSchema As String
         Public Property ScrXmlCaption As String
@@ -37,8 +36,7 @@ Namespace BRS_BL
         End Function
 
         Private Function FnFail(ByVal ColnEntVar() As Collection, ByVal ds As DataSet, ByVal strErrMsg As String, ByVal strMsgID As String, ByVal strTable As String, ByVal strField As String) As String()
-            Dim strCaption As String = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnReadCaption(ScrXmlCaption, strTable, strField)
-            Dim strMsg As String = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strCaption, objTDll.FNReadResource(strMsgID, objGen.FnRtnEntColValue(ColnEntVar, "evUsrBrwLang"), "MSG"))
+            Dim strMsg As String = objXMLMsg.FnGetMsg(strMsgID, objGen.FnRtnEntColValue(ColnEntVar, "evUsrBrwLang"), strField, strTable, ScrXmlCaption)
             Return New String() {"0", objXMLMsg.FuncSetXMLString(ColnEntVar, ds, objXMLMsg.FuncAppendMessage(strErrMsg, strMsgID, "VALIDATION", strMsg))}
         End Function
     End Class

@@ -5,7 +5,6 @@ Namespace BRS_BL
     ''' </summary>
     Public Class BL_BillsReceivableEntry
         Private objXMLMsg As New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage
-        Private objTDll As New WELNONOFRW.FRW.TTDeveloper.StrManip
         Private objGen As New WELNONOGEN.clsWELNONOGEN
         Private objBRVal As New BRValidation.ClsBRValidation
         Public Property ScrXmlSchema As String
@@ -47,8 +46,7 @@ Namespace BRS_BL
 
         ''' <summary>"0" with the screen XML and the message strMsgID about the field's caption.</summary>
         Private Function FnFail(ByVal ColnEntVar() As Collection, ByVal ds As DataSet, ByVal strErrMsg As String, ByVal strMsgID As String, ByVal strField As String) As String()
-            Dim strCaption As String = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnReadCaption(ScrXmlCaption, "BRS_tBillsReceivDet", strField)
-            Dim strMsg As String = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strCaption, objTDll.FNReadResource(strMsgID, objGen.FnRtnEntColValue(ColnEntVar, "evUsrBrwLang"), "MSG"))
+            Dim strMsg As String = objXMLMsg.FnGetMsg(strMsgID, objGen.FnRtnEntColValue(ColnEntVar, "evUsrBrwLang"), strField, "BRS_tBillsReceivDet", ScrXmlCaption)
             Return New String() {"0", objXMLMsg.FuncSetXMLString(ColnEntVar, ds, objXMLMsg.FuncAppendMessage(strErrMsg, strMsgID, "VALIDATION", strMsg))}
         End Function
     End Class
