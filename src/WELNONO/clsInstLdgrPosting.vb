@@ -14,7 +14,7 @@ Public Class clsInstLdgrPosting
     Private objXMLMsg As New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage
     Private objStrManip As New WELNONOFRW.FRW.TTDeveloper.StrManip
     Private objGen As New WELNONOGEN.clsWELNONOGEN
-    Private objSeq As New WELNONOFRW.FRW.TTSeqCreator.DAComCon_SeqCreator
+    Private objBnkSys As New DAL_WELNONO.clsWELNONO
     Private Shared ColnTblCols As New Dictionary(Of String, List(Of String))(StringComparer.OrdinalIgnoreCase)
     Private _ScrXmlCaption As String
 
@@ -175,9 +175,7 @@ Public Class clsInstLdgrPosting
 
     ''' <summary>Takes the next value of a sequence in a branch (the first is 1).</summary>
     Private Function FnNewSeq(ByVal strUnqID As String, ByVal strPurpose As String, ByVal strBrID As String) As String
-        Dim dsNext As DataSet = objStrManip.FnXMLToDS(objSeq.GetNextValue(strUnqID, strPurpose, strBrID))
-        Dim strNext As String = If(dsNext.Tables(0).Rows.Count = 0, "1", CStr(dsNext.Tables(0).Rows(0)("Value")))
-        Return CStr(objStrManip.FnXMLToDS(objSeq.SetNextValue(strUnqID, strNext, strPurpose, "", strBrID)).Tables(0).Rows(0)("Value"))
+        Return objBnkSys.FuncSetTxnID(strUnqID, strPurpose, strBrID, objBnkSys.FuncGetTxnID(strUnqID, strPurpose, strBrID, "")(1), "")(1)
     End Function
 
     ''' <summary>Writes the values whose names are columns of the table ("" as NULL); answers the new row's PKID.</summary>
