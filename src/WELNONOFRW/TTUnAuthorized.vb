@@ -36,9 +36,9 @@ Namespace Global.WELNONOFRW.FRW.TTUnAuthorized
             Return New String() {If(dsRtn.Tables(0).Rows.Count = 0, "0", "-1"), objStrManip.FnDSToXML(dsRtn)}
         End Function
 
-        ''' <summary>Queues a change; answers "-1" and the ID of the entry.</summary>
+        ''' <summary>Queues a change, which takes the place of one of its key that was rejected back to its maker; answers "-1" and the ID of the entry.</summary>
         Public Function FnInsertUnAuth(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strKey As String, ByVal strBrID As String, ByVal strDispFields As String, ByVal strCrtdBy As String, ByVal strCrtdDt As String, ByVal strScrXml As String) As String()
-            Dim strPKID As String = objDA.FuncExecScalar(strUnqID, "INSERT INTO TT_tUnAuth (MnuID, KeyVal, BrID, DispFields, ScrXML, CrtdBy, CrtdDt, Status) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, 'P'); SELECT LAST_INSERT_ID()", strMnuID, strKey, strBrID, strDispFields, strScrXml, strCrtdBy, strCrtdDt)
+            Dim strPKID As String = objDA.FuncExecScalar(strUnqID, "DELETE FROM TT_tUnAuth WHERE MnuID = @p0 AND KeyVal = @p1 AND BrID = @p2 AND Status = 'R'; INSERT INTO TT_tUnAuth (MnuID, KeyVal, BrID, DispFields, ScrXML, CrtdBy, CrtdDt, Status) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, 'P'); SELECT LAST_INSERT_ID()", strMnuID, strKey, strBrID, strDispFields, strScrXml, strCrtdBy, strCrtdDt)
             Return New String() {"-1", strPKID}
         End Function
 

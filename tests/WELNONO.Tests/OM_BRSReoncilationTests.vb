@@ -62,6 +62,20 @@ Public Class OM_BRSReoncilationTests
     End Sub
 
     <Fact>
+    Public Sub ChangeSubmittedAgainAfterARejectionIsApproved()
+        Dim strBrid As String = NewKey("B"), strMnu As String = NewKey("M")
+        Sql("INSERT INTO TT_tMnuApprv VALUES (@p0, 'Y')", strMnu)
+        SetToDB("NC", "MAKER", Tables(strBrid), strMnu)
+        SetToDB("MC", "MAKER", Tables(strBrid).Replace(">2500<", ">3000<"), strMnu)
+        SetToDB("R", "CHECKER", Tables(strBrid), strMnu)
+        Assert.Contains("ID=""P006""", SetToDB("MC", "MAKER", Tables(strBrid).Replace(">2500<", ">3200<"), strMnu)(1))
+        Dim strPKID As String = Scalar("SELECT MAX(PKID) FROM TT_tUnAuth WHERE MnuID = @p0", strMnu)
+        Assert.Equal("3200", Cell(Reply(Fetch("U", Tables(strBrid, strPKID:=strPKID), strMnu)(1)), "SAM_tClaim", "ClaimAmt"))
+        Assert.Contains("ID=""P003""", SetToDB("A", "CHECKER", Tables(strBrid), strMnu)(1))
+        Assert.Equal("3200.00", Saved(strBrid, "ClaimAmt"))
+    End Sub
+
+    <Fact>
     Public Sub ModifyFetchFillsTheClaimMasterValues()
         Dim strBrid As String = NewKey("B"), strMnu As String = NewKey("M"), strRefi As String = NewKey("R")
         SetToDB("NC", "MAKER", Tables(strBrid, strRefi), strMnu)
