@@ -55,10 +55,10 @@ Namespace DAL_BRS
             End Try
         End Function
 
-        ''' <summary>The history rows of the claim whose PKID is strPKID: "-1" with them, "1" where there are none.</summary>
+        ''' <summary>The claim as the history row strPKID (SAM_tClaim_H.HPKID) keeps it: "-1" with it, "1" where there is none.</summary>
         Public Function FnGetHist(ByVal strUnqID As String, ByVal strPKID As String) As String()
             Try
-                Dim dsRtn As DataSet = objDA.FuncExecDataset(strUnqID, "SELECT " & strClaimCols & " FROM SAM_tClaim_H WHERE PKID = @p0 ORDER BY HPKID", strPKID)
+                Dim dsRtn As DataSet = objDA.FuncExecDataset(strUnqID, "SELECT " & strClaimCols & " FROM SAM_tClaim_H WHERE HPKID = @p0", strPKID)
                 If dsRtn.Tables(0).Rows.Count = 0 Then Return New String() {"1", ""}
                 Return New String() {"-1", objStrManip.FnDSToXML(dsRtn)}
             Catch

@@ -45,14 +45,20 @@ Public Class OM_BRSCudnRegTests
     End Sub
 
     <Fact>
-    Public Sub ModifyWithoutApprovalReplacesTheGridAndKeepsHistory()
+    Public Sub ModifyWithoutApprovalReplacesTheGridAndHistoryShowsEachWholeCopy()
         SetToDB("NC", "U1", Tables("5"))
         Assert.Contains("ID=""P001""", SetToDB("MC", "U2", Tables("5", strOne))(1))
         Assert.Equal("7000.00", Amounts())
         Assert.Equal("U1|U2", Scalar("SELECT CONCAT(CrtdBy, '|', LstModBy) FROM DEP_tInstruInvStatus WHERE BrID = @p0", strBr))
 
-        Dim strPKID As String = Scalar("SELECT MAX(PKID) FROM DEP_tInstruInvStatus_H WHERE BrID = @p0", strBr)
-        Assert.Contains("InstrAmt=""2500.00""", Cell(Reply(Fetch("H", Tables("5", "", strPKID))(1)), "TBLCONTROL", "Gridxml_GrdXml"))
+        SetToDB("MC", "U2", Tables("5"))
+        Dim strGrid As String = Cell(Reply(Fetch("H", Tables("5", "", Scalar("SELECT MIN(PKID) FROM DEP_tInstruInvStatus_H WHERE BrID = @p0", strBr)))(1)), "TBLCONTROL", "Gridxml_GrdXml")
+        Assert.Contains("InstrAmt=""5000.00""", strGrid)
+        Assert.Contains("InstrAmt=""2500.00""", strGrid)
+        Assert.DoesNotContain("7000", strGrid)
+        strGrid = Cell(Reply(Fetch("H", Tables("5", "", Scalar("SELECT MAX(PKID) FROM DEP_tInstruInvStatus_H WHERE BrID = @p0", strBr)))(1)), "TBLCONTROL", "Gridxml_GrdXml")
+        Assert.Contains("InstrAmt=""7000.00""", strGrid)
+        Assert.DoesNotContain("5000", strGrid)
     End Sub
 
     <Fact>

@@ -47,7 +47,10 @@ Public Class OM_BRSReoncilationTests
         Assert.Contains("ID=""P003""", SetToDB("A", "CHECKER", Tables(strBrid), strMnu)(1))
         Assert.Equal("3000.00", Saved(strBrid, "ClaimAmt"))
         Assert.Equal("MAKER CHECKER", Saved(strBrid, "CONCAT(CrtdBy, ' ', LstApprvdBy)"))
-        Dim ds As DataSet = Reply(Fetch("H", Tables(strBrid, strPKID:=Saved(strBrid, "PKID")), strMnu)(1))
+        SetToDB("MC", "MAKER", Tables(strBrid).Replace(">2500<", ">3300<"), strMnu)
+        SetToDB("A", "CHECKER", Tables(strBrid), strMnu)
+        Dim ds As DataSet = Reply(Fetch("H", Tables(strBrid, strPKID:=Scalar("SELECT MIN(HPKID) FROM SAM_tClaim_H WHERE KeyVal = @p0", "001|" & strBrid)), strMnu)(1))
+        Assert.Equal(1, ds.Tables("SAM_tClaim").Rows.Count)
         Assert.Equal("3000.00", Cell(ds, "SAM_tClaim", "ClaimAmt"))
     End Sub
 

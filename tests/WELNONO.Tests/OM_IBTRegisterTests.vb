@@ -283,6 +283,18 @@ Public Class OM_IBTRegisterTests
     End Sub
 
     <Fact>
+    Public Sub HistoryFetchShowsOneWholeVersionAfterAChange()
+        Dim c As Ctx = NewCtx()
+        Dim strGrp As String = Post(c)
+        Sql("INSERT INTO TT_tUnAuth (MnuID, KeyVal, BrID, CrtdBy, Status) VALUES (@p0, @p1, '001', 'MAKER', 'P')", c.Mnu, strGrp & "|2026-12-15")
+        SetToDB(c, "VR", "CHECKER", Tables(c, BO(c, "1000"), strGrp))
+        SetToDB(c, "MC", "MAKER", Tables(c, BO(c, "600") & BO(c, "400", strSlNo:="2"), strGrp))
+        SetToDB(c, "A", "CHECKER", Tables(c, BO(c, "600") & BO(c, "400", strSlNo:="2"), strGrp))
+        Dim dtGrid As DataTable = Grid(Fetch(c, "H", Tables(c, strGrp:=strGrp))).Tables(0)
+        Assert.Equal("600 400", CStr(dtGrid.Rows(0)("TxnAmount")) & " " & CStr(dtGrid.Rows(1)("TxnAmount")))
+    End Sub
+
+    <Fact>
     Public Sub PrintWritesTheReportOfTheSettlementOption()
         Dim c As Ctx = NewCtx()
         Sql("DELETE FROM RPT_tReportParam WHERE RptCode IN ('VCH_IBT', 'DEPDISP_IBT')")

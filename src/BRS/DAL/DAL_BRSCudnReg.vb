@@ -3,7 +3,7 @@ Namespace BRS.DAL
     ''' Custodian registrations (DEP_tInstruInvStatus): the instruments of a registration InvID of
     ''' an account (BrID, PrdID, AcctID), one row per grid row (ITEMDET of
     ''' TBLCONTROL.Gridxml_GrdXml: SlNo, InstrType, InstrNo, InstrAmt); DEP_tInstruInvStatus_H keeps
-    ''' the rows that a change replaced.
+    ''' the rows that a change replaced, the rows of one copy under the PKID of its first (CopyID).
     ''' </summary>
     Public Class DAL_BRSCudnReg
         Private objDA As New Global.TTDataAccess.FRW.TTDataAccess.DAComCon
@@ -54,7 +54,7 @@ Namespace BRS.DAL
                 Case Else
                     arrAudit(2) = strUsrID : arrAudit(3) = strLogDt
             End Select
-            objDA.FuncExecNonQuery(strUnqID, "INSERT INTO DEP_tInstruInvStatus_H (" & strCols & ") SELECT " & strCols & " FROM DEP_tInstruInvStatus WHERE " & strKeyInv, arrKey)
+            objDA.FuncExecNonQuery(strUnqID, "INSERT INTO DEP_tInstruInvStatus_H (" & strCols & ") SELECT " & strCols & " FROM DEP_tInstruInvStatus WHERE " & strKeyInv & "; UPDATE DEP_tInstruInvStatus_H SET CopyID = LAST_INSERT_ID() WHERE CopyID IS NULL", arrKey)
             objDA.FuncExecNonQuery(strUnqID, "DELETE FROM DEP_tInstruInvStatus WHERE " & strKeyInv, arrKey)
             FnInsGrid(strUnqID, ds, arrKey, arrAudit)
             Return New String() {"-1", ""}
@@ -71,9 +71,9 @@ Namespace BRS.DAL
             Return FnRowsXml(objDA.FuncExecDataset(strUnqID, "SELECT SlNo, InstrType, InstrNo, InstrAmt FROM DEP_tInstruInvStatus WHERE " & strKeyInv & " ORDER BY SlNo", strBrID, strPrdID, strAcctID, strInvID))
         End Function
 
-        ''' <summary>The history row strPKID as XML, or "" where there is none.</summary>
+        ''' <summary>The rows of the copy that holds the history row strPKID as XML, or "" where there is none.</summary>
         Public Function FuncSAM_sSelCudnReg_H(ByVal strUnqID As String, ByVal strPKID As String) As String
-            Return FnRowsXml(objDA.FuncExecDataset(strUnqID, "SELECT SlNo, InstrType, InstrNo, InstrAmt, LstModBy, LstModDt FROM DEP_tInstruInvStatus_H WHERE PKID = @p0", strPKID))
+            Return FnRowsXml(objDA.FuncExecDataset(strUnqID, "SELECT h.SlNo, h.InstrType, h.InstrNo, h.InstrAmt, h.LstModBy, h.LstModDt FROM DEP_tInstruInvStatus_H h JOIN DEP_tInstruInvStatus_H n ON n.CopyID = h.CopyID WHERE n.PKID = @p0 ORDER BY h.PKID", strPKID))
         End Function
 
         ''' <summary>"-1" with SendToEdit, LstModBy and LstModDt of the account's registrations, or "0" where it has none.</summary>

@@ -167,14 +167,15 @@ Namespace IBT.DAL
 
         ''' <summary>
         ''' The ledger lines of a group for the edit grid. strStatus "Y" reads the latest copy in the
-        ''' history, else the live entry; strBrID limits the branch where it is given. The answer
+        ''' history of each header that the entry holds now (a change stores the entry under new
+        ''' headers), else the live entry; strBrID limits the branch where it is given. The answer
         ''' holds two tables: the lines (one per detail row, its amount under the main GL head of its
         ''' option) and the slots (InsGrpSlNo). Where there are no lines, "V" answers "" and the others
         ''' a table with the column Msg; "N" also answers "" where the entry is approved already.
         ''' </summary>
         Public Function Func_DEP_sInstLdgr_SEL(ByVal strUnqID As String, ByVal strIBTNo As String, ByVal strBrID As String, ByVal strOprID As String, ByVal strBusnDt As String, ByVal intInsGrp As Integer, ByVal strStatus As String, ByVal strJVNo As String, ByVal strIDHFetch As String, ByVal strPrdID As String) As String()
             Dim strFrom As String = "INT_tInstLdgrDet d JOIN INT_tInstLdgrHdr h ON h.PKID = d.HdrPKID"
-            If strStatus = "Y" Then strFrom = "INT_tInstLdgrDet_H d JOIN INT_tInstLdgrHdr_H h ON h.HPKID = d.HdrHPKID AND h.HPKID IN (SELECT MAX(HPKID) FROM INT_tInstLdgrHdr_H GROUP BY PKID)"
+            If strStatus = "Y" Then strFrom = "INT_tInstLdgrDet_H d JOIN INT_tInstLdgrHdr_H h ON h.HPKID = d.HdrHPKID AND h.HPKID IN (SELECT MAX(HPKID) FROM INT_tInstLdgrHdr_H WHERE PKID IN (SELECT PKID FROM INT_tInstLdgrHdr) GROUP BY PKID)"
             Dim dsRtn As DataSet = objDA.FuncExecDataset(strUnqID, "SELECT d.HeadName AS SetlmntName, d.BrID, d.PrdID, d.AcctID, d.TxnBranch AS TxnBrID, d.TxnProduct AS TxnPrdID, d.TxnACNo AS TxnAcctNo, d.TxnJVNo, d.TxnChqNo AS InstrNo, d.TxnDraweeBnk AS DrawnBnk, d.TxnDraweeBrn AS DrawnBr, d.TxnInFavour AS InFavourof, d.GLType AS GLHeadIdCD, d.GLHead, d.TxnChqDt AS InstrDt, d.ValueDt, d.AvailDt, d.Narration, d.`Option` AS SetGLHeadID, d.PKID AS PK_ID, d.IDHID, d.AutoCr, d.GLHeadGrp, d.VchType, COALESCE(NULLIF(d.InsGrpSlNo, ''), d.PKID) AS InsGrpSlNo, d.AOprtnID, d.IsIDH, d.GrdRecStatus, d.TokenNo, COALESCE(d.OprID, h.OprID) AS OprID, d.DDCID, d.TxnID, d.FASTxnID, COALESCE(d.CyID, h.CyID) AS CyID, d.TmpVch, d.TxnAmount AS TxnAmt, " &
                 "COALESCE((SELECT o.GLHeadName FROM SAM_tOprsOptions o WHERE o.OprID = h.OprID AND o.SetlmntOptnID = d.`Option` ORDER BY o.MainHead DESC, o.SeqOrder LIMIT 1), (SELECT o.GLHeadName FROM SAM_tOprsOptions o WHERE o.OprID = h.OprID ORDER BY o.MainHead DESC, o.SeqOrder LIMIT 1), '') AS GLHeadName, COALESCE(h.Approve, 'N') AS Approve, COALESCE(h.Reject, 'N') AS Reject " &
                 "FROM " & strFrom & " WHERE h.Ldgr = 'INT' AND h.InsGrpID = @p0 AND h.BusnsDt = @p1 AND (COALESCE(@p2, '') = '' OR h.BrID = @p2) ORDER BY CAST(COALESCE(NULLIF(d.InsGrpSlNo, ''), d.PKID) AS SIGNED), d.PKID", intInsGrp, strBusnDt, strBrID)
