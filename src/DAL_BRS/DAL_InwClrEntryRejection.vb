@@ -4,7 +4,7 @@ Namespace DAL_BRS
     ''' or lodgement date and cheque number): the rejection type (TBLCONTROL.Type, e.g. Forcepassed),
     ''' reason (TBLCONTROL.ReturnReason) and charge (TBLCONTROL.returncharge) are kept with RetStat
     ''' "U" while they wait for approval and "A" once approved; an approved rejection is queued for
-    ''' the automatic ledger posting (INWARD, the instrument's clearing type, the rejection type).
+    ''' the automatic ledger posting (INWARD, GeneralClearing as the screen posts it, the rejection type).
     ''' </summary>
     Public Class DAL_InwClrEntryRejection
         Private objDA As New Global.TTDataAccess.FRW.TTDataAccess.DAComCon
@@ -37,13 +37,13 @@ Namespace DAL_BRS
         Public Function FnBRS_sUpdChqRetReason(ByVal strUnqID As String, ByVal strXml As String, ByVal strDtTime As String, ByVal strUsrID As String, ByVal strMode As String) As String()
             Dim xmlDoc As XmlDocument = objClr.FnScreenDoc(strXml)
             Dim arrKey() As Object = {objClr.FnVal(xmlDoc, "BRS_tIWClrEntry", "BRID"), objClr.FnVal(xmlDoc, "TBLCONTROL", "Date"), objClr.FnVal(xmlDoc, "TBLCONTROL", "CheqNo"), objClr.FnVal(xmlDoc, "TBLCONTROL", "Type")}
-            Dim dsEnt As DataSet = objDA.FuncExecDataset(strUnqID, "SELECT e.BrID, e.InstrNo, e.InstrDate, e.TxnAmount, e.AcctPrID, e.AcctID, COALESCE(NULLIF(e.ClrType, ''), 'GeneralClearing') AS ClrType FROM BRS_tIWClrEntry e" & strWhere, arrKey)
+            Dim dsEnt As DataSet = objDA.FuncExecDataset(strUnqID, "SELECT e.BrID, e.InstrNo, e.InstrDate, e.TxnAmount, e.AcctPrID, e.AcctID FROM BRS_tIWClrEntry e" & strWhere, arrKey)
             If dsEnt.Tables(0).Rows.Count = 0 Then Return New String() {"0", ""}
             Dim strSet As String = "RetType = @p3, ReturnReason = @p4, ReturnCharge = @p5, " & If(strMode = "A", "RetStat = 'A', RetApprvdBy = @p6, RetApprvdDt = @p7", "RetStat = 'U', RetBy = @p6, RetDt = @p7")
             objDA.FuncExecNonQuery(strUnqID, "UPDATE BRS_tIWClrEntry e SET " & strSet & strWhere, arrKey(0), arrKey(1), arrKey(2), arrKey(3), objClr.FnVal(xmlDoc, "TBLCONTROL", "ReturnReason"), objClr.FnNull(objClr.FnVal(xmlDoc, "TBLCONTROL", "returncharge")), strUsrID, strDtTime)
             If strMode = "A" Then
                 For Each drEnt As DataRow In dsEnt.Tables(0).Rows
-                    objClr.FnQueueAutoLdgr(strUnqID, drEnt("BrID"), arrKey(1), "INWARD", drEnt("ClrType"), arrKey(3), drEnt("InstrNo"), drEnt("InstrDate"), drEnt("TxnAmount"), drEnt("AcctPrID"), drEnt("AcctID"))
+                    objClr.FnQueueAutoLdgr(strUnqID, drEnt("BrID"), arrKey(1), "INWARD", "GeneralClearing", arrKey(3), drEnt("InstrNo"), drEnt("InstrDate"), drEnt("TxnAmount"), drEnt("AcctPrID"), drEnt("AcctID"))
                 Next
             End If
             Return New String() {"-1", ""}

@@ -101,7 +101,7 @@ Public Class clsInstLdgrPosting
         Return FnPostScrLdgr(strUnqID, strXml, strLdgr, False)
     End Function
 
-    ''' <summary>Replaces the entry of the header's group with the one in the screen XML, as FnInsertInstLdgrEntry writes it.</summary>
+    ''' <summary>Replaces the entry of the header's group with the one in the screen XML, as FnInsertInstLdgrEntry writes it; "0" and "0" where the group is not stored.</summary>
     Public Function FnUpdateInstLdgrEntry(ByVal strUnqID As String, ByVal strXml As String, ByVal strLdgr As String, Optional ByVal strPurpose As String = "", Optional ByVal blnAllowOverride As Boolean = False) As String()
         Return FnPostScrLdgr(strUnqID, strXml, strLdgr, True)
     End Function
@@ -152,7 +152,7 @@ Public Class clsInstLdgrPosting
             If colnHdr("BusnsDt") = "" Then colnHdr("BusnsDt") = colnHdr("BusnDt")
             If colnHdr("CrtdBy") = "" Then colnHdr("CrtdBy") = objGen.FnRtnEntColValue(ColnEntVar, "evUsrId")
             If colnHdr("CrtdDt") = "" Then colnHdr("CrtdDt") = objGen.FnRtnEntColValue(ColnEntVar, "evDateTime")
-            If blnReplace Then FnDeleteInstLdgrEntry(strUnqID, colnHdr("BrID"), colnHdr("BusnsDt"), colnHdr("InsGrpID"), colnHdr("Ldgr"), "Y")
+            If blnReplace AndAlso FnDeleteInstLdgrEntry(strUnqID, colnHdr("BrID"), colnHdr("BusnsDt"), colnHdr("InsGrpID"), colnHdr("Ldgr"), "Y")(0) <> "-1" Then Return New String() {"0", "0", "0", "", strErrMsg}
             If colnHdr("InsGrpID") = "" OrElse colnHdr("InsGrpID") = "0" Then colnHdr("InsGrpID") = FnNewSeq(strUnqID, "IGRP", colnHdr("BrID"))
             Dim strHdrPKID As String = FnInsertRow(strUnqID, "INT_tInstLdgrHdr", colnHdr)
             If ds.Tables.Contains("TBLCONTROL") AndAlso ds.Tables("TBLCONTROL").Columns.Contains("BOXML") AndAlso ds.Tables("TBLCONTROL").Rows.Count > 0 Then

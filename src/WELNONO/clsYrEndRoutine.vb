@@ -5,7 +5,7 @@ Public Class clsYrEndRoutine
 
     ''' <summary>
     ''' Posts to the instrument ledger every entry waiting in BRS_tAutoLdgr (filled by the clearing
-    ''' screens) for the branch, business date, clearing option (OUTWARD, INWARD), clearing type
+    ''' screens) for the branch, on or before the business date, for the clearing option (OUTWARD, INWARD), clearing type
     ''' and purpose (RETURN, DISCOUNTPOSTING, ...). Each entry debits its Dr account and credits its
     ''' Cr account with its amount, as one ledger group with two balancing voucher lines, and is
     ''' then marked posted (Posted "Y") with its group ID. "-1" and the number of entries posted;
@@ -13,7 +13,7 @@ Public Class clsYrEndRoutine
     ''' </summary>
     Public Function FNAutoLdgrPost(ByVal strUnqID As String, ByVal strBusnDt As String, ByVal strClrOptn As String, ByVal strClrType As String, ByVal strPurpose As String, ByVal strBrID As String, ByVal strUsrID As String) As String()
         Try
-            Dim dsQueue As DataSet = objDA.FuncExecDataset(strUnqID, "SELECT q.PKID, q.InstrNo, q.InstrDt, q.Amount, q.DrPrdID, q.DrAcctID, q.DrGLHeadID, COALESCE(pd.PrdType, 'GL') AS DrLdgr, q.CrPrdID, q.CrAcctID, q.CrGLHeadID, COALESCE(pc.PrdType, 'GL') AS CrLdgr FROM BRS_tAutoLdgr q LEFT JOIN SAM_tProduct pd ON pd.PrdID = q.DrPrdID LEFT JOIN SAM_tProduct pc ON pc.PrdID = q.CrPrdID WHERE q.BrID = @p0 AND q.BusnDt = @p1 AND q.ClrOptn = @p2 AND q.ClrType = @p3 AND q.Purpose = @p4 AND q.Posted = 'N' ORDER BY q.PKID", strBrID, strBusnDt, strClrOptn, strClrType, strPurpose)
+            Dim dsQueue As DataSet = objDA.FuncExecDataset(strUnqID, "SELECT q.PKID, q.InstrNo, q.InstrDt, q.Amount, q.DrPrdID, q.DrAcctID, q.DrGLHeadID, COALESCE(pd.PrdType, 'GL') AS DrLdgr, q.CrPrdID, q.CrAcctID, q.CrGLHeadID, COALESCE(pc.PrdType, 'GL') AS CrLdgr FROM BRS_tAutoLdgr q LEFT JOIN SAM_tProduct pd ON pd.PrdID = q.DrPrdID LEFT JOIN SAM_tProduct pc ON pc.PrdID = q.CrPrdID WHERE q.BrID = @p0 AND q.BusnDt <= @p1 AND q.ClrOptn = @p2 AND q.ClrType = @p3 AND q.Purpose = @p4 AND q.Posted = 'N' ORDER BY q.PKID", strBrID, strBusnDt, strClrOptn, strClrType, strPurpose)
             For Each drQ As DataRow In dsQueue.Tables(0).Rows
                 Dim strLdgrXml As String = FnLeg(drQ, "Dr", "D", 1, strBrID, strBusnDt, strUsrID) & FnLeg(drQ, "Cr", "C", 2, strBrID, strBusnDt, strUsrID)
                 Dim strFASXml As String = "<NewDataSet>" & FnVch(drQ, "Dr", "D", strBrID, strBusnDt) & FnVch(drQ, "Cr", "C", strBrID, strBusnDt) & "</NewDataSet>"

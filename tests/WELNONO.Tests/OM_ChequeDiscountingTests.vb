@@ -51,7 +51,7 @@ Public Class OM_ChequeDiscountingTests
     End Sub
 
     <Fact>
-    Public Sub DiscountWaitsAndItsApprovalPostsItToTheLedger()
+    Public Sub DiscountWaitsAndItsApprovalOnALaterDayPostsItToTheLedger()
         Dim strBr As String = Lodged()
         Dim arrRtn() As String = SetToDB("ZC", "MAKER", Tables(strBr, "1001", "1001", "1400"))
         Assert.Equal("-1", arrRtn(0))
@@ -63,7 +63,7 @@ Public Class OM_ChequeDiscountingTests
         Dim strPKID As String = Scalar("SELECT PKID FROM TT_tUnAuth WHERE KeyVal = @p0", strBr & "|2026-12-15|GeneralClearing|1001")
         Assert.Equal("MAKER", Cell(Reply(New OM_ChequeDiscounting().FnFetchFrmDB(ReqLog("U", "U1", Tables(strBr, "1001", "", "", strPKID)))(1)), "TBLCONTROL", "CRTDBY"))
 
-        arrRtn = SetToDB("A", "CHECKER", Tables(strBr, "1001", "1001", "1400"))
+        arrRtn = New OM_ChequeDiscounting().FnSetToDB(ReqLog("A", "CHECKER", Tables(strBr, "1001", "1001", "1400")).Replace("evBusnsDt=""2026-12-15""", "evBusnsDt=""2026-12-17"""))
         Assert.Equal("-1", arrRtn(0))
         Assert.Contains("ID=""P003""", arrRtn(1))
         Assert.Equal("A", Disc("DiscStat", strBr, "1001"))

@@ -207,6 +207,10 @@ Public Class OM_IBTRegisterTests
         Assert.Contains("ID=""P001""", arrRtn(1))
         Assert.Equal("2", Scalar("SELECT COUNT(*) FROM INT_tInstLdgrDet d JOIN INT_tInstLdgrHdr h ON h.PKID = d.HdrPKID WHERE h.BrID = '001' AND h.InsGrpID = @p0", strGrp))
 
+        arrRtn = SetToDB(c, "MC", "MAKER", Tables(c, BO(c, "1000"), "987654"))
+        Assert.Contains("ID=""E001""", arrRtn(1))
+        Assert.Equal("", Hdr("PKID", "987654"))
+
         arrRtn = SetToDB(c, "MC", "MAKER", Tables(c, BO(c, "1000") & BO(c, "0", strSlNo:="2"), strGrp))
         Assert.Equal("0", arrRtn(0))
         Assert.Contains("TxnAmount is not valid. 0", arrRtn(1))

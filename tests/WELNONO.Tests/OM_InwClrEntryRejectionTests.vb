@@ -7,10 +7,10 @@ Public Class OM_InwClrEntryRejectionTests
             "<returncharge>150</returncharge><ReturnReason>Insufficient funds</ReturnReason></TBLCONTROL><TBLCONTROLDEF><HDU_PK_ID>" & strPKID & "</HDU_PK_ID><DynTlBrChange /></TBLCONTROLDEF><TBLOMTASK><CTLID /></TBLOMTASK>"
     End Function
 
-    ''' <summary>An approved inward cheque of 5000 on account 001/SB/SB200 presented by HDFC (Fort); the ledger setup of the type Returned.</summary>
+    ''' <summary>An approved inward HighValue cheque of 5000 on account 001/SB/SB200 presented by HDFC (Fort); the ledger setup of the type Returned.</summary>
     Private Shared Function Inward() As String
         Dim strChq As String = NewKey("C")
-        Sql("INSERT INTO BRS_tIWClrEntry (BrID, BusnsDt, InstrNo, InstrDate, ClrType, AcctBrID, AcctPrID, AcctID, TxnAmount, DrawBankCode, DrawBankBranchCode, FileBatchNo, FileSNo, Status) VALUES ('001', '2026-12-15', @p0, '2026-12-12', 'GeneralClearing', '001', 'SB', 'SB200', 5000, 'HDFCR', 'HD01', 'F1', '7', 'A')", strChq)
+        Sql("INSERT INTO BRS_tIWClrEntry (BrID, BusnsDt, InstrNo, InstrDate, ClrType, AcctBrID, AcctPrID, AcctID, TxnAmount, DrawBankCode, DrawBankBranchCode, FileBatchNo, FileSNo, Status) VALUES ('001', '2026-12-15', @p0, '2026-12-12', 'HighValue', '001', 'SB', 'SB200', 5000, 'HDFCR', 'HD01', 'F1', '7', 'A')", strChq)
         Sql("INSERT IGNORE INTO BRS_tOBanks (BnkID, BnkName) VALUES ('HDFCR', 'HDFC Bank')")
         Sql("INSERT IGNORE INTO BRS_tOBBranches (OBnkID, OBBrID, OBBrName) VALUES ('HDFCR', 'HD01', 'Fort')")
         Sql("INSERT IGNORE INTO SAM_tAccount (BrID, PrdID, AcctID, AccountName) VALUES ('001', 'SB', 'SB200', 'Kumar')")
