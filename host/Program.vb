@@ -5,8 +5,9 @@
 ''' Usage: host &lt;screen class&gt; &lt;function&gt; &lt;request file&gt; [ctrl event | purpose]
 ''' FnRtnListItem takes the purpose first and the XML second; every other function takes the
 ''' XML first and then the control and event. A Boolean parameter (AllowOverride) takes the word
-''' True or False from the command where it is given; a DataSet parameter gets the request's
-''' DataSet; other parameters get their defaults. A
+''' True or False from the command where it is given (the file's text goes to a String parameter
+''' only); a DataSet parameter gets the request's DataSet; other parameters get their defaults. A
+''' ByRef parameter gets what one of its element type gets, and is printed after the answer. A
 ''' function whose first parameter is the unique ID (strunqid) gets the file's text as that ID,
 ''' with a connection opened under it for the call. Calls joined by "+" run on one screen object.
 ''' </summary>
@@ -44,20 +45,23 @@ Module Program
             Dim arrParams() As Reflection.ParameterInfo = objMethod.GetParameters()
             Dim arrCall(arrParams.Length - 1) As Object
             For IT As Integer = 0 To arrParams.Length - 1
-                If IT < lstArgs.Count AndAlso arrParams(IT).ParameterType Is GetType(String) Then
+                ' A ByRef parameter gets what a parameter of its element type gets.
+                Dim objParType As Type = If(arrParams(IT).ParameterType.IsByRef, arrParams(IT).ParameterType.GetElementType(), arrParams(IT).ParameterType)
+                Dim blnArg As Boolean
+                If IT < lstArgs.Count AndAlso objParType Is GetType(String) Then
                     arrCall(IT) = lstArgs(IT)
-                ElseIf IT < lstArgs.Count AndAlso arrParams(IT).ParameterType Is GetType(Boolean) Then
-                    arrCall(IT) = Boolean.Parse(lstArgs(IT))
-                ElseIf arrParams(IT).ParameterType Is GetType(System.Data.DataSet) Then
+                ElseIf IT < lstArgs.Count AndAlso objParType Is GetType(Boolean) AndAlso Boolean.TryParse(CStr(lstArgs(IT)), blnArg) Then
+                    arrCall(IT) = blnArg
+                ElseIf objParType Is GetType(System.Data.DataSet) Then
                     Dim ds As System.Data.DataSet = Nothing, ColnEntVar() As Collection = Nothing
                     Call New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage().FuncGetXMLString(strXml, ColnEntVar, ds, "")
                     arrCall(IT) = ds
                 ElseIf arrParams(IT).IsOptional Then
                     arrCall(IT) = arrParams(IT).DefaultValue
-                ElseIf arrParams(IT).ParameterType Is GetType(String) Then
+                ElseIf objParType Is GetType(String) Then
                     arrCall(IT) = ""
-                Else
-                    arrCall(IT) = Activator.CreateInstance(arrParams(IT).ParameterType)
+                ElseIf Not objParType.IsArray Then
+                    arrCall(IT) = Activator.CreateInstance(objParType)
                 End If
             Next
             ' A function that takes the caller's unique ID first (FuncGenAcctID) runs on the connection
@@ -82,6 +86,12 @@ Module Program
             Else
                 Console.WriteLine(objRtn)
             End If
+            ' What a function hands back through a ByRef parameter follows its answer.
+            For IT As Integer = 0 To arrParams.Length - 1
+                If Not arrParams(IT).ParameterType.IsByRef Then Continue For
+                If TypeOf arrCall(IT) Is System.Data.DataSet Then Console.WriteLine(CType(arrCall(IT), System.Data.DataSet).GetXml())
+                If TypeOf arrCall(IT) Is String Then Console.WriteLine(arrCall(IT))
+            Next
         Next
         Return 0
     End Function

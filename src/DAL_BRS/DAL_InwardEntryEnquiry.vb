@@ -7,14 +7,9 @@ Namespace DAL_BRS
     Public Class DAL_InwardEntryEnquiry
         Inherits DAL_Batch_Open_Close
 
-        ''' <summary>Stores the posted country, approved by ApprvdBy at ApprvdDt; "0" with V003 where its code is stored.</summary>
+        ''' <summary>Stores the posted country whole, as the batch opening screen does; "0" with V003 where its code is stored.</summary>
         Public Function FuncCUS_sInsNGO(ByVal strUnqID As String, ByVal strXml As String, ByVal AllowOverride As String) As String()
-            Dim drCou As DataRow = objTDll.FnXMLToDS(strXml).Tables("SAM_tCountryMaster").Rows(0)
-            If objDA.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM SAM_tCountryMaster WHERE CouCode = @p0", drCou("CouCode")) <> "0" Then
-                Return New String() {"0", objXMLMsg.FuncAppendMessage("", "V003", "VALIDATION", WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(drCou("CouCode"), objTDll.FNReadResource("V003", "en-US", "MSG")))}
-            End If
-            objDA.FuncExecNonQuery(strUnqID, "INSERT INTO SAM_tCountryMaster (CouCode, CouName, LstApprvdBy, LstApprvdDt) VALUES (@p0, @p1, @p2, @p3)", drCou("CouCode"), drCou("CouName"), drCou("ApprvdBy"), drCou("ApprvdDt"))
-            Return New String() {"-1", ""}
+            Return New BRS.DAL.DAL_BatchOpening().FuncCUS_sInsNGO(strUnqID, strXml, AllowOverride)
         End Function
 
         ''' <summary>

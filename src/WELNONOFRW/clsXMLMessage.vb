@@ -65,8 +65,9 @@ Namespace Global.WELNONOFRW.FRW.TTXMLMessage
             Return sbXml.ToString()
         End Function
 
-        ''' <summary>Adds one message to the ERRMSG part and answers the whole part.</summary>
+        ''' <summary>Adds one message to the ERRMSG part, without the places {0}, {1}, ... that no value filled, and answers the whole part.</summary>
         Public Function FuncAppendMessage(ByVal strErrMsg As String, ByVal strMsgID As String, ByVal strType As String, ByVal strMsg As String, Optional ByVal strParam As String = "") As String
+            strMsg = Text.RegularExpressions.Regex.Replace(If(strMsg, ""), " ?\{\d+\}", "").Trim()
             Dim strNew As String = "<MSG ID=""" & Security.SecurityElement.Escape(strMsgID) & """ TYPE=""" & Security.SecurityElement.Escape(strType) & """ PARAM=""" & Security.SecurityElement.Escape(strParam) & """>" & Security.SecurityElement.Escape(strMsg) & "</MSG>"
             Dim strPart As String = FnMsgPart(strErrMsg)
             Return strPart.Substring(0, strPart.Length - "</ERRMSG>".Length) & strNew & "</ERRMSG>"

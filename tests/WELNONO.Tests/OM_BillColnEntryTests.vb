@@ -111,6 +111,7 @@ Public Class OM_BillColnEntryTests
         arrRtn = Fetch("M", Ent(NewKey("C"), ""), strMnu)
         Assert.Equal("1", arrRtn(0))
         Assert.Contains("ID=""V002""", arrRtn(1))
+        Assert.DoesNotContain("{0}", arrRtn(1))
     End Sub
 
     <Fact>

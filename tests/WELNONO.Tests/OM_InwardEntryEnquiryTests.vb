@@ -56,8 +56,7 @@ Public Class OM_InwardEntryEnquiryTests
     Public Sub NewCountryIsStoredOnce()
         Dim strCou As String = NewKey("C")
         Assert.Contains("ID=""P006""", SetToDB("NC", "MAKER", Tables(strCou, "India"))(1))
-        Assert.Equal("India", Scalar("SELECT CouName FROM SAM_tCountryMaster WHERE CouCode = @p0", strCou))
-        Assert.Equal("MAKER", Scalar("SELECT LstApprvdBy FROM SAM_tCountryMaster WHERE CouCode = @p0", strCou))
+        Assert.Equal("India|MAKER|Y|N|N|MAKER|1", Scalar("SELECT CONCAT_WS('|', CouName, CrtdBy, Approve, Reject, SendToEdit, ApprvdBy, CrtdDt = ApprvdDt) FROM SAM_tCountryMaster WHERE CouCode = @p0", strCou))
 
         Dim arrRtn() As String = SetToDB("NC", "MAKER", Tables(strCou, "Other"))
         Assert.Equal("0", arrRtn(0))
