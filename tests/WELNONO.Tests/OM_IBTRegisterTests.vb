@@ -287,15 +287,20 @@ Public Class OM_IBTRegisterTests
     End Sub
 
     <Fact>
-    Public Sub HistoryFetchShowsOneWholeVersionAfterAChange()
+    Public Sub HistoryFetchShowsOneWholeVersionAfterTwoChanges()
         Dim c As Ctx = NewCtx()
         Dim strGrp As String = Post(c)
-        Sql("INSERT INTO TT_tUnAuth (MnuID, KeyVal, BrID, CrtdBy, Status) VALUES (@p0, @p1, '001', 'MAKER', 'P')", c.Mnu, strGrp & "|2026-12-15")
+        Dim strQueue As String = "INSERT INTO TT_tUnAuth (MnuID, KeyVal, BrID, CrtdBy, Status) VALUES (@p0, @p1, '001', 'MAKER', 'P')"
+        Sql(strQueue, c.Mnu, strGrp & "|2026-12-15")
         SetToDB(c, "VR", "CHECKER", Tables(c, BO(c, "1000"), strGrp))
         SetToDB(c, "MC", "MAKER", Tables(c, BO(c, "600") & BO(c, "400", strSlNo:="2"), strGrp))
-        SetToDB(c, "A", "CHECKER", Tables(c, BO(c, "600") & BO(c, "400", strSlNo:="2"), strGrp))
+        Sql(strQueue, c.Mnu, strGrp & "|2026-12-15")
+        SetToDB(c, "VR", "CHECKER", Tables(c, BO(c, "600") & BO(c, "400", strSlNo:="2"), strGrp))
+        SetToDB(c, "MC", "MAKER", Tables(c, BO(c, "700") & BO(c, "300", strSlNo:="2"), strGrp))
+        SetToDB(c, "A", "CHECKER", Tables(c, BO(c, "700") & BO(c, "300", strSlNo:="2"), strGrp))
         Dim dtGrid As DataTable = Grid(Fetch(c, "H", Tables(c, strGrp:=strGrp))).Tables(0)
-        Assert.Equal("600 400", CStr(dtGrid.Rows(0)("TxnAmount")) & " " & CStr(dtGrid.Rows(1)("TxnAmount")))
+        Assert.Equal(2, dtGrid.Rows.Count)
+        Assert.Equal("700 300", CStr(dtGrid.Rows(0)("TxnAmount")) & " " & CStr(dtGrid.Rows(1)("TxnAmount")))
     End Sub
 
     <Fact>
