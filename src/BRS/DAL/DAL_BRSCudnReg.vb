@@ -54,7 +54,7 @@ Namespace BRS.DAL
                 Case Else
                     arrAudit(2) = strUsrID : arrAudit(3) = strLogDt
             End Select
-            objDA.FuncExecNonQuery(strUnqID, "INSERT INTO DEP_tInstruInvStatus_H (" & strCols & ") SELECT " & strCols & " FROM DEP_tInstruInvStatus WHERE " & strKeyInv & "; UPDATE DEP_tInstruInvStatus_H SET CopyID = LAST_INSERT_ID() WHERE CopyID IS NULL", arrKey)
+            objDA.FuncExecNonQuery(strUnqID, "INSERT INTO DEP_tInstruInvStatus_H (" & strCols & ") SELECT " & strCols & " FROM DEP_tInstruInvStatus WHERE " & strKeyInv & "; UPDATE DEP_tInstruInvStatus_H SET CopyID = LAST_INSERT_ID() WHERE PKID >= LAST_INSERT_ID() AND CopyID IS NULL", arrKey)
             objDA.FuncExecNonQuery(strUnqID, "DELETE FROM DEP_tInstruInvStatus WHERE " & strKeyInv, arrKey)
             FnInsGrid(strUnqID, ds, arrKey, arrAudit)
             Return New String() {"-1", ""}
