@@ -26,7 +26,7 @@ Public Class OM_BRSInstrTypeTests
         Assert.Equal("-1", SetToDB("NC", "MAKER", Tables(strCode), strMnu)(0))
         Assert.Equal("P", Scalar("SELECT Status FROM TT_tUnAuth WHERE MnuID = @p0 AND KeyVal = @p1", strMnu, strCode))
 
-        Dim arrRtn() As String = SetToDB("A", "CHECKER", Tables(strCode), strMnu)
+        Dim arrRtn() As String = SetToDB("A", "CHECKER", Tables(strCode, "Other"), strMnu)
         Assert.Contains("ID=""P003""", arrRtn(1))
         Assert.Equal("", Scalar("SELECT Status FROM TT_tUnAuth WHERE MnuID = @p0 AND KeyVal = @p1", strMnu, strCode))
         Assert.Equal("CHECKER", Scalar("SELECT LstApprvdBy FROM SAM_tInstrType WHERE Code = @p0", strCode))

@@ -210,7 +210,11 @@ Public Class OM_BRSInstrType
                     End If
 
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
-                    StrLclRet(0) = "-1"
+                    If EFlag Then
+                        StrLclRet(0) = "0"
+                    Else
+                        StrLclRet(0) = "-1"
+                    End If
 
                     Return StrLclRet
                 End If 'New Confirm or Draft Confirm End
@@ -441,7 +445,7 @@ Public Class OM_BRSInstrType
 
                     objdal.ScrXmlSchema = _ScrXmlSchema
 
-                    StrLclRet = objdal.FuncBRS_sUpdInstrType(struniqueid, strXml, allowoverride)
+                    StrLclRet = objdal.FuncBRS_sUpdInstrType(struniqueid, objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg), allowoverride)
 
                     If StrLclRet(0) = "0" Then
                         EFlag = True
@@ -819,6 +823,7 @@ Public Class OM_BRSInstrType
                     Else
                         objtxn.FuncRollbackTransaction(struniqueid)
                         TxnFlag = False
+                        StrRet(0) = "0"
                     End If
             End Select
             StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
