@@ -34,7 +34,7 @@ Public Class OM_BatchOpeningTests
         SetToDB("NC", Tables())
         Dim arrRtn() As String = SetToDB("NC", Tables("Other"))
         Assert.Equal("0", arrRtn(0))
-        Assert.Contains("ID=""V003""", arrRtn(1))
+        Assert.Contains("ID=""E001""", arrRtn(1))
         Assert.Equal("0", SetToDB("MC", Tables().Replace(strCode, NewKey("C")))(0))
         For Each strTag As String In New String() {"M", "V"}
             arrRtn = Fetch(strTag, Tables().Replace(strCode, NewKey("C")))

@@ -185,10 +185,13 @@ Namespace BRS.OM
 
                         XMLStr = objTheDll.FnDSToXML(dsRtn)
 
+                        TxnFlag = True
+                        objDATxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                         StrLclRet = objdal.FuncCUS_sInsNGO(strUnqID, XMLStr, AllowOverride)
                         If StrLclRet(0) = "-1" Then
                             autonum = CType(FnSetAutoNum(strUnqID, "CONMT", ""), String)
                             objDATxn.FuncCommitTransaction(strUnqID)
+                            TxnFlag = False
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objTheDll.FNReadResource("P006", "en-US", "MSG"), "")
                             StrRet(0) = "-1"
                             StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, StrErrMsg)
@@ -198,7 +201,7 @@ Namespace BRS.OM
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTheDll.FNReadResource("E001", "en-US", "MSG"), "")
                             StrRet(0) = "0"
                             StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, StrErrMsg)
-                            Return StrLclRet
+                            Return StrRet
                         End If
 
                     Case "E"
@@ -233,6 +236,12 @@ Namespace BRS.OM
                         If StrLclRet(0) = "-1" Then
 
                             StrLclRet = objdal.FnBRS_sInsClrProcessStatus(strUnqID, StrOprBrId, strXML, Txndate)
+                            If StrLclRet(0) <> "-1" Then
+                                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTheDll.FNReadResource("E001", "en-US", "MSG"), "")
+                                StrLclRet(0) = "0"
+                                StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, StrErrMsg)
+                                Return StrLclRet
+                            End If
                             objDATxn.FuncCommitTransaction(strUnqID)
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V446", "PROCESS", objTheDll.FNReadResource("V446", "en-US", "MSG"), "")
                             StrLclRet(1) = StrErrMsg
@@ -253,6 +262,7 @@ Namespace BRS.OM
                         FnAssignToDS(dsRtn, "LstModDt", strDtTime)
                         FnAssignToDS(dsRtn, "LstModBy", strUsrID)
 
+                        TxnFlag = True
                         objDATxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                         strXML = objTheDll.FnDSToXML(dsRtn)
                         StrLclRet = objdal.FuncCUS_sUpdEnt(strUnqID, strXML, AllowOverride)
@@ -260,6 +270,7 @@ Namespace BRS.OM
                         If StrLclRet(0) = "-1" Then
                             autonum = CType(FnSetAutoNum(strUnqID, "CONMT", ""), String)
                             objDATxn.FuncCommitTransaction(strUnqID)
+                            TxnFlag = False
 
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objTheDll.FNReadResource("P001", "en-US", "MSG"), "")
                             StrRet(0) = "-1"
@@ -269,7 +280,7 @@ Namespace BRS.OM
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTheDll.FNReadResource("E001", "en-US", "MSG"), "")
                             StrRet(0) = "0"
                             StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, StrErrMsg)
-                            Return StrLclRet
+                            Return StrRet
                         End If
 
                 End Select
