@@ -141,6 +141,7 @@ Public Class OM_CleanTally1
         End Try
     End Function
     Public Function FnFetchFrmDB(ByVal strXml As String, Optional ByVal blnAllowOverride As Boolean = False) As String()
+        Dim strDATxnKey As String = Nothing
         Try
             colparam = New Collection
             Dim CurGrid As String
@@ -149,7 +150,8 @@ Public Class OM_CleanTally1
             StrRet = New String(2) {}
             'DFRD entries details
             FnAssgnEvToStr(strXml, ColnEntVar, dsobj)
-            objDATxn.FuncCreateConnection(struniqueid, strconn)
+            strDATxnKey = struniqueid
+            objDATxn.FuncCreateConnection(strDATxnKey, strconn)
             ' Clears the grid cell so an empty result does not show rows from an earlier request.
             dsobj.Tables("brs_towclrentrydtl").Rows(0)("DataGrid1") = ""
             objXMLMsg.FuncGetXMLString(strXml, ColnEntVar, ds, strerrmsg, _ScrXmlSchema)
@@ -280,6 +282,9 @@ Public Class OM_CleanTally1
             Throw
         Finally
             objtxn.FuncCloseConnection(struniqueid)
+            If strDATxnKey IsNot Nothing Then
+                objDATxn.FuncCloseConnection(strDATxnKey)
+            End If
         End Try
     End Function
 
@@ -415,7 +420,7 @@ Public Class OM_CleanTally1
     End Function
 
     Public Function FnCallFrmUIEvent(ByVal xmlstr As String, ByVal ctrlname As String, ByVal Eventname As String, Optional ByVal AllowOverride As Boolean = False)
-        Dim StrIssueDtRet() As String
+        Dim StrIssueDtRet(2) As String
         Try
             FnAssgnEvToStr(xmlstr, ColnEntVar, dsobj)
 
@@ -433,8 +438,8 @@ Public Class OM_CleanTally1
                 StrIssueDtRet = objdal.FnBRS_sSelIssueDate(struniqueid, StrMasterIssueDt)
                 If StrIssueDtRet(0) = "-1" Then
                     dsIssuedate = objthedll.FnXMLToDS(StrIssueDtRet(1))
-                    dsobj.Tables(0).TableName = "ITEMDET"
-                    dsobj.DataSetName = "NewDataSet"
+                    dsIssuedate.Tables(0).TableName = "ITEMDET"
+                    dsIssuedate.DataSetName = "NewDataSet"
                     ' Batch rows for the issue date go into the DataGrid1 cell of TBLCONTROL in
                     ' attribute format.
                     ds.Tables("TBLCONTROL").rows(0)("DataGrid1") = objthedll.FnXMLInAttrFrmt(dsIssuedate)
