@@ -318,7 +318,6 @@ Partial Public Class OM_BillsDepDetls
                     If AthrztnRqrd(0) = "2" Then
                         strMsgID = "P014"
                         StrLclRet(0) = "0"
-                        StrErrMsg = strScrMVal
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strMsgID, "PROCESS", objthedll.FNReadResource(strMsgID, "en-US", "MSG") & ":" & strScrMVal, "")
                     ElseIf AthrztnRqrd(0) = "3" Then
                         strMsgID = "P007"
@@ -431,6 +430,7 @@ Partial Public Class OM_BillsDepDetls
                     FnAssignToDS(dsInstr, "RealzReject", "Y")
                     FnAssignToDS(dsInstr, "RealzSendToEdit", "N")
                     For I = 0 To dsrecptList.Tables(0).Rows.Count - 1
+                        Strtable += dsobj.Tables("TBLCONTROL").Rows(0).Item("GrdActDet_GrdXml")
                         Strtable = Replace(Strtable, "<NewDataSet>", "")
                         Strtable = Replace(Strtable, "</NewDataSet>", "")
                     Next
