@@ -83,7 +83,7 @@ Partial Public Class OM_BillsDepDetls
                                     drmulti = dsAccdet.Tables("ITEMDET").NewRow
                                     dsAccdet.Tables("ITEMDET").Rows.Add(drmulti)
                                     For l = 0 To dvCtrlDet.Table.Columns.Count - 1
-                                        FnAssignToDS1(dsAccdet, dvCtrlDet.Table.Columns(l).ColumnName, dvCtrlDet.Table.DefaultView.Item(k)(l), k)
+                                        FnAssignToDS1(dsAccdet, dvCtrlDet.Table.Columns(l).ColumnName, Convert.ToString(dvCtrlDet.Table.DefaultView.Item(k)(l)), k)
                                     Next
                                 Next
                                 strIndAccDet = objthedll.FnXMLInAttrFrmt(dsAccdet)
@@ -110,7 +110,7 @@ Partial Public Class OM_BillsDepDetls
                             drSelrow = dsDBSet1.Tables("ITEMDET").NewRow()
                             dsDBSet1.Tables("ITEMDET").Rows.Add(drSelrow)
                             For j = 0 To ds.Tables(0).Columns.Count - 1
-                                FnAssignToDS1(dsDBSet1, ds.Tables(0).Columns(j).ColumnName, ds.Tables(0).Rows(0)(j), 1)
+                                FnAssignToDS1(dsDBSet1, ds.Tables(0).Columns(j).ColumnName, ds.Tables(0).Rows(0)(j), dsDBSet1.Tables("ITEMDET").Rows.Count - 1)
                             Next
                         End If
                     Next
@@ -133,7 +133,7 @@ Partial Public Class OM_BillsDepDetls
                             dsobj = objthedll.FnXMLToDS(dsItemdet.Tables(0).Rows(0).Item(0), "")
                             ' The screen found for the first branch becomes the base. Later
                             ' branches each add one grid row to its DataGrid1.
-                            If i = 0 Then
+                            If Not dsDepDet.Tables.Contains("TBLCONTROL") Then
                                 dsDepDet = dsobj.Copy()
                             Else
                                 strdatagrid = CType(dsobj.Tables("TBLCONTROL").Rows(0)("DataGrid1"), String)
@@ -145,7 +145,7 @@ Partial Public Class OM_BillsDepDetls
                                 dsnewset.Tables("ITEMDET").Rows.Add(drSelrow)
 
                                 For j = 0 To dsnew.Tables(0).Columns.Count - 1
-                                    FnAssignToDS1(dsnewset, dsnew.Tables(0).Columns(j).ColumnName, dsnew.Tables(0).Rows(0)(j), i)
+                                    FnAssignToDS1(dsnewset, dsnew.Tables(0).Columns(j).ColumnName, dsnew.Tables(0).Rows(0)(j), dsnewset.Tables("ITEMDET").Rows.Count - 1)
                                 Next
 
                                 strmultislt = objthedll.FnDSToXML(dsnewset)
