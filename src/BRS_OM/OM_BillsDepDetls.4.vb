@@ -89,10 +89,10 @@ Partial Public Class OM_BillsDepDetls
             ' "-1" marks success for these calls; ObjRs is read only after a successful fetch.
             If StrRtnStr(0) = "-1" Then
                 ObjRs = objthedll.FnXMLToDS(StrRtnStr(1), "")
+                strOprType = ObjRs.Tables(0).Rows(0)("OprType")
+                strPrdId = ObjRs.Tables(0).Rows(0)("PrdType")
+                strOprtngBrIDDef = ObjRs.Tables(0).Rows(0)("OprtngBrID")
             End If
-            strOprType = ObjRs.Tables(0).Rows(0)("OprType")
-            strPrdId = ObjRs.Tables(0).Rows(0)("PrdType")
-            strOprtngBrIDDef = ObjRs.Tables(0).Rows(0)("OprtngBrID")
             ' Every "/>" in the account-detail XML gets the attribute, so each account row gains
             ' OprType, PrdType and OprtngBrID from the same lookup.
             strNewStr = Replace(strNewStr, "/>", " OprType =""" & strOprType & """ />")
@@ -137,11 +137,11 @@ Partial Public Class OM_BillsDepDetls
                         dsnew = objDataSet.Copy
                     Else
                         Dim strmaxrowCnt As String
-                        strmaxrowCnt = dsnew.Tables(0).Rows.Count
                         Dim oNewRow As DataRow
-                        oNewRow = dsnew.Tables("ITEMDET").NewRow()
-                        dsnew.Tables("ITEMDET").Rows.Add(oNewRow)
                         For k = 0 To objDataSet.Tables(0).Rows.Count - 1
+                            strmaxrowCnt = dsnew.Tables(0).Rows.Count
+                            oNewRow = dsnew.Tables("ITEMDET").NewRow()
+                            dsnew.Tables("ITEMDET").Rows.Add(oNewRow)
                             For j = 0 To objDataSet.Tables(0).Columns.Count - 1
                                 ' Columns are matched by position j, so every account dataset must
                                 ' share the column order of the first one. strmaxrowCnt is the row
@@ -160,7 +160,7 @@ Partial Public Class OM_BillsDepDetls
 
 #End Region
 
-            Dim bln As Boolean
+            Dim bln, blnILPFail As Boolean
             boolILP = False
             boolNxtChrg = False
             StrXMLPost = ""
@@ -211,6 +211,8 @@ Partial Public Class OM_BillsDepDetls
                         strStatusCheck = objBnkSys.Fn_SAM_sGetChrgs(strunqid, strMnuID, strOptnCode, "BCHK", dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink"), dsnew.Tables(0).Rows(j).Item("PrdID"), dsnew.Tables(0).Rows(j).Item("AcctID"), strBusnDt)
                         If strStatusCheck <> "" Then
                             DsODAmt = objthedll.FnXMLToDS(strStatusCheck, "")
+                        Else
+                            DsODAmt = New DataSet
                         End If
                         If DsODAmt.Tables.Count > 0 Then
                             If DsODAmt.Tables(0).Rows.Count > 0 Then
@@ -232,7 +234,6 @@ Partial Public Class OM_BillsDepDetls
                                 DsAdjChrgs.DataSetName = "Apprptn"
                                 DsAdjChrgs.Tables(0).TableName = "ApprRec"
                                 strODChrgs = objthedll.FnXMLInAttrFrmt(DsAdjChrgs)
-                            End If
                             For lngLop = 0 To DsAdjChrgs.Tables(0).Rows.Count - 1
                                 'If value same send to the structure
                                 If DsAdjChrgs.Tables(0).Rows(lngLop).Item("OptnTypeID") = "15" Then
@@ -244,6 +245,7 @@ Partial Public Class OM_BillsDepDetls
                                     End If
                                 End If
                             Next
+                            End If
                             ProcClearDS(DsAdjChrgs)
                         End If
 
@@ -377,11 +379,13 @@ Partial Public Class OM_BillsDepDetls
 
                         'Loads data into Instrument ledger table includes both BR and FAS
                         StrRtnILP = objILP.FnInsertInstLdgrEntry(strunqid, StrXMLPost, "", StrFASPost, strHdrDet, "MT", strlang, StrErrMsg, True, strMnuID, strOppAmt)
-                        ' A failed ledger insert stops only this instrument's account loop; the
-                        ' outer loop moves on to the next instrument.
+                        ' A failed ledger insert stops this instrument's account loop and then the
+                        ' outer loop as well.
                         If StrRtnILP(0) <> "-1" Then
+                            blnILPFail = True
                             Exit For
                         End If
+                        Call objdal1.FnBRS_sUpdInstrStatus(strunqid, strOppBRID, strBRDID)
 
                     End If
                     Call ProcClearDS(dsxml)
@@ -394,15 +398,15 @@ Partial Public Class OM_BillsDepDetls
                     StrOppXML = ""
                     strHdrDet = ""
                 Next
+                If blnILPFail Then
+                    Exit For
+                End If
 
             Next
 
             'If posting in the ILP is successful then completes the transaction
             If StrRtnILP(0) = "-1" Then
                 StrLclRet(0) = StrRtnILP(0)
-
-                ' The status update uses strOppBRID and strBRDID from the last row processed.
-                Call objdal1.FnBRS_sUpdInstrStatus(strunqid, strOppBRID, strBRDID)
 
                 Dim strParamVal As String
 
@@ -434,9 +438,9 @@ Partial Public Class OM_BillsDepDetls
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             Return StrLclRet
         Catch ex As Exception
-            ' Any exception rolls back the transaction. The function then returns Nothing, because
-            ' the Catch block has no Return.
+            ' Any exception rolls back the transaction and is then passed on to the caller.
             objDATxn.FuncRollbackTransaction(strunqid)
+            Throw
         Finally
             ' Finally also runs after both Return statements, so these class-level datasets never
             ' carry rows into a later call.
@@ -454,7 +458,7 @@ Partial Public Class OM_BillsDepDetls
 
     ''' <summary>
     ''' For one charge row, this adds the computed charge to each matching appropriation row and
-    ''' returns the adjusted dataset. Any exception is swallowed and Nothing is returned. StrApprXML
+    ''' returns the adjusted dataset. Any exception is passed on to the caller. StrApprXML
     ''' is only read, never changed.
     ''' </summary>
     Private Function FnAppendAdjChrgs(ByVal StrUnqID As String, ByVal DsChrg As DataSet, ByVal intChrg As Integer, ByVal StrPrdID As String, ByRef StrApprXML As String) As DataSet
@@ -489,6 +493,7 @@ Partial Public Class OM_BillsDepDetls
             Next
             FnAppendAdjChrgs = dsAppr
         Catch ex As Exception
+            Throw
         End Try
     End Function
 
