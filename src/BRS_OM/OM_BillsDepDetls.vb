@@ -170,11 +170,11 @@ Partial Public Class OM_BillsDepDetls
                     End If
                     Dim dsdraft As New Data.DataSet
                     StrRet = objuna.FnFetchFrmUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrId)
-                    ' A "6" from the unauthorised store adds P010. That message is always read in
-                    ' en-US, not in strlang.
+                    ' A "6" from the unauthorised store adds P010. That message is read in the
+                    ' user's language, strlang.
                     If StrRet(0) = "6" Then
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", objthedll.FNReadResource("P010", "en-US", "MSG"), "")
-                        StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", objthedll.FNReadResource("P010", strlang, "MSG"), "")
+                        StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
 
                     ElseIf StrRet(0) <> "0" Then
                         ''Unmarhsell
