@@ -373,6 +373,9 @@ Namespace BRS_OM
                                 strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + dsScreenxml.Tables(0).Rows(IntSetCnt)("BRDID")
                                 StrDispFldName = dsScreenxml.Tables(0).Rows(IntSetCnt)("OprType") + "|" + dsScreenxml.Tables(0).Rows(IntSetCnt)("InstrNo")
                                 strStck = objuna.FnApprove(strunqid, strMnuID, strScrMVal, StrOprBrId, strUsrID, strCrtdDt)
+                                If strStck(0) <> "0" And strStck(0) <> "1" Then
+                                    StrLclRet(0) = "0"
+                                End If
 
                                 strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + dsScreenxml.Tables(0).Rows(IntSetCnt)("BRDID")
 
@@ -394,6 +397,7 @@ Namespace BRS_OM
                                 StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strMsgID, "PROCESS", objthedll.FNReadResource(strMsgID, "en-US", "MSG"), "")
                             Else
                                 strMsgID = "E014"
+                                StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strMsgID, "PROCESS", objthedll.FNReadResource(strMsgID, "en-US", "MSG"), "")
                             End If
                         End If
                         ' Case A returns here, so the shared result building after End Select is
@@ -425,7 +429,7 @@ Namespace BRS_OM
                         FnAssignToDS(dsxml1, "RealzReject", "Y")
                         FnAssignToDS(dsxml1, "RealzSendToEdit", "N")
                         For Grd = 0 To dsnew1.Tables(0).Rows.Count - 1
-
+                            strGrdXml = strGrdXml + dsobj.Tables("TBLCONTROL").Rows(0)("GrdActDet_GrdXml")
                             strGrdXml = Replace(strGrdXml, "<NewDataSet>", "")
                             strGrdXml = Replace(strGrdXml, "</NewDataSet>", "")
                         Next
