@@ -112,7 +112,7 @@ Namespace BRS_OM
                                         drTMP = dtITEMDTTMP.Tables("ITEMDET").NewRow()
                                         dtITEMDTTMP.Tables("ITEMDET").Rows.Add(drTMP)
                                         For inti = 0 To dtFltrData.Table.Columns.Count - 1
-                                            FnAssignToDS1(dtITEMDTTMP, dtFltrData.Table.Columns(inti).ColumnName, dtFltrData.Table.DefaultView.Item(IntCnt)(inti), IntCnt)
+                                            FnAssignToDS1(dtITEMDTTMP, dtFltrData.Table.Columns(inti).ColumnName, Convert.ToString(dtFltrData.Table.DefaultView.Item(IntCnt)(inti)), IntCnt)
                                         Next
                                     Next
                                     Strxml = objthedll.FnXMLInAttrFrmt(dtITEMDTTMP)
@@ -149,7 +149,7 @@ Namespace BRS_OM
                                 dsReqd.Tables("ITEMDET").Rows.Add(DRITEMDET)
                                 For IntCnt = 0 To ds.Tables(0).Columns.Count - 1
                                     ' Only the first row of the pending record's grid is read.
-                                    FnAssignToDS1(dsReqd, ds.Tables(0).Columns(IntCnt).ColumnName, ds.Tables(0).Rows(0)(IntCnt), 1)
+                                    FnAssignToDS1(dsReqd, ds.Tables(0).Columns(IntCnt).ColumnName, ds.Tables(0).Rows(0)(IntCnt), dsReqd.Tables("ITEMDET").Rows.Count - 1)
                                 Next
 
                             End If
@@ -176,9 +176,9 @@ Namespace BRS_OM
                                 ' screen data is not returned on this path.
                                 dsobj = objthedll.FnXMLToDS(dsReqd.Tables(0).Rows(0)(0), "")
 
-                                ' The whole screen of the first selected branch becomes the base.
-                                ' Later branches only add grid rows to it.
-                                If inti = 0 Then
+                                ' The whole screen of the first selected branch with a pending
+                                ' record becomes the base. Later branches only add grid rows to it.
+                                If dsFnlRet.Tables.Count = 0 Then
                                     dsFnlRet = dsobj.Copy
                                 Else
                                     strGrdXml = dsobj.Tables("TBLCONTROL").Rows(0)("DataGrid1")
@@ -189,9 +189,8 @@ Namespace BRS_OM
                                     DRBiilsDet = dsTemp.Tables("ITEMDET").NewRow()
                                     dsTemp.Tables("ITEMDET").Rows.Add(DRBiilsDet)
                                     For IntCnt = 0 To dsnew.Tables(0).Columns.Count - 1
-                                        ' Row inti is the row just added only while the base grid
-                                        ' held one row and each earlier branch added exactly one.
-                                        FnAssignToDS1(dsTemp, dsnew.Tables(0).Columns(IntCnt).ColumnName, dsnew.Tables(0).Rows(0)(IntCnt), inti)
+                                        ' The last row is the row just added.
+                                        FnAssignToDS1(dsTemp, dsnew.Tables(0).Columns(IntCnt).ColumnName, dsnew.Tables(0).Rows(0)(IntCnt), dsTemp.Tables("ITEMDET").Rows.Count - 1)
                                     Next
 
                                     StrFnlGrdXml = objthedll.FnDSToXML(dsTemp)
@@ -205,6 +204,9 @@ Namespace BRS_OM
                         Next
 
 
+                        If dsFnlRet.Tables.Count = 0 Then
+                            dsFnlRet = dsobj
+                        End If
                         xmlstr = objxmlmsg.FuncSetXMLString(colnEntVar, dsFnlRet, StrErrMsg)
                         StrRet(0) = "-1"
                         StrRet(1) = xmlstr
