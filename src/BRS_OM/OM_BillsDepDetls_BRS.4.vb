@@ -184,12 +184,12 @@ Partial Public Class OM_BillsDepDetls_BRS
                         Dim RC As String
                         ' The count is taken before the add, so it is the new row's index. For
                         ' example, with 3 rows the new row is row 3.
-                        RC = CStr(dsnew.Tables(0).Rows.Count)
                         Dim drow As DataRow
-                        drow = dsnew.Tables("ITEMDET").NewRow
-                        dsnew.Tables("ITEMDET").Rows.Add(drow)
 
                         For Me.k = 0 To dsDtl.Tables(0).Rows.Count - 1
+                            RC = CStr(dsnew.Tables(0).Rows.Count)
+                            drow = dsnew.Tables("ITEMDET").NewRow
+                            dsnew.Tables("ITEMDET").Rows.Add(drow)
                             For Me.j = 0 To dsDtl.Tables(0).Columns.Count() - 1
 
                                 ' Columns are matched by position between dsDtl and dsnew, so both
@@ -220,8 +220,9 @@ Partial Public Class OM_BillsDepDetls_BRS
                 StrInsGrpID = FnSetAutoNum(strunqid, "IGRP", StrOprBrId)
                 ' CommAmt must be present and numeric, because CDbl throws on DBNull.
                 dblCommChrg = CDbl(ds.Tables(0).Rows(Me.i).Item("CommAmt"))
-                ' When the column is missing or null, the value from the previous instrument row
-                ' stays in place.
+                ' When a column is missing or null, its value is cleared for this instrument row.
+                StrWaiveOthBnkChrg = ""
+                dblOBChrg = 0
                 If ds.Tables(0).Columns.Contains("WaiveOthBnkChrg") = True Then
                     If Not IsDBNull(ds.Tables(0).Rows(Me.i).Item("WaiveOthBnkChrg")) Then
                         StrWaiveOthBnkChrg = CStr(ds.Tables(0).Rows(Me.i).Item("WaiveOthBnkChrg"))
@@ -268,6 +269,8 @@ Partial Public Class OM_BillsDepDetls_BRS
 
                         If objCom <> "" Then
                             DsComXml = objthedll.FnXMLToDS(objCom, "")
+                        Else
+                            DsComXml = New DataSet
                         End If
                         If DsComXml.Tables.Count > 0 Then
                             If DsComXml.Tables(0).Rows.Count > 0 Then
@@ -375,8 +378,8 @@ Partial Public Class OM_BillsDepDetls_BRS
                     If IsFASInstNo Then
 
                         ' Commission forms a pair of own and opposite ledgers plus a receipt in
-                        ' dsfas, and only when CommAmt is above zero.
-                        If dblCommChrg > 0 Then
+                        ' dsfas, only on the first account-link row and only when CommAmt is above zero.
+                        If dblCommChrg > 0 And Me.j = 0 Then
 
                             If Not FnFormCommLdgr(dsxml) Then
                                 Exit For
@@ -445,8 +448,8 @@ Partial Public Class OM_BillsDepDetls_BRS
 
 
                         If StrRtnILP(0) <> "-1" Then
-                            ' Exit For leaves only the account-row loop, and the next instrument
-                            ' row is still processed.
+                            ' Exit For leaves the account-row loop, and the instrument loop then
+                            ' stops as well.
                             Exit For
                         End If
 
@@ -463,13 +466,16 @@ Partial Public Class OM_BillsDepDetls_BRS
                     StrOppXML = ""
                     StrDetID = ""
                 Next
+                If StrRtnILP(0) <> "-1" Then
+                    Exit For
+                End If
+                objdal1.FnBRS_sUpdInstrStatus(strunqid, BRIDL, StrInstNo)
             Next
-            ' Commit or rollback follows the last insert result. The status update uses BRIDL and
-            ' StrInstNo from the last row handled.
+            ' Commit or rollback follows the last insert result. Each instrument's status is
+            ' updated after its rows are posted.
             If StrRtnILP(0) = "-1" Then
 
                 StrLclRet(0) = StrRtnILP(0)
-                objdal1.FnBRS_sUpdInstrStatus(strunqid, BRIDL, StrInstNo)
                 Dim StrFASDesc As String
                 StrFASDesc = COLLMsg.FnAssgnMsgParam(StrRtnILP(1).ToString, objthedll.FNReadResource("P023", strlang, "MSG"))
 
@@ -478,6 +484,7 @@ Partial Public Class OM_BillsDepDetls_BRS
                 StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P023", "Process", StrFASDesc, "")
                 Call objDATxn.FuncCommitTransaction(strunqid)
             Else
+                StrLclRet(0) = "0"
                 StrErrMsg = StrRtnILP(1)
                 Call ProcFailedInstrNo(InstrNo)
                 Call objDATxn.FuncRollbackTransaction(strunqid)
@@ -500,8 +507,9 @@ Partial Public Class OM_BillsDepDetls_BRS
             Return StrLclRet
 
         Catch ex As Exception
-            ' After rollback the function has no return value, so callers get Nothing.
+            ' After rollback the exception is passed on to the caller.
             objDATxn.FuncRollbackTransaction(strunqid)
+            Throw
         Finally
             ' The datasets and strings are class fields, so they are emptied here for the next
             ' call on this instance.
@@ -511,6 +519,7 @@ Partial Public Class OM_BillsDepDetls_BRS
             ProcClearDS(dsfas)
             ProcClearDS(ds)
             ProcClearDS(dsnew)
+            ProcClearDS(ds2)
             StrXMLPost = ""
             StrFASPost = ""
         End Try
