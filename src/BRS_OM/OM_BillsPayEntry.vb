@@ -397,7 +397,7 @@ Public Class OM_BillsPayEntry
                                         ' the first link row defines the nested table's columns.
                                         ' If the filter leaves no rows, the nested dataset has an
                                         ' empty ITEMDET table.
-                                        FnAssignToDS1(dsItmDetl, dv.Table.Columns(l).ColumnName, dv.Table.DefaultView(k).Item(l), k)
+                                        FnAssignToDS1(dsItmDetl, dv.Table.Columns(l).ColumnName, Convert.ToString(dv.Table.DefaultView(k).Item(l)), k)
                                     Next
                                 Next
                                 ' The nested dataset is stored as an attribute-format XML string
