@@ -471,12 +471,12 @@ Public Class OM_BillsPayStat
                     If strFlg = "-1" Then
                         objDATxn.FuncCommitTransaction(strunqid)
                         TxnFlag = False
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", "en-US", "MSG"), "")
                     Else
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
+                        StrLclRet(0) = "0"
                     End If
-
-                    StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", "en-US", "MSG"), "")
                     StrLclRet(1) = StrErrMsg
                 Case "A"
                     Dim ds, dsnew1, dsnewacc As New DataSet
@@ -493,7 +493,6 @@ Public Class OM_BillsPayStat
                         If StrRet1(0) = "2" Then
                             strMsgID = "P014"
                             StrLclRet(0) = "0"
-                            StrErrMsg = strScrMVal
                             StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strMsgID, "PROCESS", objthedll.FNReadResource(strMsgID, "en-US", "MSG") & ":" & strScrMVal, "")
                         ElseIf StrRet1(0) = "3" Then
                             strMsgID = "P007"
@@ -509,10 +508,11 @@ Public Class OM_BillsPayStat
                             StrLclRet(0) = "0"
                             StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strMsgID, "PROCESS", objthedll.FNReadResource(strMsgID, "en-US", "MSG") & ":" & strScrMVal, "")
                         End If
+                        If StrRet1(0) <> "1" Then strFlg = "0"
                     Next
-                    ' StrRet1 holds only the result for the last selected row, so this test is
-                    ' decided by that row alone.
-                    If StrRet1(0) = "1" Then
+                    ' StrRet1 holds only the result for the last selected row; strFlg records
+                    ' whether any selected row failed its approve check.
+                    If StrRet1(0) = "1" And strFlg = "-1" Then
                         strxml = dsobj.Tables("TBLCONTROL").Rows(0).Item("GrdPayDet_GrdXml")
                         ds = objthedll.FnXMLToDS(strxml)
                         dt = ds.Tables(0).Copy()
@@ -553,10 +553,11 @@ Public Class OM_BillsPayStat
                         For Key1 As Integer = 0 To ds.Tables(0).Rows.Count - 1
                             strScrMVal = ds.Tables(0).Rows(Key1)("BRDID")
                             StrRet2 = objuna.FnDeleteUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrId)
+                            If Not StrRet2(0) = "-1" Then strFlg = "0"
                         Next
-                        ' The commit requires both the entry update and the last queue delete to
-                        ' return "-1". StrRet2 holds only the last delete's result.
-                        If StrLclRet(0) = "-1" And StrRet2(0) = "-1" Then
+                        ' The commit requires the entry update and every queue delete to return
+                        ' "-1". StrRet2 holds only the last delete's result; strFlg records any failure.
+                        If StrLclRet(0) = "-1" And StrRet2(0) = "-1" And strFlg = "-1" Then
                             objDATxn.FuncCommitTransaction(strunqid)
                             TxnFlag = False
                             ' The selection is cleared only after a commit, so a rolled-back
@@ -565,6 +566,7 @@ Public Class OM_BillsPayStat
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
+                            If StrLclRet(0) = "-1" Then StrLclRet(0) = "0"
                         End If
 
                         If StrLclRet(0) = "-1" Then
@@ -572,6 +574,7 @@ Public Class OM_BillsPayStat
                             StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strMsgID, "PROCESS", objthedll.FNReadResource(strMsgID, "en-US", "MSG"), "")
                         Else
                             strMsgID = "E014"
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strMsgID, "PROCESS", objthedll.FNReadResource(strMsgID, "en-US", "MSG"), "")
                         End If
                     End If
                     StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
@@ -588,8 +591,9 @@ Public Class OM_BillsPayStat
                     For Key = 0 To ds1.Tables(0).Rows.Count - 1
                         strScrMVal = ds1.Tables(0).Rows(Key)("BRDID")
                         ' StrLclRet is overwritten on every pass and then again by the update
-                        ' below, so individual reject results do not decide the commit.
+                        ' below, so strFlg records any failed reject for the commit decision.
                         StrLclRet = objuna.FnReject(strunqid, strMnuID, strScrMVal, StrOprBrId)
+                        If Not StrLclRet(0) = "-1" Then strFlg = "0"
                     Next
 
                     ds = (objthedll.FnXMLToDS(dsobj.Tables("TBLCONTROL").Rows(0).Item("GrdPayDet_GrdXml")))
@@ -621,6 +625,7 @@ Public Class OM_BillsPayStat
                     strxml = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     objdal.ScrXmlSchema = _ScrXmlSchema
                     StrLclRet = objdal.FnBRS_sBillsEntry_Upd(strunqid, strxml, ConfigXML, AllowOverride)
+                    If strFlg = "0" Then StrLclRet(0) = "0"
                     ' When the update does not return "-1", the transaction is not ended here.
                     ' TxnFlag stays True, and the Finally block rolls it back.
                     If StrLclRet(0) = "-1" Then
@@ -800,7 +805,7 @@ Public Class OM_BillsPayStat
                             dr = dssel.Tables("ITEMDET").NewRow()
                             dssel.Tables("ITEMDET").Rows.Add(dr)
                             For intAdd = 0 To dsnews.Tables(0).Columns.Count - 1
-                                FnAssignToDS1(dssel, dsnews.Tables(0).Columns(intAdd).ColumnName, dsnews.Tables(0).Rows(0)(intAdd), intk)
+                                FnAssignToDS1(dssel, dsnews.Tables(0).Columns(intAdd).ColumnName, dsnews.Tables(0).Rows(0)(intAdd), dssel.Tables("ITEMDET").Rows.Count - 1)
                             Next
 
                         End If
@@ -831,7 +836,7 @@ Public Class OM_BillsPayStat
                                 dr1 = dsnewm1.Tables("ITEMDET").NewRow()
                                 dsnewm1.Tables("ITEMDET").Rows.Add(dr1)
                                 For intAdd = 0 To dsnew1.Tables(0).Columns.Count - 1
-                                    FnAssignToDS1(dsnewm1, dsnew1.Tables(0).Columns(intAdd).ColumnName, dsnew1.Tables(0).Rows(0)(intAdd), 1)
+                                    FnAssignToDS1(dsnewm1, dsnew1.Tables(0).Columns(intAdd).ColumnName, dsnew1.Tables(0).Rows(0)(intAdd), dsnewm1.Tables("ITEMDET").Rows.Count - 1)
                                 Next
                                 strnewm = objthedll.FnDSToXML(dsnewm1)
                                 dsnewdef.Tables("TBLCONTROL").Rows(0).Item("GrdPayDet_GrdXml") = strnewm
@@ -852,6 +857,8 @@ Public Class OM_BillsPayStat
             Exit Function
         Catch ex As Exception
             Throw
+        Finally
+            objDATxn.FuncCloseConnection(strunqid)
         End Try
     End Function
 

@@ -93,6 +93,18 @@ Public Class OM_BillsPayStatTests
     End Sub
 
     <Fact>
+    Public Sub ApprovalOfAnItemThatIsNotQueuedApprovesNone()
+        Dim i1 As Item = NewItem(), i2 As Item = NewItem()
+        Dim strMnu As String = ApprovalMenu()
+        SetToDB("MC", "MAKER", Tables(i2, Grid(i2)), strMnu)
+        Dim arrRtn() As String = SetToDB("A", "CHECKER", Tables(i1, Grid(i1).Replace("</NewDataSet>", "") & Grid(i2).Replace("<NewDataSet>", "")), strMnu)
+        Assert.Equal("0", arrRtn(0))
+        Assert.DoesNotContain("ID=""P003""", arrRtn(1))
+        Assert.Equal(strUnchanged, Stat(i1))
+        Assert.Equal(strUnchanged, Stat(i2))
+    End Sub
+
+    <Fact>
     Public Sub RejectedStatusLeavesTheItemAsItWas()
         Dim i As Item = NewItem()
         Dim strMnu As String = ApprovalMenu()
