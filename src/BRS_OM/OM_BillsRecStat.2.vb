@@ -307,7 +307,7 @@ Partial Public Class OM_BillsRecStat
                             StrLclRet(0) = "0"
                             StrErrMsg1 = objthedll.FNReadResource("P037", strlang, "MSG")
 
-                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P037", "PROCESS", ErrMsg, "")
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P037", "PROCESS", WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(StrLclRet(1).ToString, StrErrMsg1), "")
                             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
 
                             Return StrLclRet
@@ -322,9 +322,12 @@ Partial Public Class OM_BillsRecStat
                         StrRet = objdal.FnBRS_sBillsEntry_Upd(strunqid, _
                                             objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg), strDpgrpID, AllowOverride)
 
-                        If StrLclRet(0) <> "-1" Then
+                        If StrRet(0) <> "-1" Then
                             TxnFlag = False
                             objDATxn.FuncRollbackTransaction(strunqid)
+                            StrLclRet(0) = "0"
+                            StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                            Return StrLclRet
                         Else
                             TxnFlag = False
                             objDATxn.FuncCommitTransaction(strunqid)
@@ -487,7 +490,7 @@ Partial Public Class OM_BillsRecStat
                     End If
                     '******** End Of Transaction Block *******
 
-                    StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", "en-US", "MSG"), "")
+                    StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strlang, "MSG"), "")
 
                     ' This falls through to the shared exit, where slot 1 is replaced by the
                     ' screen XML carrying this message. Slot 0 keeps the status of the last call
@@ -659,9 +662,12 @@ Partial Public Class OM_BillsRecStat
                                 End If
 
                                 StrRet = objdal.FnBRS_sBillsEntry_Upd(strunqid, objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg), strDpgrpID, AllowOverride)
-                                If StrLclRet(0) <> "-1" Then
+                                If StrRet(0) <> "-1" Then
                                     TxnFlag = False
                                     objDATxn.FuncRollbackTransaction(strunqid)
+                                    StrLclRet(0) = "0"
+                                    StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                                    Return StrLclRet
                                 Else
                                     TxnFlag = False
 
@@ -771,9 +777,12 @@ Partial Public Class OM_BillsRecStat
 
                             objDATxn.FuncBeginTransaction(strunqid, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                             StrRet = objdal.FnBRS_sBillsEntry_Upd(strunqid, objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg), strDpgrpID, AllowOverride)
-                            If StrLclRet(0) <> "-1" Then
+                            If StrRet(0) <> "-1" Then
                                 TxnFlag = False
                                 objDATxn.FuncRollbackTransaction(strunqid)
+                                StrLclRet(0) = "0"
+                                StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                                Return StrLclRet
                             Else
                                 TxnFlag = False
                                 objDATxn.FuncCommitTransaction(strunqid)
@@ -856,7 +865,7 @@ Partial Public Class OM_BillsRecStat
 
                     
                     For k = 0 To DSTemp11.Tables(0).Rows.Count - 1
-                        StrOldDgrd = StrOldDgrd + dsobj.Tables("TBLCONTROL").Rows(0)("GrdActDet_GrdXml")
+                        StrOldDgrd = dsobj.Tables("TBLCONTROL").Rows(0)("GrdActDet_GrdXml")
                         StrOldDgrd = Replace(StrOldDgrd, "<NewDataSet>", "")
                         StrOldDgrd = Replace(StrOldDgrd, "</NewDataSet>", "")
                     Next
