@@ -118,9 +118,9 @@ Partial Public Class OM_BillsRecStat
                                     drows = tmpds1.Tables("ITEMDET").NewRow
                                     tmpds1.Tables("ITEMDET").Rows.Add(drows)
                                     For k = 0 To StrMultiVal.Table.Columns.Count - 1
-                                        ' CStr raises InvalidCastException on a DBNull cell, so an
-                                        ' account detail with a null column stops the whole event.
-                                        FnAssignToDS1(tmpds1, StrMultiVal.Table.Columns(k).ColumnName, CStr(StrMultiVal.Table.DefaultView(accdetindex).Item(k)), accdetindex)
+                                        ' Convert.ToString turns a DBNull cell into an empty string,
+                                        ' so an account detail with a null column is still copied.
+                                        FnAssignToDS1(tmpds1, StrMultiVal.Table.Columns(k).ColumnName, Convert.ToString(StrMultiVal.Table.DefaultView(accdetindex).Item(k)), accdetindex)
                                     Next
                                 Next
                                 retstract = objthedll.FnXMLInAttrFrmt(tmpds1)
@@ -147,7 +147,7 @@ Partial Public Class OM_BillsRecStat
                             drowsorg = DsOrg.Tables("ITEMDET").NewRow
                             DsOrg.Tables("ITEMDET").Rows.Add(drowsorg)
                             For k = 0 To ds.Tables(0).Columns.Count - 1
-                                FnAssignToDS1(DsOrg, ds.Tables(0).Columns(k).ColumnName, CStr(ds.Tables(0).Rows(0).Item(k)), 1)
+                                FnAssignToDS1(DsOrg, ds.Tables(0).Columns(k).ColumnName, CStr(ds.Tables(0).Rows(0).Item(k)), DsOrg.Tables("ITEMDET").Rows.Count - 1)
                             Next
                         End If
                     Next
@@ -165,9 +165,8 @@ Partial Public Class OM_BillsRecStat
 
                             dsobj = objthedll.FnXMLToDS(dsact.Tables(0).Rows(0)(0), "")
                             ' The first pending entry's screen becomes the template. Later items
-                            ' depend on the first selected item having returned a pending entry,
-                            ' since only then does tmpds get a TBLCONTROL table.
-                            If i = 0 Then
+                            ' are added to it once tmpds holds a TBLCONTROL table.
+                            If tmpds.Tables("TBLCONTROL") Is Nothing Then
                                 tmpds = dsobj.Copy
                             Else
                                 retstr = dsobj.Tables("TBLCONTROL").Rows(0).Item("DataGrid1")
@@ -178,9 +177,8 @@ Partial Public Class OM_BillsRecStat
                                 drowsnew = DsLocal.Tables("ITEMDET").NewRow
                                 DsLocal.Tables("ITEMDET").Rows.Add(drowsnew)
                                 For k = 0 To dsnew.Tables(0).Columns.Count - 1
-                                    ' RowID i matches the newly added row only when every earlier
-                                    ' item also returned a pending entry.
-                                    FnAssignToDS1(DsLocal, dsnew.Tables(0).Columns(k).ColumnName, CStr(dsnew.Tables(0).Rows(0).Item(k)), i)
+                                    ' RowID points at the newly added row, the last one in ITEMDET.
+                                    FnAssignToDS1(DsLocal, dsnew.Tables(0).Columns(k).ColumnName, CStr(dsnew.Tables(0).Rows(0).Item(k)), DsLocal.Tables("ITEMDET").Rows.Count - 1)
                                 Next
                                 stract = objthedll.FnDSToXML(DsLocal)
                                 tmpds.Tables("TBLCONTROL").Rows(0).Item("DataGrid1") = stract
