@@ -57,6 +57,10 @@ Namespace BRS_OM
             Dim StrXMLDtlDep As String
             Dim StrTmpStr As String
             Dim StrErrMsgParam As String
+            Dim blnPosted As Boolean
+            Dim blnNewBuilt As Boolean
+            Dim lstGridRow As New System.Collections.Generic.List(Of Integer)
+            Dim intGridRow As Integer
 
             Try
                 ds1 = New DataSet
@@ -99,18 +103,23 @@ Namespace BRS_OM
                             Dim StrAccdetsInstrs As String
                             StrAccdetsInstrs = ds1.Tables(0).Rows(i)("hdnaccdet")
                             ds4 = objthedll.FnXMLToDS(StrAccdetsInstrs, "")
-                            If i = 0 Then
+                            If Not blnNewBuilt Then
                                 dsnew = ds4.Copy()
+                                blnNewBuilt = True
+                                For k = 0 To ds4.Tables(0).Rows.Count - 1
+                                    lstGridRow.Add(i)
+                                Next
                             Else
 
                                 Dim intNewrow As String
-                                ' Taken before the add, this count is the index of the row added
-                                ' below.
-                                intNewrow = dsnew.Tables(0).Rows.Count
                                 Dim rowNew As DataRow
-                                rowNew = dsnew.Tables("ITEMDET").NewRow()
-                                dsnew.Tables("ITEMDET").Rows.Add(rowNew)
                                 For k = 0 To ds4.Tables(0).Rows.Count - 1
+                                    ' Taken before the add, this count is the index of the row added
+                                    ' below.
+                                    intNewrow = dsnew.Tables(0).Rows.Count
+                                    rowNew = dsnew.Tables("ITEMDET").NewRow()
+                                    dsnew.Tables("ITEMDET").Rows.Add(rowNew)
+                                    lstGridRow.Add(i)
                                     For j = 0 To ds4.Tables(0).Columns.Count - 1
                                         ' Values are matched by dsnew's column name at the same
                                         ' ordinal, so ds4 and dsnew must share column order.
@@ -120,6 +129,14 @@ Namespace BRS_OM
                             End If
                         End If
                     Next
+                    ' ds gets one grid row per account row of dsnew, in its order, so that row j
+                    ' of both belongs to the same instrument.
+                    Dim dtAcct As DataTable = ds.Tables(0).Clone()
+                    For Each intGridRow In lstGridRow
+                        dtAcct.ImportRow(ds.Tables(0).Rows(intGridRow))
+                    Next
+                    ds.Tables.Clear()
+                    ds.Tables.Add(dtAcct)
                 End If
 
 
@@ -136,6 +153,9 @@ Namespace BRS_OM
                 'Loop for each of the decided accounts 
                 For j = 0 To dsnew.Tables(0).Rows.Count - 1
                     IntHdrCnt = j
+                    blnPosted = False
+                    StrRecpayDsc = ""
+                    dblOBChrg = 0
                     dblCommChrg = ds.Tables(0).Rows(j)("CommAmt")
                     If ds.Tables(0).Columns.Contains("WaiveOthBnkChrg") Then
                         If Not (Microsoft.VisualBasic.IsDBNull(ds.Tables(0).Rows(j)("WaiveOthBnkChrg"))) Then
@@ -184,6 +204,7 @@ Namespace BRS_OM
 
                                 StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                                 FnPostSetToDB = StrLclRet
+                                Call objDATxn.FuncRollbackTransaction(strunqid)
                                 Exit Function
                             End If
 
@@ -206,6 +227,8 @@ Namespace BRS_OM
                         StrRtnSAMXML = objBnkSys.Fn_SAM_sGetChrgs(strunqid, strMnuID, strTxnAcctID, "BCHK", dsnew.Tables(0).Rows(j)("BRID_BRS_tInstrAcctLink"), dsnew.Tables(0).Rows(j)("PrdID"), dsnew.Tables(0).Rows(j)("AcctID"), strBusnDt)
                         If Not StrRtnSAMXML = "" Then
                             dsChrg_rd = objthedll.FnXMLToDS(StrRtnSAMXML, "")
+                        Else
+                            dsChrg_rd = New DataSet
                         End If
 
                         If dsChrg_rd.Tables.Count > 0 Then
@@ -406,6 +429,10 @@ Namespace BRS_OM
                     ' buffers are emptied for the next one. Any other value stops the loop.
                     If StrRtnILP(0) = "-1" Then
                         Call objDATxn.FuncCommitTransaction(strunqid)
+                        blnPosted = True
+                        If j < dsnew.Tables(0).Rows.Count - 1 Then
+                            Call objDATxn.FuncBeginTransaction(strunqid, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.IsolationLevel_ReadCommitted)
+                        End If
                         Call ProcClearDS(dsxml)
                         Call ProcClearDS(dsOppxml)
                         Call ProcClearDS(dsfas)
@@ -426,18 +453,20 @@ Namespace BRS_OM
                     StrErrMsg = StrRtnILP(1)
                     Call ProcFailedInstrNo(InstrNo)
                     Call objDATxn.FuncRollbackTransaction(strunqid)
-                ElseIf StrRtnILP(0) = "-1" Then
+                ElseIf StrRtnILP(0) = "-1" And blnPosted Then
                     StrLclRet(0) = StrRtnILP(0)
                     ' The process message P023 is filled in with the value returned in
                     ' StrRtnILP(1), after P020.
                     StrErrMsgParam = objxmlmsg.FnAssgnMsgParam(StrRtnILP(1).ToString, objthedll.FNReadResource("P023", strlang, "MSG"))
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "Process", objthedll.FNReadResource("P020", strlang, "MSG"), "")
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P023", "Process", StrErrMsgParam, "")
+                Else
+                    Call objDATxn.FuncRollbackTransaction(strunqid)
                 End If
 
-                ' P037 is added only when StrInstrNo is set and the last posting did not return
-                ' "-1". Otherwise the screen fields are blanked so the form comes back empty.
-                If StrInstrNo <> "" And (StrRtnILP(0) = Nothing Or StrRtnILP(0) <> "-1") Then
+                ' P037 is added only when StrInstrNo is set and the last account was not posted
+                ' with "-1". Otherwise the screen fields are blanked so the form comes back empty.
+                If StrInstrNo <> "" And (StrRtnILP(0) = Nothing Or StrRtnILP(0) <> "-1" Or Not blnPosted) Then
                     StrErrMsg1 = objthedll.FNReadResource("P037", strlang, "MSG")
                     StrErrMsgParam = objxmlmsg.FnAssgnMsgParam(StrInstrNo, StrErrMsg1)
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P037", "PROCESS", StrErrMsgParam, "")

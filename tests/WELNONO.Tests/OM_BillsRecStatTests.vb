@@ -155,6 +155,16 @@ Public Class OM_BillsRecStatTests
     End Sub
 
     <Theory, InlineData("OM_BillsRecStat"), InlineData("OM_BillsRecStat_CCC"), InlineData("OM_BillsRecStat_EMP")>
+    Public Sub PostingSkipsABillThatIsNotRealisedAndPostsTheNext(ByVal strClass As String)
+        Dim b1 As Bill = NewBill(), b2 As Bill = NewBill()
+        Dim strGrid As String = Grid(b1, "Returned").Replace("</ITEMDET></NewDataSet>", "</ITEMDET>") & Grid(b2).Replace("<NewDataSet><ITEMDET>", "<ITEMDET>")
+        Dim arrRtn() As String = Scr(strClass).FnPostSetToDB(Req("MC", "MAKER", Tables(b2, strGrid), "BILLSTAT"), False)
+        Assert.Equal("-1", arrRtn(0))
+        Assert.Equal(b2.InstrNo, Scalar("SELECT d.TxnChqNo FROM INT_tInstLdgrHdr h JOIN INT_tInstLdgrDet d ON d.HdrPKID = h.PKID WHERE h.AcctID = @p0", b2.SBAcct))
+        Assert.Equal("0", Scalar("SELECT COUNT(*) FROM INT_tInstLdgrHdr WHERE AcctID = @p0", b1.SBAcct))
+    End Sub
+
+    <Theory, InlineData("OM_BillsRecStat"), InlineData("OM_BillsRecStat_CCC"), InlineData("OM_BillsRecStat_EMP")>
     Public Sub PostingAnAccountWhoseOperationHasNoGLHeadsNamesTheBillAndPostsNothing(ByVal strClass As String)
         Dim b As Bill = NewBill(blnHeads:=False)
         Dim arrRtn() As String = Scr(strClass).FnPostSetToDB(Req("MC", "MAKER", Tables(b, Grid(b)), "BILLSTAT"), False)
