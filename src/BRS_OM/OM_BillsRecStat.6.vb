@@ -29,8 +29,8 @@ Namespace BRS_OM
                 dsxml.Tables("HeaderLdgr").Rows.Add(drHeader)
                 colHeader = dsxml.Tables("HeaderLdgr").Columns
 
-                ' Always takes the operating branch from row 0 of dsnew, not from row j.
-                Dim strOprBrID As String = dsnew.Tables(0).Rows(0)("BRID_BRS_tInstrAcctLink")
+                ' Takes the operating branch from row j of dsnew, the current account link.
+                Dim strOprBrID As String = dsnew.Tables(0).Rows(j)("BRID_BRS_tInstrAcctLink")
                 Dim strPrdID As String = strTxnPrdID
                 Dim strCommType As String = "BRSOthBnkCom"
                 ' The framer is given dblCommChrg, while the detail line below records dblOBChrg
