@@ -164,7 +164,7 @@ Partial Public Class OM_BillsRecStat
                 Call FnAssignToDS2(dsOppxml, "BusnsDt", strBusnDt, 0)
                 Call FnAssignToDS2(dsOppxml, "GrdRecStatus", "I", 0)
                 Call FnAssignToDS2(dsOppxml, "CyFK", "INR", 0)
-                Call FnAssignToDS2(dsOppxml, "LstApprvdB0", strUsrID, 0)
+                Call FnAssignToDS2(dsOppxml, "LstApprvdBy", strUsrID, 0)
                 Call FnAssignToDS2(dsOppxml, "LstApprvdDt", strCrtdDt, 0)
                 Call FnAssignToDS2(dsOppxml, "Approve", "0", 0)
                 Call FnAssignToDS2(dsOppxml, "Reject", "N", 0)
