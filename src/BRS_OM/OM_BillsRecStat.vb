@@ -161,7 +161,7 @@ Partial Public Class OM_BillsRecStat
                     ' "6" adds the P010 message, and StrRet(0) stays "6".
                     If StrRet(0) = "6" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", objthedll.FNReadResource("P010", "en-US", "MSG"), "")
-                        StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
+                        StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     ElseIf StrRet(0) <> "0" Then
                         dsAccount = objthedll.FnXMLToDS(StrRet(1), "")
                         ds = objthedll.FnXMLToDS(dsAccount.Tables(0).Rows(0)(0), "")
@@ -354,7 +354,7 @@ Partial Public Class OM_BillsRecStat
                     strxml = objthedll.FnXMLInAttrFrmt(dsHisGrid)
                     dsobj.Tables("TBLCONTROL").Rows(0)("DataGrid1") = strxml
 
-                    dsAuth = objdal.FnBRS_sRecStatDetls(strunqid, dsobj.Tables(strTblName).Rows(0)("BrID"), dsobj.Tables(strTblName).Rows(0)("BRSPrdId"), dsobj.Tables(strTblName).Rows(0)("BRSAcctID"), strMnuID, "")
+                    dsAuth = objdal.FnBRS_sRecStatDetls(strunqid, dsobj.Tables(strTblName).Rows(0)("BrID"), dsobj.Tables(strTblName).Rows(0)("BRSPrdId"), dsobj.Tables(strTblName).Rows(0)("BRSAcctID"), dsobj.Tables("TBLCONTROL").Rows(0)("UptoDate"), strMnuID)
 
 
                     If dsAuth.Tables.Count > 0 Then
