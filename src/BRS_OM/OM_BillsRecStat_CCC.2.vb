@@ -222,24 +222,23 @@ Namespace BRS_OM
 
                             If StrLclRet(0) <> "-1" Then
                                 objDATxn.FuncRollbackTransaction(strunqid)
+                                TxnFlag = False
                                 StrLclRet(0) = "0"
                                 StrErrMsg1 = objthedll.FNReadResource("P037", strlang, "MSG")
-                                StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P037", "PROCESS", strmsg, "")
+                                StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P037", "PROCESS", FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(StrLclRet(1).ToString, StrErrMsg1), "")
                                 StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                                 Return StrLclRet
                             End If
-                            ' The posting is committed here, before a new transaction is opened
-                            ' for the bills update. A rollback of the update at 194 does not undo
-                            ' the posting.
-                            objDATxn.FuncCommitTransaction(strunqid)
-                            objDATxn.FuncBeginTransaction(strunqid, DAComCon.UdtTransactionLevel.BeginTran)
-
-                            StrRet = objdal.FnBRS_sBillsEntry_Upd(strunqid, objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg), Groupid, AllowOverride)
+                            ' The posting and the bills update share one transaction, so a
+                            ' rollback of the update at 194 also undoes the posting.
+                            StrLclRet = objdal.FnBRS_sBillsEntry_Upd(strunqid, objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg), Groupid, AllowOverride)
                             If StrLclRet(0) <> "-1" Then
                                 ' TxnFlag is cleared along with the commit or rollback, so Finally
                                 ' does not roll back a second time.
                                 TxnFlag = False
                                 objDATxn.FuncRollbackTransaction(strunqid)
+                                StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                                Return StrLclRet
                             Else
                                 TxnFlag = False
                                 objDATxn.FuncCommitTransaction(strunqid)
@@ -342,7 +341,7 @@ Namespace BRS_OM
 
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
-                            TxnFlag = True
+                            TxnFlag = False
 
                         End If
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", _
@@ -474,11 +473,13 @@ Namespace BRS_OM
                                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                                         Return StrLclRet
                                     End If
-                                    StrRet = objdal.FnBRS_sBillsEntry_Upd(strunqid, objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg), Groupid, AllowOverride)
+                                    StrLclRet = objdal.FnBRS_sBillsEntry_Upd(strunqid, objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg), Groupid, AllowOverride)
 
                                     If StrLclRet(0) <> "-1" Then
                                         TxnFlag = False
                                         objDATxn.FuncRollbackTransaction(strunqid)
+                                        StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                                        Return StrLclRet
                                     Else
                                         TxnFlag = False
 
@@ -556,10 +557,12 @@ Namespace BRS_OM
                                     End If
 
                                     objDATxn.FuncBeginTransaction(Me.strunqid, DAComCon.UdtTransactionLevel.BeginTran)
-                                    StrRet = objdal.FnBRS_sBillsEntry_Upd(strunqid, objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg), Groupid, AllowOverride)
+                                    StrLclRet = objdal.FnBRS_sBillsEntry_Upd(strunqid, objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg), Groupid, AllowOverride)
                                     If StrLclRet(0) <> "-1" Then
                                         TxnFlag = False
                                         objDATxn.FuncRollbackTransaction(strunqid)
+                                        StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                                        Return StrLclRet
                                     Else
                                         TxnFlag = False
                                         objDATxn.FuncCommitTransaction(strunqid)
@@ -622,12 +625,10 @@ Namespace BRS_OM
                         Call FnAssignToDS(dsrj, "RealzReject", "Y")
                         Call FnAssignToDS(dsrj, "RealzSendToEdit", "N")
 
-                        ' strScrParam has not been assigned before this point in reject mode. In
-                        ' VB, Nothing + String gives the string alone. The account grid XML is
-                        ' appended once per row. For example, two rows leave two copies of its
-                        ' content, joined under one NewDataSet root at 535.
+                        ' The account grid XML is taken once from GrdActDet_GrdXml and wrapped
+                        ' under one NewDataSet root at 535.
                         For i = 0 To idsnew.Tables(0).Rows.Count - 1
-                            strScrParam = strScrParam + dsobj.Tables("TBLCONTROL").Rows(0)("GrdActDet_GrdXml")
+                            strScrParam = dsobj.Tables("TBLCONTROL").Rows(0)("GrdActDet_GrdXml")
                             strScrParam = Replace(strScrParam, "<NewDataSet>", "")
                             strScrParam = Replace(strScrParam, "</NewDataSet>", "")
                         Next
