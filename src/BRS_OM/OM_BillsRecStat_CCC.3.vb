@@ -158,7 +158,7 @@ Partial Public Class OM_BillsRecStat_CCC
                     ' row.
                     For k = 0 To dsGrid.Tables(0).Rows.Count - 1
 
-                        strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + dsGrid.Tables(0).Rows(k)("Brdid") + "|" + dsGrid.Tables(0).Rows(0)("AccountID") + "|" + dsobj.Tables(0).Rows(0)("BRSPrdId")
+                        strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + dsGrid.Tables(0).Rows(k)("Brdid") + "|" + dsGrid.Tables(0).Rows(k)("AccountID") + "|" + dsobj.Tables(0).Rows(0)("BRSPrdId")
                         StrLclRet = objuna.FnFetchFrmUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrId)
                         ' "-1" from FnFetchFrmUnAuth means a pending record was found.
                         If StrLclRet(0) = "-1" Then
@@ -169,7 +169,7 @@ Partial Public Class OM_BillsRecStat_CCC
                             dRow1 = dsOWGrid.Tables("ITEMDET").NewRow()
                             dsOWGrid.Tables("ITEMDET").Rows.Add(dRow1)
                             For j = 0 To ds.Tables(0).Columns.Count - 1
-                                FnAssignToDS1(dsOWGrid, ds.Tables(0).Columns(j).ColumnName, ds.Tables(0).Rows(0)(j), 1)
+                                FnAssignToDS1(dsOWGrid, ds.Tables(0).Columns(j).ColumnName, ds.Tables(0).Rows(0)(j), dsOWGrid.Tables("ITEMDET").Rows.Count - 1)
                             Next
                         End If
                     Next
@@ -181,7 +181,7 @@ Partial Public Class OM_BillsRecStat_CCC
                     Return StrRet
 
                 Else
-                    ' Only the record found at k = 0 is copied whole. Each later hit appends the
+                    ' Only the first record found is copied whole. Each later hit appends the
                     ' first row of its grid to that copy's DataGrid1.
                     For k = 0 To dsGrid.Tables(0).Rows.Count - 1
                         strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + dsGrid.Tables(0).Rows(k)("Brdid") + "|" + dsGrid.Tables(0).Rows(k)("AccountID") + "|" + dsobj.Tables(0).Rows(0)("BRSPrdId")
@@ -190,7 +190,7 @@ Partial Public Class OM_BillsRecStat_CCC
                         If StrLclRet(0) = "-1" Then
                             dsData = objthedll.FnXMLToDS(StrLclRet(1), "")
                             dsobj = objthedll.FnXMLToDS(dsData.Tables(0).Rows(0)(0), "")
-                            If k = 0 Then
+                            If dsLoanDet.Tables.Count = 0 Then
                                 dsLoanDet = dsobj.Copy
                             Else
                                 dgxml = dsobj.Tables("TBLCONTROL").Rows(0)("DataGrid1")
@@ -200,9 +200,9 @@ Partial Public Class OM_BillsRecStat_CCC
                                 dRow1 = dsIncomStmt.Tables("ITEMDET").NewRow()
                                 dsIncomStmt.Tables("ITEMDET").Rows.Add(dRow1)
                                 For j = 0 To dsnew.Tables(0).Columns.Count - 1
-                                    ' k is used as the row index, so the value lands on the new
-                                    ' row only when every earlier k also found a record.
-                                    FnAssignToDS1(dsIncomStmt, dsnew.Tables(0).Columns(j).ColumnName, dsnew.Tables(0).Rows(0)(j), k)
+                                    ' The last row index is used, so the value lands on the new
+                                    ' row.
+                                    FnAssignToDS1(dsIncomStmt, dsnew.Tables(0).Columns(j).ColumnName, dsnew.Tables(0).Rows(0)(j), dsIncomStmt.Tables("ITEMDET").Rows.Count - 1)
                                 Next
                                 finaldgxml = objthedll.FnDSToXML(dsIncomStmt)
                                 dsLoanDet.Tables("TBLCONTROL").Rows(0)("DataGrid1") = finaldgxml
