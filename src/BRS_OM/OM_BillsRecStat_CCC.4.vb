@@ -71,24 +71,29 @@ Partial Public Class OM_BillsRecStat_CCC
                     ' The column is dropped only from the copy; the loop keeps reading hdnaccdet
                     ' from ObjDs.
                     ds.Tables(0).Columns.Remove("hdnaccdet")
+                    dsnew = New DataSet
+                    Dim dtAcct As DataTable = ds.Tables(0).Clone()
                     For i = 0 To ObjDs.Tables(0).Rows.Count - 1
-                        ' Only realised rows reach dsnew, while ds keeps every grid row. The
-                        ' posting loop reads row j from both, so row j of each must describe the
-                        ' same instrument.
+                        ' Only realised rows reach dsnew, and ds keeps one grid row per account
+                        ' row of each. The posting loop reads row j from both, so row j of each
+                        ' must describe the same instrument.
                         If ObjDs.Tables(0).Rows(i).Item("Instrstat") = "Realised" Then
                             strExtNo = ObjDs.Tables(0).Rows(i).Item("hdnaccdet")
                             ObjDs3 = objthedll.FnXMLToDS(strExtNo, "")
-                            If i = 0 Then
+                            For k = 0 To ObjDs3.Tables(0).Rows.Count - 1
+                                dtAcct.ImportRow(ds.Tables(0).Rows(i))
+                            Next
+                            If dsnew.Tables.Count = 0 Then
                                 dsnew = ObjDs3.Copy
                             Else
-                                ' This is the row count before the new row is added, which is the
-                                ' index the copied values land on. With one row already present,
-                                ' the new row is index 1.
-                                Dim strcol1 As String = dsnew.Tables(0).Rows.Count
-                                Dim objrow4 As DataRow
-                                objrow4 = dsnew.Tables("ITEMDET").NewRow
-                                dsnew.Tables("ITEMDET").Rows.Add(objrow4)
                                 For k = 0 To ObjDs3.Tables(0).Rows.Count - 1
+                                    ' This is the row count before the new row is added, which is the
+                                    ' index the copied values land on. With one row already present,
+                                    ' the new row is index 1.
+                                    Dim strcol1 As String = dsnew.Tables(0).Rows.Count
+                                    Dim objrow4 As DataRow
+                                    objrow4 = dsnew.Tables("ITEMDET").NewRow
+                                    dsnew.Tables("ITEMDET").Rows.Add(objrow4)
                                     For j = 0 To ObjDs3.Tables(0).Columns.Count - 1
                                         ' Values are matched by column position, so each nested
                                         ' dataset must list its columns in the same order as the
@@ -99,6 +104,8 @@ Partial Public Class OM_BillsRecStat_CCC
                             End If
                         End If
                     Next
+                    ds.Tables.Clear()
+                    ds.Tables.Add(dtAcct)
                 End If
                 bln_TxnSuccess = False
                 bln_LKTxnSuccess = False
@@ -114,11 +121,14 @@ Partial Public Class OM_BillsRecStat_CCC
                 '*---------------------------------------------------------
                 For j = 0 To dsnew.Tables(0).Rows.Count - 1
                     IntHdrCnt = j
+                    bln_TxnSuccess = False
                     '*-----For Charges Calculation ------
 
                     dblCommChrg = CType(ds.Tables(0).Rows(j).Item("CommAmt"), Double)
-                    ' strintstat and dblOBChrg are overwritten only when the column exists and is
-                    ' not null; otherwise they keep the value from an earlier row.
+                    ' strintstat and dblOBChrg are reset for each row and overwritten only when
+                    ' the column exists and is not null.
+                    strintstat = ""
+                    dblOBChrg = 0
                     If ds.Tables(0).Columns.Contains("WaiveOthBnkChrg") AndAlso Not IsDBNull(ds.Tables(0).Rows(j).Item("WaiveOthBnkChrg")) Then
                         strintstat = CType(ds.Tables(0).Rows(j).Item("WaiveOthBnkChrg"), String)
                     End If
@@ -158,6 +168,7 @@ Partial Public Class OM_BillsRecStat_CCC
                             ' A "0" result stops the whole run and returns message V082, read with
                             ' the fixed en-US culture, together with the rebuilt input XML.
                             If StrClosRet(0) = "0" Then
+                                objDATxn.FuncRollbackTransaction(strunqid)
                                 StrLclRet(0) = "0"
                                 StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V082", "VALIDATION", objthedll.FNReadResource("V082", "en-US", "MSG"), "")
                                 StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
@@ -193,7 +204,8 @@ Partial Public Class OM_BillsRecStat_CCC
                                                                  strBusnDt)
                         If strChrgDtls <> "" Then
                             dsChrg = objthedll.FnXMLToDS(strChrgDtls, "")
-
+                        Else
+                            dsChrg = New DataSet
                         End If
 
                         ' These locals hide the field k inside this block, so the charge loop
@@ -419,10 +431,14 @@ Partial Public Class OM_BillsRecStat_CCC
                     ' is later shown in message P023.
                     If StrRtnILP(0) = "-1" Then
                         objDATxn.FuncCommitTransaction(strunqid)
+                        bln_TxnSuccess = True
                         ProcClearDS(dsxml)
                         ProcClearDS(dsOppxml)
                         ProcClearDS(dsfas)
                         ProcClearDS(dsfas2)
+                        If j < dsnew.Tables(0).Rows.Count - 1 Then
+                            objDATxn.FuncBeginTransaction(strunqid, DAComCon.UdtTransactionLevel.REPEATABLEREAD)
+                        End If
                     Else
                         ' A failed insert leaves the loop without committing.
                         Exit For
@@ -436,8 +452,8 @@ Partial Public Class OM_BillsRecStat_CCC
                 Next
 
 
-                ' Comparison with Nothing is also true for an empty string. Only this branch rolls
-                ' back.
+                ' Comparison with Nothing is also true for an empty string. This branch and the
+                ' check after this block roll back.
                 If StrRtnILP(0) = Nothing Then
                     StrErrMsg = StrRtnILP(1)
                     ProcFailedInstrNo(InstrNo)
@@ -451,10 +467,14 @@ Partial Public Class OM_BillsRecStat_CCC
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P023", "Process", strAttrListXML, "")
 
                 End If
+                If Not bln_TxnSuccess And StrRtnILP(0) <> Nothing Then
+                    If StrRtnILP(0) <> "-1" Then ProcFailedInstrNo(InstrNo)
+                    objDATxn.FuncRollbackTransaction(strunqid)
+                End If
 
                 ' P037 with StrInstrNo is added when that field is not empty and the last insert
-                ' did not return "-1".
-                If StrInstrNo <> "" And (StrRtnILP(0) = Nothing Or StrRtnILP(0) <> "-1") Then
+                ' did not return "-1" or the last instrument failed.
+                If StrInstrNo <> "" And (StrRtnILP(0) = Nothing Or StrRtnILP(0) <> "-1" Or Not bln_TxnSuccess) Then
                     StrErrMsg1 = objthedll.FNReadResource("P037", strlang, "MSG")
                     strAttrListXML = FnAssgnMsgParam(StrInstrNo, StrErrMsg1)
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P037", "PROCESS", strAttrListXML, "")
@@ -471,8 +491,9 @@ Partial Public Class OM_BillsRecStat_CCC
                 StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                 Return StrLclRet
             Catch ex As Exception
-                ' After this rollback no Return is reached, so the caller gets Nothing.
+                ' After this rollback the exception is passed on to the caller.
                 objDATxn.FuncRollbackTransaction(strunqid)
+                Throw
             End Try
         Finally
             ' This runs on every exit, including the early V082 return.
@@ -490,7 +511,7 @@ Partial Public Class OM_BillsRecStat_CCC
     ''' <summary>
     ''' Recalculates charge intChrg and adds its ChrgAmt to OptnAmt and OverDueAmt of each row with
     ''' the same OptnTypeID, setting PendAmt to 0. Example: 500 and 500 with a charge of 25 become
-    ''' 525 and 525. Any error returns Nothing.
+    ''' 525 and 525. Any error is passed on to the caller.
     ''' </summary>
     Private Function FnAppendAdjChrgs(ByVal StrUnqID As String, ByVal DsChrg As DataSet, ByVal intChrg As Integer, ByVal StrPrdID As String, ByRef StrApprXML As String) As DataSet
         Try
@@ -518,7 +539,7 @@ Partial Public Class OM_BillsRecStat_CCC
             Next
             Return chngDs
         Catch ex As Exception
-
+            Throw
         End Try
     End Function
     '*-------------------------------------------------
