@@ -528,7 +528,7 @@ Partial Public Class OM_BillsRecStat_CCC
 #Region "Generating Code"
     ''' <summary>
     ''' Returns the value read by GetNextValue. The result of SetNextValue is not consulted, and it
-    ''' is called with the fixed branch "022" rather than strBrID. Returns Nothing when the get
+    ''' is called with strBrID. Returns Nothing when the get
     ''' result is empty.
     ''' </summary>
     Private Function FuncGenCode(ByVal strunqid As String, ByVal strPurpose As String, ByVal strBrID As String)
@@ -545,7 +545,7 @@ Partial Public Class OM_BillsRecStat_CCC
                         'Get the Serial Number
                         strSeqNO = objRes.Tables(0).Rows(0).Item("Value")
                         'Increment & Update the Serial No
-                        objSeq = objthedll.FnXMLToDS(.SetNextValue(strunqid, strSeqNO, strPurpose, "", "022"), "")
+                        objSeq = objthedll.FnXMLToDS(.SetNextValue(strunqid, strSeqNO, strPurpose, "", strBrID), "")
                         Return strSeqNO
                     End If
                 End If
