@@ -309,7 +309,9 @@ Partial Public Class OM_BillsRecStat_EMP
                     End If
                     ' This message is always read with the fixed "en-US" culture rather than
                     ' strlang.
-                    strErrMsg = objxmlmsg.FuncAppendMessage(strErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", "en-US", "MSG"), String.Empty)
+                    If strTxnChrgFlg = "-1" Then
+                        strErrMsg = objxmlmsg.FuncAppendMessage(strErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", "en-US", "MSG"), String.Empty)
+                    End If
                     StrLclRet(1) = strErrMsg
                 Case "A"
                     Dim i As Integer
@@ -433,14 +435,23 @@ Partial Public Class OM_BillsRecStat_EMP
                                 End If
 
                                 StrRet = objdal.FnBRS_sBillsEntry_Upd(strunqid, objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, strErrMsg), strGroupID, AllowOverride)
-                                If StrLclRet(0) <> "-1" Then
+                                If StrRet(0) <> "-1" Then
                                     TxnFlag = False
                                     objDATxn.FuncRollbackTransaction(strunqid)
+                                    StrLclRet(0) = "0"
+                                    StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, strErrMsg)
+                                    Return StrLclRet
                                 Else
                                     TxnFlag = False
                                     ' The queued record is deleted inside the same transaction as
                                     ' the update, so it disappears only when that update commits.
                                     arrStrDelU = objuna.FnDeleteUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrId)
+                                    If arrStrDelU(0) <> "-1" Then
+                                        objDATxn.FuncRollbackTransaction(strunqid)
+                                        StrLclRet(0) = "0"
+                                        StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, strErrMsg)
+                                        Return StrLclRet
+                                    End If
                                     objDATxn.FuncCommitTransaction(strunqid)
                                 End If
 
@@ -460,6 +471,11 @@ Partial Public Class OM_BillsRecStat_EMP
                                 OrgDss = dsobj.Copy
                                 GrdActDet_GrdXml = OrgDss.Tables("TBLCONTROL").Rows(0)("DataGrid1")
                                 StrLclRet = objdal.FnBRS_sBills_Upd(strunqid, GrdActDet_GrdXml)
+                                If StrLclRet(0) <> "-1" Then
+                                    StrLclRet(0) = "0"
+                                    StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, strErrMsg)
+                                    Return StrLclRet
+                                End If
                                 dsnew = objthedll.FnXMLToDS(GrdActDet_GrdXml, "")
                                 For k = 0 To dsnew.Tables(0).Rows.Count - 1
                                     strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + dsTemp1.Tables(0).Rows(i).Item("BRSPrdId") + "|" + dsTemp1.Tables(0).Rows(0).Item("BRSAcctID") + "|" + dsobj.Tables(0).Rows(0).Item("UptoDate")
@@ -503,9 +519,12 @@ Partial Public Class OM_BillsRecStat_EMP
                                 objDATxn.FuncBeginTransaction(strunqid, DAComCon.UdtTransactionLevel.ReadCommitted)
                                 StrRet = objdal.FnBRS_sBillsEntry_Upd(strunqid, objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, strErrMsg), strGroupID, AllowOverride)
 
-                                If StrLclRet(0) <> "-1" Then
+                                If StrRet(0) <> "-1" Then
                                     TxnFlag = False
                                     objDATxn.FuncRollbackTransaction(strunqid)
+                                    StrLclRet(0) = "0"
+                                    StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, strErrMsg)
+                                    Return StrLclRet
                                 Else
                                     TxnFlag = False
                                     objDATxn.FuncCommitTransaction(strunqid)
@@ -538,9 +557,8 @@ Partial Public Class OM_BillsRecStat_EMP
                             Return StrLclRet
                         End If
                     Next
-                ' Each grid row's queued record is rejected by its key. Each FnReject result is
-                ' replaced by the next one, and after the loop StrLclRet is reassigned by the
-                ' entries update.
+                ' Each grid row's queued record is rejected by its key. A failed FnReject stops
+                ' the call, and after the loop StrLclRet is reassigned by the entries update.
                 Case "R"
                     Dim i As Integer
                     Dim RejDs As New DataSet
@@ -553,6 +571,11 @@ Partial Public Class OM_BillsRecStat_EMP
                     For i = 0 To ds1.Tables(0).Rows.Count - 1
                         strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + ds1.Tables(0).Rows(i).Item("BRSPrdId") + "|" + ds1.Tables(0).Rows(0).Item("BRSAcctID") + "|" + dsobj.Tables(0).Rows(0).Item("UptoDate")
                         StrLclRet = objuna.FnReject(strunqid, strMnuID, strScrMVal, StrOprBrId)
+                        If StrLclRet(0) <> "-1" Then
+                            StrLclRet(0) = "0"
+                            StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, strErrMsg)
+                            Return StrLclRet
+                        End If
                     Next i
 
                     strxml = dsobj.Tables("TBLCONTROL").Rows(0)("DataGrid1")
@@ -564,11 +587,11 @@ Partial Public Class OM_BillsRecStat_EMP
                     FnAssignToDS(RejDs, "RealzReject", "Y")
                     FnAssignToDS(RejDs, "RealzSendToEdit", "N")
 
-                    ' Each pass appends the stored GrdActDet_GrdXml again. With n grid rows, n
-                    ' copies are joined before the wrap.
+                    ' Each pass reads the stored GrdActDet_GrdXml afresh, so one copy is
+                    ' wrapped.
                     For j = 0 To dsIns.Tables(0).Rows.Count - 1
                         'Removes the <NewDataSet> & </NewDataSet>
-                        GrdActDet_GrdXml = GrdActDet_GrdXml + dsobj.Tables("TBLCONTROL").Rows(0)("GrdActDet_GrdXml")
+                        GrdActDet_GrdXml = dsobj.Tables("TBLCONTROL").Rows(0)("GrdActDet_GrdXml")
                         GrdActDet_GrdXml = Replace(GrdActDet_GrdXml, "<NewDataSet>", "")
                         GrdActDet_GrdXml = Replace(GrdActDet_GrdXml, "</NewDataSet>", "")
                     Next
