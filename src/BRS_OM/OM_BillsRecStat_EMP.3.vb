@@ -65,20 +65,25 @@ Namespace BRS_OM
                     ' The nested account-detail XML column is dropped from ds only. dsGrid keeps
                     ' it for the reads below.
                     ds.Tables(0).Columns.Remove("hdnaccdet")
+                    dsnew = New DataSet
+                    Dim dtAcct As DataTable = ds.Tables(0).Clone()
                     For i = 0 To dsGrid.Tables(0).Rows.Count - 1
                         If dsGrid.Tables(0).Rows(i).Item("Instrstat") = "Realised" Then
                             strAccDet = dsGrid.Tables(0).Rows(i).Item("hdnaccdet")
                             dsAccDet = objthedll.FnXMLToDS(strAccDet, "")
-                            If i = 0 Then
+                            For k = 0 To dsAccDet.Tables(0).Rows.Count - 1
+                                dtAcct.ImportRow(ds.Tables(0).Rows(i))
+                            Next
+                            If dsnew.Tables.Count = 0 Then
                                 dsnew = dsAccDet.Copy
                             Else
-                                ' The count is taken before the new ITEMDET row is added, so
-                                ' strRowCnt is that new row's index. With 2 existing rows the
-                                ' values go to row 2.
-                                strRowCnt = dsnew.Tables(0).Rows.Count
-                                rowNew = dsnew.Tables("ITEMDET").NewRow
-                                dsnew.Tables("ITEMDET").Rows.Add(rowNew)
                                 For k = 0 To dsAccDet.Tables(0).Rows.Count - 1
+                                    ' The count is taken before the new ITEMDET row is added, so
+                                    ' strRowCnt is that new row's index. With 2 existing rows the
+                                    ' values go to row 2.
+                                    strRowCnt = dsnew.Tables(0).Rows.Count
+                                    rowNew = dsnew.Tables("ITEMDET").NewRow
+                                    dsnew.Tables("ITEMDET").Rows.Add(rowNew)
                                     For j = 0 To dsAccDet.Tables(0).Columns.Count - 1
                                         FnAssignToDS1(dsnew, dsnew.Tables(0).Columns(j).ColumnName, dsAccDet.Tables(0).Rows(k).Item(j), strRowCnt)
                                     Next
@@ -86,13 +91,17 @@ Namespace BRS_OM
                             End If
                         End If
                     Next
+                    ' ds keeps one grid row per account row of dsnew, in its order, so that row j
+                    ' of both belongs to the same instrument.
+                    ds.Tables.Clear()
+                    ds.Tables.Add(dtAcct)
                 End If
                 BlnSendSMS = False
                 FlagPerCredit = False
                 StrXMLPost = ""
                 StrFASPost = ""
-                ' The transaction is opened once for all rows. Each row that posts is committed at
-                ' the end of its pass, and every rollback uses the same strunqid.
+                ' The first transaction is opened here. Each row that posts is committed at the end
+                ' of its pass and a new transaction is opened, and every rollback uses the same strunqid.
                 objDATxn.FuncCreateConnection(strunqid, strconn)
                 objDATxn.FuncBeginTransaction(strunqid, DAComCon.UdtTransactionLevel.ReadCommitted)
                 ' One instrument group ID serves every row and is written as FASTxnID on each
@@ -103,6 +112,8 @@ Namespace BRS_OM
                 For j = 0 To dsnew.Tables(0).Rows.Count - 1
                     IntHdrCnt = j
                     dblCommChrg = ds.Tables(0).Rows(j).Item("CommAmt")
+                    strWaiveOBChrg = ""
+                    dblOBChrg = 0
                     If ds.Tables(0).Columns.Contains("WaiveOthBnkChrg") AndAlso Not IsDBNull(ds.Tables(0).Rows(j).Item("WaiveOthBnkChrg")) Then
                         strWaiveOBChrg = ds.Tables(0).Rows(j).Item("WaiveOthBnkChrg")
                     End If
@@ -134,6 +145,7 @@ Namespace BRS_OM
                                 StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V082", "VALIDATION", objthedll.FNReadResource("V082", "en-US", "MSG"), "")
                                 StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                                 FnPostSetToDB = StrLclRet
+                                objDATxn.FuncRollbackTransaction(strunqid)
                                 Exit Function
                             End If
                         End If
@@ -150,10 +162,12 @@ Namespace BRS_OM
                             Exit For
                         End If
                         strChrgXML = objBnkSys.Fn_SAM_sGetChrgs(strunqid, strMnuID, strOprtnID, "BCHK", dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink"), dsnew.Tables(0).Rows(j).Item("PrdID"), dsnew.Tables(0).Rows(j).Item("AcctID"), strBusnDt)
-                        ' An empty charge string leaves DsChrg unchanged. On the first row it has
-                        ' no tables, so the charge block is skipped and strApprXML stays empty.
+                        ' An empty charge string gives DsChrg no tables, so the charge block is
+                        ' skipped and strApprXML stays empty.
                         If strChrgXML <> "" Then
                             DsChrg = objthedll.FnXMLToDS(strChrgXML, "")
+                        Else
+                            DsChrg = New DataSet
                         End If
                         If DsChrg.Tables.Count > 0 Then
                             If DsChrg.Tables(0).Rows.Count > 0 Then
@@ -309,6 +323,7 @@ Namespace BRS_OM
                         Exit For
                     End If
                     objDATxn.FuncCommitTransaction(strunqid)
+                    objDATxn.FuncBeginTransaction(strunqid, DAComCon.UdtTransactionLevel.ReadCommitted)
                     ProcClearDS(dsxml)
                     ProcClearDS(dsOppxml)
                     ProcClearDS(dsfas)
@@ -327,9 +342,13 @@ Namespace BRS_OM
                     objDATxn.FuncRollbackTransaction(strunqid)
                 ElseIf StrRtnILP(0) = "-1" Then
                     StrLclRet(0) = StrRtnILP(0)
+                    ' The transaction opened after the last commit holds no completed row.
+                    objDATxn.FuncRollbackTransaction(strunqid)
                     strMsgParam = clsXMLMessage.FnAssgnMsgParam(StrRtnILP(1).ToString, objthedll.FNReadResource("P023", strlang, "MSG"))
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "Process", objthedll.FNReadResource("P020", strlang, "MSG"), "")
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P023", "Process", strMsgParam, "")
+                Else
+                    objDATxn.FuncRollbackTransaction(strunqid)
                 End If
                 ' P037 is added when StrInstrNo is non-empty and the last posting did not return
                 ' "-1". Otherwise the entry fields and grid are blanked in the returned XML.
@@ -349,9 +368,9 @@ Namespace BRS_OM
                 StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                 FnPostSetToDB = StrLclRet
             Catch ex As Exception
-                ' The exception is swallowed and the function result is never assigned, so the
-                ' caller receives Nothing.
+                ' The transaction is rolled back and the exception is passed on to the caller.
                 objDATxn.FuncRollbackTransaction(strunqid)
+                Throw
             Finally
                 ' Class-level datasets are cleared so the next call starts empty.
                 ProcClearDS(dsxml)
