@@ -21,8 +21,8 @@ Partial Public Class OM_BillsRecStat_EMP
             Dim col As DataColumnCollection
             col = dsxml.Tables("HeaderLdgr").Columns
 
-            ' The operating branch comes from row 0 of dsnew, while the contra ledger reads row j.
-            Dim OprBrID As String = dsnew.Tables(0).Rows(0).Item("BRID_BRS_tInstrAcctLink")
+            ' The operating branch comes from row j of dsnew, as in the contra ledger.
+            Dim OprBrID As String = dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink")
             Dim GrpPrdID As String = strTxnPrdID
             Dim SchemeID As String = "BRSOthBnkCom"
 
