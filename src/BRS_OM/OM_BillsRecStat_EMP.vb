@@ -225,19 +225,19 @@ Partial Public Class OM_BillsRecStat_EMP
                                 dsupd1 = dsobj.Copy()
                             Else
                                 strGridXml = CStr(dsobj.Tables("TBLCONTROL").Rows(0).Item("DataGrid1"))
-                                ' Only the first row of each later entry's grid is read (Rows(0)
-                                ' below).
+                                ' Every row of each later entry's grid is read.
                                 ds1 = objthedll.FnXMLToDS(strGridXml)
                                 stringvalue = CStr(dsupd1.Tables("TBLCONTROL").Rows(0).Item("DataGrid1"))
                                 dsSelect = objthedll.FnXMLToDS(stringvalue)
-                                ' The new row is addressed by i when filling, so the base grid is
-                                ' expected to have had one row before the first append.
-                                dtrnew = dsSelect.Tables("ITEMDET").NewRow
-                                dsSelect.Tables("ITEMDET").Rows.Add(dtrnew)
-                                For j = 0 To ds1.Tables(0).Columns.Count - 1
-                                    FnAssignToDS1(dsSelect, ds1.Tables(0).Columns(j).ColumnName, _
-                                                 CStr(ds1.Tables(0).Rows(0).Item(j)), i)
-                                Next j
+                                ' Each new row is addressed by its own index after it is appended.
+                                For k = 0 To ds1.Tables(0).Rows.Count - 1
+                                    dtrnew = dsSelect.Tables("ITEMDET").NewRow
+                                    dsSelect.Tables("ITEMDET").Rows.Add(dtrnew)
+                                    For j = 0 To ds1.Tables(0).Columns.Count - 1
+                                        FnAssignToDS1(dsSelect, ds1.Tables(0).Columns(j).ColumnName, _
+                                                     CStr(ds1.Tables(0).Rows(k).Item(j)), dsSelect.Tables("ITEMDET").Rows.Count - 1)
+                                    Next j
+                                Next k
                                 stringvalue = objthedll.FnDSToXML(dsSelect)
                                 dsupd1.Tables("TBLCONTROL").Rows(0).Item("DataGrid1") = stringvalue
 
