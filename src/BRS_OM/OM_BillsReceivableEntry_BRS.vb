@@ -842,6 +842,8 @@ Public Class OM_BillsReceivableEntry_BRS
                         Else
                             strMsgId = "Err014"
                         End If
+                    Else
+                        strMsgId = "Err014"
                     End If
                 ElseIf UnAuthArrays(0) = "2" Then
                     strMsgId = "P014" 'Transaction already authorized, cannot approve 
@@ -1475,9 +1477,10 @@ Public Class OM_BillsReceivableEntry_BRS
                                 Dim StatusValues As DataSet
 
                                 StatusValues = New DataSet
-                                RtnValues = objDAL.Func_BRS_sBRSRecdStat(strUnqID, dsOM.Tables("BRS_tBillsReceivDet").Rows(0)("BrID"), dsOM.Tables("BRS_tBillsReceivDet").Rows(0)("BRDID"))
-                                If RtnValues(0) <> "0" Then
-                                    StatusValues = objTTDepr.FnXMLToDS(RtnValues(1))
+                                Dim StatArray(2) As String
+                                StatArray = objDAL.Func_BRS_sBRSRecdStat(strUnqID, dsOM.Tables("BRS_tBillsReceivDet").Rows(0)("BrID"), dsOM.Tables("BRS_tBillsReceivDet").Rows(0)("BRDID"))
+                                If StatArray(0) <> "0" Then
+                                    StatusValues = objTTDepr.FnXMLToDS(StatArray(1))
                                     If StatusValues.Tables.Count > 0 Then
 
                                         If StatusValues.Tables(0).Rows.Count > 0 Then
