@@ -126,7 +126,7 @@ Public Class OM_ECSPrcs
                             StrRet(0) = "-1"
                         Else
                             StrRet(0) = "0"
-                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V017", "VALIDATION", objthedll.FNReadResource("V017", "en-us", "MSG"))
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V017", "VALIDATION", objthedll.FNReadResource("V017", strlang, "MSG"))
                         End If
                     End If
 
@@ -266,6 +266,7 @@ Public Class OM_ECSPrcs
                     ' The transaction opens only after the value date check and the confirmation
                     ' have passed, so no early return leaves it open.
                     objDATxn.FuncBeginTransaction(strunqid, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
+                    TxnFlag = True
 
                     ' The branch, purpose and value date are the same keys the fetch used, so this
                     ' marks the same set of records that was shown with its totals. A result of
@@ -274,6 +275,7 @@ Public Class OM_ECSPrcs
                     ' Any result other than "-1" undoes the whole update and reports P037.
                     If StrLclRet(0) <> "-1" Then
                         objDATxn.FuncRollbackTransaction(strunqid)
+                        TxnFlag = False
                         StrLclRet(0) = "0"
                         StrErrMsg1 = objthedll.FNReadResource("P037", strlang, "MSG")
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P037", "PROCESS", StrErrMsg1)
@@ -281,6 +283,7 @@ Public Class OM_ECSPrcs
                         Return StrLclRet
                     End If
                     objDATxn.FuncCommitTransaction(strunqid)
+                    TxnFlag = False
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "Process", objthedll.FNReadResource("P020", strlang, "MSG"))
                     StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     Return StrLclRet
@@ -292,7 +295,10 @@ Public Class OM_ECSPrcs
         Catch ex As Exception
             Throw
         Finally
-            If TxnFlag = True Then objDATxn.FuncRollbackTransaction(strunqid)
+            If TxnFlag = True Then
+                objDATxn.FuncRollbackTransaction(strunqid)
+                TxnFlag = False
+            End If
             ' The connection is closed on every path, including the early returns.
             objDATxn.FuncCloseConnection(strunqid)
         End Try
