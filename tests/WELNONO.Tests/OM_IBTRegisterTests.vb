@@ -166,6 +166,16 @@ Public Class OM_IBTRegisterTests
     End Sub
 
     <Fact>
+    Public Sub ARowThatFailsBusinessValidationPostsNothing()
+        Dim c As Ctx = NewCtx()
+        Dim arrRtn() As String = SetToDB(c, "NC", "MAKER", Tables(c, BO(c, "1000") & BO(c, "0", strSlNo:="2")))
+        Assert.Equal("0", arrRtn(0))
+        Assert.Contains("ID=""V002""", arrRtn(1))
+        Assert.Equal("", Reg("RestTxnId", c))
+        Assert.Equal("0", Scalar("SELECT COUNT(*) FROM INT_tInstLdgrHdr WHERE AcctID = @p0", c.Acct))
+    End Sub
+
+    <Fact>
     Public Sub ViewFetchBuildsTheGridFromTheLedger()
         Dim c As Ctx = NewCtx()
         Dim strGrp As String = Post(c)

@@ -975,6 +975,8 @@ Partial Public Class OM_IBTRegister
             Return dsResr
         Catch ex As Exception
             Throw
+        Finally
+            objTxn.FuncCloseConnection(strUniqueID)
         End Try
     End Function
 
@@ -1225,9 +1227,9 @@ Partial Public Class OM_IBTRegister
 
 
                             With DsXsInt.Tables(0).Rows(DsXsInt.Tables(0).Rows.Count - 1)
-                                .Item("TxnAmount") += Math.Round(CDbl(DvOM.Table.DefaultView(intCol).Item("OverDueAmt")), 2)
+                                .Item("TxnAmount") += Math.Round(CDbl(DvOM.Table.DefaultView(intCol).Item("OverDueAmt")), 2) * -1
 
-                                .Item(DsApp.Tables("ApprRec").Rows(intColCnt).Item("GLHeadName")) = Math.Round(CDbl(DvOM.Table.DefaultView(intCol).Item("OverDueAmt")), 2)
+                                .Item(DsApp.Tables("ApprRec").Rows(intColCnt).Item("GLHeadName")) = Math.Round(CDbl(DvOM.Table.DefaultView(intCol).Item("OverDueAmt")), 2) * -1
 
                             End With
 
@@ -1453,7 +1455,7 @@ Partial Public Class OM_IBTRegister
 
                 dsApprRslt = objDal.Fn_SAM_sBusnsValdn(strUniqueID, strBsnsXML, strMnuId, strOprBrID)
 
-                If dsApprRslt(0) <> "0" Or dsApprRslt(0) = "0" Then
+                If dsApprRslt(0) <> "0" Then
 
                     'Begin Transaction  
 
@@ -1739,10 +1741,12 @@ Partial Public Class OM_IBTRegister
             If strProductID = "1115" Or strProductID = "1116" Or strProductID = "1117" Or strProductID = "1118" Or strProductID = "1119" Or strProductID = "1120" Or strProductID = "1121" Or strProductID = "1122" Or strProductID = "1123" Or strProductID = "1124" Or strProductID = "1125" Or strProductID = "1126" Or strProductID = "1127" Or strProductID = "1128" Or strProductID = "1129" Then
                 strArrFASDet = objDal.FnJLPosting_DIV1(strUniqueID, strUserID, strBusnDt, strOprBrID, strProductID, strTxnAmount, strACTNO, strXML)
             End If
-            strResult = ObjILP.FnApproveInstLdgrEntry(strUniqueID, strXML, "INT", "RSAPP", AllowOverride)
-            ' From here on, the approval routine's status decides the outcome. On success, its
-            ' group id in slot 1 feeds the history insert.
-            strArrFASDet = strResult
+            If strArrFASDet(0) <> "0" Then
+                strResult = ObjILP.FnApproveInstLdgrEntry(strUniqueID, strXML, "INT", "RSAPP", AllowOverride)
+                ' From here on, the approval routine's status decides the outcome. On success, its
+                ' group id in slot 1 feeds the history insert.
+                strArrFASDet = strResult
+            End If
             If strResult(0) = "-1" Then
 
                 intInsGrp = strResult(1)
@@ -2755,8 +2759,8 @@ Partial Public Class OM_IBTRegister
 
                     End If
             End Select
-            ' Only "1" adds V017; every other status, including "0", is returned as "-1".
-            If strArrDet(0) = "1" Then
+            ' "1" and "0" add V017; every other status is returned as "-1".
+            If strArrDet(0) = "1" Or strArrDet(0) = "0" Then
                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V017", "Process", objTdll.FNReadResource("V017", strLang, "MSG"))
             Else
                 strArrDet(0) = "-1"
