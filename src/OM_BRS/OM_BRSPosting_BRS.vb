@@ -156,6 +156,8 @@ Partial Public Class OM_BRSPosting_BRS
             Return StrRet
         Catch ex As Exception
             Throw
+        Finally
+            objDATxn.FuncCloseConnection(strunqid)
         End Try
     End Function
     Public Function FnDeleteFrmDB(ByVal strXml As String, ByVal blnAllowOverride As Boolean) As String()
@@ -168,7 +170,7 @@ Partial Public Class OM_BRSPosting_BRS
     ''' each instrument it forms the main ledger, its contra ledger, the voucher lines and the
     ''' ITEMDET row, and adds commission and other-bank charge ledgers. It then runs rule validation
     ''' and inserts through FnInsertInstLdgrEntry. Commit or rollback depends only on the result of
-    ''' the last insert. Returns Nothing when an exception is caught.
+    ''' the last insert. A caught exception is passed on to the caller after rollback.
     ''' </summary>
     Public Function FnSetToDB(ByVal XMLStr As String, ByVal AllowOverride As Boolean) As String()
 
@@ -234,15 +236,15 @@ Partial Public Class OM_BRSPosting_BRS
 
                                 dsnew = dsdetail.Copy
                             Else
-                                ' strdim1 is the row count before the add, which is the index of
-                                ' the new row. It is above 0, so FnAssignToDS1 adds no columns.
-                                strdim1 = dsnew.Tables(0).Rows.Count
-                                ' Rows are added to "ITEMDET" but written through Tables(0). These
-                                ' are the same table because FnCallFrmUIEvent builds hdnaccdet
-                                ' with ITEMDET as its only table.
-                                rwEntitlmnts = dsnew.Tables("ITEMDET").NewRow
-                                dsnew.Tables("ITEMDET").Rows.Add(rwEntitlmnts)
                                 For k = 0 To dsdetail.Tables(0).Rows.Count - 1
+                                    ' strdim1 is the row count before the add, which is the index of
+                                    ' the new row. It is above 0, so FnAssignToDS1 adds no columns.
+                                    strdim1 = dsnew.Tables(0).Rows.Count
+                                    ' Rows are added to "ITEMDET" but written through Tables(0). These
+                                    ' are the same table because FnCallFrmUIEvent builds hdnaccdet
+                                    ' with ITEMDET as its only table.
+                                    rwEntitlmnts = dsnew.Tables("ITEMDET").NewRow
+                                    dsnew.Tables("ITEMDET").Rows.Add(rwEntitlmnts)
                                     For j = 0 To dsdetail.Tables(0).Columns.Count - 1
                                         FnAssignToDS1(dsnew, dsnew.Tables(0).Columns(j).ColumnName, CType(dsdetail.Tables(0).Rows(k)(j), String), CType(strdim1, Integer))
                                     Next
@@ -306,7 +308,7 @@ Partial Public Class OM_BRSPosting_BRS
                             lngBRDID = CType(ds.Tables(0).Rows(i)("BRDID_BRS_tBillsReceivDet"), Integer)
                             Dim intBRDID As Integer = CType(dsnew.Tables(0).Rows(j)("BRDID"), Integer)
                             dblAcctRealzAmt = CType(dsnew.Tables(0).Rows(j)("AcctRealzAmt"), Double)
-                            blnTxnFlag = True
+                            blnTxnFlag = (lngBRDID = intBRDID)
 
                             If lngBRDID = intBRDID Then
                                 ''//Start
@@ -325,6 +327,8 @@ Partial Public Class OM_BRSPosting_BRS
                                 strChrgs = objBnkSys.Fn_SAM_sGetChrgs(strunqid, strMnuID, StrHdrOpr, "BCHK", CType(dsnew.Tables(0).Rows(j)("BRID_BRS_tInstrAcctLink"), String), CType(dsnew.Tables(0).Rows(j)("PrdID"), String), CType(dsnew.Tables(0).Rows(j)("AcctID"), String), strBusnDt)
                                 If strChrgs <> "" Then
                                     DsChrgs = objTdll.FnXMLToDS(strChrgs, "")
+                                Else
+                                    DsChrgs = New DataSet
                                 End If
                                 If DsChrgs.Tables.Count > 0 Then
                                     If DsChrgs.Tables(0).Rows.Count > 0 Then
@@ -360,6 +364,7 @@ Partial Public Class OM_BRSPosting_BRS
                                             End If
                                         End If
                                     Next
+                                    If Not blnPreCloseChrg Then dblPreClose = 0
                                     ProcClearDS(dsApprRec)
                                 End If
 
@@ -467,6 +472,7 @@ Partial Public Class OM_BRSPosting_BRS
                                 If StrRtnILP(0) <> "-1" Then
                                     Exit For
                                 End If
+                                objdal.FnBRS_sUpdInstrStatus(strunqid, strOperBrID, strAcctNo)
                             End If
                             ' Clearing after each account row lets the builders add their tables
                             ' again on the next row.
@@ -486,9 +492,6 @@ Partial Public Class OM_BRSPosting_BRS
                     ' instrument to the failed list.
                     If StrRtnILP(0) = "-1" Then
                         StrLclRet(0) = StrRtnILP(0)
-                        ' strOperBrID and strAcctNo hold the branch of the last account-link row
-                        ' read and the BRDID of the last instrument.
-                        objdal.FnBRS_sUpdInstrStatus(strunqid, strOperBrID, strAcctNo)
                         ' Element 1 of the insert reply fills the P023 message, and a non-"0"
                         ' element 2 adds P042.
                         Dim strParamList As String = clsXMLMessage.FnAssgnMsgParam(StrRtnILP(1).ToString(), objTdll.FNReadResource("P023", strlang, "MSG"))
@@ -521,8 +524,9 @@ Partial Public Class OM_BRSPosting_BRS
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             Return StrLclRet
         Catch Ex As Exception
-            ' Any exception rolls back every instrument, and the function then returns Nothing.
+            ' Any exception rolls back every instrument and is passed on to the caller.
             objDATxn.FuncRollbackTransaction(strunqid)
+            Throw
         Finally
             objDATxn.FuncCloseConnection(strunqid)
             ProcClearDS(dsxml)
@@ -565,8 +569,7 @@ Partial Public Class OM_BRSPosting_BRS
         ' the same account, branch and product whose OverDueAmt equals the charge and whose
         ' OptnTypeID matches. Only when none exists is the charge added to that row, so a charge
         ' already present is not added twice. Example: OptnAmt 500, OverDueAmt 500 and a charge of
-        ' 50 give 550 and 550, with PendAmt 0. Any exception is swallowed and the function returns
-        ' Nothing.
+        ' 50 give 550 and 550, with PendAmt 0. Any exception is passed on to the caller.
         Dim DsChrgs, DsApprXML, DsAdjChrgs As New DataSet
         Dim DVChrgs As DataView
         Dim intRw As Integer
@@ -593,7 +596,7 @@ Partial Public Class OM_BRSPosting_BRS
             Next
             FnAppendAdjChrgs = DsApprXML
         Catch Ex As Exception
-
+            Throw
         End Try
     End Function
     ''' <summary>
@@ -1319,7 +1322,7 @@ Partial Public Class OM_BRSPosting_BRS
                 FnAssignToDS2(dsOppxml, "BusnsDt", CType(strBusnDt, String), 0)
                 FnAssignToDS2(dsOppxml, "GrdRecStatus", "I", 0)
                 FnAssignToDS2(dsOppxml, "CyFK", "INR", 0)
-                FnAssignToDS2(dsOppxml, "LstApprvdB0", CType(strUsrID, String), 0)
+                FnAssignToDS2(dsOppxml, "LstApprvdBy", CType(strUsrID, String), 0)
                 FnAssignToDS2(dsOppxml, "LstApprvdDt", CType(strCrtdDt, String), 0)
                 FnAssignToDS2(dsOppxml, "Approve", "0", 0)
                 FnAssignToDS2(dsOppxml, "Reject", "N", 0)
@@ -1939,6 +1942,8 @@ Partial Public Class OM_BRSPosting_BRS
             Return StrRet
         Catch ex As Exception
             Throw
+        Finally
+            objDATxn.FuncCloseConnection(strunqid)
         End Try
     End Function
 

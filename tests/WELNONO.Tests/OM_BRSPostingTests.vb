@@ -101,6 +101,21 @@ Public Class OM_BRSPostingTests
         Assert.Equal("N", Scalar("SELECT PostStat FROM BRS_tBillsReceivDet WHERE BrID = '001' AND BRDID = @p0", objI.BRDID))
     End Sub
 
+    <Theory>
+    <InlineData("OM_BRSPosting_BRS")>
+    <InlineData("OM_BRSPosting_CCC")>
+    Public Sub TwoInstrumentsPickedTogetherAreBothPosted(ByVal strClass As String)
+        Dim objA As Instr = NewInstr()
+        Dim objB As New Instr With {.SBPrd = objA.SBPrd, .BRSPrd = objA.BRSPrd, .Opr = objA.Opr, .BRSAcct = NewKey("A"), .SBAcct = NewKey("C"), .InstrNo = NewKey("N")}
+        objB.BRDID = EnterBill("001", "1", objB)
+        Dim arrGrid() As String = Screen(strClass).FnCallFrmUIEvent(Req("E", "MAKER", Tables(objA, objA.BRDID & """ /><ITEMDET BRDID=""" & objB.BRDID), "BRSMPost"), "Multiselect", "OnChange", False)
+        Dim arrRtn() As String = Screen(strClass).FnSetToDB(arrGrid(1), False)
+        Assert.Equal("-1", arrRtn(0))
+        Assert.DoesNotContain("ID=""P037""", arrRtn(1))
+        Assert.Equal("1|1", Scalar("SELECT CONCAT(SUM(AcctID = @p0), '|', SUM(AcctID = @p1)) FROM INT_tInstLdgrHdr WHERE AcctID IN (@p0, @p1)", objA.SBAcct, objB.SBAcct))
+        Assert.Equal("YY", Scalar("SELECT GROUP_CONCAT(PostStat SEPARATOR '') FROM BRS_tBillsReceivDet WHERE BrID = '001' AND BRDID IN (@p0, @p1)", objA.BRDID, objB.BRDID))
+    End Sub
+
     <Fact>
     Public Sub UnbalancedVouchersAreRefusedAndRolledBack()
         Dim objI As Instr = NewInstr(strCustCD:="D")
