@@ -87,6 +87,8 @@ Partial Public Class OM_BRSPosting_CCC
             End Select
         Catch ex As Exception
             Throw
+        Finally
+            objDATxn.FuncCloseConnection(strunqid)
         End Try
     End Function
 
@@ -136,10 +138,10 @@ Partial Public Class OM_BRSPosting_CCC
                             If i = 0 Then
                                 dsnew = dsacctdtls.Copy
                             Else
-                                strval = dsnew.Tables(0).Rows.Count
-                                drRow = dsnew.Tables("ITEMDET").NewRow
-                                dsnew.Tables("ITEMDET").Rows.Add(drRow)
                                 For k = 0 To dsacctdtls.Tables(0).Rows.Count - 1
+                                    strval = dsnew.Tables(0).Rows.Count
+                                    drRow = dsnew.Tables("ITEMDET").NewRow
+                                    dsnew.Tables("ITEMDET").Rows.Add(drRow)
                                     For j = 0 To dsacctdtls.Tables(0).Columns.Count - 1
                                         FnAssignToDS1(dsnew, dsnew.Tables(0).Columns(j).ColumnName, dsacctdtls.Tables(0).Rows(k).Item(j), strval)
                                     Next
@@ -175,7 +177,7 @@ Partial Public Class OM_BRSPosting_CCC
                             Dim idxn As Integer
                             idxn = dsnew.Tables(0).Rows(j)("BRDID")
                             dblAcctRealzAmt = dsnew.Tables(0).Rows(j)("AcctRealzAmt")
-                            blnTxnFlag = True
+                            blnTxnFlag = (intEndIdx = idxn)
                             'Handling for multiple rows
                             If intEndIdx = idxn Then
                                 FnRtnTxnID(strTxnID, strunqid, dsnew.Tables(0).Rows(j)("PrdType") & "TXN")
@@ -285,6 +287,8 @@ TRID:
                                     StrRtnILP = objILP.FnInsertInstLdgrEntry(strunqid, StrXMLPost, "", StrFASPost, strAcctDet, "MT", strlang, StrErrMsg, True, strMnuID, strOprLcl)
                                     If StrRtnILP(0) <> "-1" Then
                                         Exit For
+                                    Else
+                                        objdal.FnBRS_sUpdInstrStatus(strunqid, strBrdCol, strRetn)
                                     End If
                                 Else
                                     StrErrMsg = StrLclRet(1)
@@ -303,7 +307,6 @@ TRID:
                     Next
                     If StrRtnILP(0) = "-1" Then
                         StrLclRet(0) = StrRtnILP(0)
-                        objdal.FnBRS_sUpdInstrStatus(strunqid, strBrdCol, strRetn)
                         Dim FnAssgnMsgParam, Rtgsackretval As String
                         FnAssgnMsgParam = clsXMLMessage.FnAssgnMsgParam(StrRtnILP(1).ToString, objTdll.FNReadResource("P023", strlang, "MSG"))
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "Process", objTdll.FNReadResource("P020", strlang, "MSG"), "")
@@ -333,6 +336,7 @@ TRID:
             Return StrLclRet
         Catch ex As Exception
             objDATxn.FuncRollbackTransaction(strunqid)
+            Throw
         Finally
             objDATxn.FuncCloseConnection(strunqid)
             ProcClearDS(dsxml)
@@ -373,6 +377,7 @@ TRID:
             Next
             FnAppendAdjChrgs = DsApprLdgr
         Catch ex As Exception
+            Throw
         End Try
     End Function
 
@@ -1556,6 +1561,8 @@ TRID:
             Return StrRet
         Catch ex As Exception
             Throw
+        Finally
+            objDATxn.FuncCloseConnection(strunqid)
         End Try
     End Function
 
