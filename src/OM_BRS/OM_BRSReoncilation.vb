@@ -130,21 +130,13 @@ Public Class OM_BRSReoncilation
 
                 Case "V"
                     Dim dtbr As New DataTable
-                    Dim strmsgparam1 As String
                     '-- Mandatory validations done in schemavalidation function
                     objbl.ScrXmlSchema = _ScrXmlSchema
                     objbl.ScrXmlCaption = _ScrXmlCaption
 
                     StrLclRet = objbl.FnRecValdtn(strunqid, objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg))
 
-                    If StrLclRet(0) = "-1" Then
-                        strerrmsg1 = objthedll.FNReadResource("V002", strLang, "MSG")
-                        strmsgparam1 = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam("BrID, PrdID, AcctID", strerrmsg1)
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V002", "VALIDATION", strmsgparam1)
-                        StrLclRet(0) = "1"
-                        StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
-                        Return StrLclRet
-                    ElseIf StrLclRet(0) = "0" Then
+                    If StrLclRet(0) = "0" Then
                         StrErrMsg = StrLclRet(1)
                         StrLclRet(0) = "1"
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
@@ -154,6 +146,9 @@ Public Class OM_BRSReoncilation
                     '-- Check whether the record alredy exists
 
                     Dim strvalflds As String()
+                    strBrID = dsobj.Tables("SAM_tClaim").Rows(0)("Brid")
+                    strPrdID = dsobj.Tables("SAM_tClaim").Rows(0)("RefiID")
+                    strAcctID = dsobj.Tables("SAM_tClaim").Rows(0)("RefiAc")
                     strvalflds = objdal.Fngetdata(strunqid, strBrID, strPrdID, strAcctID)
                     If strvalflds(0) <> "1" Then
                         dssel = objthedll.FnXMLToDS(strvalflds(1))
@@ -302,7 +297,11 @@ Public Class OM_BRSReoncilation
                         StrRet = objuna.FnChkApprv(strunqid, strMnuID)
 
                         StrLclRet = objdal.FnSaveBRS(strunqid, strBRSXml, strUsrID, strDtTime)
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "PROCESS", objthedll.FNReadResource("P020", "en-US", "MSG"))
+                        If StrLclRet(0) <> "-1" Then
+                            strHdrOprTag = "0"
+                        Else
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "PROCESS", objthedll.FNReadResource("P020", "en-US", "MSG"))
+                        End If
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                         StrLclRet(0) = "-1"
@@ -322,6 +321,7 @@ Public Class OM_BRSReoncilation
                             Me.objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
                             StrRet(0) = "0"
+                            StrLclRet(0) = "0"
                         End If
                     ElseIf StrLclRet(0) = "1" Then
 
@@ -363,10 +363,16 @@ Public Class OM_BRSReoncilation
                         TxnFlag = True
                         StrRet = objuna.FnChkApprv(strunqid, strMnuID)
                         StrLclRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strscreenxml)
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))
+                        If StrLclRet(0) = "-1" Then
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))
+                        Else
+                            strHdrOprTag = "0"
+                        End If
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                         StrLclRet(0) = "-1"
+                    Else
+                        strHdrOprTag = "1"
                     End If
 
                     If strmode = "GC" Then
@@ -380,6 +386,8 @@ Public Class OM_BRSReoncilation
                         Me.objDATxn.FuncCommitTransaction(strunqid)
                         TxnFlag = False
                         StrRet(0) = "-1"
+                    ElseIf strHdrOprTag = "1" Then
+                        StrRet(0) = "1"
                     Else
                         Me.objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
@@ -428,6 +436,7 @@ Public Class OM_BRSReoncilation
                         Else
                             Me.objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
+                            StrRet(0) = "0"
                         End If
                         If StrLclRet(0) = "-1" Then
                             strerrmsgBR = "P003"
@@ -524,7 +533,7 @@ Public Class OM_BRSReoncilation
             Return StrRet
 
         Catch ex As Exception
-
+            Throw
         Finally
 
             If TxnFlag = True Then Me.objDATxn.FuncRollbackTransaction(strunqid)
@@ -572,9 +581,11 @@ Public Class OM_BRSReoncilation
 
             End If
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+            StrRet(0) = StrLclRet(0)
             StrRet(1) = StrLclRet(1)
             Return StrRet
         Catch ex As Exception
+            Throw
         Finally
             If TxnFlag = True Then Me.objDATxn.FuncRollbackTransaction(strunqid)
             Me.objDATxn.FuncCloseConnection(strunqid)

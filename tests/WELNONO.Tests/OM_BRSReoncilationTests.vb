@@ -32,6 +32,7 @@ Public Class OM_BRSReoncilationTests
         Assert.Contains("ID=""P020""", arrRtn(1))
         Assert.Equal("2500.00", Saved(strBrid, "ClaimAmt"))
         Assert.Equal("MAKER", Saved(strBrid, "CrtdBy"))
+        Assert.Equal("MAKER", Cell(Reply(Fetch("V", Tables(strBrid), strMnu)(1)), "SAM_tClaim", "CrtdBy"))
         Assert.Contains("ID=""V023""", SetToDB("NC", "MAKER", Tables(strBrid), strMnu)(1))
         arrRtn = Fetch("N", Tables(strBrid), strMnu)
         Assert.Equal("1", arrRtn(0))
