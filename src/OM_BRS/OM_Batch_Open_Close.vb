@@ -262,7 +262,7 @@ Public Class OM_Batch_Open_Close
                                 StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, StrErrMsg)
                                 Return StrLclRet
                             Else
-                                StrErrMsg = StrLclRet(1)
+                                StrErrMsg = StrRet(1)
                                 StrLclRet(0) = "1"
                                 StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                                 Return StrLclRet
@@ -293,6 +293,7 @@ Public Class OM_Batch_Open_Close
 
 
                     objDATxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.TTBCRU)
+                    TxnFlag = True
                     strXML = objTheDll.FnDSToXML(dsRtn)
                     StrLclRet = objdal.FuncCUS_sUpdEnt(strUnqID, strXML, AllowOverride)
                     If StrLclRet(0) = "-1" Then
@@ -303,6 +304,7 @@ Public Class OM_Batch_Open_Close
                         ' unchanged.
                         couid = FnSetAutoNum(strUnqID, "CONMT", "")
                         objDATxn.FuncCommitTransaction(strUnqID)
+                        TxnFlag = False
 
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objTheDll.FNReadResource("P001", "en-US", "MSG"))
                         StrRet(0) = "-1"
