@@ -631,6 +631,12 @@ Public Class OM_IW_EntryScreen
                     Else
                         StrLclRet = objuna.FnUpdateUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strscreenxml, strUsrID, strCrtdDt)
                     End If
+                    If StrLclRet(0) <> "-1" Then
+                        objDATxn.FuncRollbackTransaction(strunqid)
+                        TxnFlag = False
+                        StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                        Return StrLclRet
+                    End If
                     objDATxn.FuncCommitTransaction(strunqid)
                     TxnFlag = False
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strLang, "MSG"))
@@ -698,11 +704,13 @@ Public Class OM_IW_EntryScreen
                             strAppMsgID = "P010"
                         ElseIf arrstr(0) = "5" Then
                             strAppMsgID = "P007"
+                        Else
+                            strAppMsgID = "E014"
                         End If
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strAppMsgID, "PROCESS", objthedll.FNReadResource(strAppMsgID, strLang, "MSG"))
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                     Else
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P007", "ERROR", objthedll.FNReadResource("P007", "en-US", "MSG"))
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P007", "ERROR", objthedll.FNReadResource("P007", strLang, "MSG"))
                         StrLclRet(0) = "0"
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                         Return StrLclRet
@@ -763,6 +771,12 @@ Public Class OM_IW_EntryScreen
                     objDATxn.FuncBeginTransaction(strunqid, IsolationLevel.ReadCommitted)
                     TxnFlag = True
                     StrLclRet = objuna.FnReject(strunqid, strMnuID, strScrMVal, stropbrid)
+                    If StrLclRet(0) <> "-1" Then
+                        objDATxn.FuncRollbackTransaction(strunqid)
+                        TxnFlag = False
+                        StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                        Return StrLclRet
+                    End If
                     ds = objthedll.FnXMLToDS(strscreenxml)
                     STRXML3 = objthedll.FnDSToXML(ds)
                     STRXML3 = Replace(STRXML3, "&gt;", ">")
@@ -787,12 +801,15 @@ Public Class OM_IW_EntryScreen
 
 
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+            If strmode = "MC" OrElse strmode = "A" OrElse strmode = "R" Then
+                StrRet(0) = StrLclRet(0)
+            End If
             StrRet(1) = StrLclRet(1)
             Return StrRet
 
 
         Catch Ex As Exception
-
+            Throw
         Finally
             If TxnFlag = True Then
                 objDATxn.FuncRollbackTransaction(strunqid)
@@ -852,10 +869,10 @@ Public Class OM_IW_EntryScreen
 
 
         Catch Ex As Exception
-
+            Throw
         Finally
 
-            If TxnFlag = False Then
+            If TxnFlag = True Then
                 objDATxn.FuncRollbackTransaction(strunqid)
             End If
             objDATxn.FuncCloseConnection(strunqid)

@@ -204,6 +204,16 @@ Public Class OM_IW_EntryScreenTests
     End Sub
 
     <Fact>
+    Public Sub RejectionOfABatchWithNothingQueuedChangesNothing()
+        Dim strBr As String = NewKey("B")
+        SetToDB("NC", "MAKER", Tables(strBr, "1", strGrid2))
+        Dim strStatus As String = Stored(strBr, "Status")
+        Dim arrRtn() As String = SetToDB("R", "CHECKER", Tables(strBr, "1", strGrid2))
+        Assert.Equal("0", arrRtn(0))
+        Assert.Equal(strStatus, Stored(strBr, "Status"))
+    End Sub
+
+    <Fact>
     Public Sub ViewTotalsTheAccountsInstrumentsUpToTheDate()
         Dim strBr As String = NewKey("B")
         SetToDB("NC", "MAKER", Tables(strBr, "1", Grid("300001|2026-12-10|5000", "300002|2026-12-11|700", "300003|2027-01-02|1")))
