@@ -131,6 +131,7 @@ Public Class OM_InstBnkEnt
                     StrLclRet = objdal.FuncBRS_sInstBnkEnt(struniqueid, strXml, strapprove, strAllwOvrd, allowoverride)           'insert/update UD table
                     strerrmsg = StrLclRet(1)
                     strscreenxml = objTDll.FnDSToXML(ds)
+                    If StrLclRet(0) = "-1" Then
                     If _ParentMnuId <> "" Then
                         StrLclRet = objuna.FnFetchFrmUnAuth(struniqueid, _ParentMnuId, strScrMnVal, stropbrid) 'fetch from UNAUTH check if record already exists
                         If StrLclRet(0) = "0" Then
@@ -144,12 +145,14 @@ Public Class OM_InstBnkEnt
                     Else
                         StrLclRet = objuna.FnInsertUnAuth(struniqueid, strmnuid, strScrMnVal, stropbrid, "", strCrtdBy, strDtTime, strscreenxml)
                     End If
+                    End If
                 End If
                 If mode = "GC" Then
                     StrRet = objdraft.FnDeleteDraft(struniqueid, strPKID)
                 End If
                 If StrLclRet(0) = "-1" Then
                     objtxn.FuncCommitTransaction(struniqueid)
+                    StrLclRet(0) = "-1"
                     objtxn.FuncCloseConnection(struniqueid)
                 Else
                     objtxn.FuncRollbackTransaction(struniqueid)
@@ -157,7 +160,6 @@ Public Class OM_InstBnkEnt
                 End If
                 ds.Tables("TBLCONTROL").Rows(0)("OprBrID") = stropbrid
                 StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
-                StrLclRet(0) = "-1"
                 Return StrLclRet
             ElseIf mode = "MC" Then
                 objdal.ScrXmlSchema = _ScrXmlSchema
@@ -176,7 +178,8 @@ Public Class OM_InstBnkEnt
                         dsby = ds.Copy()
                         FnAssignToDS(dsby, "LSTMODDT", strCrtdDt)
                         FnAssignToDS(dsby, "LSTMODBY", strCrtdBy)
-                        objdal.FuncBRS_sUpdInstBnkEnt(struniqueid, SD, strXml, allowoverride) 'Update ud
+                        StrLclRet = objdal.FuncBRS_sUpdInstBnkEnt(struniqueid, SD, strXml, allowoverride) 'Update ud
+                        If StrLclRet(0) = "-1" Then
                         If _ParentMnuId <> "" Then
                             StrLclRet = objuna.FnFetchFrmUnAuth(struniqueid, _ParentMnuId, strScrMnVal, stropbrid) 'fetch from UNAUTH check if record already exists
                             If StrLclRet(0) = "0" Then
@@ -189,6 +192,7 @@ Public Class OM_InstBnkEnt
                             End If
                         Else
                             StrLclRet = objuna.FnInsertUnAuth(struniqueid, strmnuid, strScrMnVal, stropbrid, "", strCrtdBy, strDtTime, strscreenxml)
+                        End If
                         End If
 
                     Else
@@ -373,6 +377,7 @@ Public Class OM_InstBnkEnt
                     StrLRet = objuna.FnChkApprv(struniqueid, strmnuid)   'Check whether the Maker/Checker is turned ON
                     If Trim(StrLRet(0)) <> "0" Then
                         StrLRet = objuna.FnFetchFrmUnAuth(struniqueid, strmnuid, strScrMnVal, stropbrid) 'fetch from UNAUTH
+                    End If
                         If StrLRet(0) = "6" Then
                             strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P010", "PROCESS", objTDll.FNReadResource("P010", strlang, "MSG"), "")
                             StrLclRet(1) = strerrmsg
@@ -405,7 +410,6 @@ Public Class OM_InstBnkEnt
                                 StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
                             End If
                         End If
-                    End If
                     Return StrLclRet
                 Else
                     ds.Tables("TBLCONTROL").Rows(0)("OprBrID") = stropbrid
@@ -436,6 +440,10 @@ Public Class OM_InstBnkEnt
                     dsdraft.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID") = strPKID
                     dsdraft.Tables("TBLCONTROL").Rows(0)("OprBrID") = stropbrid
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsdraft, strerrmsg)
+                    Return StrLclRet
+                Else
+                    ds.Tables("TBLCONTROL").Rows(0)("OprBrID") = stropbrid
+                    StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
                     Return StrLclRet
                 End If
             ElseIf strFetchMode = "U" Then           'fetch from UNAUTH table
@@ -491,6 +499,8 @@ Public Class OM_InstBnkEnt
 
         Catch Exp As Exception
             Throw
+        Finally
+            objtxn.FuncCloseConnection(struniqueid)
         End Try
     End Function
     Public Function FnDeleteFrmDB(ByVal strXml As String, ByVal blnAllowOverride As Boolean) As String()
