@@ -212,6 +212,7 @@ Public Class OM_InstBrEnt
                 Else
 
 
+                    strapprove = "N"
                     strscreenxml = objTDll.FnDSToXML(ds)
                     ' A result of "0" leads to inserting a new pending entry for this bank. Any
                     ' other result leads to updating the pending entry that already exists.
@@ -401,7 +402,6 @@ Public Class OM_InstBrEnt
                     objtxn.FuncCloseConnection(struniqueid)
                     ds.Tables("TBLCONTROL").Rows(0)("OprBrID") = stropbrid
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
-                    StrLclRet(0) = "-1"
                 End If
                 Return StrLclRet
             ElseIf mode = "NF" Then
@@ -617,6 +617,9 @@ Public Class OM_InstBrEnt
                     StrLRet = objuna.FnChkApprv(struniqueid, strmnuid)
                     If Trim(StrLRet(0)) <> "0" Then
                         StrLRet = objuna.FnFetchFrmUnAuth(struniqueid, strmnuid, strScrMnVal, stropbrid)
+                    Else
+                        StrLRet(0) = "0"
+                    End If
                         ' "6" only adds P010 to the messages and returns no record data.
                         If StrLRet(0) = "6" Then
                             strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P010", "PROCESS", objTDll.FNReadResource("P010", strlang, "MSG"), "")
@@ -661,7 +664,6 @@ Public Class OM_InstBrEnt
                             StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
                         End If
 
-                    End If
 
                     Return StrLclRet
                 Else

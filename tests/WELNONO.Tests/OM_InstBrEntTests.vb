@@ -80,6 +80,7 @@ Public Class OM_InstBrEntTests
     Public Sub BranchesOfUnknownBankAreRolledBack()
         Dim strBank As String = NewKey("K")
         Dim arrRtn() As String = SetToDB("NC", "U1", Tables(strBank, "A|Fort||NI"))
+        Assert.Equal("0", arrRtn(0))
         Assert.Contains("ID=""V017""", arrRtn(1))
         Assert.Contains("ID=""E001""", arrRtn(1))
         Assert.Equal("", Branches(strBank))
