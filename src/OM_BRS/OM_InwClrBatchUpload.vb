@@ -107,7 +107,7 @@ Public Class OM_InwClrBatchUpload
             StrResponseXML(1) = objAppliInfoXMLMsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
             Return StrResponseXML
         Catch ex As Exception
-
+            Throw
         Finally
             ' The connection and transaction are keyed by strunqid, which only FnAssgnEvToStr
             ' sets. Rollback runs only while TxnFlag is set, but the connection is closed on every
@@ -129,9 +129,9 @@ Public Class OM_InwClrBatchUpload
             StrResponseXML(1) = objAppliInfoXMLMsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
             Return StrResponseXML
         Catch ex As Exception
-
+            Throw
         Finally
-            If TxnFlag = False Then
+            If TxnFlag = True Then
                 objDATxn.FuncRollbackTransaction(strunqid)
             End If
             objDATxn.FuncCloseConnection(strunqid)
