@@ -237,10 +237,13 @@ Public Class OM_InwardEntryEnquiry
                     FnAssignToDS(dsRtn, "ApprvdDt", strDtTime)
                     FnAssignToDS(dsRtn, "ApprvdBy", strUsrID)
                     XMLStr = objTheDll.FnDSToXML(dsRtn)
+                    objDATxn.FuncBeginTransaction(strUnqID, 4096)
+                    TxnFlag = True
                     StrLclRet = objdal.FuncCUS_sInsNGO(strUnqID, XMLStr, AllowOverride)
                     If StrLclRet(0) = "-1" Then
                         Dim StrCntrCode As String = FnSetAutoNum(strUnqID, "CONMT", "")
                         objDATxn.FuncCommitTransaction(strUnqID)
+                        TxnFlag = False
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objTheDll.FNReadResource("P006", "en-US", "MSG"))
                         StrRet(0) = "-1"
                         StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, StrErrMsg)
@@ -249,7 +252,7 @@ Public Class OM_InwardEntryEnquiry
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTheDll.FNReadResource("E001", "en-US", "MSG"))
                         StrRet(0) = "0"
                         StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, StrErrMsg)
-                        Return StrLclRet
+                        Return StrRet
                     End If
                 Case "MC"
                     FnAssignToDS(dsRtn, "LstApprvdDt", strDtTime)
@@ -258,11 +261,12 @@ Public Class OM_InwardEntryEnquiry
                     FnAssignToDS(dsRtn, "LstModBy", strUsrID)
 
                     objDATxn.FuncBeginTransaction(strUnqID, 4096)
+                    TxnFlag = True
                     strXML = objTheDll.FnDSToXML(dsRtn)
                     StrLclRet = objdal.FuncCUS_sUpdEnt(strUnqID, strXML, AllowOverride)
                     If StrLclRet(0) = "-1" Then
-                        Dim StrCntrCode As String = FnSetAutoNum(strUnqID, "CONMT", "")
                         objDATxn.FuncCommitTransaction(strUnqID)
+                        TxnFlag = False
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objTheDll.FNReadResource("P001", "en-US", "MSG"))
                         StrRet(0) = "-1"
                         StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, StrErrMsg)
@@ -271,7 +275,7 @@ Public Class OM_InwardEntryEnquiry
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTheDll.FNReadResource("E001", "en-US", "MSG"))
                         StrRet(0) = "0"
                         StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, StrErrMsg)
-                        Return StrLclRet
+                        Return StrRet
                     End If
             End Select
 
@@ -304,6 +308,7 @@ Public Class OM_InwardEntryEnquiry
         Try
             FnAssgnEvToStr(xmlstr, ColnEntVar, dsobj)
             objXMLMsg.FuncGetXMLString(xmlstr, ColnEntVar, ds, StrErrMsg, _ScrXmlSchema)
+            StrLclRet(0) = "-1"
 
 
             If ctrlname = "BTNGrid1select" Then
@@ -319,8 +324,8 @@ Public Class OM_InwardEntryEnquiry
                 StrLclRet = objdal.FnBRS_sSELGrid2Detail(strUnqID, Account(0), Account(1), Account(2), Account(3), Account(4), Account(5))
                 If StrLclRet(0) = "-1" Then
                     dsAct = objTheDll.FnXMLToDS(StrLclRet(1))
-                    dsobj.Tables(0).TableName = "ITEMDET"
-                    dsobj.DataSetName = "NewDataSet"
+                    dsAct.Tables(0).TableName = "ITEMDET"
+                    dsAct.DataSetName = "NewDataSet"
                     ds.Tables("BRS_tIWClrEntry").Rows(0).Item("DataGrid1") = objTheDll.FnXMLInAttrFrmt(dsAct)
                 Else
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V017", "VALIDATION", objTheDll.FNReadResource("V017", strLang, "MSG"))
@@ -352,8 +357,8 @@ Public Class OM_InwardEntryEnquiry
 
                 If StrLclRet(0) = "-1" Then
                     dsAct = objTheDll.FnXMLToDS(StrLclRet(1))
-                    dsobj.Tables(0).TableName = "ITEMDET"
-                    dsobj.DataSetName = "NewDataSet"
+                    dsAct.Tables(0).TableName = "ITEMDET"
+                    dsAct.DataSetName = "NewDataSet"
                     ds.Tables("BRS_tIWClrEntry").Rows(0).Item("DataGrid2") = objTheDll.FnXMLInAttrFrmt(dsAct)
                 Else
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V017", "VALIDATION", objTheDll.FNReadResource("V017", strLang, "MSG"))

@@ -60,7 +60,7 @@ Public Class OM_InwardEntryEnquiryTests
 
         Dim arrRtn() As String = SetToDB("NC", "MAKER", Tables(strCou, "Other"))
         Assert.Equal("0", arrRtn(0))
-        Assert.Contains("ID=""V003""", arrRtn(1))
+        Assert.Contains("ID=""E001""", arrRtn(1))
         Assert.Equal("India", Scalar("SELECT CouName FROM SAM_tCountryMaster WHERE CouCode = @p0", strCou))
     End Sub
 
