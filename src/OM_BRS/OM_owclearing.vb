@@ -312,10 +312,11 @@ Public Class OM_owclearing
                                 objTxn.FuncRollbackTransaction(strUnqID)
                                 TxnFlag = False
                             End If
-                            If StrLclRet(0) = "-1" Then
+                            If StrLclRet(0) = "-1" And strUnAuthRet(0) = "-1" Then
                                 StrMsgCode = "P003"
                             Else
                                 StrMsgCode = "E014"
+                                StrLclRet(0) = "0"
                             End If
                         Else
                             ' The E001 text is read in en-US, not in the user's language.
@@ -365,6 +366,7 @@ Public Class OM_owclearing
             objTxn.FuncRollbackTransaction(strUnqID)
             Throw
         Finally
+            objTxn.FuncCloseConnection(strUnqID)
         End Try
     End Function
 
@@ -510,9 +512,9 @@ Public Class OM_owclearing
                     Dim d As Integer
 
                     ' Walks backwards so that deleting a row does not shift the rows still to be
-                    ' checked. The loop stops at 1, so row 0 is never tested and is always kept.
-                    ' Any other row whose first column is not "Y" is dropped.
-                    For d = DsDelDS.Tables(0).Rows.Count - 1 To 1 Step -1
+                    ' checked. Every row, row 0 included, is tested.
+                    ' Any row whose first column is not "Y" is dropped.
+                    For d = DsDelDS.Tables(0).Rows.Count - 1 To 0 Step -1
 
                         If DsDelDS.Tables(0).Rows(d).Item(0) <> "Y" Then
                             DsDelDS.Tables(0).Rows(d).Delete()
@@ -533,7 +535,7 @@ Public Class OM_owclearing
                     StrLclRet = objDAL.FnBRS_sRetMark_Upd(strUniqueID, strscreenxml1, strOPRTN1)
 
                     If StrLclRet(0) = "-1" Then
-                        objTxn.FuncCommitTransaction(strUnqID)
+                        objTxn.FuncCommitTransaction(strUniqueID)
                         TxnFlag = False
 
                         strmsgparam1 = clsXMLMessage.FnAssgnMsgParam(strGENID, objthedll.FNReadResource("V563", strLang, "MSG"))
@@ -552,6 +554,9 @@ Public Class OM_owclearing
                     If StrRetArray(0) <> "-1" Then
 
                         tblstr1 = "0"
+                        StrErrMsg = "<ERRMSG></ERRMSG>"
+                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objthedll.FNReadResource("E001", strLang, "MSG"))
+                        StrLclRet(0) = "0"
 
                     End If
             End Select
@@ -732,6 +737,7 @@ Public Class OM_owclearing
             objDAL = objDAL
 
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
+            strTName = dsOM.Tables(0).TableName
             ' The record key for this view is BrID|BRSPrdID|BRSAcctId|FrmDt|ToDt, kept in
             ' strScrMVal for the record-status call below.
             StrBill = dsOM.Tables(strTName).Rows(0).Item("BrID") & "|" & dsOM.Tables(strTName).Rows(0).Item("BRSPrdID") _
@@ -753,7 +759,7 @@ Public Class OM_owclearing
                 StrToDt = dsOM.Tables("TBLCONTROL").Rows(0).Item("ToDt")
                 StrRetDS = objDAL.FnBRS_sSelBillsPayView(strUnqID, strBrID, StrBill, StrAC, strBillsDets, StrToDt)
 
-                If StrRetDS(0) <> "-1" Then
+                If StrRetDS(0) = "-1" Then
 
 
                     ' The result XML carries three tables: the main rows, the account-link rows,

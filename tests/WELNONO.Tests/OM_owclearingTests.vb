@@ -103,6 +103,15 @@ Public Class OM_owclearingTests
     End Sub
 
     <Fact>
+    Public Sub ViewListsTheBillsPayableOfThePeriod()
+        Dim strBr As String = NewKey("B")
+        Sql("INSERT INTO BRS_tBillsPayableDet (BrID, BRDID, BRSPrdID, BRSAcctId, InstrNo, InstrAmt, InstrDt) VALUES (@p0, '61', 'BP1', '9101', 'DD061', 2500, '2026-12-05')", strBr)
+        Dim arrRtn() As String = New OM_owclearing().FnFetchFrmDB(Req("V", "U1", "<BRS_tBillsPayableDet><BrID>" & strBr & "</BrID><BRSPrdID>BP1</BRSPrdID><BRSAcctId>9101</BRSAcctId></BRS_tBillsPayableDet><TBLCONTROLDEF><HDU_PK_ID /></TBLCONTROLDEF><TBLCONTROL><OprBrID /><FrmDt>2026-12-01</FrmDt><ToDt>2026-12-31</ToDt><PayDet_GrdXml /></TBLCONTROL>"))
+        Assert.Equal("-1", arrRtn(0))
+        Assert.Contains("InstrNo=""DD061""", Cell(Reply(arrRtn(1)), "TBLCONTROL", "PayDet_GrdXml"))
+    End Sub
+
+    <Fact>
     Public Sub ListItemsOfAPurpose()
         Dim strPurpose As String = NewKey("P")
         Sql("INSERT INTO TT_tListItem (Purpose, ItemID, ItemDesc, SeqOrder) VALUES (@p0, 'R01', 'Funds insufficient', 1)", strPurpose)
