@@ -297,12 +297,6 @@ Public Class OM_Batch_Open_Close
                     strXML = objTheDll.FnDSToXML(dsRtn)
                     StrLclRet = objdal.FuncCUS_sUpdEnt(strUnqID, strXML, AllowOverride)
                     If StrLclRet(0) = "-1" Then
-
-                        Dim couid As String
-                        ' The sequence is advanced only after the update returns "-1", using the
-                        ' same strUnqID and before the commit. A failed update leaves the sequence
-                        ' unchanged.
-                        couid = FnSetAutoNum(strUnqID, "CONMT", "")
                         objDATxn.FuncCommitTransaction(strUnqID)
                         TxnFlag = False
 

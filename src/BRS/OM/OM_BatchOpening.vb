@@ -268,7 +268,6 @@ Namespace BRS.OM
                         StrLclRet = objdal.FuncCUS_sUpdEnt(strUnqID, strXML, AllowOverride)
 
                         If StrLclRet(0) = "-1" Then
-                            autonum = CType(FnSetAutoNum(strUnqID, "CONMT", ""), String)
                             objDATxn.FuncCommitTransaction(strUnqID)
                             TxnFlag = False
 
