@@ -416,6 +416,7 @@ Partial Public Class OM_BillsDepDetls
                 StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P023", "Process", strParamVal, "")
                 objDATxn.FuncCommitTransaction(strunqid)
             Else
+                StrLclRet(0) = "0"
                 StrErrMsg = StrRtnILP(1)
                 Call ProcFailedInstrNo(InstrNo)
                 objDATxn.FuncRollbackTransaction(strunqid)

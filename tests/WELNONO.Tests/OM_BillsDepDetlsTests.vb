@@ -375,6 +375,7 @@ Public Class OM_BillsDepDetlsTests
     Public Sub PostingWithoutGLHeadsNamesTheInstrumentAndPostsNothing(ByVal strClass As String)
         Dim objB As Bill = NewBill(blnHeads:=False)
         Dim arrRtn() As String = Post(strClass, objB)
+        Assert.Equal("0", arrRtn(0))
         Assert.Contains("Posting failed for " & objB.InstrNo, arrRtn(1))
         Assert.Equal("0", Scalar("SELECT COUNT(*) FROM INT_tInstLdgrHdr WHERE AcctID IN (@p0, @p1)", objB.SBAcct, objB.BRSAcct))
         Assert.Equal("N", BillCol("PostStat", objB.BRDID))
