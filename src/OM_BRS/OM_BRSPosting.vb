@@ -150,6 +150,8 @@ Partial Public Class OM_BRSPosting
 
         Catch ex As Exception
             Throw
+        Finally
+            objDATxn.FuncCloseConnection(strunqid)
         End Try
     End Function
 
@@ -232,12 +234,11 @@ Partial Public Class OM_BRSPosting
                                 ' therefore carry the same columns in the same order as the first,
                                 ' because column j of dssub is written under the name of column j
                                 ' of dsnew.
-                                Dim rowChkCount As String = dsnew.Tables(0).Rows.Count
-
-                                Dim expNewRow As DataRow = dsnew.Tables("ITEMDET").NewRow()
-                                dsnew.Tables("ITEMDET").Rows.Add(expNewRow)
-
                                 For k = 0 To dssub.Tables(0).Rows.Count() - 1
+                                    Dim rowChkCount As String = dsnew.Tables(0).Rows.Count
+
+                                    Dim expNewRow As DataRow = dsnew.Tables("ITEMDET").NewRow()
+                                    dsnew.Tables("ITEMDET").Rows.Add(expNewRow)
 
                                     For j = 0 To dssub.Tables(0).Columns.Count() - 1
 
@@ -290,9 +291,8 @@ Partial Public Class OM_BRSPosting
 
                         For j = 0 To dsnew.Tables(0).Rows.Count - 1
 
-                            ' strAcctBrID and strBRDID keep the values of the last row read when
-                            ' the loops end, and the status update after the loops passes those
-                            ' values.
+                            ' strAcctBrID and strBRDID are the branch and BRDID that the status
+                            ' update after this row's post passes.
                             strAcctBrID = dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink")
                             strBRDID = ds.Tables(0).Rows(i).Item("BRDID_BRS_tBillsReceivDet")
                             InstrNo = ds.Tables(0).Rows(i).Item("InstrNo")
@@ -305,7 +305,7 @@ Partial Public Class OM_BRSPosting
                             strAccBRDID = dsnew.Tables(0).Rows(j).Item("BRDID")
 
                             dblAcctRealzAmt = CDbl(dsnew.Tables(0).Rows(j).Item("AcctRealzAmt"))
-                            blnTxnFlag = True
+                            blnTxnFlag = (strIntBRDID = strAccBRDID)
                             ' Only account rows whose BRDID equals this instrument's
                             ' BRDID_BRS_tBillsReceivDet build ledger entries, because dsnew holds
                             ' the account rows of every instrument.
@@ -325,7 +325,7 @@ Partial Public Class OM_BRSPosting
                                 ' runs only when DsByPrd has a table.
                                 strChrgXml = objBnkSys.Fn_SAM_sGetChrgs(strunqid, strMnuID, strOprID, "BCHK", dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink"), dsnew.Tables(0).Rows(j).Item("PrdID"), dsnew.Tables(0).Rows(j).Item("AcctID"), strBusnDt)
 
-                                If strChrgXml <> "" Then DsByPrd = objTdll.FnXMLToDS(strChrgXml, "")
+                                If strChrgXml <> "" Then DsByPrd = objTdll.FnXMLToDS(strChrgXml, "") Else DsByPrd = New DataSet
 
                                 If DsByPrd.Tables.Count > 0 Then
                                     If DsByPrd.Tables(0).Rows.Count > 0 Then
@@ -365,6 +365,7 @@ Partial Public Class OM_BRSPosting
 
                                         End If
                                     Next
+                                    If Not blnApplyPreClose Then dblPreClose = 0
                                     ProcClearDS(dsApprd)
 
                                 End If
@@ -514,6 +515,7 @@ Partial Public Class OM_BRSPosting
                                 ' outer loop goes on to the next instrument. Whatever the last
                                 ' post returns then decides commit or rollback.
                                 If StrRtnILP(0) <> "-1" Then Exit For
+                                objdal.FnBRS_sUpdInstrStatus(strunqid, strAcctBrID, strBRDID)
                             End If
 
                             ' These are cleared after every account row so the next pass can add
@@ -529,8 +531,6 @@ Partial Public Class OM_BRSPosting
                     If StrRtnILP(0) = "-1" Then
                         StrLclRet(0) = StrRtnILP(0)
 
-                        'Update Ins Status 
-                        objdal.FnBRS_sUpdInstrStatus(strunqid, strAcctBrID, strBRDID)
                         Dim StrParam As String
                         ' Element 1 of the posting result fills the P023 message, and element 2,
                         ' when it is not "0", fills P042.
@@ -576,7 +576,7 @@ Partial Public Class OM_BRSPosting
             Return StrLclRet
         Catch ex As Exception
             objDATxn.FuncRollbackTransaction(strunqid)
-            Exit Try
+            Throw
         Finally
             ' The connection is closed on every exit, including the early return after failed
             ' validation. The working datasets are emptied so their contents do not carry into the
@@ -636,6 +636,7 @@ Partial Public Class OM_BRSPosting
             ' returned dataset.
             Return DsTmp
         Catch ex As Exception
+            Throw
         End Try
     End Function
 
@@ -1945,6 +1946,8 @@ Partial Public Class OM_BRSPosting
 
         Catch ex As Exception
             Throw
+        Finally
+            objDATxn.FuncCloseConnection(strunqid)
         End Try
     End Function
 

@@ -102,6 +102,7 @@ Public Class OM_BRSPostingTests
     End Sub
 
     <Theory>
+    <InlineData("OM_BRSPosting")>
     <InlineData("OM_BRSPosting_BRS")>
     <InlineData("OM_BRSPosting_CCC")>
     Public Sub TwoInstrumentsPickedTogetherAreBothPosted(ByVal strClass As String)
