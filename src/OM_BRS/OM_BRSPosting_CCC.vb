@@ -186,7 +186,7 @@ Partial Public Class OM_BRSPosting_CCC
                                 End If
                                 'To handle Other Bank Chrg-Start
                                 strChrgs = objBnkSys.Fn_SAM_sGetChrgs(strunqid, strMnuID, strProcDt, "BCHK", dsnew.Tables(0).Rows(j)("BRID_BRS_tInstrAcctLink"), dsnew.Tables(0).Rows(j)("PrdID"), dsnew.Tables(0).Rows(j)("AcctID"), strBusnDt)
-                                If strChrgs <> "" Then dsChrgs = objTdll.FnXMLToDS(strChrgs, "")
+                                If strChrgs <> "" Then dsChrgs = objTdll.FnXMLToDS(strChrgs, "") Else dsChrgs = New DataSet
                                 If dsChrgs.Tables.Count > 0 Then
                                     If dsChrgs.Tables(0).Rows.Count > 0 Then
                                         For intChrg = 0 To dsChrgs.Tables(0).Rows.Count - 1
@@ -202,6 +202,7 @@ Partial Public Class OM_BRSPosting_CCC
                                     For idx = 0 To dsApprAdded.Tables(0).Rows.Count - 1
                                         If dsApprAdded.Tables(0).Rows(idx)("OptnTypeID") = "15" Then rwprdstat = dsApprAdded.Tables(0).Rows(idx) : dblPreClose = rwprdstat("OverDueAmt") : If dblPreClose > 0 Then enbededflag = True : Exit For
                                     Next
+                                    If Not enbededflag Then dblPreClose = 0
                                     ProcClearDS(dsApprAdded)
                                 End If
                                 'Until here-End
