@@ -237,7 +237,7 @@ Public Class OM_InwardEntryEnquiry
                     FnAssignToDS(dsRtn, "ApprvdDt", strDtTime)
                     FnAssignToDS(dsRtn, "ApprvdBy", strUsrID)
                     XMLStr = objTheDll.FnDSToXML(dsRtn)
-                    objDATxn.FuncBeginTransaction(strUnqID, 4096)
+                    objDATxn.FuncBeginTransaction(strUnqID, IsolationLevel.ReadCommitted)
                     TxnFlag = True
                     StrLclRet = objdal.FuncCUS_sInsNGO(strUnqID, XMLStr, AllowOverride)
                     If StrLclRet(0) = "-1" Then
@@ -260,7 +260,7 @@ Public Class OM_InwardEntryEnquiry
                     FnAssignToDS(dsRtn, "LstModDt", strDtTime)
                     FnAssignToDS(dsRtn, "LstModBy", strUsrID)
 
-                    objDATxn.FuncBeginTransaction(strUnqID, 4096)
+                    objDATxn.FuncBeginTransaction(strUnqID, IsolationLevel.ReadCommitted)
                     TxnFlag = True
                     strXML = objTheDll.FnDSToXML(dsRtn)
                     StrLclRet = objdal.FuncCUS_sUpdEnt(strUnqID, strXML, AllowOverride)
@@ -400,7 +400,7 @@ Public Class OM_InwardEntryEnquiry
             strScrMVal = StrBrid & "|" & StrCusId
             dsRtn.Tables("TBLCONTROL").Rows(0).Item("BusnsDt") = strbusnsdt
             objDATxn.FuncCreateConnection(strUnqID, strConn)
-            objDATxn.FuncBeginTransaction(strUnqID, 4096)
+            objDATxn.FuncBeginTransaction(strUnqID, IsolationLevel.ReadCommitted)
             TxnFlag = True
             Select Case strOPRTN
                 Case "D"

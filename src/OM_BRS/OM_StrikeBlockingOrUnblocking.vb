@@ -234,7 +234,7 @@ Public Class OM_StrikeBlockingOrUnblocking
             If strmode = "D" Then
 
                 objDATxn.FuncCreateConnection(strunqid, strconn)
-                objDATxn.FuncBeginTransaction(strunqid, 4096)
+                objDATxn.FuncBeginTransaction(strunqid, IsolationLevel.ReadCommitted)
                 TxnFlag = True
                 ds = objthedll.FnXMLToDS(strscreenxml, "")
                 Dim dynattcurr As String = objthedll.FnDSToXML(ds)
