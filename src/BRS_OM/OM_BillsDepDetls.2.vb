@@ -373,6 +373,9 @@ Partial Public Class OM_BillsDepDetls
                             ' Each row is approved, then removed from the approval queue, under
                             ' the key branch|BRDID.
                             AthrztnRqrd = objuna.FnApprove(strunqid, strMnuID, strScrMVal, StrOprBrId, strUsrID, strCrtdDt)
+                            If AthrztnRqrd(0) <> "0" And AthrztnRqrd(0) <> "1" Then
+                                StrLclRet(0) = "0"
+                            End If
 
                             strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + dsrecptList.Tables(0).Rows(I).Item("BRDID")
                             StrDispFldName = dsrecptList.Tables(0).Rows(I).Item("InstrNo") + "|" + dsrecptList.Tables(0).Rows(I).Item("InstrDepDt") + "|" + dsrecptList.Tables(0).Rows(I).Item("InstrAmt") + "|" + dsrecptList.Tables(0).Rows(I).Item("InstrDepDt")
@@ -390,12 +393,13 @@ Partial Public Class OM_BillsDepDetls
                             TxnFlag = False
                         End If
 
-                        ' The success message depends on the entry update result alone.
+                        ' The success message depends on the entry update and each row's approval.
                         If StrLclRet(0) = "-1" Then
                             strMsgID = "P003"
                             StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strMsgID, "PROCESS", objthedll.FNReadResource(strMsgID, "en-US", "MSG"), "")
                         Else
                             strMsgID = "E014"
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strMsgID, "PROCESS", objthedll.FNReadResource(strMsgID, "en-US", "MSG"), "")
                         End If
                     End If
 

@@ -153,6 +153,9 @@ Partial Public Class OM_BillsDepDetls
                             End If
                         End If
                     Next
+                    If Not dsDepDet.Tables.Contains("TBLCONTROL") Then
+                        dsDepDet = dsobj
+                    End If
                     xmlstr = objxmlmsg.FuncSetXMLString(colnEntVar, dsDepDet, StrErrMsg)
                     StrRet(0) = "-1"
                     StrRet(1) = xmlstr

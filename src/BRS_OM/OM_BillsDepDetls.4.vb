@@ -176,8 +176,10 @@ Partial Public Class OM_BillsDepDetls
                 strInsGrpID = FnSetAutoNum(strunqid, "IGRP", StrOprBrId)
                 dblCommChrg = ds.Tables(0).Rows(i).Item("CommAmt")
 
-                ' If the column is missing or null, strWaiver and dblOBChrg keep the value from
-                ' the previous instrument.
+                ' If the column is missing or null, strWaiver and dblOBChrg are cleared for this
+                ' instrument.
+                strWaiver = ""
+                dblOBChrg = 0
                 If ds.Tables(0).Columns.Contains("WaiveOthBnkChrg") = True Then
                     If IsDBNull(ds.Tables(0).Rows(i).Item("WaiveOthBnkChrg")) = False Then
                         strWaiver = ds.Tables(0).Rows(i).Item("WaiveOthBnkChrg")
@@ -309,10 +311,10 @@ Partial Public Class OM_BillsDepDetls
                         Call ProcClearDS(dsOppxml)
                     End If
 
-                    ' bln is always True here, so commission and other-bank charges are posted
-                    ' once for each linked account row.
+                    ' bln is always True here; commission and other-bank charges are posted
+                    ' only with the first linked account row.
                     If bln = True Then
-                        If dblCommChrg > 0 Then
+                        If dblCommChrg > 0 And j = 0 Then
                             If Not FnFormCommLdgr(dsxml) Then
                                 Exit For
                             End If
@@ -336,7 +338,7 @@ Partial Public Class OM_BillsDepDetls
 
                         ' Other-bank charges post only when the waiver flag is "Y" and the amount
                         ' is positive.
-                        If strWaiver = "Y" And dblOBChrg > 0 Then
+                        If strWaiver = "Y" And dblOBChrg > 0 And j = 0 Then
 
                             If Not FnFormOBChrgLdgr(dsxml) Then
                                 Exit For
@@ -452,6 +454,7 @@ Partial Public Class OM_BillsDepDetls
             ProcClearDS(dsfas)
             ProcClearDS(ds)
             ProcClearDS(dsnew)
+            ProcClearDS(ds2)
             StrXMLPost = ""
             StrFASPost = ""
         End Try

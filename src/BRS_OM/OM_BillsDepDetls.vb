@@ -350,7 +350,7 @@ Partial Public Class OM_BillsDepDetls
                                     drowNew = ds3.Tables("ITEMDET").NewRow
                                     ds3.Tables("ITEMDET").Rows.Add(drowNew)
                                     For l As Integer = 0 To dsn.Table.Columns.Count - 1
-                                        FnAssignToDS1(ds3, dsn.Table.Columns(l).ColumnName, dsn.Table.DefaultView(k).Item(l), k)
+                                        FnAssignToDS1(ds3, dsn.Table.Columns(l).ColumnName, Convert.ToString(dsn.Table.DefaultView(k).Item(l)), k)
                                     Next
                                 Next
                                 strdv = objthedll.FnXMLInAttrFrmt(ds3)

@@ -313,7 +313,6 @@ Namespace BRS_OM
                         If strStck(0) = "2" Then
                             strMsgID = "P014"
                             StrLclRet(0) = "0"
-                            StrErrMsg = strScrMVal
                             StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strMsgID, "PROCESS", objthedll.FNReadResource(strMsgID, "en-US", "MSG") + ":" + strScrMVal, "")
                         ElseIf strStck(0) = "3" Then
                             strMsgID = "P007"

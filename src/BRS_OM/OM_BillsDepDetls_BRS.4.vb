@@ -400,7 +400,7 @@ Partial Public Class OM_BillsDepDetls_BRS
                             ProcClearDS(dsOppxml)
                         End If
 
-                        If StrWaiveOthBnkChrg = "Y" And dblOBChrg > 0 Then
+                        If StrWaiveOthBnkChrg = "Y" And dblOBChrg > 0 And Me.j = 0 Then
 
                             If Not FnFormOBChrgLdgr(dsxml) Then
                                 Exit For
@@ -533,7 +533,7 @@ Partial Public Class OM_BillsDepDetls_BRS
         ' Recomputes the charge and adds it into each appropriation row of the same option type.
         ' This happens only when no row already has an overdue amount equal to the charge for that
         ' account, branch and product. For example, OptnAmt 500, OverDueAmt 500 and charge 150
-        ' give 650 and 650, with PendAmt set to 0. On any exception the function returns Nothing.
+        ' give 650 and 650, with PendAmt set to 0. Any exception is passed on to the caller.
         Try
             Dim dview As DataView
             Dim dsRetAdjChrg As New DataSet
@@ -559,7 +559,7 @@ Partial Public Class OM_BillsDepDetls_BRS
             Next
             FnAppendAdjChrgs = dsODChrg
         Catch ex As Exception
-
+            Throw
         End Try
     End Function
 

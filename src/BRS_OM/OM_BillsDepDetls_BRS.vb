@@ -159,8 +159,8 @@ Namespace BRS_OM
                             ' return, with status "6" kept.
                             StrRet = objuna.FnFetchFrmUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrId)
                             If StrRet(0) = "6" Then
-                                StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", objthedll.FNReadResource("P010", "en-US", "MSG"), "")
-                                StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds1, StrErrMsg)
+                                StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", objthedll.FNReadResource("P010", strlang, "MSG"), "")
+                                StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                             ElseIf StrRet(0) <> "0" Then
                                 dsvald = objthedll.FnXMLToDS(StrRet(1), "")
                                 ds1 = objthedll.FnXMLToDS(dsvald.Tables(0).Rows(0)(0), "")
@@ -317,7 +317,7 @@ Namespace BRS_OM
                                             For ic As Integer = 0 To dvHistoryRpy.Table.Columns.Count - 1
                                                 ' ik is the target row index, which matches the row
                                                 ' added just above.
-                                                Call FnAssignToDS1(dsHistoryRpy, dvHistoryRpy.Table.Columns(ic).ColumnName, dvHistoryRpy.Table.DefaultView(ik)(ic), ik)
+                                                Call FnAssignToDS1(dsHistoryRpy, dvHistoryRpy.Table.Columns(ic).ColumnName, Convert.ToString(dvHistoryRpy.Table.DefaultView(ik)(ic)), ik)
                                             Next
                                         Next
                                         Dim rpychk As String = objthedll.FnXMLInAttrFrmt(dsHistoryRpy)
