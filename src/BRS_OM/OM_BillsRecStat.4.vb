@@ -461,6 +461,7 @@ Namespace BRS_OM
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "Process", objthedll.FNReadResource("P020", strlang, "MSG"), "")
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P023", "Process", StrErrMsgParam, "")
                 Else
+                    If StrRtnILP(0) <> "-1" Then Call ProcFailedInstrNo(InstrNo)
                     Call objDATxn.FuncRollbackTransaction(strunqid)
                 End If
 
@@ -485,8 +486,9 @@ Namespace BRS_OM
 
 
             Catch ex As Exception
-                ' FnPostSetToDB is never assigned on this path, so the caller receives Nothing.
+                ' The transaction is rolled back and the exception is passed on to the caller.
                 Call objDATxn.FuncRollbackTransaction(strunqid)
+                Throw
             Finally
                 ' Shared datasets are emptied even on error, so the next call starts clean.
                 Call ProcClearDS(dsxml)
@@ -548,7 +550,7 @@ Namespace BRS_OM
                 FnAppendAdjChrgs = ds
 
             Catch ex As Exception
-
+                Throw
             End Try
         End Function
 #End Region

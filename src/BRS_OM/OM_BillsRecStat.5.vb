@@ -213,9 +213,9 @@ Partial Public Class OM_BillsRecStat
             ' keeps this empty row.
             dsxml.Tables("HeaderLdgr").Rows.Add(rowodnew)
             column = dsxml.Tables("HeaderLdgr").Columns
-            ' Reads row 0 of dsnew, not row j, so the commission is charged to the branch of the
-            ' first linked account.
-            BrID = dsnew.Tables(0).Rows(0).Item("BRID_BRS_tInstrAcctLink")
+            ' Reads row j of dsnew, so the commission is charged to the branch of the current
+            ' linked account.
+            BrID = dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink")
             PrdID = strTxnPrdID
             Instid = "BRSComm"
             strxml = objdal1.FnFrameBRSComm(strunqid, BrID, PrdID, dblCommChrg, strBusnDt, strUsrID, Instid, strInsGrpID)
