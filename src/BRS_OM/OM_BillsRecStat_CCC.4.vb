@@ -458,7 +458,7 @@ Partial Public Class OM_BillsRecStat_CCC
                     StrErrMsg = StrRtnILP(1)
                     ProcFailedInstrNo(InstrNo)
                     objDATxn.FuncRollbackTransaction(strunqid)
-                ElseIf StrRtnILP(0) = "-1" Then
+                ElseIf StrRtnILP(0) = "-1" And bln_TxnSuccess Then
                     StrLclRet(0) = StrRtnILP(0)
 
                     strAttrListXML = FnAssgnMsgParam(StrRtnILP(1).ToString, objthedll.FNReadResource("P023", strlang, "MSG"))

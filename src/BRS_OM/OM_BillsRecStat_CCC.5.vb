@@ -242,8 +242,8 @@ Partial Public Class OM_BillsRecStat_CCC
             dsxml.Tables("HeaderLdgr").Rows.Add(dsrow)
             tblColl = dsxml.Tables("HeaderLdgr").Columns
             Dim strBrnID, strPrdID, strOprType As String
-            ' The branch always comes from the first row of dsnew, not from row j.
-            strBrnID = dsnew.Tables(0).Rows(0).Item("BRID_BRS_tInstrAcctLink")
+            ' The branch comes from row j of dsnew, the current account link.
+            strBrnID = dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink")
             strPrdID = strTxnPrdID
             strOprType = "BRSComm"
             strxml = objdal1.FnFrameBRSComm(strunqid, strBrnID, strPrdID, dblCommChrg, strBusnDt, strUsrID, strOprType, strInsGrpID)

@@ -25,9 +25,9 @@ Partial Public Class OM_BillsRecStat_CCC
             dsxml.Tables("HeaderLdgr").Rows.Add(dr)
             colHeaderLdgr = dsxml.Tables("HeaderLdgr").Columns
             
-            ' The commission branch is taken from row 0 of dsnew, while the contra header and
-            ' detail read row j.
-            Dim BRBrID As String = dsnew.Tables(0).Rows(0).Item("BRID_BRS_tInstrAcctLink")
+            ' The commission branch is taken from row j of dsnew, as the contra header and
+            ' detail read it.
+            Dim BRBrID As String = dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink")
             Dim PrdID As String = strTxnPrdID
             Dim Oprtype As String = "BRSOthBnkCom"
             ' The framing call receives dblCommChrg, but the detail amount written below is
