@@ -41,6 +41,7 @@ Namespace BRS_OM
                 Dim strBRDID, strChrgXML, strLnkBrID, strRowCnt, strAccDet, strItemXML, strMsgParam, strOprtnID, strMsgParam1, strFlag, strLdgrXML As String
                 Dim rowNew As DataRow
                 Dim StrClosChk() As String
+                Dim blnPosted As Boolean
 
                 dsGrid = New DataSet
                 dsAccDet = New DataSet
@@ -111,6 +112,7 @@ Namespace BRS_OM
                 ' describe the same instrument.
                 For j = 0 To dsnew.Tables(0).Rows.Count - 1
                     IntHdrCnt = j
+                    blnPosted = False
                     dblCommChrg = ds.Tables(0).Rows(j).Item("CommAmt")
                     strWaiveOBChrg = ""
                     dblOBChrg = 0
@@ -323,6 +325,7 @@ Namespace BRS_OM
                         Exit For
                     End If
                     objDATxn.FuncCommitTransaction(strunqid)
+                    blnPosted = True
                     objDATxn.FuncBeginTransaction(strunqid, DAComCon.UdtTransactionLevel.ReadCommitted)
                     ProcClearDS(dsxml)
                     ProcClearDS(dsOppxml)
@@ -340,7 +343,7 @@ Namespace BRS_OM
                     StrErrMsg = StrRtnILP(1)
                     ProcFailedInstrNo(InstrNo)
                     objDATxn.FuncRollbackTransaction(strunqid)
-                ElseIf StrRtnILP(0) = "-1" Then
+                ElseIf StrRtnILP(0) = "-1" And blnPosted Then
                     StrLclRet(0) = StrRtnILP(0)
                     ' The transaction opened after the last commit holds no completed row.
                     objDATxn.FuncRollbackTransaction(strunqid)
@@ -348,11 +351,12 @@ Namespace BRS_OM
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "Process", objthedll.FNReadResource("P020", strlang, "MSG"), "")
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P023", "Process", strMsgParam, "")
                 Else
+                    If StrRtnILP(0) <> "-1" Then ProcFailedInstrNo(InstrNo)
                     objDATxn.FuncRollbackTransaction(strunqid)
                 End If
-                ' P037 is added when StrInstrNo is non-empty and the last posting did not return
+                ' P037 is added when StrInstrNo is non-empty and the last row was not posted with
                 ' "-1". Otherwise the entry fields and grid are blanked in the returned XML.
-                If Not StrInstrNo = "" And (StrRtnILP(0) = Nothing Or Not StrRtnILP(0) = "-1") Then
+                If Not StrInstrNo = "" And (StrRtnILP(0) = Nothing Or Not StrRtnILP(0) = "-1" Or Not blnPosted) Then
                     StrErrMsg1 = objthedll.FNReadResource("P037", strlang, "MSG")
                     strMsgParam1 = clsXMLMessage.FnAssgnMsgParam(StrInstrNo, StrErrMsg1)
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P037", "PROCESS", strMsgParam1, "")
@@ -385,7 +389,7 @@ Namespace BRS_OM
         End Function
         ''' <summary>
         ''' Recomputes the charge for row intChrg and adds it to the matching option row of the
-        ''' appropriation. An exception makes it return Nothing. StrApprXML is never changed.
+        ''' appropriation. An exception is passed on to the caller. StrApprXML is never changed.
         ''' </summary>
         Private Function FnAppendAdjChrgs(ByVal StrUnqID As String, ByVal DsChrg As DataSet, ByVal intChrg As Integer, ByVal StrPrdID As String, ByRef StrApprXML As String) As DataSet
             Try
@@ -419,7 +423,7 @@ Namespace BRS_OM
                 FnAppendAdjChrgs = dsApprov
 
             Catch ex As Exception
-
+                Throw
             End Try
         End Function
         'Function to clear Datsets

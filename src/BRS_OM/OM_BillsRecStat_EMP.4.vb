@@ -232,9 +232,8 @@ Namespace BRS_OM
                 Dim stBRID, StrPrdID As String
                 Dim CommLdgrXML(2) As String
 
-                ' The branch is always taken from the first row of dsnew, not from row j, so dsnew
-                ' must have at least one row.
-                stBRID = dsnew.Tables(0).Rows(0)("BRID_BRS_tInstrAcctLink")
+                ' The branch is taken from row j of dsnew, the current account link.
+                stBRID = dsnew.Tables(0).Rows(j)("BRID_BRS_tInstrAcctLink")
                 StrPrdID = strTxnPrdID
 
                 strxml = objdal1.FnFrameBRSComm(strunqid, stBRID, StrPrdID, dblCommChrg, strBusnDt, strUsrID, "BRSComm", strInsGrpID)
