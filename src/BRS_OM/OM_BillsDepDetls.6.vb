@@ -28,9 +28,8 @@ Namespace BRS_OM
                 dsxml.Tables("HeaderLdgr").Rows.Add(row)
                 Dim cols As DataColumnCollection = dsxml.Tables("HeaderLdgr").Columns
 
-                ' The branch id comes from row 0 of dsnew here, while the opposite-side entry
-                ' reads row j.
-                strComChrgRowid = dsnew.Tables(0).Rows(0)("BRID_BRS_tInstrAcctLink")
+                ' The branch id comes from row j of dsnew, as the opposite-side entry reads it.
+                strComChrgRowid = dsnew.Tables(0).Rows(j)("BRID_BRS_tInstrAcctLink")
                 ' The charge is framed from dblCommChrg, but the detail Amount below is dblOBChrg,
                 ' so both must be set for the current instrument.
                 strxml = objdal1.FnFrameBRSComm(strunqid, strComChrgRowid, strTxnPrdID, dblCommChrg, strBusnDt, strUsrID, "BRSOthBnkCom", strInsGrpID)
