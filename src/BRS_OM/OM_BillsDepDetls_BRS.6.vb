@@ -25,7 +25,7 @@ Partial Public Class OM_BillsDepDetls_BRS
             ''''''''''''''''''' Header Ledger - Information for OB Charge [10]
             Dim strBrID, strPrdID As String
             Dim arrParam(2) As String
-            strBrID = dsnew.Tables(0).Rows(0).Item("BRID_BRS_tInstrAcctLink")
+            strBrID = dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink")
             strPrdID = strTxnPrdID
 
             ' The data layer returns XML whose first table feeds the header and whose second table
