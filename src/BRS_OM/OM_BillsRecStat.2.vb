@@ -289,9 +289,8 @@ Partial Public Class OM_BillsRecStat
                             Return StrLclRet
                         End If
 
-                        ' Posting runs in its own transaction and is committed before the entry
-                        ' update opens a second one, so a failure in the update cannot undo an
-                        ' entry already posted here.
+                        ' Posting and the entry update share one transaction, so a failure in the
+                        ' update also undoes the entry posted here.
                         objDATxn.FuncBeginTransaction(strunqid, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
 
                         ' This path posts with the TBLCONTROL ValueDate; the approval paths pass
@@ -312,12 +311,7 @@ Partial Public Class OM_BillsRecStat
 
                             Return StrLclRet
 
-                        Else
-                            objDATxn.FuncCommitTransaction(strunqid)
                         End If
-                        '******** Begin Transaction Block *******
-
-                        objDATxn.FuncBeginTransaction(strunqid, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
 
                         StrRet = objdal.FnBRS_sBillsEntry_Upd(strunqid, _
                                             objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg), strDpgrpID, AllowOverride)
@@ -490,7 +484,9 @@ Partial Public Class OM_BillsRecStat
                     End If
                     '******** End Of Transaction Block *******
 
-                    StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strlang, "MSG"), "")
+                    If strgrd = "-1" Then
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strlang, "MSG"), "")
+                    End If
 
                     ' This falls through to the shared exit, where slot 1 is replaced by the
                     ' screen XML carrying this message. Slot 0 keeps the status of the last call
@@ -676,6 +672,12 @@ Partial Public Class OM_BillsRecStat
                                     ' posting and entry update, just before the commit, so it goes
                                     ' only when those are committed.
                                     StrDelRet = objuna.FnDeleteUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrId)
+                                    If StrDelRet(0) <> "-1" Then
+                                        objDATxn.FuncRollbackTransaction(strunqid)
+                                        StrLclRet(0) = "0"
+                                        StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                                        Return StrLclRet
+                                    End If
 
 
                                     objDATxn.FuncCommitTransaction(strunqid)
@@ -707,6 +709,11 @@ Partial Public Class OM_BillsRecStat
                             StrOldDgrd = dsLatest.Tables("TBLCONTROL").Rows(0)("DataGrid1")
 
                             StrLclRet = objdal.FnBRS_sBills_Upd(strunqid, StrOldDgrd)
+                            If StrLclRet(0) <> "-1" Then
+                                StrLclRet(0) = "0"
+                                StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                                Return StrLclRet
+                            End If
 
                             dsnew = objthedll.FnXMLToDS(StrOldDgrd, "")
 
@@ -848,6 +855,11 @@ Partial Public Class OM_BillsRecStat
                                                                         dsobj.Tables(0).Rows(0)("UptoDate")
 
                         StrLclRet = objuna.FnReject(strunqid, strMnuID, strScrMVal, StrOprBrId)
+                        If StrLclRet(0) <> "-1" Then
+                            StrLclRet(0) = "0"
+                            StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                            Return StrLclRet
+                        End If
                     Next
 
                     strxml = dsobj.Tables("TBLCONTROL").Rows(0)("DataGrid1")

@@ -199,6 +199,8 @@ Partial Public Class OM_BillsRecStat
 
         Catch ex As Exception
             Throw
+        Finally
+            objDATxn.FuncCloseConnection(strunqid)
         End Try
     End Function
     Public Function FnRtnListItem(ByVal strPurpose As String, ByVal strxml As String) As String

@@ -203,8 +203,8 @@ Partial Public Class OM_BillsRecStat
                             ' from dsMulti1, not dsobj.
                             dsobj = objthedll.FnXMLToDS(dsunc.Tables(0).Rows(0)(0), "")
                             ' The first selected record becomes the base. For each later record,
-                            ' only the first row of its DataGrid1 is added as a new ITEMDET row to
-                            ' the base grid.
+                            ' every row of its DataGrid1 is added as a new ITEMDET row to the base
+                            ' grid.
                             If index2 = 0 Then
 
                                 ' Copy keeps the base apart from dsobj, which the next iteration
@@ -217,10 +217,12 @@ Partial Public Class OM_BillsRecStat
                                 strAuthXml = dsMulti1.Tables("TBLCONTROL").Rows(0).Item("DataGrid1")
                                 dsunc1 = objthedll.FnXMLToDS(strAuthXml, "")
                                 Dim drUnc As DataRow
-                                drUnc = dsunc1.Tables("ITEMDET").NewRow
-                                dsunc1.Tables("ITEMDET").Rows.Add(drUnc)
-                                For ind = 0 To dsunc.Tables(0).Columns.Count - 1
-                                    Call FnAssignToDS1(dsunc1, dsunc.Tables(0).Columns(ind).ColumnName, dsunc.Tables(0).Rows(0)(ind), index2)
+                                For index = 0 To dsunc.Tables(0).Rows.Count - 1
+                                    drUnc = dsunc1.Tables("ITEMDET").NewRow
+                                    dsunc1.Tables("ITEMDET").Rows.Add(drUnc)
+                                    For ind = 0 To dsunc.Tables(0).Columns.Count - 1
+                                        Call FnAssignToDS1(dsunc1, dsunc.Tables(0).Columns(ind).ColumnName, dsunc.Tables(0).Rows(index)(ind), dsunc1.Tables("ITEMDET").Rows.Count - 1)
+                                    Next
                                 Next
                                 strAuthXml = objthedll.FnDSToXML(dsunc1)
                                 dsMulti1.Tables("TBLCONTROL").Rows(0).Item("DataGrid1") = (strAuthXml)
