@@ -344,8 +344,10 @@ Namespace BRS_OM
                             TxnFlag = False
 
                         End If
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", _
-                                                                                                        "en-US", "MSG"), "")
+                        If strgrpit = "-1" Then
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", _
+                                                                                                            "en-US", "MSG"), "")
+                        End If
 
                         ' Element 0 keeps the status of the last call that set it, which here is
                         ' the queue write or the record validation.
@@ -486,6 +488,12 @@ Namespace BRS_OM
                                         ' The queue entry is deleted inside the same transaction
                                         ' as the bills update, so both commit together.
                                         Dim StrRetD() As String = objuna.FnDeleteUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrId)
+                                        If StrRetD(0) <> "-1" Then
+                                            objDATxn.FuncRollbackTransaction(strunqid)
+                                            StrLclRet(0) = "0"
+                                            StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                                            Return StrLclRet
+                                        End If
                                         objDATxn.FuncCommitTransaction(strunqid)
                                     End If
 
@@ -502,6 +510,11 @@ Namespace BRS_OM
                                     ' This runs inside the transaction begun at 303, before
                                     ' posting.
                                     StrLclRet = objdal.FnBRS_sBills_Upd(strunqid, strScrParam)
+                                    If StrLclRet(0) <> "-1" Then
+                                        StrLclRet(0) = "0"
+                                        StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                                        Return StrLclRet
+                                    End If
                                     dsnew = objthedll.FnXMLToDS(strScrParam, "")
 
                                     For j = 0 To dsnew.Tables(0).Rows.Count - 1
@@ -615,6 +628,11 @@ Namespace BRS_OM
                         For intCntr = 0 To ds1.Tables(0).Rows.Count - 1
                             strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + ds1.Tables(0).Rows(intCntr)("BRSPrdId") + "|" + ds1.Tables(0).Rows(0)("BRSAcctID") + "|" + dsobj.Tables(0).Rows(0)("UptoDate")
                             StrLclRet = objuna.FnReject(strunqid, strMnuID, strScrMVal, StrOprBrId)
+                            If StrLclRet(0) <> "-1" Then
+                                StrLclRet(0) = "0"
+                                StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                                Return StrLclRet
+                            End If
                         Next
                         strxml = dsobj.Tables("TBLCONTROL").Rows(0)("DataGrid1")
                         idsnew = objthedll.FnXMLToDS(strxml, "")

@@ -225,6 +225,8 @@ Partial Public Class OM_BillsRecStat_CCC
 
         Catch ex As Exception
             Throw
+        Finally
+            objDATxn.FuncCloseConnection(strunqid)
         End Try
     End Function
 #End Region
