@@ -164,11 +164,11 @@ Partial Public Class OM_BillsRecStat_EMP
                     End If
                     Dim dsunauthview1 As New DataSet
                     StrRet = objuna.FnFetchFrmUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrId)
-                    ' Code "6" adds message P010 and builds the reply from the empty dsGrid.
-                    ' StrRet(0) stays "6" for the caller.
+                    ' Code "6" adds message P010 and builds the reply from the screen data in
+                    ' dsobj. StrRet(0) stays "6" for the caller.
                     If StrRet(0) = "6" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", objthedll.FNReadResource("P010", "en-US", "MSG"), "")
-                        StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsGrid, StrErrMsg)
+                        StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     ElseIf StrRet(0) <> "0" Then
                         dsxml1 = objthedll.FnXMLToDS(StrRet(1))
                         dsdrmain1 = objthedll.FnXMLToDS(dsxml1.Tables(0).Rows(0).Item(0))
@@ -362,6 +362,7 @@ Partial Public Class OM_BillsRecStat_EMP
                                                  CStr(dsobj.Tables(strTblName).Rows(0).Item("BrID")), _
                                                 CStr(dsobj.Tables(strTblName).Rows(0).Item("BRSPrdId")), _
                                                 CStr(dsobj.Tables(strTblName).Rows(0).Item("BRSAcctID")), _
+                                                CStr(dsobj.Tables("TBLCONTROL").Rows(0).Item("UptoDate")), _
                                                 strMnuID)
 
                     If DSInstr.Tables.Count > 0 Then
