@@ -101,10 +101,10 @@ Public Class OM_BillsPayStat
                     'Comments : unauth purpose
                     StrRet = objuna.FnFetchFrmUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrId)
                     ' Code "6" from the queue lookup adds message P010 and returns the screen
-                    ' built from an empty dataset.
+                    ' built from the screen data in dsobj.
                     If StrRet(0) = "6" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", objthedll.FNReadResource("P010", "en-US", "MSG"), "")
-                        StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dssel, StrErrMsg)
+                        StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     Else
                         If StrRet(0) <> "0" Then
                             dssel = objthedll.FnXMLToDS(StrRet(1))
@@ -823,7 +823,7 @@ Public Class OM_BillsPayStat
                         If StrLclRet(0) = "-1" Then
                             ds = objthedll.FnXMLToDS(StrLclRet(1))
                             dsobj = objthedll.FnXMLToDS(ds.Tables(0).Rows(0).Item(0))
-                            If intKey1 = 0 Then
+                            If dsnewdef.Tables("TBLCONTROL") Is Nothing Then
                                 dsnewdef = dsobj.Copy()
                             Else
                                 Dim dsnewm1 As New DataSet
