@@ -1334,13 +1334,12 @@ Namespace BRS_OM
                                 If Oprtn = "U" Or Oprtn = "M" Then
 
                                     dsrecStat = New DataSet
-                                    ' This call replaces the whole strArray, so for U and M the
-                                    ' code returned to the caller is this status query's result,
-                                    ' not the "-1" set above. A "0" here makes FnFetchDetls fall
-                                    ' back to the production read for M.
-                                    strArray = objDAL.Func_BRS_sBRSRecdStat(strUnqID, dsOM.Tables("BRS_tBillsReceivDet").Rows(0).Item("BrID"), dsOM.Tables("BRS_tBillsReceivDet").Rows(0).Item("BRDID"))
-                                    If strArray(0) <> "0" Then
-                                        dsrecStat = objTTDepr.FnXMLToDS(strArray(1), "")
+                                    ' The status query's result is kept apart from strArray, so
+                                    ' the code returned to the caller stays the "-1" set above.
+                                    Dim StatArray(2) As String
+                                    StatArray = objDAL.Func_BRS_sBRSRecdStat(strUnqID, dsOM.Tables("BRS_tBillsReceivDet").Rows(0).Item("BrID"), dsOM.Tables("BRS_tBillsReceivDet").Rows(0).Item("BRDID"))
+                                    If StatArray(0) <> "0" Then
+                                        dsrecStat = objTTDepr.FnXMLToDS(StatArray(1), "")
                                         If dsrecStat.Tables.Count > 0 Then
                                             If dsrecStat.Tables(0).Rows.Count > 0 Then
                                                 objBSyGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsrecStat.Tables(0).Rows(0).Item("SendToEdit")) ' replace old data by new data 
