@@ -452,6 +452,7 @@ Public Class OM_BRSReoncilation
                     ElseIf StrApprRet(0) = "5" Then
                         strerrmsgBR = "P007"
                     End If
+                    If StrApprRet(0) <> "1" Then StrRet(0) = "0"
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strerrmsgBR, "PROCESS", objthedll.FNReadResource(strerrmsgBR, strLang, "MSG"))
                     StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                 Case "NF"
@@ -525,6 +526,8 @@ Public Class OM_BRSReoncilation
                             TxnFlag = False
                         End If
 
+                    Else
+                        StrRet(0) = "0"
                     End If
             End Select
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
