@@ -328,6 +328,7 @@ Public Class OM_owclearing
                         End If
 
                     Else
+                        StrLclRet(0) = "0"
                         If StrRetFnApp(0) = "2" Then
                             StrMsgCode = "P003"
                         ElseIf StrRetFnApp(0) = "3" Then
