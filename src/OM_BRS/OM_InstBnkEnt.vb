@@ -128,6 +128,7 @@ Public Class OM_InstBnkEnt
                     StrLclRet = objdal.FuncBRS_sInstBnkEnt(struniqueid, strXml, strapprove, strAllwOvrd, allowoverride)           'insert/update UD table
                     strerrmsg = StrLclRet(1)
                 Else                                                    'maker/checker is off
+                    strapprove = "N"
                     StrLclRet = objdal.FuncBRS_sInstBnkEnt(struniqueid, strXml, strapprove, strAllwOvrd, allowoverride)           'insert/update UD table
                     strerrmsg = StrLclRet(1)
                     strscreenxml = objTDll.FnDSToXML(ds)
@@ -271,7 +272,9 @@ Public Class OM_InstBnkEnt
                 strtxnflag = "Y"
                 Dim SD As String = "R"
                 StrLclRet = objuna.FnReject(struniqueid, strmnuid, strScrMnVal, stropbrid)  'delete from unauth
+                If StrLclRet(0) = "-1" Then
                 StrLclRet = objdal.FuncBRS_sUpdInstBnkEnt(struniqueid, SD, strXml, allowoverride) 'update ud record with DEL_FLG = N, AUTH_STAT = R
+                End If
                 If StrLclRet(0) = "-1" Then
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P004", "PROCESS", objTDll.FNReadResource("P004", "en-US", "MSG"), "")
                     StrLclRet(1) = strerrmsg
@@ -469,6 +472,10 @@ Public Class OM_InstBnkEnt
                     StrLclRet(0) = "-1"
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dss, strerrmsg)
 
+                Else
+                    StrLclRet(0) = "0"
+                    ds.Tables("TBLCONTROL").Rows(0)("OprBrID") = stropbrid
+                    StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
                 End If
                 Return StrLclRet
             ElseIf strFetchMode = "V" Then
