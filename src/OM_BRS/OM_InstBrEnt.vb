@@ -266,6 +266,7 @@ Public Class OM_InstBrEnt
                         ' has no pending entry. This screen's XML is queued only if that insert
                         ' returns "-1". If the parent already has an entry, only this screen's XML
                         ' is queued.
+                        If StrLclRet(0) = "-1" Then
                         If ParentMnuId <> "" Then
                             StrLclRet = objuna.FnFetchFrmUnAuth(struniqueid, ParentMnuId, strScrMnVal, stropbrid)
                             If StrLclRet(0) = "0" Then
@@ -294,6 +295,7 @@ Public Class OM_InstBrEnt
                             strscreenxml = objTDll.FnDSToXML(ds)
                             StrLclRet = objuna.FnInsertUnAuth(struniqueid, strmnuid, strScrMnVal, stropbrid, "", strCrtdBy, strDtTime, strscreenxml)
 
+                        End If
                         End If
 
                     Else
@@ -358,7 +360,9 @@ Public Class OM_InstBrEnt
                         ds.Tables("TBLCONTROL").Rows(0)("GrdBRSOthBr_GrdXml") = objTDll.FnXMLInAttrFrmt(dsXML)
 
                         strscreenxml = objTDll.FnDSToXML(ds)
+                        If StrLclRet(0) = "-1" Then
                         StrLclRet = objuna.FnUpdateUnAuth(struniqueid, strmnuid, strScrMnVal, stropbrid, "", strscreenxml, strCrtdBy, strCrtdDt)
+                        End If
 
 
                     End If
@@ -467,10 +471,12 @@ Public Class OM_InstBrEnt
                 dbAction = "R"
 
 
-                ' The reject and the "R" update run in the same transaction. The commit decision
-                ' follows the result of the update call, which receives the request XML unchanged.
+                ' The reject and, only after its "-1", the "R" update run in the same transaction. The
+                ' commit decision follows the last result; the update receives the request XML unchanged.
                 StrLclRet = objuna.FnReject(struniqueid, strmnuid, strScrMnVal, stropbrid)
+                If StrLclRet(0) = "-1" Then
                 StrLclRet = objdal.FuncBRS_sUpdInstBrEnt(struniqueid, delFlag, dbAction, strXml, allowoverride)
+                End If
                 If StrLclRet(0) = "-1" Then
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P004", "PROCESS", objTDll.FNReadResource("P004", "en-US", "MSG"), "")
 
@@ -675,13 +681,17 @@ Public Class OM_InstBrEnt
                 StrLclRet = objdraft.FnGetDraft(struniqueid, strPKID)
                 dsdraft = objTDll.FnXMLToDS(StrLclRet(1), "")
                 ' The stored draft's key and branch are replaced with those of the current
-                ' request. When no draft row is found, the function returns Nothing.
+                ' request. When no draft row is found, "0" is returned with the request data.
                 If dsdraft.Tables(0).Rows.Count > 0 Then
                     dsdraft = objTDll.FnXMLToDS(dsdraft.Tables(0).Rows(0).Item(0), "")
                     dsdraft.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID") = strPKID
                     dsdraft.Tables("TBLCONTROL").Rows(0)("OprBrID") = stropbrid
 
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsdraft, strerrmsg)
+                    Return StrLclRet
+                Else
+                    ds.Tables("TBLCONTROL").Rows(0)("OprBrID") = stropbrid
+                    StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
                     Return StrLclRet
                 End If
             ElseIf scrMode = "U" Then
@@ -710,6 +720,10 @@ Public Class OM_InstBrEnt
                     ObjWELNONO.FnReturnRecStatusEnt(struniqueid, strlang, strScreen, strScrMnVal, ColnEntVar, scrMode, stropbrid, "Y", "N")
                     StrLclRet(0) = "-1"
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dss, strerrmsg)
+                Else
+                    StrLclRet(0) = "0"
+                    ds.Tables("TBLCONTROL").Rows(0)("OprBrID") = stropbrid
+                    StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
                 End If
                 Return StrLclRet
             ElseIf scrMode = "V" Then
