@@ -556,11 +556,13 @@ Public Class OM_InwardClearingEntry
                             strerrcode = "P010"
                         ElseIf strApprRet(0) = "5" Then
                             strerrcode = "P007"
+                        Else
+                            strerrcode = "E014"
                         End If
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strerrcode, "PROCESS", objthedll.FNReadResource(strerrcode, strLang, "MSG"))
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                     Else
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P007", "ERROR", objthedll.FNReadResource("P007", "en-US", "MSG"))
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P007", "ERROR", objthedll.FNReadResource("P007", strLang, "MSG"))
                         StrLclRet(0) = "0"
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                         Return StrLclRet
@@ -689,10 +691,14 @@ Public Class OM_InwardClearingEntry
 
             End Select
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+            If strmode = "MC" OrElse strmode = "A" OrElse strmode = "R" Then
+                StrRet(0) = StrLclRet(0)
+            End If
             StrRet(1) = StrLclRet(1)
 
             Return StrRet
         Catch ex As Exception
+            Throw
         Finally
             If TxnFlag = True Then
                 objDATxn.FuncRollbackTransaction(strunqid)
@@ -758,6 +764,7 @@ Public Class OM_InwardClearingEntry
             StrOpt = StrLclRet
             Return StrOpt
         Catch ex As Exception
+            Throw
         Finally
             If TxnFlag = True Then
                 objDATxn.FuncRollbackTransaction(strunqid)
