@@ -759,11 +759,13 @@ Namespace OM_BRS
                                 ErrStr = "P010"
                             ElseIf StrApprvRet(0) = "5" Then
                                 ErrStr = "P007"
+                            Else
+                                ErrStr = "E014"
                             End If
                             StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, ErrStr, "PROCESS", objthedll.FNReadResource(ErrStr, strLang, "MSG"), "")
                             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                         Else
-                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P007", "ERROR", objthedll.FNReadResource("P007", "en-US", "MSG"), "")
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P007", "ERROR", objthedll.FNReadResource("P007", strLang, "MSG"), "")
 
                             StrLclRet(0) = "0"
                             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
@@ -849,6 +851,12 @@ Namespace OM_BRS
                         TxnFlag = True
 
                         StrLclRet = objuna.FnReject(strunqid, strMnuID, strScrMVal, stropbrid)
+                        If StrLclRet(0) <> "-1" Then
+                            objDATxn.FuncRollbackTransaction(strunqid)
+                            TxnFlag = False
+                            StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                            Return StrLclRet
+                        End If
 
                         ds = objthedll.FnXMLToDS(strscreenxml, "")
                         masterXml = objthedll.FnDSToXML(ds)
@@ -878,12 +886,15 @@ Namespace OM_BRS
 
 
                 StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                If strmode = "MC" OrElse strmode = "A" OrElse strmode = "R" Then
+                    StrRet(0) = StrLclRet(0)
+                End If
                 StrRet(1) = StrLclRet(1)
                 FnSetToDB = StrRet
                 Exit Function
 
             Catch objExp As Exception
-
+                Throw
             Finally
                 If TxnFlag = True Then
                     objDATxn.FuncRollbackTransaction(strunqid)
@@ -936,7 +947,7 @@ Namespace OM_BRS
                 Return StrLclRet
 
             Catch objExp As Exception
-
+                Throw
             Finally
                 If TxnFlag Then objDATxn.FuncRollbackTransaction(strunqid)
                 objDATxn.FuncCloseConnection(strunqid)
