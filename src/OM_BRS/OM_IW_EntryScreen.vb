@@ -691,10 +691,11 @@ Public Class OM_IW_EntryScreen
                                 objDATxn.FuncRollbackTransaction(strunqid)
                                 TxnFlag = False
                             End If
-                            If StrLclRet(0) = "-1" Then
+                            If StrLclRet(0) = "-1" And arrstrapp(0) = "-1" Then
                                 strAppMsgID = "P003"
                             Else
                                 strAppMsgID = "E014"
+                                StrLclRet(0) = "0"
                             End If
                         ElseIf arrstr(0) = "2" Then
                             strAppMsgID = "P003"

@@ -541,10 +541,11 @@ Public Class OM_InwardClearingEntry
                                 TxnFlag = False
 
                             End If
-                            If StrLclRet(0) = "-1" Then
+                            If StrLclRet(0) = "-1" And strAuthRet(0) = "-1" Then
                                 strerrcode = "P003"
                             Else
                                 strerrcode = "E014"
+                                StrLclRet(0) = "0"
                             End If
 
                         ElseIf strApprRet(0) = "2" Then

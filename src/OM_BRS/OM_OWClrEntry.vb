@@ -746,10 +746,11 @@ Namespace OM_BRS
                                     objDATxn.FuncRollbackTransaction(strunqid)
                                     TxnFlag = False
                                 End If
-                                If StrLclRet(0) = "-1" Then
+                                If StrLclRet(0) = "-1" And ErrorStr1(0) = "-1" Then
                                     ErrStr = "P003"
                                 Else
                                     ErrStr = "E014"
+                                    StrLclRet(0) = "0"
                                 End If
                             ElseIf StrApprvRet(0) = "2" Then
                                 ErrStr = "P003"
