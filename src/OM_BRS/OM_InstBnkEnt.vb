@@ -133,19 +133,19 @@ Public Class OM_InstBnkEnt
                     strerrmsg = StrLclRet(1)
                     strscreenxml = objTDll.FnDSToXML(ds)
                     If StrLclRet(0) = "-1" Then
-                    If _ParentMnuId <> "" Then
-                        StrLclRet = objuna.FnFetchFrmUnAuth(struniqueid, _ParentMnuId, strScrMnVal, stropbrid) 'fetch from UNAUTH check if record already exists
-                        If StrLclRet(0) = "0" Then
-                            StrLclRet = objuna.FnInsertUnAuth(struniqueid, _ParentMnuId, strScrMnVal, stropbrid, "", strCrtdBy, strDtTime, _ParentXML) 'insert parent xml 
-                            If StrLclRet(0) = "-1" Then
-                                StrLclRet = objuna.FnInsertUnAuth(struniqueid, strmnuid, strScrMnVal, stropbrid, "", strCrtdBy, strDtTime, strscreenxml)     'insert own xml
+                        If _ParentMnuId <> "" Then
+                            StrLclRet = objuna.FnFetchFrmUnAuth(struniqueid, _ParentMnuId, strScrMnVal, stropbrid) 'fetch from UNAUTH check if record already exists
+                            If StrLclRet(0) = "0" Then
+                                StrLclRet = objuna.FnInsertUnAuth(struniqueid, _ParentMnuId, strScrMnVal, stropbrid, "", strCrtdBy, strDtTime, _ParentXML) 'insert parent xml 
+                                If StrLclRet(0) = "-1" Then
+                                    StrLclRet = objuna.FnInsertUnAuth(struniqueid, strmnuid, strScrMnVal, stropbrid, "", strCrtdBy, strDtTime, strscreenxml)     'insert own xml
+                                End If
+                            Else
+                                StrLclRet = objuna.FnInsertUnAuth(struniqueid, strmnuid, strScrMnVal, stropbrid, "", strCrtdBy, strDtTime, strscreenxml)         'if not already exists then only insert own xml
                             End If
                         Else
-                            StrLclRet = objuna.FnInsertUnAuth(struniqueid, strmnuid, strScrMnVal, stropbrid, "", strCrtdBy, strDtTime, strscreenxml)         'if not already exists then only insert own xml
+                            StrLclRet = objuna.FnInsertUnAuth(struniqueid, strmnuid, strScrMnVal, stropbrid, "", strCrtdBy, strDtTime, strscreenxml)
                         End If
-                    Else
-                        StrLclRet = objuna.FnInsertUnAuth(struniqueid, strmnuid, strScrMnVal, stropbrid, "", strCrtdBy, strDtTime, strscreenxml)
-                    End If
                     End If
                 End If
                 If mode = "GC" Then
@@ -181,19 +181,19 @@ Public Class OM_InstBnkEnt
                         FnAssignToDS(dsby, "LSTMODBY", strCrtdBy)
                         StrLclRet = objdal.FuncBRS_sUpdInstBnkEnt(struniqueid, SD, strXml, allowoverride) 'Update ud
                         If StrLclRet(0) = "-1" Then
-                        If _ParentMnuId <> "" Then
-                            StrLclRet = objuna.FnFetchFrmUnAuth(struniqueid, _ParentMnuId, strScrMnVal, stropbrid) 'fetch from UNAUTH check if record already exists
-                            If StrLclRet(0) = "0" Then
-                                StrLclRet = objuna.FnInsertUnAuth(struniqueid, _ParentMnuId, strScrMnVal, stropbrid, "", strCrtdBy, strDtTime, _ParentXML) 'insert parent xml 
-                                If StrLclRet(0) = "-1" Then
-                                    StrLclRet = objuna.FnInsertUnAuth(struniqueid, strmnuid, strScrMnVal, stropbrid, "", strCrtdBy, strDtTime, strscreenxml)     'insert own xml
+                            If _ParentMnuId <> "" Then
+                                StrLclRet = objuna.FnFetchFrmUnAuth(struniqueid, _ParentMnuId, strScrMnVal, stropbrid) 'fetch from UNAUTH check if record already exists
+                                If StrLclRet(0) = "0" Then
+                                    StrLclRet = objuna.FnInsertUnAuth(struniqueid, _ParentMnuId, strScrMnVal, stropbrid, "", strCrtdBy, strDtTime, _ParentXML) 'insert parent xml 
+                                    If StrLclRet(0) = "-1" Then
+                                        StrLclRet = objuna.FnInsertUnAuth(struniqueid, strmnuid, strScrMnVal, stropbrid, "", strCrtdBy, strDtTime, strscreenxml)     'insert own xml
+                                    End If
+                                Else
+                                    StrLclRet = objuna.FnInsertUnAuth(struniqueid, strmnuid, strScrMnVal, stropbrid, "", strCrtdBy, strDtTime, strscreenxml)         'if not already exists then only insert own xml
                                 End If
                             Else
-                                StrLclRet = objuna.FnInsertUnAuth(struniqueid, strmnuid, strScrMnVal, stropbrid, "", strCrtdBy, strDtTime, strscreenxml)         'if not already exists then only insert own xml
+                                StrLclRet = objuna.FnInsertUnAuth(struniqueid, strmnuid, strScrMnVal, stropbrid, "", strCrtdBy, strDtTime, strscreenxml)
                             End If
-                        Else
-                            StrLclRet = objuna.FnInsertUnAuth(struniqueid, strmnuid, strScrMnVal, stropbrid, "", strCrtdBy, strDtTime, strscreenxml)
-                        End If
                         End If
 
                     Else
@@ -273,7 +273,7 @@ Public Class OM_InstBnkEnt
                 Dim SD As String = "R"
                 StrLclRet = objuna.FnReject(struniqueid, strmnuid, strScrMnVal, stropbrid)  'delete from unauth
                 If StrLclRet(0) = "-1" Then
-                StrLclRet = objdal.FuncBRS_sUpdInstBnkEnt(struniqueid, SD, strXml, allowoverride) 'update ud record with DEL_FLG = N, AUTH_STAT = R
+                    StrLclRet = objdal.FuncBRS_sUpdInstBnkEnt(struniqueid, SD, strXml, allowoverride) 'update ud record with DEL_FLG = N, AUTH_STAT = R
                 End If
                 If StrLclRet(0) = "-1" Then
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P004", "PROCESS", objTDll.FNReadResource("P004", "en-US", "MSG"), "")

@@ -267,35 +267,35 @@ Public Class OM_InstBrEnt
                         ' returns "-1". If the parent already has an entry, only this screen's XML
                         ' is queued.
                         If StrLclRet(0) = "-1" Then
-                        If ParentMnuId <> "" Then
-                            StrLclRet = objuna.FnFetchFrmUnAuth(struniqueid, ParentMnuId, strScrMnVal, stropbrid)
-                            If StrLclRet(0) = "0" Then
-                                StrLclRet = objuna.FnInsertUnAuth(struniqueid, ParentMnuId, strScrMnVal, stropbrid, "", strCrtdBy, strDtTime, ParentXML)
-                                If StrLclRet(0) = "-1" Then
+                            If ParentMnuId <> "" Then
+                                StrLclRet = objuna.FnFetchFrmUnAuth(struniqueid, ParentMnuId, strScrMnVal, stropbrid)
+                                If StrLclRet(0) = "0" Then
+                                    StrLclRet = objuna.FnInsertUnAuth(struniqueid, ParentMnuId, strScrMnVal, stropbrid, "", strCrtdBy, strDtTime, ParentXML)
+                                    If StrLclRet(0) = "-1" Then
+                                        StrLclRet = objuna.FnInsertUnAuth(struniqueid, strmnuid, strScrMnVal, stropbrid, "", strCrtdBy, strDtTime, strscreenxml)
+                                    End If
+                                Else
                                     StrLclRet = objuna.FnInsertUnAuth(struniqueid, strmnuid, strScrMnVal, stropbrid, "", strCrtdBy, strDtTime, strscreenxml)
                                 End If
                             Else
+
+                                ' The grid is re-read after the database call. Rows marked "NI" are
+                                ' changed to "U" only in the screen XML that is queued, not in what
+                                ' FuncBRS_sInstBrEntInsUpd received.
+                                strTemp = ds.Tables("TBLCONTROL").Rows(0)("GrdBRSOthBr_GrdXml")
+                                dsXML = objTDll.FnXMLToDS(strTemp, "")
+                                For count = 0 To dsXML.Tables("ITEMDET").Rows.Count - 1
+                                    If dsXML.Tables("ITEMDET").Rows(count).Item("GrdRecStatus") = "NI" Then
+                                        dsXML.Tables("ITEMDET").Rows(count).Item("GrdRecStatus") = "U"
+                                    End If
+                                Next
+
+                                ds.Tables("TBLCONTROL").Rows(0)("GrdBRSOthBr_GrdXml") = objTDll.FnXMLInAttrFrmt(dsXML)
+
+                                strscreenxml = objTDll.FnDSToXML(ds)
                                 StrLclRet = objuna.FnInsertUnAuth(struniqueid, strmnuid, strScrMnVal, stropbrid, "", strCrtdBy, strDtTime, strscreenxml)
+
                             End If
-                        Else
-
-                            ' The grid is re-read after the database call. Rows marked "NI" are
-                            ' changed to "U" only in the screen XML that is queued, not in what
-                            ' FuncBRS_sInstBrEntInsUpd received.
-                            strTemp = ds.Tables("TBLCONTROL").Rows(0)("GrdBRSOthBr_GrdXml")
-                            dsXML = objTDll.FnXMLToDS(strTemp, "")
-                            For count = 0 To dsXML.Tables("ITEMDET").Rows.Count - 1
-                                If dsXML.Tables("ITEMDET").Rows(count).Item("GrdRecStatus") = "NI" Then
-                                    dsXML.Tables("ITEMDET").Rows(count).Item("GrdRecStatus") = "U"
-                                End If
-                            Next
-
-                            ds.Tables("TBLCONTROL").Rows(0)("GrdBRSOthBr_GrdXml") = objTDll.FnXMLInAttrFrmt(dsXML)
-
-                            strscreenxml = objTDll.FnDSToXML(ds)
-                            StrLclRet = objuna.FnInsertUnAuth(struniqueid, strmnuid, strScrMnVal, stropbrid, "", strCrtdBy, strDtTime, strscreenxml)
-
-                        End If
                         End If
 
                     Else
@@ -361,7 +361,7 @@ Public Class OM_InstBrEnt
 
                         strscreenxml = objTDll.FnDSToXML(ds)
                         If StrLclRet(0) = "-1" Then
-                        StrLclRet = objuna.FnUpdateUnAuth(struniqueid, strmnuid, strScrMnVal, stropbrid, "", strscreenxml, strCrtdBy, strCrtdDt)
+                            StrLclRet = objuna.FnUpdateUnAuth(struniqueid, strmnuid, strScrMnVal, stropbrid, "", strscreenxml, strCrtdBy, strCrtdDt)
                         End If
 
 
@@ -475,7 +475,7 @@ Public Class OM_InstBrEnt
                 ' commit decision follows the last result; the update receives the request XML unchanged.
                 StrLclRet = objuna.FnReject(struniqueid, strmnuid, strScrMnVal, stropbrid)
                 If StrLclRet(0) = "-1" Then
-                StrLclRet = objdal.FuncBRS_sUpdInstBrEnt(struniqueid, delFlag, dbAction, strXml, allowoverride)
+                    StrLclRet = objdal.FuncBRS_sUpdInstBrEnt(struniqueid, delFlag, dbAction, strXml, allowoverride)
                 End If
                 If StrLclRet(0) = "-1" Then
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P004", "PROCESS", objTDll.FNReadResource("P004", "en-US", "MSG"), "")
