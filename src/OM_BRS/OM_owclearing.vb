@@ -735,7 +735,6 @@ Public Class OM_owclearing
             Dim dsrb As New DataSet
             Dim dsb As New DataSet
             Dim strCurrBalXML, strBillsDets, StrBill, StrAC, strBrID As String
-            objDAL = objDAL
 
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strTName = dsOM.Tables(0).TableName

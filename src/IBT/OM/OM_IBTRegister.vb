@@ -772,8 +772,6 @@ Partial Public Class OM_IBTRegister
                 Dim strBusnXml As String
                 Dim X As Integer
 
-                ScrXmlCaption = ScrXmlCaption
-
                 ' Single- and double-escaped brackets both become literal: "&lt;Row&gt;" and
                 ' "&amp;lt;Row&amp;gt;" both give "<Row>". The MAINTAG root makes the text a
                 ' single document for the validator.
