@@ -58,9 +58,6 @@ Namespace BRS_OM
             Dim StrTmpStr As String
             Dim StrErrMsgParam As String
             Dim blnPosted As Boolean
-            Dim blnNewBuilt As Boolean
-            Dim lstGridRow As New System.Collections.Generic.List(Of Integer)
-            Dim intGridRow As Integer
 
             Try
                 ds1 = New DataSet
@@ -96,19 +93,19 @@ Namespace BRS_OM
                 ' from ds1. Without the column, dsnew is not built here.
                 If ds.Tables(0).Columns.Contains("hdnaccdet") Then
                     ds.Tables(0).Columns.Remove("hdnaccdet")
-
+                    dsnew = New DataSet
+                    Dim dtAcct As DataTable = ds.Tables(0).Clone()
                     For i = 0 To ds1.Tables(0).Rows.Count - 1
                         'Check for Instrument is Realised
                         If ds1.Tables(0).Rows(i)("Instrstat") = "Realised" Then
                             Dim StrAccdetsInstrs As String
                             StrAccdetsInstrs = ds1.Tables(0).Rows(i)("hdnaccdet")
                             ds4 = objthedll.FnXMLToDS(StrAccdetsInstrs, "")
-                            If Not blnNewBuilt Then
+                            For k = 0 To ds4.Tables(0).Rows.Count - 1
+                                dtAcct.ImportRow(ds.Tables(0).Rows(i))
+                            Next
+                            If dsnew.Tables.Count = 0 Then
                                 dsnew = ds4.Copy()
-                                blnNewBuilt = True
-                                For k = 0 To ds4.Tables(0).Rows.Count - 1
-                                    lstGridRow.Add(i)
-                                Next
                             Else
 
                                 Dim intNewrow As String
@@ -119,7 +116,6 @@ Namespace BRS_OM
                                     intNewrow = dsnew.Tables(0).Rows.Count
                                     rowNew = dsnew.Tables("ITEMDET").NewRow()
                                     dsnew.Tables("ITEMDET").Rows.Add(rowNew)
-                                    lstGridRow.Add(i)
                                     For j = 0 To ds4.Tables(0).Columns.Count - 1
                                         ' Values are matched by dsnew's column name at the same
                                         ' ordinal, so ds4 and dsnew must share column order.
@@ -129,12 +125,8 @@ Namespace BRS_OM
                             End If
                         End If
                     Next
-                    ' ds gets one grid row per account row of dsnew, in its order, so that row j
+                    ' ds keeps one grid row per account row of dsnew, in its order, so that row j
                     ' of both belongs to the same instrument.
-                    Dim dtAcct As DataTable = ds.Tables(0).Clone()
-                    For Each intGridRow In lstGridRow
-                        dtAcct.ImportRow(ds.Tables(0).Rows(intGridRow))
-                    Next
                     ds.Tables.Clear()
                     ds.Tables.Add(dtAcct)
                 End If
