@@ -282,9 +282,7 @@ Public Class OM_CleanTally1
             Throw
         Finally
             objtxn.FuncCloseConnection(struniqueid)
-            If strDATxnKey IsNot Nothing Then
-                objDATxn.FuncCloseConnection(strDATxnKey)
-            End If
+            objDATxn.FuncCloseConnection(strDATxnKey)
         End Try
     End Function
 
