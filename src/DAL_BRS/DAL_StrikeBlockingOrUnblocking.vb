@@ -7,6 +7,7 @@ Namespace DAL_BRS
         Private objDA As New Global.TTDataAccess.FRW.TTDataAccess.DAComCon
         Private objTDll As New WELNONOFRW.FRW.TTDeveloper.StrManip
         Private objuna As New WELNONOFRW.FRW.TTUnAuthorized.TTUnAuthorized
+        Private objClr As New DAL_ClrCommon
         Public Property ScrXmlSchema As String
 
         ''' <summary>
@@ -22,22 +23,21 @@ Namespace DAL_BRS
         End Function
 
         ''' <summary>
-        ''' Writes the block type of each instrument of the grid (the rows inside DataGrid1, with
+        ''' Writes the block type of each instrument of the grid (the rows of DataGrid1, with
         ''' BrID, BatchID, InstrNo and BlckType). "0", writing nothing, where an instrument's issue
         ''' date is more than six months before the lodgement date (BRS_tOWClrEntryHdr.Lodgementdate).
         ''' </summary>
         Public Function FnBRS_sUpdateInstDetails(ByVal strUnqID As String, ByVal strXml As String) As String()
-            Dim xmlDoc As New XmlDocument
-            xmlDoc.LoadXml(strXml)
-            Dim strLodgementDt As String = xmlDoc.SelectSingleNode("//BRS_tOWClrEntryHdr/Lodgementdate").InnerText
-            Dim xmlRows As XmlNodeList = xmlDoc.SelectNodes("//DataGrid1/*/*")
-            For Each xmlRow As XmlElement In xmlRows
-                If objDA.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM BRS_tOWClrEntrydtl WHERE BrID = @p0 AND BatchID = @p1 AND InstrNo = @p2 AND IssueDate < DATE_SUB(@p3, INTERVAL 6 MONTH)", xmlRow.GetAttribute("BrID"), xmlRow.GetAttribute("BatchID"), xmlRow.GetAttribute("InstrNo"), strLodgementDt) <> "0" Then
+            Dim xmlDoc As XmlDocument = objClr.FnScreenDoc(strXml)
+            Dim strLodgementDt As String = objClr.FnVal(xmlDoc, "BRS_tOWClrEntryHdr", "Lodgementdate")
+            Dim dtGrid As DataTable = objClr.FnGrid(xmlDoc, "DataGrid1")
+            For Each drRow As DataRow In dtGrid.Rows
+                If objDA.FuncExecScalar(strUnqID, "SELECT COUNT(*) FROM BRS_tOWClrEntrydtl WHERE BrID = @p0 AND BatchID = @p1 AND InstrNo = @p2 AND IssueDate < DATE_SUB(@p3, INTERVAL 6 MONTH)", objClr.FnCol(drRow, "BrID"), objClr.FnCol(drRow, "BatchID"), objClr.FnCol(drRow, "InstrNo"), strLodgementDt) <> "0" Then
                     Return New String() {"0", ""}
                 End If
             Next
-            For Each xmlRow As XmlElement In xmlRows
-                objDA.FuncExecNonQuery(strUnqID, "UPDATE BRS_tOWClrEntrydtl SET BlckType = @p3 WHERE BrID = @p0 AND BatchID = @p1 AND InstrNo = @p2", xmlRow.GetAttribute("BrID"), xmlRow.GetAttribute("BatchID"), xmlRow.GetAttribute("InstrNo"), xmlRow.GetAttribute("BlckType"))
+            For Each drRow As DataRow In dtGrid.Rows
+                objDA.FuncExecNonQuery(strUnqID, "UPDATE BRS_tOWClrEntrydtl SET BlckType = @p3 WHERE BrID = @p0 AND BatchID = @p1 AND InstrNo = @p2", objClr.FnCol(drRow, "BrID"), objClr.FnCol(drRow, "BatchID"), objClr.FnCol(drRow, "InstrNo"), objClr.FnCol(drRow, "BlckType"))
             Next
             Return New String() {"-1", ""}
         End Function

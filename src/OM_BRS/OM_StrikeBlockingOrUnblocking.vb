@@ -168,11 +168,6 @@ Public Class OM_StrikeBlockingOrUnblocking
                     ' the update call.
                     dsnew.Tables.Remove("TBLOMTASK")
                     strxml2 = objthedll.FnDSToXML(dsnew)
-                    ' Escaped angle brackets are turned back into markup after serialisation, so
-                    ' XML held as text in a column reaches the DAL as elements. This must stay
-                    ' after FnDSToXML.
-                    strxml2 = Replace(strxml2, "&gt;", ">")
-                    strxml2 = Replace(strxml2, "&lt;", "<")
                     FnAssignToDS(ds, "CrtdDt", strDtTime)
                     FnAssignToDS(ds, "CRTDBY", strUsrID)
                     FnAssignToDS(ds, "LSTAPPRVDBY", "Auto")
@@ -210,6 +205,7 @@ Public Class OM_StrikeBlockingOrUnblocking
             StrRet(1) = StrLclRet(1)
             Return (StrLclRet)
         Catch ex As Exception
+            Throw
         Finally
             ' The Finally block rolls back only if a transaction is still flagged open. The
             ' connection is always closed, including after an exception.
@@ -262,8 +258,9 @@ Public Class OM_StrikeBlockingOrUnblocking
             StrRet(1) = StrLclRet(1)
             Return (StrLclRet)
         Catch ex As Exception
+            Throw
         Finally
-            If Not TxnFlag Then
+            If TxnFlag Then
                 objDATxn.FuncRollbackTransaction(strunqid)
             End If
             objDATxn.FuncCloseConnection(strunqid)
