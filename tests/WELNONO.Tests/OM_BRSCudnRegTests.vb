@@ -40,7 +40,9 @@ Public Class OM_BRSCudnRegTests
     <Fact>
     Public Sub SecondEntryOfARegistrationIsRolledBackWithV003()
         SetToDB("NC", "U1", Tables("5"))
-        Assert.Contains("ID=""V003""", SetToDB("NC", "U1", Tables("5", strOne))(1))
+        Dim arrRtn() As String = SetToDB("NC", "U1", Tables("5", strOne))
+        Assert.Equal("0", arrRtn(0))
+        Assert.Contains("ID=""V003""", arrRtn(1))
         Assert.Equal("5000.00,2500.00", Amounts())
     End Sub
 

@@ -274,7 +274,7 @@ Namespace BRS.OM
                         objtxn.FuncCommitTransaction(struniqueid)
                     End If
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
-                    StrLclRet(0) = "-1"
+                    StrLclRet(0) = If(EFlag, "0", "-1")
 
                     Return StrLclRet
 
