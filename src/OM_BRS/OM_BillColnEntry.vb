@@ -362,6 +362,10 @@ Namespace OM_BRS
                             ' approval-queue rows written below come after it.
                             objTxn.FuncCommitTransaction(strUnqID)
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objTdll.FNReadResource("P006", strLang))
+                        Else
+                            objTxn.FuncRollbackTransaction(strUnqID)
+                            strErrorCode(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, strErrorCode(1))
+                            Return strErrorCode
                         End If
 
                         ' A parent menu may be set with no pending row under it for this key. Then
@@ -375,21 +379,21 @@ Namespace OM_BRS
                                 If strErrorCode(0) = "-1" Then
                                     strErrorCode = objApprval.FnInsertUnAuth(strUnqID, strMnuID, Str, strOprBrID, StrDispFld, strUsrID, strLogDt, xmlds)
                                     If strErrorCode(0) <> "-1" Then
-                                        strTxnFlg = "0"
+                                        strTxnFlg = "Y"
                                     End If
                                 Else
-                                    strTxnFlg = "0"
+                                    strTxnFlg = "Y"
                                 End If
                             Else
                                 strErrorCode = objApprval.FnInsertUnAuth(strUnqID, strMnuID, Str, strOprBrID, StrDispFld, strUsrID, strLogDt, xmlds)
                                 If strErrorCode(0) <> "-1" Then
-                                    strTxnFlg = "0"
+                                    strTxnFlg = "Y"
                                 End If
                             End If
                         Else
                             strErrorCode = objApprval.FnInsertUnAuth(strUnqID, strMnuID, Str, strOprBrID, StrDispFld, strUsrID, strLogDt, xmlds)
                             If strErrorCode(0) <> "-1" Then
-                                strTxnFlg = "0"
+                                strTxnFlg = "Y"
                             End If
                         End If
                         If strTxnFlg = "Y" Then

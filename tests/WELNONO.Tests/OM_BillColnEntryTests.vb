@@ -148,6 +148,9 @@ Public Class OM_BillColnEntryTests
         Dim arrRtn() As String = SetToDB("NC", "MAKER", Ent(strBCID, "99000"), strMnu)
         Assert.DoesNotContain("ID=""P006""", arrRtn(1))
         Assert.Equal("12000.00", Stored("InstrAmt", strBCID))
+        Assert.Equal("0", arrRtn(0))
+        Assert.Contains("ID=""V003""", arrRtn(1))
+        Assert.Equal("1", Scalar("SELECT COUNT(*) FROM TT_tUnAuth WHERE MnuID = @p0", strMnu))
     End Sub
 
     <Fact>
