@@ -526,7 +526,7 @@ Public Class OM_BRSAcctCreation
                             If dsadd.Tables("ITEMDET").Rows.Count > 0 Then
                                 straddxml = objTDll.FnXMLInAttrFrmt(dsadd)
 
-                                StringXml = FnAssignAddsToDS("BRS", struniqueid, "1", straddxml, strCrtdDtTm, strCrtdBy, "NC")
+                                StringXml = FnAssignAddsToDS("BRS", strScrMnVal, "1", straddxml, strCrtdDtTm, strCrtdBy, "NC")
                                 stradd = stradd & StringXml
                             End If
                         Next
