@@ -381,8 +381,6 @@ Public Class OM_InwClrEntryRejection
                     ' validation and the DAL.
                     dsnew.Tables.Remove("TBLOMTASK")
                     strxml2 = objTheDll.FnDSToXML(dsnew)
-                    strxml2 = Replace(strxml2, "&gt;", ">")
-                    strxml2 = Replace(strxml2, "&lt;", "<")
                     ' The audit columns are added after strxml2 is built, so validation and the
                     ' reason update never see them; only strscreenxml, which is stored as the
                     ' pending record, carries them. Approval is "Auto" at this stage.
@@ -472,10 +470,6 @@ Public Class OM_InwClrEntryRejection
                     dsnew.Tables.Remove("TBLCONTROLDEF")
                     dsnew.Tables.Remove("TBLOMTASK")
                     strxml2 = objTheDll.FnDSToXML(dsnew)
-                    ' Serialising the DataSet escapes markup held in column values. Undoing &gt;
-                    ' and &lt; passes that markup on as XML rather than as text.
-                    strxml2 = Replace(strxml2, "&gt;", ">")
-                    strxml2 = Replace(strxml2, "&lt;", "<")
                     strClrOptn = "INWARD"
                     strClrType = "GeneralClearing"
                     strBusnDt = ds.Tables("TBLCONTROL").Rows(0)("Date")
@@ -514,7 +508,7 @@ Public Class OM_InwClrEntryRejection
                             Else
                                 objDATxn.FuncRollbackTransaction(strunqid)
                                 TxnFlag = False
-
+                                StrLclRet(0) = "0"
                             End If
                             If StrLclRet(0) = "-1" Then
                                 strtxnflag = "P003"
@@ -545,6 +539,7 @@ Public Class OM_InwClrEntryRejection
             StrRet(1) = StrLclRet(1)
             Return StrLclRet
         Catch ex As Exception
+            Throw
         Finally
             If TxnFlag Then
                 objDATxn.FuncRollbackTransaction(strunqid)

@@ -4,7 +4,7 @@ Public Class OM_InwClrEntryRejectionTests
     ''' <summary>The screen's tables for a rejection of the type on cheque strChq of branch 001 on 2026-12-15.</summary>
     Private Shared Function Tables(ByVal strType As String, ByVal strChq As String, Optional ByVal strPKID As String = "0") As String
         Return "<BRS_tIWClrEntry><BRID>001</BRID></BRS_tIWClrEntry><TBLCONTROL><Type>" & strType & "</Type><Date>2026-12-15</Date><CheqNo>" & strChq & "</CheqNo><FileBatNo /><FileSno /><BankName /><Amt /><BrName /><PrdName /><AcctDetl /><AcctName /><ModifyCheqNo />" &
-            "<returncharge>150</returncharge><ReturnReason>Insufficient funds</ReturnReason></TBLCONTROL><TBLCONTROLDEF><HDU_PK_ID>" & strPKID & "</HDU_PK_ID><DynTlBrChange /></TBLCONTROLDEF><TBLOMTASK><CTLID /></TBLOMTASK>"
+            "<returncharge>150</returncharge><ReturnReason>Insufficient funds &lt;5000&gt;</ReturnReason></TBLCONTROL><TBLCONTROLDEF><HDU_PK_ID>" & strPKID & "</HDU_PK_ID><DynTlBrChange /></TBLCONTROLDEF><TBLOMTASK><CTLID /></TBLOMTASK>"
     End Function
 
     ''' <summary>An approved inward HighValue cheque of 5000 on account 001/SB/SB200 presented by HDFC (Fort); the ledger setup of the type Returned.</summary>
@@ -59,7 +59,7 @@ Public Class OM_InwClrEntryRejectionTests
         Dim arrRtn() As String = SetToDB("MC", "MAKER", Tables("Returned", strChq))
         Assert.Equal("-1", arrRtn(0))
         Assert.Contains("ID=""P001""", arrRtn(1))
-        Assert.Equal("Returned|Insufficient funds|150.00|U", Ent("CONCAT_WS('|', RetType, ReturnReason, ReturnCharge, RetStat)", strChq))
+        Assert.Equal("Returned|Insufficient funds <5000>|150.00|U", Ent("CONCAT_WS('|', RetType, ReturnReason, ReturnCharge, RetStat)", strChq))
         Assert.Equal("0", Fetch("M", Tables("Forcepassed", strChq))(0))
 
         Dim strKey As String = "2026-12-15|001|Returned|" & strChq
