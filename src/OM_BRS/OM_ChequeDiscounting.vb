@@ -215,6 +215,7 @@ Public Class OM_ChequeDiscounting
                             Else
                                 objDATxn.FuncRollbackTransaction(strunqid)
                                 TxnFlag = False
+                                StrLclRet(0) = "0"
                             End If
 
                             If StrLclRet(0) = "-1" Then
@@ -286,6 +287,7 @@ Public Class OM_ChequeDiscounting
             StrRet(1) = StrLclRet(1)
             Return StrLclRet
         Catch ex As Exception
+            Throw
         Finally
 
 

@@ -108,6 +108,13 @@ Public Class OM_ChequeDiscountingTests
     End Sub
 
     <Fact>
+    Public Sub AnErrorInTheSaveIsPassedOn()
+        Dim strTables As String = Tables(Lodged(), "1001", "1001")
+        Dim intStart As Integer = strTables.IndexOf("<BRS_tOWClrEntryHdr>")
+        Assert.ThrowsAny(Of Exception)(Function() SetToDB("A", "CHECKER", strTables.Remove(intStart, strTables.IndexOf("<BRS_tOWClrEntrydtl>") - intStart)))
+    End Sub
+
+    <Fact>
     Public Sub ListItemsOfAPurpose()
         Dim strPurpose As String = NewKey("P")
         Sql("INSERT INTO TT_tListItem (Purpose, ItemID, ItemDesc, SeqOrder) VALUES (@p0, 'GeneralClearing', 'General clearing', 1)", strPurpose)
