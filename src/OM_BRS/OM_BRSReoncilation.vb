@@ -281,10 +281,6 @@ Public Class OM_BRSReoncilation
                     dsnew.Tables.Remove("TBLOMTASK")
                     strxml2 = objthedll.FnDSToXML(dsnew)
                     strBRSXml = objthedll.FnDSToXML(ds)
-                    strBRSXml = strBRSXml.Replace("&lt;", "<")
-                    strBRSXml = strBRSXml.Replace("&gt;", ">")
-                    strBRSXml = strBRSXml.Replace("&amp;gt;", ">")
-                    strBRSXml = strBRSXml.Replace("&amp;lt;", "<")
                     Dim Ldt_Setauto As New DataSet
 
                     If StrLclRet(0) = "-1" Then
@@ -353,10 +349,6 @@ Public Class OM_BRSReoncilation
                     objbl.ScrXmlCaption = _ScrXmlCaption
                     strtest = objbl.FnRecValdtn(strunqid, strValXml)
                     strscreenxml = objthedll.FnDSToXML(ds)
-                    strscreenxml = strscreenxml.Replace("&lt;", "<")
-                    strscreenxml = strscreenxml.Replace("&gt;", ">")
-                    strscreenxml = strscreenxml.Replace("&amp;gt;", ">")
-                    strscreenxml = strscreenxml.Replace("&amp;lt;", "<")
                     StrLclRet = objbl.FnRecValdtn(strunqid, XMLStr)
                     If StrLclRet(0) = "-1" Then
                         Me.objDATxn.FuncBeginTransaction(strunqid, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.RepeatableRead)
@@ -423,10 +415,6 @@ Public Class OM_BRSReoncilation
                         Next
                         objdal.ScrXmlSchema = _ScrXmlSchema
                         strDSXml = objthedll.FnDSToXML(ds)
-                        strDSXml = strDSXml.Replace("&lt;", "<")
-                        strDSXml = strDSXml.Replace("&gt;", ">")
-                        strDSXml = strDSXml.Replace("&amp;gt;", ">")
-                        strDSXml = strDSXml.Replace("&amp;lt;", "<")
                         StrLclRet = objdal.FnInsClaim(strMnuID, strunqid, strDSXml, strDtTime, strUsrID, AllowOverride, strcopytype, intAccess, strmode, strLang)
                         StrDelRet = objuna.FnDeleteUnAuth(strunqid, strMnuID, strScrMVal, stropbrid)
 
@@ -438,7 +426,7 @@ Public Class OM_BRSReoncilation
                             TxnFlag = False
                             StrRet(0) = "0"
                         End If
-                        If StrLclRet(0) = "-1" Then
+                        If StrLclRet(0) = "-1" And StrDelRet(0) = "-1" Then
                             strerrmsgBR = "P003"
                         Else
                             strerrmsgBR = "E014"

@@ -28,9 +28,9 @@ Public Class OM_BRSReoncilationTests
     Public Sub NewClaimIsSavedAndASecondEntryIsRefused()
         Dim strBrid As String = NewKey("B"), strMnu As String = NewKey("M")
         Assert.Equal("-1", Fetch("N", Tables(strBrid), strMnu)(0))
-        Dim arrRtn() As String = SetToDB("NC", "MAKER", Tables(strBrid), strMnu)
+        Dim arrRtn() As String = SetToDB("NC", "MAKER", Tables(strBrid).Replace(">C1<", ">C&lt;1&gt;<"), strMnu)
         Assert.Contains("ID=""P020""", arrRtn(1))
-        Assert.Equal("2500.00", Saved(strBrid, "ClaimAmt"))
+        Assert.Equal("2500.00 C<1>", Saved(strBrid, "CONCAT_WS(' ', ClaimAmt, ClaimNo)"))
         Assert.Equal("MAKER", Saved(strBrid, "CrtdBy"))
         Assert.Equal("MAKER", Cell(Reply(Fetch("V", Tables(strBrid), strMnu)(1)), "SAM_tClaim", "CrtdBy"))
         Assert.Contains("ID=""V023""", SetToDB("NC", "MAKER", Tables(strBrid), strMnu)(1))
@@ -72,11 +72,11 @@ Public Class OM_BRSReoncilationTests
         SetToDB("NC", "MAKER", Tables(strBrid), strMnu)
         SetToDB("MC", "MAKER", Tables(strBrid).Replace(">2500<", ">3000<"), strMnu)
         SetToDB("R", "CHECKER", Tables(strBrid), strMnu)
-        Assert.Contains("ID=""P006""", SetToDB("MC", "MAKER", Tables(strBrid).Replace(">2500<", ">3200<"), strMnu)(1))
+        Assert.Contains("ID=""P006""", SetToDB("MC", "MAKER", Tables(strBrid).Replace(">2500<", ">3200<").Replace(">C1<", ">C&lt;2&gt;<"), strMnu)(1))
         Dim strPKID As String = Scalar("SELECT MAX(PKID) FROM TT_tUnAuth WHERE MnuID = @p0", strMnu)
         Assert.Equal("3200", Cell(Reply(Fetch("U", Tables(strBrid, strPKID:=strPKID), strMnu)(1)), "SAM_tClaim", "ClaimAmt"))
         Assert.Contains("ID=""P003""", SetToDB("A", "CHECKER", Tables(strBrid), strMnu)(1))
-        Assert.Equal("3200.00", Saved(strBrid, "ClaimAmt"))
+        Assert.Equal("3200.00 C<2>", Saved(strBrid, "CONCAT_WS(' ', ClaimAmt, ClaimNo)"))
     End Sub
 
     <Fact>
