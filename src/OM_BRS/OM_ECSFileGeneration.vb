@@ -537,7 +537,7 @@ Public Class OM_ECSFileGeneration
             Return StrLclRet
 
         Catch ex As Exception
-
+            Throw
         Finally
             If TxnFlag = True Then
                 objDATxn.FuncRollbackTransaction(strunqid)
@@ -600,7 +600,7 @@ Public Class OM_ECSFileGeneration
 
 
         Catch ex As Exception
-
+            Throw
         Finally
             If TxnFlag = True Then
                 objDATxn.FuncRollbackTransaction(strunqid)
