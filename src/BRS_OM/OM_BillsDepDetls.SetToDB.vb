@@ -391,6 +391,7 @@ Partial Public Class OM_BillsDepDetls
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
+                            StrLclRet(0) = "0"
                         End If
 
                         ' The success message depends on the entry update and each row's approval.

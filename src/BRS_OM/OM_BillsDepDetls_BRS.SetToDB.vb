@@ -390,6 +390,7 @@ Namespace BRS_OM
                             Else
                                 objDATxn.FuncRollbackTransaction(strunqid)
                                 TxnFlag = False
+                                StrLclRet(0) = "0"
                             End If
                             If StrLclRet(0) = "-1" Then
                                 strMsgID = "P003"
