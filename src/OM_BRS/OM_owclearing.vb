@@ -259,10 +259,6 @@ Public Class OM_owclearing
                     dsnew.Tables.Remove("TBLCONTROLDEF")
                     dsnew.Tables.Remove("TBLOMTASK")
                     strxml2 = objthedll.FnDSToXML(dsnew)
-                    ' Nested grid XML is held as text inside the DataSet. Turning &gt; and &lt;
-                    ' back into angle brackets passes it on as markup, not as escaped text.
-                    strxml2 = Replace(strxml2, "&gt;", ">")
-                    strxml2 = Replace(strxml2, "&lt;", "<")
                     ' The rule check runs on a copy without TBLCONTROLDEF and TBLOMTASK, so only
                     ' the entered data is validated.
                     StrLclBR = objbr.FnBrValidation(strMnuID, strxml2, strOPRTN, strUnqID, strLang, False)
@@ -289,8 +285,6 @@ Public Class OM_owclearing
                     If StrRetFnApp(0) = "1" Then
                         objDAL.ScrXmlSchema = _ScrXmlSchema
                         strstringxml = objthedll.FnDSToXML(ds)
-                        strstringxml = Replace(strstringxml, "&gt;", ">")
-                        strstringxml = Replace(strstringxml, "&lt;", "<")
 
                         StrLclRet = objDAL.FnBRS_sRetMark_Upd(strUnqID, strstringxml, strOPRTN)
                         Dim strUnAuthRet() As String
@@ -531,8 +525,7 @@ Public Class OM_owclearing
 
                     strscreenxml = objthedll.FnDSToXML(dsOM)
 
-                    strscreenxml1 = Replace(strscreenxml, "&gt;", ">")
-                    strscreenxml1 = Replace(strscreenxml1, "&lt;", "<")
+                    strscreenxml1 = strscreenxml
                     StrLclRet = objDAL.FnBRS_sRetMark_Upd(strUniqueID, strscreenxml1, strOPRTN1)
 
                     If StrLclRet(0) = "-1" Then

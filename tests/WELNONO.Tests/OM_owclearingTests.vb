@@ -3,7 +3,7 @@ Imports WELNONO.OM_BRS
 Public Class OM_owclearingTests
     ''' <summary>The screen's tables: instruments lodged on 2026-12-15 under the clearing type, drawn on SBI; the grid rows and reference given.</summary>
     Private Shared Function Tables(ByVal strType As String, Optional ByVal strGrid As String = "", Optional ByVal strGenNum As String = "", Optional ByVal strPKID As String = "0") As String
-        Return "<BRS_tOWClrEntryHdr><Lodgementdate>2026-12-15</Lodgementdate><BrID>001</BrID></BRS_tOWClrEntryHdr><BRS_tOWClrEntrydtl><BrID>001</BrID><InstrNo /><TxnAmount /><ReturnDate>2026-12-15</ReturnDate><ReturnReason>Funds insufficient</ReturnReason></BRS_tOWClrEntrydtl>" &
+        Return "<BRS_tOWClrEntryHdr><Lodgementdate>2026-12-15</Lodgementdate><BrID>001</BrID></BRS_tOWClrEntryHdr><BRS_tOWClrEntrydtl><BrID>001</BrID><InstrNo /><TxnAmount /><ReturnDate>2026-12-15</ReturnDate><ReturnReason>Funds &lt;1500&gt;</ReturnReason></BRS_tOWClrEntrydtl>" &
             "<SAM_tGeneral><Descr>" & strType & "</Descr></SAM_tGeneral><BRS_tOBanks><BnkID>SBI</BnkID></BRS_tOBanks><TBLCONTROL><DataGrid1>" & Security.SecurityElement.Escape(If(strGrid = "", "", "<NewDataSet>" & strGrid & "</NewDataSet>")) & "</DataGrid1><GenNum>" & strGenNum & "</GenNum><ReturnCharge>50</ReturnCharge></TBLCONTROL>" &
             "<TBLCONTROLDEF><HDU_PK_ID>" & strPKID & "</HDU_PK_ID></TBLCONTROLDEF><TBLOMTASK><CTLID /></TBLOMTASK>"
     End Function
@@ -71,6 +71,7 @@ Public Class OM_owclearingTests
         Assert.Contains("ID=""P001""", arrRtn(1))
         Assert.Contains("The generated number is " & strGen & ".", arrRtn(1))
         Assert.Equal("U|" & strGen & "|50.00", RetOf(strType, "1001"))
+        Assert.Equal("Funds <1500>", Scalar("SELECT ReturnReason FROM BRS_tOWClrEntrydtl WHERE BatchID = @p0 AND InstrNo = '1001'", strType))
         Assert.Equal("", RetOf(strType, "1002"))
         Assert.Equal("1", Scalar("SELECT COUNT(*) FROM TT_tUnAuth WHERE MnuID = 'MNU01' AND KeyVal = @p0 AND BrID = '001'", "2026-12-15|" & strType & "|001|" & strGen & "|2026-12-15"))
     End Sub
