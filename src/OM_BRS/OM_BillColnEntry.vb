@@ -330,15 +330,8 @@ Namespace OM_BRS
                         StrDispFld = strUsrID
                         xmlds = objTdll.FnDSToXML(dsOM)
                         Dim xmlstring1 As String
-                        ' The request arrives with its rows entity-encoded. This turns &lt; and
-                        ' &gt;, and their double-encoded &amp;lt; and &amp;gt; forms, back into
-                        ' markup. MAINTAG then gives the result one root. For example
-                        ' "&amp;lt;Row&amp;gt;" becomes "<Row>". Other entities such as &amp; are
-                        ' left as they are.
-                        xmlstring1 = strXml.Replace("&lt;", "<") ' header level XML
-                        xmlstring1 = xmlstring1.Replace("&gt;", ">")
-                        xmlstring1 = xmlstring1.Replace("&amp;gt;", ">")
-                        xmlstring1 = xmlstring1.Replace("&amp;lt;", "<")
+                        ' MAINTAG gives the request one root; its values stay entity-encoded.
+                        xmlstring1 = strXml ' header level XML
                         xmlstring1 = "<MAINTAG>" & xmlstring1 & "</MAINTAG>"
 
                         ' The insert and the renumbering run in one serializable transaction keyed
@@ -405,10 +398,7 @@ Namespace OM_BRS
                     Case "MC"
                         StrDispFld = strUsrID
                         Dim xmlstring1 As String
-                        xmlstring1 = strXml.Replace("&lt;", "<") ' header level XML
-                        xmlstring1 = xmlstring1.Replace("&gt;", ">")
-                        xmlstring1 = xmlstring1.Replace("&amp;gt;", ">")
-                        xmlstring1 = xmlstring1.Replace("&amp;lt;", "<")
+                        xmlstring1 = strXml ' header level XML
                         xmlstring1 = "<MAINTAG>" & xmlstring1 & "</MAINTAG>"
                         objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.Serializable)
 
@@ -483,10 +473,7 @@ Namespace OM_BRS
                     Case "A"
                         Dim strDelFlg As String
                         Dim xmlstring As String
-                        xmlstring = strXml.Replace("&lt;", "<") ' header level XML
-                        xmlstring = xmlstring.Replace("&gt;", ">")
-                        xmlstring = xmlstring.Replace("&amp;gt;", ">")
-                        xmlstring = xmlstring.Replace("&amp;lt;", "<")
+                        xmlstring = strXml ' header level XML
                         xmlstring = "<MAINTAG>" & xmlstring & "</MAINTAG>"
                         objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.Serializable)
 
@@ -541,10 +528,7 @@ Namespace OM_BRS
 
                     Case "R"
                         Dim xmlstring As String
-                        xmlstring = strXml.Replace("&lt;", "<") ' header level XML
-                        xmlstring = xmlstring.Replace("&gt;", ">")
-                        xmlstring = xmlstring.Replace("&amp;gt;", ">")
-                        xmlstring = xmlstring.Replace("&amp;lt;", "<")
+                        xmlstring = strXml ' header level XML
                         xmlstring = "<MAINTAG>" & xmlstring & "</MAINTAG>"
                         objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.Serializable)
                         ' Rejection clears the queue entry and then updates the entry with

@@ -7,7 +7,7 @@ Imports WELNONO.OM_BRS
 ''' </summary>
 Public Class OM_BillColnEntryTests
     Private Shared Function Ent(ByVal strBCID As String, Optional ByVal strAmt As String = "40000", Optional ByVal strPKID As String = "") As String
-        Return "<BRS_tBCBookEnt><BrID>001</BrID><PrdID>OBC</PrdID><BCID>" & strBCID & "</BCID><AcctID>5001</AcctID><DraweeName>Acme Traders</DraweeName><DraweeBnk>SBI</DraweeBnk><DraweeBr>MAIN</DraweeBr><BnkAddr1>1 Bank St</BnkAddr1><BnkAddr2 /><BnkPinCode>600001</BnkPinCode><Tenure>30</Tenure><InstrNo>BC77</InstrNo><InstrDt>2026-12-14</InstrDt><InstrAmt>" & strAmt & "</InstrAmt><LRNo>LR9</LRNo><LRDt>2026-12-13</LRDt><TransOprName>Fast Freight</TransOprName><RealizedAmt /><CommissionAmt>25</CommissionAmt><DueDt>2027-01-13</DueDt><Condition>DA</Condition><Narration>Outward bill</Narration></BRS_tBCBookEnt>" &
+        Return "<BRS_tBCBookEnt><BrID>001</BrID><PrdID>OBC</PrdID><BCID>" & strBCID & "</BCID><AcctID>5001</AcctID><DraweeName>Acme Traders</DraweeName><DraweeBnk>SBI</DraweeBnk><DraweeBr>MAIN</DraweeBr><BnkAddr1>1 Bank St</BnkAddr1><BnkAddr2 /><BnkPinCode>600001</BnkPinCode><Tenure>30</Tenure><InstrNo>BC77</InstrNo><InstrDt>2026-12-14</InstrDt><InstrAmt>" & strAmt & "</InstrAmt><LRNo>LR9</LRNo><LRDt>2026-12-13</LRDt><TransOprName>Fast Freight</TransOprName><RealizedAmt /><CommissionAmt>25</CommissionAmt><DueDt>2027-01-13</DueDt><Condition>DA</Condition><Narration>Outward bill &lt;DA&gt;</Narration></BRS_tBCBookEnt>" &
             "<TBLCONTROLDEF><HDU_PK_ID>" & strPKID & "</HDU_PK_ID></TBLCONTROLDEF><TBLCONTROL><OprBrID>001</OprBrID></TBLCONTROL>"
     End Function
 
@@ -60,7 +60,7 @@ Public Class OM_BillColnEntryTests
         Assert.Equal("-1", arrRtn(0))
         Assert.Contains("ID=""P006""", arrRtn(1))
         Assert.Equal("U", Stored("AuthStat", strBCID))
-        Assert.Equal("DA", Stored("`Condition`", strBCID))
+        Assert.Equal("DA|Outward bill <DA>", Stored("CONCAT_WS('|', `Condition`, Narration)", strBCID))
 
         Dim ds As DataSet = Reply(Fetch("U", Ent("", "", Queued(strMnu)), strMnu)(1))
         Assert.Equal(strBCID, Cell(ds, "BRS_tBCBookEnt", "BCID"))
