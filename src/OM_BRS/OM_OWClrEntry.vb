@@ -457,8 +457,6 @@ Namespace OM_BRS
                         dsnew.Tables.Remove("TBLCONTROLDEF")
                         dsnew.Tables.Remove("TBLOMTASK")
                         strxml2 = objthedll.FnDSToXML(dsnew)
-                        strxml2 = Replace(strxml2, "&gt;", ">")
-                        strxml2 = Replace(strxml2, "&lt;", "<")
 
                         StrLclBR = objbr.FnBrValidation(strMnuID, strxml2, strmode, strunqid, strLang, False, "", "", "", "", "")
                         If StrLclBR(0) = "0" Then
@@ -516,8 +514,7 @@ Namespace OM_BRS
                                 dsnew.Tables.Remove("TBLCONTROLDEF")
                                 dsnew.Tables.Remove("TBLOMTASK")
                                 strxml = objthedll.FnDSToXML(dsnew)
-                                masterXml = Replace(objthedll.FnDSToXML(dsnew), "&lt;", "<")
-                                masterXml = Replace(masterXml, "&gt;", ">")
+                                masterXml = objthedll.FnDSToXML(dsnew)
                                 StrLclRet = objdal.FnInsertOWCCHKBooking(strunqid, strMnuID, masterXml, strDtTime, strUsrID, strTxnchr, BusnDt, 0, strmode, strLang, AllowOverride)
                                 If StrLclRet(0) = "-1" Then
                                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"), "")
@@ -619,8 +616,6 @@ Namespace OM_BRS
                         dsnew.Tables.Remove("TBLCONTROLDEF")
                         dsnew.Tables.Remove("TBLOMTASK")
                         strxml2 = objthedll.FnDSToXML(dsnew)
-                        strxml2 = Replace(strxml2, "&gt;", ">")
-                        strxml2 = Replace(strxml2, "&lt;", "<")
 
                         FnAssignToDS(ds, "CrtdDt", strDtTime)
                         FnAssignToDS(ds, "CRTDBY", strUsrID)
@@ -704,8 +699,6 @@ Namespace OM_BRS
                         dsnew.Tables.Remove("TBLCONTROLDEF")
                         dsnew.Tables.Remove("TBLOMTASK")
                         strxml2 = objthedll.FnDSToXML(dsnew)
-                        strxml2 = Replace(strxml2, "&gt;", ">")
-                        strxml2 = Replace(strxml2, "&lt;", "<")
 
                         StrLclBR = objbr.FnBrValidation(strMnuID, strxml2, strmode, strunqid, strLang, False, "", "", "", "", "")
 
@@ -861,8 +854,6 @@ Namespace OM_BRS
 
                         ds = objthedll.FnXMLToDS(strscreenxml, "")
                         masterXml = objthedll.FnDSToXML(ds)
-                        masterXml = Replace(masterXml, "&gt;", ">")
-                        masterXml = Replace(masterXml, "&lt;", "<")
                         objdal.ScrXmlSchema = _ScrXmlSchema
 
                         StrLclRet = objdal.FnBRS_sUPDOWCLRCashBooking(strMnuID, strunqid, masterXml, strDtTime, strUsrID, AllowOverride, ValidFlag, solFlag, strmode, strLang)

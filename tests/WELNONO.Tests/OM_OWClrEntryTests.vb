@@ -4,7 +4,7 @@ Public Class OM_OWClrEntryTests
     ''' <summary>The screen's tables: the batch of branch strBr, an instrument row and the grid (ITEMDET rows) in TBLCONTROL.DataGrid1.</summary>
     Private Shared Function Tables(ByVal strBr As String, ByVal strBatch As String, Optional ByVal strGrid As String = "", Optional ByVal strPKID As String = "0", Optional ByVal strCtl As String = "") As String
         Return "<BRS_tOWClrEntryHdr><Lodgementdate>2026-12-15</Lodgementdate><Type>GeneralClearing</Type><BrID>" & strBr & "</BrID><BatchID>" & strBatch & "</BatchID><SubBatchID>1</SubBatchID><PrdID /><AcctID /><BatchTotalAmount /><HdnSubBatchID /><AssetCode /></BRS_tOWClrEntryHdr>" &
-            "<BRS_tOWClrEntrydtl><Rownum /><SubBatchID>1</SubBatchID><InstrType>CHQ</InstrType><InstrNo /><IssueDate>2026-12-10</IssueDate><TxnAmount /><DrawBankCode>SBI</DrawBankCode><DrawBankBranchCode>SBI01</DrawBankBranchCode><Drawername>Ravi</Drawername><AcctID>SB100</AcctID><DAcctID>77001</DAcctID><PrdID>SB</PrdID><BatchTotalAmount>0</BatchTotalAmount></BRS_tOWClrEntrydtl>" &
+            "<BRS_tOWClrEntrydtl><Rownum /><SubBatchID>1</SubBatchID><InstrType>CHQ</InstrType><InstrNo /><IssueDate>2026-12-10</IssueDate><TxnAmount /><DrawBankCode>SBI</DrawBankCode><DrawBankBranchCode>SBI01</DrawBankBranchCode><Drawername>Ravi &lt;Jr&gt;</Drawername><AcctID>SB100</AcctID><DAcctID>77001</DAcctID><PrdID>SB</PrdID><BatchTotalAmount>0</BatchTotalAmount></BRS_tOWClrEntrydtl>" &
             "<TBLCONTROL><DataGrid1>" & Security.SecurityElement.Escape(If(strGrid = "", "", "<NewDataSet>" & strGrid & "</NewDataSet>")) & "</DataGrid1>" & strCtl & "</TBLCONTROL><TBLCONTROLDEF><HDU_PK_ID>" & strPKID & "</HDU_PK_ID></TBLCONTROLDEF><TBLOMTASK><CTLID /></TBLOMTASK>"
     End Function
 
