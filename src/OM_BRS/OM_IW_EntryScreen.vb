@@ -172,8 +172,6 @@ Public Class OM_IW_EntryScreen
                     XMLStr = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                     strxml2 = objthedll.FnDSToXML(ds)
 
-                    strxml2 = Replace(strxml2, "&gt;", ">")
-                    strxml2 = Replace(strxml2, "&lt;", "<")
                     XMLStr = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
 
                     StrLclBR = objbr.FnBrValidation(strMnuID, strxml2, strmode, strunqid, strLang)
@@ -459,8 +457,6 @@ Public Class OM_IW_EntryScreen
                     dsnew.Tables.Remove("TBLCONTROLDEF")
                     dsnew.Tables.Remove("TBLOMTASK")
                     strxml2 = objthedll.FnDSToXML(dsnew)
-                    strxml2 = Replace(strxml2, "&gt;", ">")
-                    strxml2 = Replace(strxml2, "&lt;", "<")
                     StrLclBR = objbr.FnBrValidation(strMnuID, strxml2, strmode, strunqid, strLang)
                     If StrLclBR(0) = "0" Then
                         dsDtl = New DataSet
@@ -512,8 +508,7 @@ Public Class OM_IW_EntryScreen
                             dsnew.Tables.Remove("TBLCONTROLDEF")
                             dsnew.Tables.Remove("TBLOMTASK")
                             strnewxml = objthedll.FnDSToXML(dsnew)
-                            STRXML3 = Replace(objthedll.FnDSToXML(dsnew), "&lt;", "<")
-                            STRXML3 = Replace(STRXML3, "&gt;", ">")
+                            STRXML3 = objthedll.FnDSToXML(dsnew)
                             StrLclRet = objdal.FnInsertINCHKBooking(strunqid, strMnuID, STRXML3, strDtTime, strUsrID, strRecStatus, strAppStatus, 0, strmode, strLang, CStr(AllowOverride))
                             If StrLclRet(0) = "-1" Then
                                 StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))
@@ -588,8 +583,6 @@ Public Class OM_IW_EntryScreen
                     dsnew.Tables.Remove("TBLCONTROLDEF")
                     dsnew.Tables.Remove("TBLOMTASK")
                     strxml2 = objthedll.FnDSToXML(dsnew)
-                    strxml2 = Replace(strxml2, "&gt;", ">")
-                    strxml2 = Replace(strxml2, "&lt;", "<")
                     FnAssignToDS(ds, "CrtdDt", strDtTime)
                     FnAssignToDS(ds, "CRTDBY", strUsrID)
                     FnAssignToDS(ds, "LSTAPPRVDBY", "Auto")
@@ -661,8 +654,6 @@ Public Class OM_IW_EntryScreen
                     dsnew.Tables.Remove("TBLCONTROLDEF")
                     dsnew.Tables.Remove("TBLOMTASK")
                     strxml2 = objthedll.FnDSToXML(dsnew)
-                    strxml2 = Replace(strxml2, "&gt;", ">")
-                    strxml2 = Replace(strxml2, "&lt;", "<")
                     StrLclBR = objbr.FnBrValidation(strMnuID, strxml2, strmode, strunqid, strLang)
                     If StrLclBR(0) = "0" Then
                         strmsgparam1 = clsXMLMessage.FnReadCaption(ScrXmlCaption, "SAM_tPDC", "ChequeDt")
@@ -780,8 +771,6 @@ Public Class OM_IW_EntryScreen
                     End If
                     ds = objthedll.FnXMLToDS(strscreenxml)
                     STRXML3 = objthedll.FnDSToXML(ds)
-                    STRXML3 = Replace(STRXML3, "&gt;", ">")
-                    STRXML3 = Replace(STRXML3, "&lt;", "<")
                     objdal.ScrXmlSchema = _ScrXmlSchema
                     StrLclRet = objdal.FnBRS_sUPDINCLRCashBooking(strMnuID, strunqid, STRXML3, strDtTime, strUsrID, CStr(AllowOverride), stroperator, intstepid, strmode, strLang)
                     If StrLclRet(0) = "-1" Then

@@ -3,7 +3,7 @@ Imports WELNONO.OM_BRS
 Public Class OM_IW_EntryScreenTests
     ''' <summary>The screen's tables: the batch header with the instrument being entered, and the grid of instruments.</summary>
     Private Shared Function Tables(ByVal strBr As String, ByVal strBatch As String, Optional ByVal strGrid As String = "", Optional ByVal strPKID As String = "0", Optional ByVal strDt As String = "2026-12-15", Optional ByVal strInstr As String = "<Rownum /><InstrNo>300001</InstrNo><TxnAmount>5000</TxnAmount>", Optional ByVal strExtra As String = "") As String
-        Return "<BRS_tIWClrEntry><BRID>" & strBr & "</BRID><LodgementDate>" & strDt & "</LodgementDate><BatchID>" & strBatch & "</BatchID>" & strInstr & "<AcctBrID>001</AcctBrID><AcctPrID>CA</AcctPrID><AcctID>2001</AcctID><DAcctID /><InstrDate>2026-12-10</InstrDate><Favouring>B Traders</Favouring><DrawBankCode>ICIC</DrawBankCode><DrawBankBranchCode /><FileSNo /><FileBatchNo /><FileSortCode /><FileTC /><AssetCode /></BRS_tIWClrEntry>" &
+        Return "<BRS_tIWClrEntry><BRID>" & strBr & "</BRID><LodgementDate>" & strDt & "</LodgementDate><BatchID>" & strBatch & "</BatchID>" & strInstr & "<AcctBrID>001</AcctBrID><AcctPrID>CA</AcctPrID><AcctID>2001</AcctID><DAcctID /><InstrDate>2026-12-10</InstrDate><Favouring>B Traders &lt;Pune&gt;</Favouring><DrawBankCode>ICIC</DrawBankCode><DrawBankBranchCode /><FileSNo /><FileBatchNo /><FileSortCode /><FileTC /><AssetCode /></BRS_tIWClrEntry>" &
             "<TBLCONTROL><DataGrid1>" & Security.SecurityElement.Escape(strGrid) & "</DataGrid1>" & strExtra & "</TBLCONTROL><TBLCONTROLDEF><HDU_PK_ID>" & strPKID & "</HDU_PK_ID></TBLCONTROLDEF><TBLOMTASK><CTLID /></TBLOMTASK>"
     End Function
 
