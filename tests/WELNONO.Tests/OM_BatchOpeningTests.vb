@@ -59,7 +59,7 @@ Public Class OM_BatchOpeningTests
         Dim strMnu As String = NewKey("M")
         Sql("INSERT INTO BR_tRule (MnuID, Mode, TblName, FldName, Oprtr, Val, MsgID) VALUES (@p0, 'E', 'TBLCONTROL', 'ClrOptn', '=', 'INWARD', 'V002')", strMnu)
         Sql("INSERT INTO BRS_tAutoLdgr (BrID, BusnDt, ClrOptn, ClrType, Purpose, Amount) VALUES ('001', '2026-12-15', 'OUTWARD', 'CLG', @p0, 100)", strPurpose)
-        Dim arrRtn() As String = SetToDB("E", Tables(), strMnu)
+        Dim arrRtn() As String = SetToDB("E", Tables("India &lt;IN&gt;"), strMnu)
         Assert.Equal("0", arrRtn(0))
         Assert.Contains("ID=""V002""", arrRtn(1))
         Assert.Equal("N", Scalar("SELECT Posted FROM BRS_tAutoLdgr WHERE Purpose = @p0", strPurpose))

@@ -218,10 +218,7 @@ Namespace BRS.OM
                         objDATxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
 
                         Dim strXMLBR As String
-                        strXMLBR = XMLStr.Replace("&lt;", "<")
-                        strXMLBR = strXMLBR.Replace("&gt;", ">")
-                        strXMLBR = strXMLBR.Replace("&amp;gt;", ">")
-                        strXMLBR = strXMLBR.Replace("&amp;lt;", "<")
+                        strXMLBR = XMLStr
                         strXMLBR = "<MAINTAG>" & strXMLBR & "</MAINTAG>"
                         StrLclBR = objbr.FnBrValidation(strMnuID, strXMLBR, strOPRTN, strUnqID, strLang, False, "", "", "", "", "")
                         If StrLclBR(0) = "0" Then
