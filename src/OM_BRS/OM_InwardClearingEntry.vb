@@ -409,10 +409,6 @@ Public Class OM_InwardClearingEntry
                     dsnew.Tables.Remove("TBLOMTASK")
                     strxml2 = objthedll.FnDSToXML(dsnew)
 
-                    strxml2 = Replace(strxml2, "&gt;", ">")
-                    strxml2 = Replace(strxml2, "&lt;", "<")
-                    strxml2 = strxml2.Replace("&amp;gt;", ">")
-                    strxml2 = strxml2.Replace("&amp;lt;", "<")
                     strxml2 = strxml2.Replace("&amp;amp;nbsp;", " ")
                     strxml2 = strxml2.Replace("&amp;amp;nbsp;", " ")
 
@@ -506,10 +502,6 @@ Public Class OM_InwardClearingEntry
                     dsnew.Tables.Remove("TBLCONTROLDEF")
                     dsnew.Tables.Remove("TBLOMTASK")
                     strxml2 = objthedll.FnDSToXML(dsnew)
-                    strxml2 = Replace(strxml2, "&gt;", ">")
-                    strxml2 = Replace(strxml2, "&lt;", "<")
-                    strxml2 = strxml2.Replace("&amp;gt;", ">")
-                    strxml2 = strxml2.Replace("&amp;lt;", "<")
                     strxml2 = strxml2.Replace("&amp;amp;nbsp;", " ")
                     strxml2 = strxml2.Replace("&amp;amp;nbsp;", " ")
                     StrLclBR = objbr.FnBrValidation(strMnuID, strxml2, strmode, strunqid, strLang)
@@ -611,10 +603,6 @@ Public Class OM_InwardClearingEntry
                     dsnew.Tables.Remove("TBLOMTASK")
                     strxml2 = objthedll.FnDSToXML(dsnew)
 
-                    strxml2 = Replace(strxml2, "&gt;", ">")
-                    strxml2 = Replace(strxml2, "&lt;", "<")
-                    strxml2 = strxml2.Replace("&amp;gt;", ">")
-                    strxml2 = strxml2.Replace("&amp;lt;", "<")
                     strxml2 = strxml2.Replace("&amp;amp;nbsp;", " ")
                     strxml2 = strxml2.Replace("&amp;amp;nbsp;", " ")
                     FnAssignToDS(ds, "CrtdDt", strDtTime)

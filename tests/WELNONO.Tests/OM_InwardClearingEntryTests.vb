@@ -11,7 +11,7 @@ Public Class OM_InwardClearingEntryTests
         Dim strGrid As String = "<NewDataSet>"
         For IT As Integer = 0 To arrItems.Length - 1
             Dim arrItem() As String = Split(arrItems(IT), "|")
-            strGrid &= "<ITEMDET Rownum=""" & IT + 1 & """ AcctBrID=""001"" AcctPrID=""SB"" AcctID=""1001"" InstrNo=""" & arrItem(0) & """ InstrDate=""" & arrItem(1) & """ TxnAmount=""" & arrItem(2) & """ />"
+            strGrid &= "<ITEMDET Rownum=""" & IT + 1 & """ AcctBrID=""001"" AcctPrID=""SB"" AcctID=""1001"" InstrNo=""" & arrItem(0) & """ InstrDate=""" & arrItem(1) & """ TxnAmount=""" & arrItem(2) & """ Favouring=""Traders &lt;Pune&gt;"" />"
         Next
         Return strGrid & "</NewDataSet>"
     End Function
@@ -115,7 +115,7 @@ Public Class OM_InwardClearingEntryTests
         Dim strBr As String = NewKey("B")
         SetToDB("NC", "MAKER", Tables(strBr, "1", strGrid2))
         Assert.Contains("ID=""P001""", SetToDB("MC", "MAKER", Tables(strBr, "1", Grid("100001|2026-12-10|1750")))(1))
-        Assert.Equal("1750.00", Stored(strBr, "TxnAmount"))
+        Assert.Equal("1750.00 Traders <Pune>", Stored(strBr, "CONCAT_WS(' ', TxnAmount, Favouring)"))
         Assert.Equal("", Stored(strBr, "TxnAmount", "2"))
         Assert.Equal("P", Stored(strBr, "Status"))
         Assert.Equal("MAKER", Stored(strBr, "CrtdBy"))
