@@ -93,13 +93,6 @@ Partial Public Class OM_BillsRecStat
                     StrActMvals = dsobj.Tables("TBLCONTROL").Rows(0)("ValueDate")
 
                     StrGrdXml = dsobj.Tables("TBLCONTROL").Rows(0)("DataGrid1")
-                    ' Single-escaped entities are decoded first, then double-escaped ones. For
-                    ' example, "&amp;lt;Row/&amp;gt;" becomes "<Row/>". Other entities, such as a
-                    ' bare "&amp;", are left as they are.
-                    StrGrdXml = StrGrdXml.Replace("&lt;", "<")
-                    StrGrdXml = StrGrdXml.Replace("&gt;", ">")
-                    StrGrdXml = StrGrdXml.Replace("&amp;gt;", ">")
-                    StrGrdXml = StrGrdXml.Replace("&amp;lt;", "<")
 
                     dsGrid = New DataSet
                     dsGrid = objthedll.FnXMLToDS(StrGrdXml, "")

@@ -66,12 +66,6 @@ Namespace BRS_OM
                         strValDate = dsobj.Tables("TBLCONTROL").Rows(0)("ValueDate")
                         stxml1 = dsobj.Tables("TBLCONTROL").Rows(0)("DataGrid1")
 
-                        ' Both single-escaped and double-escaped angle brackets are restored, so
-                        ' that FnXMLToDS receives real markup. A bare "&amp;" is left as it is.
-                        stxml1 = stxml1.Replace("&lt;", "<")
-                        stxml1 = stxml1.Replace("&gt;", ">")
-                        stxml1 = stxml1.Replace("&amp;gt;", ">")
-                        stxml1 = stxml1.Replace("&amp;lt;", "<")
                         Dim dsind As New DataSet
                         dsind = objthedll.FnXMLToDS(stxml1, "")
                         ' Only the last row's instrument number is kept, so the value-date message

@@ -39,7 +39,7 @@ Public Class OM_BillsRecStatTests
 
     ''' <summary>The grid of the realisation: the bill with its status and its accounts (hdnaccdet) in an element.</summary>
     Private Shared Function Grid(ByVal b As Bill, Optional ByVal strStat As String = "Realised", Optional ByVal strAmt As String = "1500", Optional ByVal intRows As Integer = 1, Optional ByVal strComm As String = "0") As String
-        Dim strRow As String = "<ITEMDET><BrID>" & b.Br & "</BrID><BRDID>1</BRDID><BRSPrdId>" & b.BRSPrd & "</BRSPrdId><BRSAcctID>" & b.BRSAcct & "</BRSAcctID><AccountName>Bills account</AccountName><InstrNo>" & b.InstrNo & "</InstrNo><InstrDt>2026-12-10</InstrDt><InstrAmt>1500.00</InstrAmt><InstrDepDt>2026-12-14</InstrDepDt><DrawnBnk>SBI</DrawnBnk><DrawnBr>MAIN</DrawnBr>" &
+        Dim strRow As String = "<ITEMDET><BrID>" & b.Br & "</BrID><BRDID>1</BRDID><BRSPrdId>" & b.BRSPrd & "</BRSPrdId><BRSAcctID>" & b.BRSAcct & "</BRSAcctID><AccountName>Bills &lt;BRS&gt; account</AccountName><InstrNo>" & b.InstrNo & "</InstrNo><InstrDt>2026-12-10</InstrDt><InstrAmt>1500.00</InstrAmt><InstrDepDt>2026-12-14</InstrDepDt><DrawnBnk>SBI</DrawnBnk><DrawnBr>MAIN</DrawnBr>" &
             "<InstrStat>" & strStat & "</InstrStat><InstrStatDt>2026-12-15</InstrStatDt><CommAmt>" & strComm & "</CommAmt><OthBnkChrg>0</OthBnkChrg><WaiveOthBnkChrg>N</WaiveOthBnkChrg><hdnaccdet><![CDATA[" & Accts(b, strAmt) & "]]></hdnaccdet></ITEMDET>"
         Return "<NewDataSet>" & String.Concat(Enumerable.Repeat(strRow, intRows)) & "</NewDataSet>"
     End Function
