@@ -331,8 +331,7 @@ Namespace OM_BRS
                         xmlds = objTdll.FnDSToXML(dsOM)
                         Dim xmlstring1 As String
                         ' MAINTAG gives the request one root; its values stay entity-encoded.
-                        xmlstring1 = strXml ' header level XML
-                        xmlstring1 = "<MAINTAG>" & xmlstring1 & "</MAINTAG>"
+                        xmlstring1 = "<MAINTAG>" & strXml & "</MAINTAG>" ' header level XML
 
                         ' The insert and the renumbering run in one serializable transaction keyed
                         ' by strUnqID.
@@ -398,8 +397,7 @@ Namespace OM_BRS
                     Case "MC"
                         StrDispFld = strUsrID
                         Dim xmlstring1 As String
-                        xmlstring1 = strXml ' header level XML
-                        xmlstring1 = "<MAINTAG>" & xmlstring1 & "</MAINTAG>"
+                        xmlstring1 = "<MAINTAG>" & strXml & "</MAINTAG>" ' header level XML
                         objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.Serializable)
 
                         ' A "0" from FnChkApprv ends the modify here with that result.
@@ -473,8 +471,7 @@ Namespace OM_BRS
                     Case "A"
                         Dim strDelFlg As String
                         Dim xmlstring As String
-                        xmlstring = strXml ' header level XML
-                        xmlstring = "<MAINTAG>" & xmlstring & "</MAINTAG>"
+                        xmlstring = "<MAINTAG>" & strXml & "</MAINTAG>" ' header level XML
                         objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.Serializable)
 
                         ' FnApprove codes are handled as follows. "1" means approved, with the
@@ -528,8 +525,7 @@ Namespace OM_BRS
 
                     Case "R"
                         Dim xmlstring As String
-                        xmlstring = strXml ' header level XML
-                        xmlstring = "<MAINTAG>" & xmlstring & "</MAINTAG>"
+                        xmlstring = "<MAINTAG>" & strXml & "</MAINTAG>" ' header level XML
                         objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.Serializable)
                         ' Rejection clears the queue entry and then updates the entry with
                         ' operation "R". A "0" from either call rolls both back, while the message

@@ -508,7 +508,7 @@ Public Class OM_IW_EntryScreen
                             dsnew.Tables.Remove("TBLCONTROLDEF")
                             dsnew.Tables.Remove("TBLOMTASK")
                             strnewxml = objthedll.FnDSToXML(dsnew)
-                            STRXML3 = objthedll.FnDSToXML(dsnew)
+                            STRXML3 = strnewxml
                             StrLclRet = objdal.FnInsertINCHKBooking(strunqid, strMnuID, STRXML3, strDtTime, strUsrID, strRecStatus, strAppStatus, 0, strmode, strLang, CStr(AllowOverride))
                             If StrLclRet(0) = "-1" Then
                                 StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"))

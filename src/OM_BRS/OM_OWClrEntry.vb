@@ -514,7 +514,7 @@ Namespace OM_BRS
                                 dsnew.Tables.Remove("TBLCONTROLDEF")
                                 dsnew.Tables.Remove("TBLOMTASK")
                                 strxml = objthedll.FnDSToXML(dsnew)
-                                masterXml = objthedll.FnDSToXML(dsnew)
+                                masterXml = strxml
                                 StrLclRet = objdal.FnInsertOWCCHKBooking(strunqid, strMnuID, masterXml, strDtTime, strUsrID, strTxnchr, BusnDt, 0, strmode, strLang, AllowOverride)
                                 If StrLclRet(0) = "-1" Then
                                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"), "")

@@ -218,8 +218,7 @@ Namespace BRS.OM
                         objDATxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
 
                         Dim strXMLBR As String
-                        strXMLBR = XMLStr
-                        strXMLBR = "<MAINTAG>" & strXMLBR & "</MAINTAG>"
+                        strXMLBR = "<MAINTAG>" & XMLStr & "</MAINTAG>"
                         StrLclBR = objbr.FnBrValidation(strMnuID, strXMLBR, strOPRTN, strUnqID, strLang, False, "", "", "", "", "")
                         If StrLclBR(0) = "0" Then
                             StrErrMsg = StrLclBR(1)
