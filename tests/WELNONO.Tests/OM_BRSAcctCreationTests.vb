@@ -4,6 +4,11 @@ Public Class OM_BRSAcctCreationTests
     Private ReadOnly strBr As String = NewKey("").Substring(0, 3)
     Private ReadOnly strPrd As String = NewKey("").Substring(0, 3)
 
+    ''' <summary>Account IDs are numbered per branch, and a 3-character branch can come again: each test numbers its own from the start.</summary>
+    Public Sub New()
+        Sql("DELETE FROM TT_tSequence WHERE Purpose = 'BRS1' AND BrID = @p0", strBr)
+    End Sub
+
     ''' <summary>The screen's tables: the account (generated IDs are BrID, PrdID and a number), its address grid and the draft or queue ID.</summary>
     Private Function Tables(ByVal strAcct As String, Optional ByVal strName As String = "Nostro", Optional ByVal strAddr As String = "<NewDataSet><ITEMDET AddType=""REG"" Add1=""1 Main Road"" City=""Mumbai"" STATUS=""I"" /></NewDataSet>", Optional ByVal strPKID As String = "0") As String
         Return "<BRS_tInstEnt><BrID>" & strBr & "</BrID><PrdID>" & strPrd & "</PrdID><AcctID>" & strAcct & "</AcctID><OBnkID>HDFC</OBnkID><OBrID>MUM</OBrID><AcctName>" & strName & "</AcctName><SigAuthority>Manager</SigAuthority><BnkAcctID>5001</BnkAcctID><AcctOpeningDate>2026-12-15</AcctOpeningDate><Status>A</Status><IsParent>true</IsParent></BRS_tInstEnt>" &
