@@ -108,6 +108,21 @@ Public Class OM_BRSCudnRegTests
         SetToDB("NC", "U1", Tables("6", strOne))
         Assert.Contains("ID=""P002""", New OM_BRSCudnReg().FnDeleteFrmDB(Req("D", "U1", Tables("", "")))(1))
         Assert.Equal("", Amounts())
+        Assert.Equal("0", New OM_BRSCudnReg().FnDeleteFrmDB(Req("D", "U1", Tables("", "")))(0))
+    End Sub
+
+    <Fact>
+    Public Sub ApprovalWritesTheLastChangeQueuedUnderTheMenu()
+        Dim strMnu As String = NewKey("M")
+        Sql("INSERT INTO TT_tMnuApprv (MnuID, ApprvReq) VALUES (@p0, 'Y')", strMnu)
+        SetToDB("NC", "MAKER", Tables("5"), strMnu)
+        SetToDB("A", "CHECKER", Tables("5"), strMnu)
+        For Each strGrid As String In {strOne, strTwo}
+            Assert.Equal("-1", New OM_BRSCudnReg().FnSetToDB(Req("MC", "MAKER", Tables("5", strGrid), strMnu).Replace("evScrId=""" & strMnu, "evScrId=""CUDNREG"), "")(0))
+        Next
+        Assert.Equal("1", Scalar("SELECT COUNT(*) FROM TT_tUnAuth WHERE MnuID = @p0", strMnu))
+        Assert.Contains("ID=""P003""", SetToDB("A", "CHECKER", Tables("5", strOne), strMnu)(1))
+        Assert.Equal("5000.00,2500.00", Amounts())
     End Sub
 
     <Fact>

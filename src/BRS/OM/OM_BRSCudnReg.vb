@@ -306,10 +306,10 @@ Namespace BRS.OM
 
                     strscreenxml = objTDll.FnDSToXML(ds)
 
-                    ' Looks up an existing queue entry under strScreen. "0" updates the record and
+                    ' Looks up an existing queue entry under the menu. "0" updates the record and
                     ' adds queue entries as in NC. Any other result replaces the pending entry
                     ' through FnUpdateUnAuth.
-                    StrRet = objuna.FnFetchFrmUnAuth(struniqueid, strScreen, strScrMnVal, StrOprBrID)
+                    StrRet = objuna.FnFetchFrmUnAuth(struniqueid, strMnuid, strScrMnVal, StrOprBrID)
                     If StrRet(0) = "0" Then
 
                         dsby = ds.Copy()
@@ -486,7 +486,7 @@ LM:
                         Next
 
                         objDAL.ScrXmlSchema = _ScrXmlSchema
-                        StrLclRet = objDAL.FuncSAM_sUPDCudnReg(struniqueid, strXml, allowoverride)
+                        StrLclRet = objDAL.FuncSAM_sUPDCudnReg(struniqueid, objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg), allowoverride)
                         If StrLclRet(0) = "0" Then
                             EFlag = True
                         End If
@@ -933,6 +933,7 @@ LL:
                             objtxn.FuncRollbackTransaction(struniqueid)
                             TxnFlag = False
                         End If
+                        StrRet(0) = StrLclRet(0)
 
                 End Select
                 StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
