@@ -74,9 +74,20 @@ Public Class OM_BRSAcctCreationTests
         Dim strMnu As String = ApprovalMenu()
         SetToDB("NC", "MAKER", Tables(Acct()), strMnu)
         Assert.Contains("ID=""P007""", SetToDB("A", "MAKER", Tables(Acct()), strMnu)(1))
-        Assert.Contains("ID=""P003""", SetToDB("A", "CHECKER", Tables(Acct()), strMnu)(1))
-        Assert.Equal("CHECKER", Scalar("SELECT LstApprvdBy FROM BRS_tInstEnt WHERE AcctID = @p0", Acct()))
+        Assert.Contains("ID=""P003""", SetToDB("A", "CHECKER", Tables(Acct(), "Changed by the checker"), strMnu)(1))
+        Assert.Equal("CHECKER|Nostro", Scalar("SELECT CONCAT(LstApprvdBy, '|', AcctName) FROM BRS_tInstEnt WHERE AcctID = @p0", Acct()))
         Assert.Equal("0", Scalar("SELECT COUNT(*) FROM TT_tUnAuth WHERE MnuID = @p0", strMnu))
+    End Sub
+
+    <Fact>
+    Public Sub SaveAfterAFailedOneOnTheSameScreenIsStored()
+        Dim objOM As New OM_BRSAcctCreation()
+        Dim arrRtn() As String = objOM.FnSetToDB(Req("GC", "U1", Tables(Acct(), strPKID:="-5")), "")
+        Assert.Equal("0", arrRtn(0))
+        Assert.Contains("ID=""E001""", arrRtn(1))
+        Assert.Equal("", Scalar("SELECT AcctName FROM BRS_tInstEnt WHERE AcctID = @p0", Acct()))
+        Assert.Contains("ID=""P006""", objOM.FnSetToDB(Req("NC", "U1", Tables(Acct(2), "Second")), "")(1))
+        Assert.Equal("Second", Scalar("SELECT AcctName FROM BRS_tInstEnt WHERE AcctID = @p0", Acct(2)))
     End Sub
 
     <Fact>

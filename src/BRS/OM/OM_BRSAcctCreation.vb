@@ -108,6 +108,8 @@ Public Class OM_BRSAcctCreation
         ' A approve. Each branch returns slot 0 "-1" or "0" and slot 1 as the screen XML with
         ' messages. A tag not listed here returns Nothing.
         Try
+            EFlag = False
+            dsadd = New DataSet
             objXMLMsg.FuncGetXMLString(strXml, ColnEntVar, ds, strerrmsg, _ScrXmlSchema)
             'Procedure to get header details
             strScreen = objWELNONOGEN.FnRtnEntColValue(ColnEntVar, "evScrId")
@@ -234,7 +236,7 @@ Public Class OM_BRSAcctCreation
                                 stradd = "<NewDataSet>" & stradd & "</NewDataSet>"
                                 StrAddRet = objadd.FuncSetToDB(struniqueid, stradd, "N", "")
                                 If StrAddRet(0) <> "-1" Then
-                                    StrCommitFld = "0"
+                                    EFlag = True
                                 End If
                                 stradd = dsAddUpd.Tables("TBLCONTROL").Rows(0)(0)
                                 If stradd <> "" Then
@@ -284,7 +286,7 @@ Public Class OM_BRSAcctCreation
                                 stradd = "<NewDataSet>" & stradd & "</NewDataSet>"
                                 StrAddRet = objadd.FuncSetToDB(struniqueid, stradd, "N", "")
                                 If StrAddRet(0) <> "-1" Then
-                                    StrCommitFld = "0"
+                                    EFlag = True
                                 End If
                                 stradd = dsAddUpd.Tables("TBLCONTROL").Rows(0)(0)
                                 If stradd <> "" Then
@@ -355,10 +357,10 @@ Public Class OM_BRSAcctCreation
                     'EFlag=true rollback otherwise commit
 
                     If (EFlag) Then
-                        ' EFlag is set by any failing step above and is never set back to False in
-                        ' this class. One failure therefore rolls back everything in the
-                        ' transaction.
+                        ' EFlag is set by any failing step above, so one failure rolls back
+                        ' everything in the transaction.
                         objtxn.FuncRollbackTransaction(struniqueid)
+                        StrLclRet(0) = "0"
 
                         strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "E001", "ERROR", objTDll.FNReadResource("E001", strlang, "MSG"), "")
                         StrLclRet(1) = strerrmsg
@@ -421,7 +423,7 @@ Public Class OM_BRSAcctCreation
                     stradd = "<NewDataSet>" & stradd & "</NewDataSet>"
                     StrAddRet = objadd.FuncSetToDB(struniqueid, stradd, "Y", "")
                     If StrAddRet(0) <> "-1" Then
-                        StrCommitFld = "0"
+                        EFlag = True
                     End If
 
                 Else
@@ -462,7 +464,7 @@ Public Class OM_BRSAcctCreation
                         stradd = "<NewDataSet>" & stradd & "</NewDataSet>"
                         StrAddRet = objadd.FuncSetToDB(struniqueid, stradd, "Y", "")
                         If StrAddRet(0) <> "-1" Then
-                            StrCommitFld = "0"
+                            EFlag = True
                         End If
 
                         If _ParentMnuId <> "" Then
@@ -535,7 +537,7 @@ Public Class OM_BRSAcctCreation
                         stradd = "<NewDataSet>" & stradd & "</NewDataSet>"
                         StrAddRet = objadd.FuncSetToDB(struniqueid, stradd, "N", "")
                         If StrAddRet(0) <> "-1" Then
-                            StrCommitFld = "0"
+                            EFlag = True
                         End If
 
                     End If
@@ -684,7 +686,7 @@ Public Class OM_BRSAcctCreation
                     Next
 
                     objdal.ScrXmlSchema = _ScrXmlSchema
-                    StrLclRet = objdal.FuncBRS_sUpdAcctCreation(struniqueid, strXml, allowoverride)
+                    StrLclRet = objdal.FuncBRS_sUpdAcctCreation(struniqueid, objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg), allowoverride)
                     If (StrLclRet(0) = "0") Then EFlag = True
 
                     ' The pending record is deleted only after the main-table update and in the
