@@ -246,6 +246,14 @@ Public Class OM_IBTRegisterTests
     End Sub
 
     <Fact>
+    Public Sub ApprovalFromTheViewApprovesAsA()
+        Dim c As Ctx = NewCtx()
+        Dim strGrp As String = Post(c)
+        Assert.Contains("ID=""P003""", SetToDB(c, "VA", "CHECKER", Tables(c, BO(c, "1000"), strGrp))(1))
+        Assert.Equal("A", Reg("RespStat", c))
+    End Sub
+
+    <Fact>
     Public Sub ApprovalOfADividendProductRecordsItsJournalAmount()
         Dim c As Ctx = NewCtx(strPrd:="1115")
         Dim strGrp As String = Post(c)

@@ -2378,14 +2378,14 @@ Partial Public Class OM_IBTRegister
 
             If dsAppr(0) <> "0" Then
 
-                ' NC and GC insert, MC updates, A approves and R rejects the IBT.
+                ' NC and GC insert, MC updates, A and VA approve and R rejects the IBT.
                 If strOperation = "NC" Or strOperation = "GC" Then
 
                     strArrResult = FnInsertTransDet(XMLStr, AllowOverride)
 
                 ElseIf strOperation = "MC" Then
                     strArrResult = FnUpdateTransDet(XMLStr, AllowOverride)
-                ElseIf strOperation = "A" Then
+                ElseIf strOperation = "A" Or strOperation = "VA" Then
                     strArrResult = FnApproveTransDet(XMLStr, AllowOverride)
                 ElseIf strOperation = "R" Then
                     strArrResult = FnReject_IBT(XMLStr, AllowOverride)
