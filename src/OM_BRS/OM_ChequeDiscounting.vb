@@ -106,7 +106,9 @@ Public Class OM_ChequeDiscounting
             End Select
 
         Catch ex As Exception
+            Throw
         Finally
+            objDATxn.FuncCloseConnection(strunqid)
         End Try
 
     End Function
@@ -196,6 +198,8 @@ Public Class OM_ChequeDiscounting
                     strTxntype = "OUTWARD"
                     strEventType = "DISCOUNTPOSTING"
 
+                    objDATxn.FuncBeginTransaction(strunqid, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadUnCommitted)
+                    TxnFlag = True
                     arrStr = objuna.FnApprove(strunqid, strMnuID, strScrMVal, strRecBrID, strUsrID, strDtTime)
 
                     If arrStr(0) = "1" Then
@@ -232,6 +236,8 @@ Public Class OM_ChequeDiscounting
                             strERRCDE = "P010"
                         ElseIf arrStr(0) = "5" Then
                             strERRCDE = "P007"
+                        Else
+                            strERRCDE = "E014"
                         End If
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strERRCDE, "PROCESS", objthedll.FNReadResource(strERRCDE, strLang, "MSG"), "")
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)

@@ -85,6 +85,17 @@ Public Class OM_ChequeDiscountingTests
     End Sub
 
     <Fact>
+    Public Sub ApprovalOfAGridWithoutTheWaitingInstrumentIsRefusedWithE014()
+        Dim strBr As String = Lodged()
+        SetToDB("ZC", "MAKER", Tables(strBr, "1001", "1001", "1400"))
+        Dim arrRtn() As String = SetToDB("A", "CHECKER", Tables(strBr, "1001", "1002", "1400"))
+        Assert.Equal("0", arrRtn(0))
+        Assert.Contains("ID=""E014""", arrRtn(1))
+        Assert.Equal("U", Disc("DiscStat", strBr, "1001"))
+        Assert.Equal("1", Scalar("SELECT COUNT(*) FROM TT_tUnAuth WHERE KeyVal = @p0", strBr & "|2026-12-15|GeneralClearing|1001"))
+    End Sub
+
+    <Fact>
     Public Sub ChequeOlderThanSixMonthsIsNotDiscounted()
         Dim strBr As String = Lodged()
         Dim arrRtn() As String = SetToDB("ZC", "MAKER", Tables(strBr, "1002", "1002", "90"))
@@ -112,6 +123,7 @@ Public Class OM_ChequeDiscountingTests
         Dim strTables As String = Tables(Lodged(), "1001", "1001")
         Dim intStart As Integer = strTables.IndexOf("<BRS_tOWClrEntryHdr>")
         Assert.ThrowsAny(Of Exception)(Function() SetToDB("A", "CHECKER", strTables.Remove(intStart, strTables.IndexOf("<BRS_tOWClrEntrydtl>") - intStart)))
+        Assert.ThrowsAny(Of Exception)(Function() New OM_ChequeDiscounting().FnFetchFrmDB(ReqLog("U", "U1", Tables(Lodged(), "1001", "", "", "-5"))))
     End Sub
 
     <Fact>
