@@ -432,7 +432,10 @@ Public Class OM_InwardClearingEntry
                         StrLclRet(0) = "0"
                         Return StrLclRet
                     End If
+                    objDATxn.FuncBeginTransaction(strunqid, DAComCon.UdtTransactionLevel.RepeatableRead)
+                    TxnFlag = True
                     StrLclRet = objdal.ICE_ModifyConfirm(strunqid, strxml2, strmode)
+                    If StrLclRet(0) <> "-1" Then strLclTxnFlag = "0"
                     If _ParentMnuId <> "" Then
                         StrLclRet = objuna.FnFetchFrmUnAuth(strunqid, _ParentMnuId, strScrMVal, stropbrid)
                         If StrLclRet(0) = "0" Then
@@ -464,9 +467,10 @@ Public Class OM_InwardClearingEntry
                         strLclTxnFlag = "0"
                     End If
 
-                    If StrLclRet(0) = "0" Then
+                    If strLclTxnFlag = "0" Then
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
+                        StrLclRet(0) = "0"
                         strmsgparam1 = FRW.TTXMLMessage.clsXMLMessage.FnReadCaption(ScrXmlCaption, "SAM_tPDC", "ChequeDt")
                         strmsgparam2 = "six months from current date."
                         strmsgparam1 = FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strmsgparam1 + "|" + strmsgparam2, objthedll.FNReadResource("V007", strLang, "MSG"))
@@ -617,13 +621,15 @@ Public Class OM_InwardClearingEntry
                     strBranchId = ds.Tables(0).Rows(0)("BrID")
                     strscreenxml = objthedll.FnDSToXML(ds)
 
+                    objDATxn.FuncBeginTransaction(strunqid, DAComCon.UdtTransactionLevel.RepeatableRead)
+                    TxnFlag = True
                     StrLclRet = objdal.ICE_ModifyConfirm(strunqid, strxml2, strmode)
 
                     If StrLclRet(0) <> "-1" Then
                         strLclTxnFlag = "0"
                     End If
 
-                    If StrLclRet(0) = "0" Then
+                    If strLclTxnFlag = "0" Then
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
                         strmsgparam1 = FRW.TTXMLMessage.clsXMLMessage.FnReadCaption(ScrXmlCaption, "SAM_tPDC", "ChequeDt")

@@ -142,6 +142,20 @@ Public Class OM_InwardClearingEntryTests
     End Sub
 
     <Fact>
+    Public Sub FailedChangeIsNeitherQueuedNorHalfStored()
+        Dim strBr As String = NewKey("B")
+        SetToDB("NC", "MAKER", Tables(strBr, "1", strGrid2))
+        Dim arrRtn() As String = SetToDB("MC", "MAKER", Tables(strBr, "1", Grid("100009|2026-06-14|90")))
+        Assert.Equal("0", arrRtn(0))
+        Assert.Contains("ID=""V007""", arrRtn(1))
+        Assert.Equal("0", Scalar("SELECT COUNT(*) FROM TT_tUnAuth WHERE MnuID = 'ICE' AND KeyVal = @p0", strBr & "|2026-12-15|1"))
+
+        Assert.ThrowsAny(Of Exception)(Function() SetToDB("MF", "MAKER", Tables(strBr, "1", Grid("100001|2026-12-10|1750", "100002|2026-12-12|abc"))))
+        Assert.Equal("1500.00", Stored(strBr, "TxnAmount"))
+        Assert.Equal("250.50", Stored(strBr, "TxnAmount", "2"))
+    End Sub
+
+    <Fact>
     Public Sub RejectSendsTheQueuedChangeBack()
         Dim strBr As String = NewKey("B")
         SetToDB("NC", "MAKER", Tables(strBr, "1", strGrid2))
