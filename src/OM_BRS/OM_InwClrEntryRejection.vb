@@ -116,7 +116,7 @@ Public Class OM_InwClrEntryRejection
             End Select
             Return StrRet
         Catch ex As Exception
-
+            Throw
         Finally
             ' TxnFlag is an instance field, so a transaction still flagged as open from an earlier
             ' call on this object is rolled back here.

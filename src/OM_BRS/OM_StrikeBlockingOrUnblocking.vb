@@ -381,7 +381,7 @@ Public Class OM_StrikeBlockingOrUnblocking
     Public Function FnCallFrmUIEvent(ByVal xmlstr As String, ByVal ctrlname As String, ByVal Eventname As String, Optional ByVal AllowOverride As Boolean = False)
         Try
             Dim dt = New DataSet
-            Dim ergstr() As String
+            Dim ergstr(2) As String
             FnAssgnEvToStr(xmlstr, colnEntVar, dsobj)
             objxmlmsg.FuncGetXMLString(xmlstr, colnEntVar, ds, StrErrMsg, _ScrXmlSchema)
             Select Case ctrlname

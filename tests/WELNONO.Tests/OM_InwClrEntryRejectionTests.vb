@@ -109,6 +109,11 @@ Public Class OM_InwClrEntryRejectionTests
     End Sub
 
     <Fact>
+    Public Sub FetchOfAMissingQueuedRejectionPassesTheErrorOn()
+        Assert.ThrowsAny(Of Exception)(Function() New OM_InwClrEntryRejection().FnFetchFrmDB(ReqLog("U", "U1", Tables("Returned", "1", "-5"))))
+    End Sub
+
+    <Fact>
     Public Sub ListItemsOfAPurpose()
         Dim strPurpose As String = NewKey("P")
         Sql("INSERT INTO TT_tListItem (Purpose, ItemID, ItemDesc, SeqOrder) VALUES (@p0, 'Returned', 'Returned', 1)", strPurpose)

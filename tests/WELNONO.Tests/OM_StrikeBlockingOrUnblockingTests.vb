@@ -55,6 +55,7 @@ Public Class OM_StrikeBlockingOrUnblockingTests
         Dim arrRtn() As String = New OM_StrikeBlockingOrUnblocking().FnCallFrmUIEvent(StrikeReq("N", Tables(NewKey("K"), "U")), "BTNFilter", "Click")
         Assert.Equal("0", arrRtn(0))
         Assert.Contains("ID=""V017""", arrRtn(1))
+        Assert.Equal("U", Cell(Reply(New OM_StrikeBlockingOrUnblocking().FnCallFrmUIEvent(StrikeReq("N", Tables("K", "U")), "BlckType", "Change")(1)), "TBLCONTROL", "BlckType"))
     End Sub
 
     <Fact>
