@@ -631,7 +631,7 @@ Namespace BRS_OM
                     ' Only the approval-not-required path sets APPROVE Y.
                     If valDet1(0) = "0" Then
                         FnAssignToDS(dsDB, "APPROVE", "Y")
-                        FnAssignToDS(dsDB, "SENDTOEDIT", "Y")
+                        FnAssignToDS(dsDB, "SENDTOEDIT", "N")
                         FnAssignToDS(dsDB, "REJECT", "N")
                         FnAssignToDS(dsDB, "LSTMODDT", strLogDt)
                         FnAssignToDS(dsDB, "LSTMODBY", strUsrID)

@@ -700,9 +700,7 @@ Public Class OM_BillsReceivableEntry_BRS
                 ConfirmArray = objUnAuth.FnChkApprv(strUnqID, strMnuID)
                 If ConfirmArray(0) = "0" Then
                     Call FnAssignToDS(dsTxnPbPrc, "APPROVE", "Y")
-                    ' Both outcomes mark the record SENDTOEDIT "Y"; only the "0" path also sets
-                    ' APPROVE "Y".
-                    Call FnAssignToDS(dsTxnPbPrc, "SENDTOEDIT", "Y")
+                    Call FnAssignToDS(dsTxnPbPrc, "SENDTOEDIT", "N")
                     Call FnAssignToDS(dsTxnPbPrc, "REJECT", "N")
                     Call FnAssignToDS(dsTxnPbPrc, "LSTMODDT", strLogDt)
                     Call FnAssignToDS(dsTxnPbPrc, "LSTMODBY", strUsrID)

@@ -95,6 +95,7 @@ Public Class OM_BillsReceivableEntryTests
         Assert.Contains("ID=""P001""", SetToDB(blnBRS, "MC", "U2", Bill(strBr, "1", "1800"))(1))
         Assert.Equal("1800.00", Stored("InstrAmt", strBr, "1"))
         Assert.Equal("U2", Stored("LstModBy", strBr, "1"))
+        Assert.Equal("Y|N", Stored("CONCAT(Approve, '|', SendToEdit)", strBr, "1"))
 
         Dim strPKID As String = Scalar("SELECT PKID FROM BRS_tBillsReceivDet_H WHERE BrID = @p0", strBr)
         Dim ColnEntVar() As Collection = Nothing
