@@ -1907,8 +1907,9 @@ Partial Public Class OM_BRSPosting
                     StrRet(0) = "-1"
                     StrRet(1) = xmlstr
                 Else
+                    dsoutput = objthedll.FnXMLToDS(Multiselect, "")
                     For rowcount = 0 To dsoutput.Tables(0).Rows.Count - 1
-                        strScrMVal = dsoutput.Tables(0).Rows(outercount).Item("Brdid")
+                        strScrMVal = dsoutput.Tables(0).Rows(rowcount).Item("Brdid")
                         StrLclRet = objuna.FnFetchFrmUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrId)
                         If StrLclRet(0) = "-1" Then
                             dsList = objthedll.FnXMLToDS(StrLclRet(1), "")

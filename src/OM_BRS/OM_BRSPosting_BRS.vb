@@ -1907,8 +1907,9 @@ Partial Public Class OM_BRSPosting_BRS
                     StrRet(0) = "-1"
                     StrRet(1) = xmlstr
                 Else
+                    dsFasSel = objthedll.FnXMLToDS(strMultselvalue)
                     For i = 0 To dsFasSel.Tables(0).Rows.Count - 1
-                        strScrMVal = dsFasSel.Tables(0).Rows(j)("Brdid")
+                        strScrMVal = dsFasSel.Tables(0).Rows(i)("Brdid")
                         StrLclRet = objuna.FnFetchFrmUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrId)
                         If StrLclRet(0) = "-1" Then
                             ds = objthedll.FnXMLToDS(StrLclRet(1))

@@ -1523,8 +1523,9 @@ TRID:
                     StrRet(0) = "-1"
                     StrRet(1) = xmlstr
                 Else
+                    dsinst = objthedll.FnXMLToDS(StrMultiselect, "")
                     For inti = 0 To dsinst.Tables(0).Rows.Count - 1
-                        strScrMVal = dsinst.Tables(0).Rows(ind)("Brdid")
+                        strScrMVal = dsinst.Tables(0).Rows(inti)("Brdid")
                         StrLclRet = objuna.FnFetchFrmUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrId)
                         If StrLclRet(0) = "-1" Then
                             dunaresult = objthedll.FnXMLToDS(StrLclRet(1), "")

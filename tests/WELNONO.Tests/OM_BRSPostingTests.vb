@@ -92,6 +92,16 @@ Public Class OM_BRSPostingTests
     <InlineData("OM_BRSPosting")>
     <InlineData("OM_BRSPosting_BRS")>
     <InlineData("OM_BRSPosting_CCC")>
+    Public Sub PickOfAnInstrumentAlreadyPostedAnswersTheScreen(ByVal strClass As String)
+        Dim objI As Instr = NewInstr()
+        Post(strClass, objI)
+        Assert.Equal("-1", CStr(Screen(strClass).FnCallFrmUIEvent(Req("E", "MAKER", Tables(objI), "BRSMPost"), "Multiselect", "OnChange", False)(0)))
+    End Sub
+
+    <Theory>
+    <InlineData("OM_BRSPosting")>
+    <InlineData("OM_BRSPosting_BRS")>
+    <InlineData("OM_BRSPosting_CCC")>
     Public Sub InstrumentWithoutGLHeadsIsListedAsFailedAndNothingPosted(ByVal strClass As String)
         Dim objI As Instr = NewInstr(blnHeads:=False)
         Dim arrRtn() As String = Post(strClass, objI)
