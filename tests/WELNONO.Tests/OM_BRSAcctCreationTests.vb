@@ -148,6 +148,7 @@ Public Class OM_BRSAcctCreationTests
         Assert.Equal("0", Scalar("SELECT COUNT(*) FROM BRS_tInstEnt WHERE AcctID = @p0", Acct()))
         Assert.Equal("0", Scalar("SELECT COUNT(*) FROM SAM_tAddress WHERE ID = @p0", strBr & "|" & strPrd & "|" & Acct()))
         Assert.Equal("0", Scalar("SELECT COUNT(*) FROM TT_tUnAuth WHERE MnuID = @p0", strMnu))
+        Assert.Equal("0", New OM_BRSAcctCreation().FnDeleteFrmDB(Req("D", "U1", Tables(Acct()), strMnu))(0))
     End Sub
 
     <Fact>

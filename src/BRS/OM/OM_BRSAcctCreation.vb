@@ -1140,12 +1140,11 @@ Compfind:
                     Else
                         objDATxn.FuncRollbackTransaction(struniqueid)
                         TxnFlag = False
+                        StrRet(0) = "0"
                     End If
 
             End Select
             StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
-            ' StrRet(0) keeps the "-1" set before the transaction. The outcome of the delete
-            ' reaches the caller only through the message XML in StrRet(1).
             StrRet(1) = StrLclRet(1)
             FnDeleteFrmDB = StrRet
 
