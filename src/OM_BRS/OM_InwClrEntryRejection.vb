@@ -524,6 +524,8 @@ Public Class OM_InwClrEntryRejection
                             strtxnflag = "P010"
                         ElseIf StrAppRet(0) = "5" Then
                             strtxnflag = "P007"
+                        Else
+                            strtxnflag = "E014"
                         End If
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strtxnflag, "PROCESS", objTheDll.FNReadResource(strtxnflag, strLang, "MSG"), "")
                         StrLclRet(1) = objXMLMsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)

@@ -89,6 +89,17 @@ Public Class OM_InwClrEntryRejectionTests
     End Sub
 
     <Fact>
+    Public Sub ApprovalOfARejectionWhoseChequeIsGoneAnswersE014()
+        Dim strChq As String = Inward()
+        SetToDB("MC", "MAKER", Tables("Returned", strChq))
+        Sql("DELETE FROM BRS_tIWClrEntry WHERE InstrNo = @p0", strChq)
+        Dim arrRtn() As String = SetToDB("A", "CHECKER", Tables("Returned", strChq))
+        Assert.Equal("0", arrRtn(0))
+        Assert.Contains("ID=""E014""", arrRtn(1))
+        Assert.Equal("1", Scalar("SELECT COUNT(*) FROM TT_tUnAuth WHERE KeyVal = @p0", "2026-12-15|001|Returned|" & strChq))
+    End Sub
+
+    <Fact>
     Public Sub ForcePassedRejectionIsApprovedWithoutPosting()
         Dim strChq As String = Inward()
         Sql("INSERT IGNORE INTO BRS_tCommSetup (Purpose, SlNo, PrdID, AcctID, GLHeadID) VALUES ('Forcepassed', 1, 'GL', 'INWCLR', 'GL300'), ('Forcepassed', 2, '', '', 'GL100')")
