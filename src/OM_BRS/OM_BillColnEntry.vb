@@ -487,10 +487,10 @@ Namespace OM_BRS
                             Dim dsxml As New DataSet
                             dsxmloth = objTdll.FnXMLToDS(strErrorCode(1))
                             dsxml = objTdll.FnXMLToDS(dsxmloth.Tables(0).Rows(0)(0))
-                            ' The queued copy replaces dsOM, so the response carries the record as
-                            ' it was queued. FnBRS_sUpdBCEnt below receives xmlstring, which is
-                            ' built from the request above.
+                            ' The queued copy replaces dsOM, so the record is written and the
+                            ' response carries it as it was queued.
                             dsOM = dsxml.Copy
+                            xmlstring = "<MAINTAG>" & objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg) & "</MAINTAG>"
                             strErrorCode = objDAL.FnBRS_sUpdBCEnt(strUnqID, xmlstring, strOPRTN)
                             If strErrorCode(0) = "0" Then
                                 strTxnFlg = "Y"

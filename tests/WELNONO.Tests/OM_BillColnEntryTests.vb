@@ -125,6 +125,8 @@ Public Class OM_BillColnEntryTests
         Assert.Equal("MAKER", Stored("LstModBy", strBCID))
         Assert.Equal("1", Scalar("SELECT COUNT(*) FROM TT_tUnAuth WHERE MnuID = @p0", strMnu))
         Assert.Contains("15000", Scalar("SELECT ScrXML FROM TT_tUnAuth WHERE MnuID = @p0", strMnu))
+        Assert.Contains("ID=""P003""", SetToDB("A", "CHECKER", Ent(strBCID, "12000"), strMnu)(1))
+        Assert.Equal("15000.00|A", Stored("CONCAT(InstrAmt, '|', AuthStat)", strBCID))
     End Sub
 
     <Fact>
