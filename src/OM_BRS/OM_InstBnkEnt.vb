@@ -308,7 +308,7 @@ Public Class OM_InstBnkEnt
                         FnAssignToDS(ds, dssupd.Tables(0).Columns(irowcount).ToString, dssupd.Tables(0).Rows(0)(irowcount))
                     Next irowcount
                     objdal.ScrXmlSchema = _ScrXmlSchema
-                    StrLclRet = objdal.FuncBRS_sUpdInstBnkEnt(struniqueid, D, strXml, allowoverride) 'Update ud record
+                    StrLclRet = objdal.FuncBRS_sUpdInstBnkEnt(struniqueid, D, objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg), allowoverride) 'Update ud record
                     objuna.FnDeleteUnAuth(struniqueid, strmnuid, strScrMnVal, stropbrid)
                     If StrLclRet(0) = "-1" Then
                         strMsgID = "P003"

@@ -43,10 +43,10 @@ Public Class OM_InstBnkEntTests
         Dim strPKID As String = Scalar("SELECT PKID FROM TT_tUnAuth WHERE MnuID = @p0 AND KeyVal = @p1", strMnu, strBank)
         Assert.Equal("State Bank", Cell(Reply(Fetch("U", Tables("", "", strPKID), strMnu)(1)), "TBLCONTROL", "BnkName"))
 
-        Dim arrRtn() As String = SetToDB("A", "CHECKER", Tables(strBank), strMnu)
+        Dim arrRtn() As String = SetToDB("A", "CHECKER", Tables(strBank, "Changed by the checker"), strMnu)
         Assert.Equal("-1", arrRtn(0))
         Assert.Contains("ID=""P003""", arrRtn(1))
-        Assert.Equal("A", Bank("AuthStat", strBank))
+        Assert.Equal("A|State Bank", Bank("CONCAT(AuthStat, '|', BnkName)", strBank))
         Assert.Equal("CHECKER", Bank("LstApprvdBy", strBank))
         Assert.Equal("", Scalar("SELECT PKID FROM TT_tUnAuth WHERE PKID = @p0", strPKID))
     End Sub
