@@ -221,12 +221,18 @@ Partial Public Class OM_BillsDepDetls
                                 For lngLop = 0 To DsODAmt.Tables(0).Rows.Count - 1
                                     DsRes = ObjChrgCal.FnChrgRoutine(strunqid, dsnew.Tables(0).Rows(j).Item("PrdID"), DsODAmt.Tables(0).Rows(lngLop).Item("PrdChrgID"), DsODAmt.Tables(0).Rows(lngLop).Item("Amt"), DsODAmt.Tables(0).Rows(lngLop).Item("Yrs"), DsODAmt.Tables(0).Rows(lngLop).Item("Mnths"), DsODAmt.Tables(0).Rows(lngLop).Item("Days"), DsODAmt.Tables(0).Rows(lngLop).Item("CalcDays"))
                                     dblPreClose = DsRes.Tables(0).Rows(0).Item("ChrgAmt")
-                                    ' The overdue lookup uses the realised amount net of this
-                                    ' charge. A realised amount of 10000 with a charge of 150
-                                    ' passes 9850.
-                                    strODChrgs = objdal1.FnGetODAmt(strunqid, dsnew.Tables(0).Rows(j).Item("AcctID"), dsnew.Tables(0).Rows(j).Item("PrdID"), dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink"), dblAcctRealzAmt - dblPreClose, dsnew.Tables(0).Rows(j).Item("OprtnId"), strBusnDt, ds.Tables(0).Rows(i).Item("InstrStatDt"), dsnew.Tables(0).Rows(j).Item("OprType"))
-                                    ' strODChrgs from the line above is the appropriation XML that
-                                    ' FnAppendAdjChrgs adjusts for this charge row.
+                                    ' The first charge's overdue lookup uses the realised amount
+                                    ' net of that charge. A realised amount of 10000 with a charge
+                                    ' of 150 passes 9850. Each later charge is taken from the main
+                                    ' head of the previous result, so the adjustments accumulate.
+                                    If lngLop = 0 Then
+                                        strODChrgs = objdal1.FnGetODAmt(strunqid, dsnew.Tables(0).Rows(j).Item("AcctID"), dsnew.Tables(0).Rows(j).Item("PrdID"), dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink"), dblAcctRealzAmt - dblPreClose, dsnew.Tables(0).Rows(j).Item("OprtnId"), strBusnDt, ds.Tables(0).Rows(i).Item("InstrStatDt"), dsnew.Tables(0).Rows(j).Item("OprType"))
+                                    Else
+                                        DsAdjChrgs.Tables(0).Select("MainHead = 'Y'")(0).Item("OptnAmt") -= dblPreClose
+                                        strODChrgs = DsAdjChrgs.GetXml()
+                                    End If
+                                    ' strODChrgs is the appropriation XML that FnAppendAdjChrgs
+                                    ' adjusts for this charge row.
                                     DsAdjChrgs = FnAppendAdjChrgs(strunqid, DsODAmt, lngLop, dsnew.Tables(0).Rows(j).Item("PrdID"), strODChrgs)
                                     ProcClearDS(DsRes)
                                 Next

@@ -278,10 +278,16 @@ Partial Public Class OM_BillsDepDetls_BRS
                                     dsout = ObjChrgCal.FnChrgRoutine(strunqid, CStr(dsnew.Tables(0).Rows(Me.j).Item("PrdID")), CStr(DsComXml.Tables(0).Rows(introw).Item("PrdChrgID")), CDbl(DsComXml.Tables(0).Rows(introw).Item("Amt")), CInt(DsComXml.Tables(0).Rows(introw).Item("Yrs")), CInt(DsComXml.Tables(0).Rows(introw).Item("Mnths")), CInt(DsComXml.Tables(0).Rows(introw).Item("Days")), CInt(DsComXml.Tables(0).Rows(introw).Item("CalcDays")))
                                     dblPreClose = CDbl(dsout.Tables(0).Rows(0).Item("ChrgAmt"))
 
-                                    ' The overdue amount is computed on the realised amount net of
-                                    ' the charge. For example, 10000 realised with a 150 charge
-                                    ' passes "9850".
-                                    StrODAmt = objdal1.FnGetODAmt(strunqid, CStr(dsnew.Tables(0).Rows(Me.j).Item("AcctID")), CStr(dsnew.Tables(0).Rows(Me.j).Item("PrdID")), CStr(dsnew.Tables(0).Rows(Me.j).Item("BRID_BRS_tInstrAcctLink")), CStr(dblAcctRealzAmt - dblPreClose), CStr(dsnew.Tables(0).Rows(Me.j).Item("OprtnId")), strBusnDt, CStr(ds.Tables(0).Rows(Me.i).Item("InstrStatDt")), CStr(dsnew.Tables(0).Rows(Me.j).Item("OprType")))
+                                    ' The first charge's overdue amount is computed on the realised
+                                    ' amount net of that charge. For example, 10000 realised with a
+                                    ' 150 charge passes "9850". Each later charge is taken from the
+                                    ' main head of the previous result, so the adjustments accumulate.
+                                    If introw = 0 Then
+                                        StrODAmt = objdal1.FnGetODAmt(strunqid, CStr(dsnew.Tables(0).Rows(Me.j).Item("AcctID")), CStr(dsnew.Tables(0).Rows(Me.j).Item("PrdID")), CStr(dsnew.Tables(0).Rows(Me.j).Item("BRID_BRS_tInstrAcctLink")), CStr(dblAcctRealzAmt - dblPreClose), CStr(dsnew.Tables(0).Rows(Me.j).Item("OprtnId")), strBusnDt, CStr(ds.Tables(0).Rows(Me.i).Item("InstrStatDt")), CStr(dsnew.Tables(0).Rows(Me.j).Item("OprType")))
+                                    Else
+                                        dsChrg.Tables(0).Select("MainHead = 'Y'")(0).Item("OptnAmt") -= dblPreClose
+                                        StrODAmt = dsChrg.GetXml()
+                                    End If
 
                                     dsChrg = FnAppendAdjChrgs(strunqid, DsComXml, introw, CStr(dsnew.Tables(0).Rows(Me.j).Item("PrdID")), StrODAmt)
                                     ProcClearDS(dsout)

@@ -342,17 +342,19 @@ Public Class OM_BillsDepDetlsTests
         Assert.Equal("", Cell(Reply(arrRtn(1)), "BRS_tBillsReceivDet", "BRSAcctID"))
     End Sub
 
-    <Fact>
-    Public Sub PostingAddsTheProductChargeAndTheCommission()
+    <Theory>
+    <InlineData("OM_BillsDepDetls")>
+    <InlineData("OM_BillsDepDetls_BRS")>
+    Public Sub PostingAddsTheProductChargesAndTheCommission(ByVal strClass As String)
         Dim objB As Bill = NewBill()
-        Sql("INSERT INTO SAM_tPrdChrg VALUES (@p0, @p1, @p2, 'BCHK', '2026-01-01', 50, 0, 0, 0, 0, '3')", NewKey("G"), objB.SBPrd, objB.Opr)
+        Sql("INSERT INTO SAM_tPrdChrg VALUES (@p0, @p1, @p2, 'BCHK', '2026-01-01', 50, 0, 0, 0, 0, '3'), (@p3, @p1, @p2, 'BCHK', '2026-01-01', 30, 0, 0, 0, 0, '3')", NewKey("G"), objB.SBPrd, objB.Opr, NewKey("H"))
         Sql("INSERT IGNORE INTO BRS_tCommSetup VALUES ('BRSComm', 1, '', 'BRSCOMM', 'COMM', 'Debit', 'BRS', '3', 'Commission', 'BRSCLR', 'Bills clearing', 'BCHK', 'Collection', 'D', 'JV', 'Commission'), " &
             "('BRSComm', 2, 'GLCOMM', 'COMMINC', 'COMM', 'Credit', 'GL', '3', 'Commission', 'COMMINC', 'Commission income', 'BCHK', 'Collection', 'C', 'JV', 'Commission')")
-        Dim arrRtn() As String = Post("OM_BillsDepDetls", objB, Grid(objB, strComm:="100"))
+        Dim arrRtn() As String = Post(strClass, objB, Grid(objB, strComm:="100"))
         Assert.Equal("-1", arrRtn(0))
         Dim strGrp As String = Scalar("SELECT InsGrpID FROM INT_tInstLdgrHdr WHERE AcctID = @p0", objB.SBAcct)
         Dim dtFAS As DataTable = Sql("SELECT GLHeadID, DrAmt, CrAmt FROM FAS_tTxnDetails WHERE InsGrpID = @p0 ORDER BY PKID", strGrp)
-        Assert.Equal({"SBCHG 0.00 50.00", "SBDEP 0.00 9950.00", "BRSCLR 10000.00 0.00", "BRSCLR 100.00 0.00", "COMMINC 0.00 100.00"}, dtFAS.Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray)).ToArray())
+        Assert.Equal({"SBCHG 0.00 80.00", "SBDEP 0.00 9920.00", "BRSCLR 10000.00 0.00", "BRSCLR 100.00 0.00", "COMMINC 0.00 100.00"}, dtFAS.Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray)).ToArray())
     End Sub
 
     <Theory>
