@@ -331,16 +331,21 @@ Partial Public Class OM_BRSPosting
                                     If DsByPrd.Tables(0).Rows.Count > 0 Then
 
                                         For lngChrgRows = 0 To DsByPrd.Tables(0).Rows.Count - 1
-                                            ' The charge amount for this charge row is subtracted
-                                            ' from the realised amount before the overdue split is
-                                            ' requested. Example: realised 10000 with a charge of
-                                            ' 250 asks FnGetODAmt to split 9750.
+                                            ' The first charge's amount is subtracted from the
+                                            ' realised amount before the overdue split is requested.
+                                            ' Example: realised 10000 with a charge of 250 asks
+                                            ' FnGetODAmt to split 9750. Each later charge is taken
+                                            ' from the main head of the previous result.
                                             dsChrg = ObjChrgCal.FnChrgRoutine(strunqid, dsnew.Tables(0).Rows(j).Item("PrdID"), DsByPrd.Tables(0).Rows(lngChrgRows).Item("PrdChrgID"), DsByPrd.Tables(0).Rows(lngChrgRows).Item("Amt"), DsByPrd.Tables(0).Rows(lngChrgRows).Item("Yrs"), DsByPrd.Tables(0).Rows(lngChrgRows).Item("Mnths"), DsByPrd.Tables(0).Rows(lngChrgRows).Item("Days"), DsByPrd.Tables(0).Rows(lngChrgRows).Item("CalcDays"))
                                             dblPreClose = CDbl(dsChrg.Tables(0).Rows(0).Item("ChrgAmt"))
-                                            strApprXML = objdal.FnGetODAmt(strunqid, dsnew.Tables(0).Rows(j).Item("AcctID"), dsnew.Tables(0).Rows(j).Item("PrdID"), dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink"), dblAcctRealzAmt - dblPreClose, dsnew.Tables(0).Rows(j).Item("OprtnId"), strBusnDt, ds.Tables(0).Rows(i).Item("InstrStatDt"), dsnew.Tables(0).Rows(j).Item("OprType"))
+                                            If lngChrgRows = 0 Then
+                                                strApprXML = objdal.FnGetODAmt(strunqid, dsnew.Tables(0).Rows(j).Item("AcctID"), dsnew.Tables(0).Rows(j).Item("PrdID"), dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink"), dblAcctRealzAmt - dblPreClose, dsnew.Tables(0).Rows(j).Item("OprtnId"), strBusnDt, ds.Tables(0).Rows(i).Item("InstrStatDt"), dsnew.Tables(0).Rows(j).Item("OprType"))
+                                            Else
+                                                dsApprd.Tables(0).Select("MainHead = 'Y'")(0).Item("OptnAmt") -= dblPreClose
+                                                strApprXML = dsApprd.GetXml()
+                                            End If
                                             ' FnAppendAdjChrgs folds the recalculated charge into
-                                            ' the matching rows of that split. dsApprd is
-                                            ' overwritten on every pass of this loop.
+                                            ' the matching rows of that split.
                                             dsApprd = FnAppendAdjChrgs(strunqid, DsByPrd, lngChrgRows, dsnew.Tables(0).Rows(j).Item("PrdID"), strApprXML)
                                             ProcClearDS(dsChrg)
                                         Next

@@ -335,10 +335,16 @@ Partial Public Class OM_BRSPosting_BRS
                                         For intChrg = 0 To DsChrgs.Tables(0).Rows.Count - 1
                                             AdjChrgs = ObjChrgCal.FnChrgRoutine(strunqid, CType(dsnew.Tables(0).Rows(j)("PrdID"), String), CType(DsChrgs.Tables(0).Rows(intChrg)("PrdChrgID"), String), CType(DsChrgs.Tables(0).Rows(intChrg)("Amt"), Double), CType(DsChrgs.Tables(0).Rows(intChrg)("Yrs"), Integer), CType(DsChrgs.Tables(0).Rows(intChrg)("Mnths"), Integer), CType(DsChrgs.Tables(0).Rows(intChrg)("Days"), Integer), CType(DsChrgs.Tables(0).Rows(intChrg)("CalcDays"), Integer))
                                             ' Each charge's amount is taken as the pre-close
-                                            ' amount and deducted from the realised amount before
-                                            ' the appropriation is fetched.
+                                            ' amount. The first is deducted from the realised
+                                            ' amount before the appropriation is fetched, each
+                                            ' later one from the main head of the previous result.
                                             dblPreClose = CType(AdjChrgs.Tables(0).Rows(0)("ChrgAmt"), Double)
-                                            strPreClsApprXml = objdal.FnGetODAmt(strunqid, CType(dsnew.Tables(0).Rows(j)("AcctID"), String), CType(dsnew.Tables(0).Rows(j)("PrdID"), String), CType(dsnew.Tables(0).Rows(j)("BRID_BRS_tInstrAcctLink"), String), CType(dblAcctRealzAmt - dblPreClose, String), CType(dsnew.Tables(0).Rows(j)("OprtnId"), String), strBusnDt, CType(ds.Tables(0).Rows(i)("InstrStatDt"), String), CType(dsnew.Tables(0).Rows(j)("OprType"), String))
+                                            If intChrg = 0 Then
+                                                strPreClsApprXml = objdal.FnGetODAmt(strunqid, CType(dsnew.Tables(0).Rows(j)("AcctID"), String), CType(dsnew.Tables(0).Rows(j)("PrdID"), String), CType(dsnew.Tables(0).Rows(j)("BRID_BRS_tInstrAcctLink"), String), CType(dblAcctRealzAmt - dblPreClose, String), CType(dsnew.Tables(0).Rows(j)("OprtnId"), String), strBusnDt, CType(ds.Tables(0).Rows(i)("InstrStatDt"), String), CType(dsnew.Tables(0).Rows(j)("OprType"), String))
+                                            Else
+                                                dsApprRec.Tables(0).Select("MainHead = 'Y'")(0).Item("OptnAmt") -= dblPreClose
+                                                strPreClsApprXml = dsApprRec.GetXml()
+                                            End If
                                             dsApprRec = FnAppendAdjChrgs(strunqid, DsChrgs, intChrg, CType(dsnew.Tables(0).Rows(j)("PrdID"), String), strPreClsApprXml)
                                             ProcClearDS(AdjChrgs)
                                         Next

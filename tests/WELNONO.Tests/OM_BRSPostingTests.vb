@@ -155,16 +155,19 @@ Public Class OM_BRSPostingTests
         Assert.Equal("Interest 300.00|Principal 9700.00", String.Join("|", dtDet.Rows.Cast(Of DataRow).Select(Function(dr) dr(0) & " " & dr(1))))
     End Sub
 
-    <Fact>
-    Public Sub PreClosureChargeIsPostedAsItsOwnRow()
+    <Theory>
+    <InlineData("OM_BRSPosting")>
+    <InlineData("OM_BRSPosting_BRS")>
+    <InlineData("OM_BRSPosting_CCC")>
+    Public Sub PreClosureChargesArePostedAsOneRow(ByVal strClass As String)
         Dim objI As Instr = NewInstr()
         Sql("INSERT INTO SAM_tOprsOptions (OprID, PrdID, SetlmntOptnID, SetlmntOptnName, OptnTypeID, OptnType, GLHeadID, GLHeadName, GLHeadIDCD, MainHead, SeqOrder) VALUES (@p0, @p1, 'BCHK', 'Collection', '15', 'Preclosure', 'PCCHG', 'Pre-closure charge', 'C', 'N', 3)", objI.Opr, objI.SBPrd)
-        ' 50 for every 30 days of 5 months: 250.
-        Sql("INSERT INTO SAM_tPrdChrg VALUES (@p0, @p1, @p2, 'BCHK', '2026-01-01', 50, 0, 5, 0, 30, '15')", NewKey("PC"), objI.SBPrd, objI.Opr)
-        Assert.Equal("-1", Post("OM_BRSPosting", objI)(0))
+        ' 50 for every 30 days of 5 months: 250; and a flat 100.
+        Sql("INSERT INTO SAM_tPrdChrg VALUES (@p0, @p1, @p2, 'BCHK', '2026-01-01', 50, 0, 5, 0, 30, '15'), (@p3, @p1, @p2, 'BCHK', '2026-01-01', 100, 0, 0, 0, 0, '15')", NewKey("PC"), objI.SBPrd, objI.Opr, NewKey("PD"))
+        Assert.Equal("-1", Post(strClass, objI)(0))
         Dim dtDet As DataTable = Sql("SELECT d.OptnID, d.Amount, d.Ldgr FROM INT_tInstLdgrHdr h JOIN INT_tInstLdgrDet d ON d.HdrPKID = h.PKID WHERE h.AcctID = @p0 ORDER BY d.PKID", objI.SBAcct)
-        Assert.Equal("SBDEP 9750.00 SB|PCCHG 250.00 LON", String.Join("|", dtDet.Rows.Cast(Of DataRow).Select(Function(dr) dr(0) & " " & dr(1) & " " & dr(2))))
-        Assert.Equal("250.00", Scalar("SELECT CrAmt FROM FAS_tTxnDetails WHERE GLHeadID = 'PCCHG' AND AcctID = @p0", objI.SBAcct))
+        Assert.Equal("SBDEP 9650.00 SB|PCCHG 350.00 LON", String.Join("|", dtDet.Rows.Cast(Of DataRow).Select(Function(dr) dr(0) & " " & dr(1) & " " & dr(2))))
+        Assert.Equal("350.00", Scalar("SELECT CrAmt FROM FAS_tTxnDetails WHERE GLHeadID = 'PCCHG' AND AcctID = @p0", objI.SBAcct))
     End Sub
 
     <Fact>
