@@ -149,9 +149,12 @@ Public Class OM_ChequeDiscounting
                     objbl.ScrXmlCaption = ScrXmlCaption
                     strscreenxml = objthedll.FnDSToXML(ds)
 
+                    objDATxn.FuncBeginTransaction(strunqid, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadUnCommitted)
+                    TxnFlag = True
                     StrLclRet = objdal.FnBRS_sUpdateOWInstDetails(strunqid, strxml2, strmode)
                     If StrLclRet(0) = "-1" Then
                         StrLclRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, strRecBrID, strdispfld, strUsrID, strDtTime, strscreenxml)
+                        If StrLclRet(0) <> "-1" Then Exit Select
                         objDATxn.FuncCommitTransaction(strunqid)
                         TxnFlag = False
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strLang, "MSG"), "")
@@ -256,6 +259,7 @@ Public Class OM_ChequeDiscounting
                     objDATxn.FuncBeginTransaction(strunqid, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadUnCommitted)
                     TxnFlag = True
                     StrLclRet = objuna.FnReject(strunqid, strMnuID, strScrMVal, strRecBrID)
+                    If StrLclRet(0) <> "-1" Then Exit Select
 
                     ds = objthedll.FnXMLToDS(strscreenxml, "")
 

@@ -110,6 +110,8 @@ Public Class OM_ChequeDiscountingTests
         Dim strBr As String = Lodged()
         SetToDB("ZC", "MAKER", Tables(strBr, "1001", "1001"))
         Assert.Equal("1500.00", Disc("DiscountAmt", strBr, "1001"))
+        Assert.Equal("0", SetToDB("R", "CHECKER", Tables(strBr, "1002", "1001"))(0))
+        Assert.Equal("U", Disc("DiscStat", strBr, "1001"))
         Dim arrRtn() As String = SetToDB("R", "CHECKER", Tables(strBr, "1001", "1001"))
         Assert.Equal("-1", arrRtn(0))
         Assert.Contains("ID=""P004""", arrRtn(1))
