@@ -665,7 +665,7 @@ Public Class OM_InwardClearingEntry
                     strXMLOut = Replace(strXMLOut, "&gt;", ">")
                     strXMLOut = Replace(strXMLOut, "&lt;", "<")
                     objdal.ScrXmlSchema = ScrXmlSchema
-                    objdal.FnUpdPDC(strMnuID, strunqid, strXMLOut, strDtTime, strUsrID, AllowOverride, strCnfrmFlg, intAppStats, strmode, strLang)
+                    If StrLclRet(0) = "-1" Then StrLclRet = objdal.FnUpdPDC(strMnuID, strunqid, strXMLOut, strDtTime, strUsrID, AllowOverride, strCnfrmFlg, intAppStats, strmode, strLang)
 
                     If StrLclRet(0) = "-1" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objthedll.FNReadResource("P004", strLang, "MSG"))

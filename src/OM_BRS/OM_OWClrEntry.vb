@@ -668,6 +668,7 @@ Namespace OM_BRS
                         Else
                             StrLclRet = objuna.FnUpdateUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strscreenxml, strUsrID, strCrtdDt)
                         End If
+                        If StrLclRet(0) <> "-1" Then Exit Select
 
                         objDATxn.FuncCommitTransaction(strunqid)
                         TxnFlag = False

@@ -163,6 +163,10 @@ Public Class OM_InwardClearingEntryTests
         Assert.Contains("ID=""P004""", SetToDB("R", "CHECKER", Tables(strBr, "1", strGrid2))(1))
         Assert.Equal("R", Stored(strBr, "Status"))
         Assert.Equal("R", Scalar("SELECT Status FROM TT_tUnAuth WHERE MnuID = 'ICE' AND KeyVal = @p0", strBr & "|2026-12-15|1"))
+        SetToDB("C", "MAKER", Tables(strBr, "1", strGrid2))
+        Call New OM_InwardClearingEntry().FnDeleteFrmDB(ReqIce("D", "MAKER", Tables(strBr, "1")))
+        Assert.Equal("0", SetToDB("R", "CHECKER", Tables(strBr, "1", strGrid2))(0))
+        Assert.Equal("P", Scalar("SELECT Status FROM TT_tUnAuth WHERE MnuID = 'ICE' AND KeyVal = @p0", strBr & "|2026-12-15|1"))
     End Sub
 
     <Fact>
