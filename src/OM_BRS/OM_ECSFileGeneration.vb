@@ -440,8 +440,7 @@ Public Class OM_ECSFileGeneration
     End Function
     ''' <summary>
     ''' Returns the DAL result as a dataset when the status is "-1", otherwise the parsed request
-    ''' unchanged. The Catch does not rethrow and nothing is returned after it, so on an exception
-    ''' the caller gets Nothing.
+    ''' unchanged. An exception is passed on to the caller.
     ''' </summary>
     Public Function FnFileGeneration(ByVal XMLStr As String, Optional ByVal AllowOverride As Boolean = False) As DataSet
         Try
@@ -462,7 +461,7 @@ Public Class OM_ECSFileGeneration
             Return dsobj
 
         Catch ex As Exception
-
+            Throw
 
         Finally
             ' TxnFlag is a class field and only FnDeleteFrmDB sets it. This rollback acts only if

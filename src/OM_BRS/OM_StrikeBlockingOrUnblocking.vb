@@ -149,6 +149,8 @@ Public Class OM_StrikeBlockingOrUnblocking
 
         Catch ex As Exception
 
+        Finally
+            objDATxn.FuncCloseConnection(strunqid)
         End Try
     End Function
 

@@ -186,6 +186,7 @@ Public Class OM_ECSFileGenerationTests
         Dim ds As DataSet = New OM_ECSFileGeneration().FnFileGeneration(FileReq("E", Key(NewKey("B"), "1")))
         Assert.Equal("TBLCONTROL", ds.Tables(0).TableName)
         Assert.Equal("0", New OM_ECSFileGeneration().FnSetToDB(FileReq("E", Key(NewKey("B"), "1")))(0))
+        Assert.ThrowsAny(Of Exception)(Function() New OM_ECSFileGeneration().FnFileGeneration(FileReq("E", "<BrID>" & NewKey("B") & "</BrID>")))
     End Sub
 
     <Fact>
