@@ -75,6 +75,7 @@ Public Class OM_BRSCudnRegTests
         Assert.Contains("ID=""V040""", SetToDB("A", "CHECKER", Tables("5"), strMnu)(1))
         SetToDB("MC", "MAKER", Tables("5", strOne), strMnu)
         Assert.Contains("InstrAmt=""7000""", Cell(Reply(Fetch("M", Tables("5", ""), strMnu)(1)), "TBLCONTROL", "Gridxml_GrdXml"))
+        Assert.Contains("ID=""P010""", New OM_BRSCudnReg().FnFetchFrmDB(Req("M", "U1", Tables("5", ""), strMnu).Replace("evBrId=""001""", "evBrId=""002"""))(1))
         Assert.Contains("ID=""P007""", SetToDB("A", "MAKER", Tables("5", strOne), strMnu)(1))
         Assert.Contains("ID=""P003""", SetToDB("A", "CHECKER", Tables("5", strOne), strMnu)(1))
         Assert.Equal("CHECKER|N", Scalar("SELECT CONCAT(LstApprvdBy, '|', SendToEdit) FROM DEP_tInstruInvStatus WHERE BrID = @p0", strBr))

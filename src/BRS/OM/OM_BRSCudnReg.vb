@@ -606,6 +606,7 @@ LL:
                             strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P010", "PROCESS", objTDll.FNReadResource("P010", strlang, "MSG"), "")
                             StrLclRet(1) = strerrmsg
                             StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
+                            Return StrLclRet
                         ElseIf Not StrLRet(0) = "0" Then
                             dsreturn = objTDll.FnXMLToDS(StrLRet(1))
                             dss1 = objTDll.FnXMLToDS(dsreturn.Tables(0).Rows(0)(0))
