@@ -411,7 +411,9 @@ Public Class OM_InwClrEntryRejection
                         TxnFlag = False
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objTheDll.FNReadResource("P001", strLang, "MSG"), "")
                         StrLclRet(1) = StrErrMsg
-
+                    Else
+                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTheDll.FNReadResource("E001", strLang, "MSG"), "")
+                        Exit Select
                     End If
 
                     ' With a parent menu, the parent's pending record is created first from

@@ -56,7 +56,11 @@ Public Class OM_InwClrEntryRejectionTests
     <Fact>
     Public Sub RejectionWaitsAndItsApprovalPostsTheReturn()
         Dim strChq As String = Inward()
-        Dim arrRtn() As String = SetToDB("MC", "MAKER", Tables("Returned", strChq))
+        Dim arrRtn() As String = SetToDB("MC", "MAKER", Tables("Returned", strChq & "X"))
+        Assert.Equal("0", arrRtn(0))
+        Assert.Contains("ID=""E001""", arrRtn(1))
+        Assert.Equal("0", Scalar("SELECT COUNT(*) FROM TT_tUnAuth WHERE KeyVal = @p0", "2026-12-15|001|Returned|" & strChq & "X"))
+        arrRtn = SetToDB("MC", "MAKER", Tables("Returned", strChq))
         Assert.Equal("-1", arrRtn(0))
         Assert.Contains("ID=""P001""", arrRtn(1))
         Assert.Equal("Returned|Insufficient funds <5000>|150.00|U", Ent("CONCAT_WS('|', RetType, ReturnReason, ReturnCharge, RetStat)", strChq))
