@@ -219,7 +219,7 @@ Namespace OM_BRS
 
                                 StrGrdRet(0) = "1"
                                 StrLclRet(0) = "1"
-                                StrGrdRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
+                                StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                                 Return StrLclRet
                             End If
                         End If

@@ -191,6 +191,8 @@ Public Class OM_OWClrEntryTests
         arrRtn = Fetch("M", Tables(strBr, "M2"))
         Assert.Equal("1", arrRtn(0))
         Assert.Contains("ID=""V017""", arrRtn(1))
+        Sql("INSERT INTO BRS_tOWClrEntryHdr (BrID, BatchID, Lodgementdate, Type, AuthStat) VALUES (@p0, 'M3', '2026-12-15', 'GeneralClearing', 'A')", strBr)
+        Assert.Contains("ID=""V017""", Fetch("M", Tables(strBr, "M3"))(1))
     End Sub
 
     <Fact>
