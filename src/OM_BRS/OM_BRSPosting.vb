@@ -179,6 +179,7 @@ Partial Public Class OM_BRSPosting
             Dim drPC As DataRow
             Dim strApprXML As String, strOptnTypeCD As String
             Dim strBRDID As String, strAcctBrID As String
+            Dim StrRetLcl() As String
 
             FnAssgnEvToStr(XMLStr, colnEntVar, dsobj)
             ' BRSMPost posts to BRS_tBillsReceivDet. For other menus, strTblName keeps the first
@@ -256,9 +257,9 @@ Partial Public Class OM_BRSPosting
                     blnApplyPreClose = False
                     StrXMLPost = "" : StrFASPost = ""
                     ' One ReadCommitted transaction under strunqid covers all instruments. It is
-                    ' committed once, after both loops, and only when the last
-                    ' FnInsertInstLdgrEntry result is "-1". Any other result at that point rolls
-                    ' everything back, including instruments whose post succeeded earlier.
+                    ' committed once, after both loops, when an FnInsertInstLdgrEntry result is
+                    ' "-1"; an instrument whose post fails after one has succeeded is listed as
+                    ' failed. Where none succeeds, everything is rolled back.
                     objDATxn.FuncBeginTransaction(strunqid, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                     For i = 0 To ds.Tables(0).Rows.Count - 1
                         ' IntHdrCnt mirrors i. The detail and charge builders index ds.Tables(0)
@@ -515,11 +516,12 @@ Partial Public Class OM_BRSPosting
                                 End If
                                 ' Posts the ledger XML, the voucher XML and the screen rows. "-1"
                                 ' means the post succeeded.
-                                StrRtnILP = objILP.FnInsertInstLdgrEntry(strunqid, StrXMLPost, "", StrFASPost, strScrnXml, "MT", strlang, StrErrMsg, True, strMnuID, strOptnTypeCD)
+                                StrRetLcl = objILP.FnInsertInstLdgrEntry(strunqid, StrXMLPost, "", StrFASPost, strScrnXml, "MT", strlang, StrErrMsg, True, strMnuID, strOptnTypeCD)
                                 ' A failed post leaves only this instrument's account loop; the
-                                ' outer loop goes on to the next instrument. Whatever the last
-                                ' post returns then decides commit or rollback.
-                                If StrRtnILP(0) <> "-1" Then Exit For
+                                ' outer loop goes on to the next instrument. It decides commit or
+                                ' rollback only while no post has succeeded.
+                                If StrRetLcl(0) = "-1" OrElse StrRtnILP(0) <> "-1" Then StrRtnILP = StrRetLcl Else ProcFailedInstrNo(InstrNo)
+                                If StrRetLcl(0) <> "-1" Then Exit For
                                 objdal.FnBRS_sUpdInstrStatus(strunqid, strAcctBrID, strBRDID)
                             End If
 
@@ -531,8 +533,8 @@ Partial Public Class OM_BRSPosting
                     Next
 
 
-                    ' Only the outcome of the last FnInsertInstLdgrEntry call is checked here, not
-                    ' those of earlier instruments.
+                    ' The last successful FnInsertInstLdgrEntry result decides here, or the last
+                    ' failure where none succeeded.
                     If StrRtnILP(0) = "-1" Then
                         StrLclRet(0) = StrRtnILP(0)
 

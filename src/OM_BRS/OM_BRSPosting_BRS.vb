@@ -169,8 +169,9 @@ Partial Public Class OM_BRSPosting_BRS
     ''' Posts every instrument in the grid XML inside one transaction opened before the loop. For
     ''' each instrument it forms the main ledger, its contra ledger, the voucher lines and the
     ''' ITEMDET row, and adds commission and other-bank charge ledgers. It then runs rule validation
-    ''' and inserts through FnInsertInstLdgrEntry. Commit or rollback depends only on the result of
-    ''' the last insert. A caught exception is passed on to the caller after rollback.
+    ''' and inserts through FnInsertInstLdgrEntry. The run commits where an insert succeeded (an
+    ''' instrument whose insert fails after that is listed as failed) and rolls back where none did.
+    ''' A caught exception is passed on to the caller after rollback.
     ''' </summary>
     Public Function FnSetToDB(ByVal XMLStr As String, ByVal AllowOverride As Boolean) As String()
 
@@ -474,8 +475,9 @@ Partial Public Class OM_BRSPosting_BRS
 
                                 ' "-1" in element 0 means success. Otherwise the account loop
                                 ' stops and the next instrument is tried.
-                                StrRtnILP = objILP.FnInsertInstLdgrEntry(strunqid, StrXMLPost, "", StrFASPost, strITEMDET, "MT", strlang, StrErrMsg, True, strMnuID, strDebitLdgr) 'Mnu ID Added on 20101105
-                                If StrRtnILP(0) <> "-1" Then
+                                StrRetLcl = objILP.FnInsertInstLdgrEntry(strunqid, StrXMLPost, "", StrFASPost, strITEMDET, "MT", strlang, StrErrMsg, True, strMnuID, strDebitLdgr) 'Mnu ID Added on 20101105
+                                If StrRetLcl(0) = "-1" OrElse StrRtnILP(0) <> "-1" Then StrRtnILP = StrRetLcl Else ProcFailedInstrNo(InstrNo)
+                                If StrRetLcl(0) <> "-1" Then
                                     Exit For
                                 End If
                                 objdal.FnBRS_sUpdInstrStatus(strunqid, strOperBrID, strAcctNo)
@@ -493,9 +495,9 @@ Partial Public Class OM_BRSPosting_BRS
                             strITEMDET = ""
                         Next
                     Next
-                    ' Only the last insert's result decides. "-1" commits every instrument posted
-                    ' in the loop, and anything else rolls back all of them and adds the last
-                    ' instrument to the failed list.
+                    ' The last successful insert's result decides, or the last failure where none
+                    ' succeeded. "-1" commits every instrument posted in the loop, and anything
+                    ' else rolls back all of them and adds the last instrument to the failed list.
                     If StrRtnILP(0) = "-1" Then
                         StrLclRet(0) = StrRtnILP(0)
                         ' Element 1 of the insert reply fills the P023 message, and a non-"0"

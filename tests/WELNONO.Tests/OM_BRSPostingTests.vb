@@ -127,6 +127,25 @@ Public Class OM_BRSPostingTests
         Assert.Equal("YY", Scalar("SELECT GROUP_CONCAT(PostStat SEPARATOR '') FROM BRS_tBillsReceivDet WHERE BrID = '001' AND BRDID IN (@p0, @p1)", objA.BRDID, objB.BRDID))
     End Sub
 
+    <Theory>
+    <InlineData("OM_BRSPosting")>
+    <InlineData("OM_BRSPosting_BRS")>
+    <InlineData("OM_BRSPosting_CCC")>
+    Public Sub InstrumentPostedBeforeAnUnbalancedOneStaysPosted(ByVal strClass As String)
+        Dim objA As Instr = NewInstr()
+        ' The second bill's operation debits the customer as well: its vouchers do not balance.
+        Dim objB As New Instr With {.SBPrd = objA.SBPrd, .BRSPrd = objA.BRSPrd, .Opr = NewKey("O"), .BRSAcct = NewKey("A"), .SBAcct = NewKey("C"), .InstrNo = NewKey("N")}
+        Sql("INSERT INTO SAM_tOperation VALUES (@p0, 'Credit', 'Credit')", objB.Opr)
+        Sql("INSERT INTO SAM_tOprsOptions (OprID, PrdID, SetlmntOptnID, SetlmntOptnName, OptnTypeID, OptnType, GLHeadID, GLHeadName, GLHeadIDCD, MainHead, SeqOrder) VALUES " &
+            "(@p0, @p1, 'BCHK', 'Collection', '1', 'Principal', 'SBDEP', 'Deposits', 'D', 'Y', 1), (@p0, @p2, 'BCHK', 'Collection', '1', 'Principal', 'BRSCLR', 'Bills clearing', 'D', 'Y', 1)", objB.Opr, objB.SBPrd, objB.BRSPrd)
+        objB.BRDID = EnterBill("001", "1", objB)
+        Dim arrGrid() As String = Screen(strClass).FnCallFrmUIEvent(Req("E", "MAKER", Tables(objA, objA.BRDID & """ /><ITEMDET BRDID=""" & objB.BRDID), "BRSMPost"), "Multiselect", "OnChange", False)
+        Dim arrRtn() As String = Screen(strClass).FnSetToDB(arrGrid(1), False)
+        Assert.Equal("-1", arrRtn(0))
+        Assert.Contains("Posting failed for " & objB.InstrNo, arrRtn(1))
+        Assert.Equal("1|0", Scalar("SELECT CONCAT(SUM(AcctID = @p0), '|', SUM(AcctID = @p1)) FROM INT_tInstLdgrHdr WHERE AcctID IN (@p0, @p1)", objA.SBAcct, objB.SBAcct))
+    End Sub
+
     <Fact>
     Public Sub UnbalancedVouchersAreRefusedAndRolledBack()
         Dim objI As Instr = NewInstr(strCustCD:="D")
