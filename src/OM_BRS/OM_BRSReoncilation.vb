@@ -50,6 +50,7 @@ Public Class OM_BRSReoncilation
                         strtodate = ds.Tables("SAM_tClaim").Rows(0).Item("Todate").ToString
                         strtxntype = ds.Tables("SAM_tClaim").Rows(0).Item("Txntype").ToString
                         StrRet = objdal.FnFetchBRS(strunqid, strbrid, strfromdate, strtodate, strtxntype)
+                        ds.Merge(objthedll.FnXMLToDS(StrRet(1)))
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrLclRet(1))
                         StrRet(0) = "-1" '400
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)

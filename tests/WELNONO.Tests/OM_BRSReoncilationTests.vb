@@ -27,7 +27,10 @@ Public Class OM_BRSReoncilationTests
     <Fact>
     Public Sub NewClaimIsSavedAndASecondEntryIsRefused()
         Dim strBrid As String = NewKey("B"), strMnu As String = NewKey("M")
-        Assert.Equal("-1", Fetch("N", Tables(strBrid), strMnu)(0))
+        Sql("INSERT INTO INT_tInstLdgrHdr (InsGrpID, BrID, PrdID, AcctID, BusnsDt) VALUES ('G1', @p0, 'SB', 'SB100', '2026-12-10'); INSERT INTO INT_tInstLdgrDet (HdrPKID, OptnID, Amount, TxnType) VALUES (LAST_INSERT_ID(), 'SBDEP', 700, 'D')", strBrid)
+        Dim arrFetch() As String = Fetch("N", Tables(strBrid), strMnu)
+        Assert.Equal("-1", arrFetch(0))
+        Assert.Equal("700.00", Cell(Reply(arrFetch(1)), "Table", "Amount"))
         Dim arrRtn() As String = SetToDB("NC", "MAKER", Tables(strBrid).Replace(">C1<", ">C&lt;1&gt;<"), strMnu)
         Assert.Contains("ID=""P020""", arrRtn(1))
         Assert.Equal("2500.00 C<1>", Saved(strBrid, "CONCAT_WS(' ', ClaimAmt, ClaimNo)"))
