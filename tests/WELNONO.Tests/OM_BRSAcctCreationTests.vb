@@ -98,7 +98,10 @@ Public Class OM_BRSAcctCreationTests
         Assert.Equal("Y", Scalar("SELECT SendToEdit FROM BRS_tInstEnt WHERE AcctID = @p0", Acct()))
         Assert.Contains("ID=""V040""", SetToDB("A", "CHECKER", Tables(Acct()), strMnu)(1))
 
-        SetToDB("MC", "MAKER", Tables(Acct(), "Queued"), strMnu)
+        Dim strKey As String = strBr & "|" & strPrd & "|" & Acct()
+        Dim strAddr As String = "<NewDataSet><ITEMDET AddType=""OFF"" Add1=""9 New Street"" STATUS=""I"" /><ITEMDET AddID=""" & Scalar("SELECT AddID FROM SAM_tAddress WHERE ID = @p0", strKey) & """ AddType=""REG"" Add1=""1 Main Road"" STATUS=""U"" /></NewDataSet>"
+        SetToDB("MC", "MAKER", Tables(Acct(), "Queued", strAddr), strMnu)
+        Assert.Equal("1 Main Road,9 New Street", Scalar("SELECT GROUP_CONCAT(Add1 ORDER BY Add1) FROM SAM_tAddress WHERE ID = @p0", strKey))
         Assert.Equal("Queued", Cell(Reply(Fetch("M", Tables(Acct(), ""), strMnu)(1)), "BRS_tInstEnt", "AcctName"))
         Dim strPKID As String = Scalar("SELECT PKID FROM TT_tUnAuth WHERE MnuID = @p0", strMnu)
         Assert.Equal("Queued", Cell(Reply(Fetch("U", Tables(Acct(), "", "", strPKID), strMnu)(1)), "BRS_tInstEnt", "AcctName"))

@@ -503,7 +503,8 @@ Public Class OM_BRSAcctCreation
 
                         ds.Tables("TBLCONTROL").Rows(0).Item("HAddTr") = stradd
 
-                        dsAddUpd = ds.Copy
+                        ' The addresses as sent, whose new rows still carry STATUS "I".
+                        dsAddUpd = objTDll.FnXMLToDS(strscreenxml, "")
                         straddxml = dsAddUpd.Tables("TBLCONTROL").Rows(0)("HAddTr")
                         dsAddRef = objTDll.FnXMLToDS(straddxml, "")
                         straddxml = objTDll.FnXMLInEltFrmt(dsAddRef)
@@ -525,7 +526,7 @@ Public Class OM_BRSAcctCreation
                                     dsadd.Tables("ITEMDET").Rows(0)(j) = dsAddRef.Tables(0).Rows(count)(j)
                                 End If
                             Next
-                            If dsadd.Tables("ITEMDET").Rows.Count > 0 Then
+                            If dsAddRef.Tables("ITEMDET").Rows(count)("STATUS") = "I" Then
                                 straddxml = objTDll.FnXMLInAttrFrmt(dsadd)
 
                                 StringXml = FnAssignAddsToDS("BRS", strScrMnVal, "1", straddxml, strCrtdDtTm, strCrtdBy, "NC")
