@@ -258,8 +258,8 @@ Partial Public Class OM_BRSPosting
                     StrXMLPost = "" : StrFASPost = ""
                     ' One ReadCommitted transaction under strunqid covers all instruments. It is
                     ' committed once, after both loops, when an FnInsertInstLdgrEntry result is
-                    ' "-1"; an instrument whose post fails after one has succeeded is listed as
-                    ' failed. Where none succeeds, everything is rolled back.
+                    ' "-1"; an instrument whose post fails is listed as failed. Where none
+                    ' succeeds, everything is rolled back.
                     objDATxn.FuncBeginTransaction(strunqid, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                     For i = 0 To ds.Tables(0).Rows.Count - 1
                         ' IntHdrCnt mirrors i. The detail and charge builders index ds.Tables(0)
@@ -517,11 +517,12 @@ Partial Public Class OM_BRSPosting
                                 ' Posts the ledger XML, the voucher XML and the screen rows. "-1"
                                 ' means the post succeeded.
                                 StrRetLcl = objILP.FnInsertInstLdgrEntry(strunqid, StrXMLPost, "", StrFASPost, strScrnXml, "MT", strlang, StrErrMsg, True, strMnuID, strOptnTypeCD)
-                                ' A failed post leaves only this instrument's account loop; the
-                                ' outer loop goes on to the next instrument. It decides commit or
-                                ' rollback only while no post has succeeded.
-                                If StrRetLcl(0) = "-1" OrElse StrRtnILP(0) <> "-1" Then StrRtnILP = StrRetLcl Else ProcFailedInstrNo(InstrNo)
-                                If StrRetLcl(0) <> "-1" Then Exit For
+                                ' A failed post is listed as failed and leaves only this
+                                ' instrument's account loop; the outer loop goes on to the next
+                                ' instrument. It decides commit or rollback only while no post has
+                                ' succeeded.
+                                If StrRetLcl(0) = "-1" OrElse StrRtnILP(0) <> "-1" Then StrRtnILP = StrRetLcl
+                                If StrRetLcl(0) <> "-1" Then ProcFailedInstrNo(InstrNo) : Exit For
                                 objdal.FnBRS_sUpdInstrStatus(strunqid, strAcctBrID, strBRDID)
                             End If
 

@@ -169,8 +169,8 @@ Partial Public Class OM_BRSPosting_BRS
     ''' Posts every instrument in the grid XML inside one transaction opened before the loop. For
     ''' each instrument it forms the main ledger, its contra ledger, the voucher lines and the
     ''' ITEMDET row, and adds commission and other-bank charge ledgers. It then runs rule validation
-    ''' and inserts through FnInsertInstLdgrEntry. The run commits where an insert succeeded (an
-    ''' instrument whose insert fails after that is listed as failed) and rolls back where none did.
+    ''' and inserts through FnInsertInstLdgrEntry. The run commits where an insert succeeded and
+    ''' rolls back where none did; an instrument whose insert fails is listed as failed.
     ''' A caught exception is passed on to the caller after rollback.
     ''' </summary>
     Public Function FnSetToDB(ByVal XMLStr As String, ByVal AllowOverride As Boolean) As String()
@@ -476,8 +476,9 @@ Partial Public Class OM_BRSPosting_BRS
                                 ' "-1" in element 0 means success. Otherwise the account loop
                                 ' stops and the next instrument is tried.
                                 StrRetLcl = objILP.FnInsertInstLdgrEntry(strunqid, StrXMLPost, "", StrFASPost, strITEMDET, "MT", strlang, StrErrMsg, True, strMnuID, strDebitLdgr) 'Mnu ID Added on 20101105
-                                If StrRetLcl(0) = "-1" OrElse StrRtnILP(0) <> "-1" Then StrRtnILP = StrRetLcl Else ProcFailedInstrNo(InstrNo)
+                                If StrRetLcl(0) = "-1" OrElse StrRtnILP(0) <> "-1" Then StrRtnILP = StrRetLcl
                                 If StrRetLcl(0) <> "-1" Then
+                                    ProcFailedInstrNo(InstrNo)
                                     Exit For
                                 End If
                                 objdal.FnBRS_sUpdInstrStatus(strunqid, strOperBrID, strAcctNo)

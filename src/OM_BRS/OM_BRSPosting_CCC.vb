@@ -291,8 +291,9 @@ TRID:
                                 StrLclRet = objBRVld.FnBrValidation(strMnuID, strBRValstring, "A", strunqid, strlang, AllowOverride, _ScrXmlSchema, strCrtdDt, strUsrID, "BO", StrOprBrId)
                                 If StrLclRet(0) = "-1" Then
                                     StrRet1 = objILP.FnInsertInstLdgrEntry(strunqid, StrXMLPost, "", StrFASPost, strAcctDet, "MT", strlang, StrErrMsg, True, strMnuID, strOprLcl)
-                                    If StrRet1(0) = "-1" OrElse StrRtnILP(0) <> "-1" Then StrRtnILP = StrRet1 Else ProcFailedInstrNo(InstrNo)
+                                    If StrRet1(0) = "-1" OrElse StrRtnILP(0) <> "-1" Then StrRtnILP = StrRet1
                                     If StrRet1(0) <> "-1" Then
+                                        ProcFailedInstrNo(InstrNo)
                                         Exit For
                                     Else
                                         objdal.FnBRS_sUpdInstrStatus(strunqid, strBrdCol, strRetn)
