@@ -224,11 +224,12 @@ Partial Public Class OM_BillsDepDetls
                                     ' The first charge's overdue lookup uses the realised amount
                                     ' net of that charge. A realised amount of 10000 with a charge
                                     ' of 150 passes 9850. Each later charge is taken from the main
-                                    ' head of the previous result, so the adjustments accumulate.
+                                    ' head of the previous result, so the adjustments accumulate,
+                                    ' unless FnAppendAdjChrgs takes it as already added.
                                     If lngLop = 0 Then
                                         strODChrgs = objdal1.FnGetODAmt(strunqid, dsnew.Tables(0).Rows(j).Item("AcctID"), dsnew.Tables(0).Rows(j).Item("PrdID"), dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink"), dblAcctRealzAmt - dblPreClose, dsnew.Tables(0).Rows(j).Item("OprtnId"), strBusnDt, ds.Tables(0).Rows(i).Item("InstrStatDt"), dsnew.Tables(0).Rows(j).Item("OprType"))
                                     Else
-                                        DsAdjChrgs.Tables(0).Select("MainHead = 'Y'")(0).Item("OptnAmt") -= dblPreClose
+                                        If DsAdjChrgs.Tables(0).Select("OverDueAmt = '" & dblPreClose & "' AND OptnTypeID = '" & DsRes.Tables(0).Rows(0).Item("OptnTypeID") & "'").Length = 0 Then DsAdjChrgs.Tables(0).Select("MainHead = 'Y'")(0).Item("OptnAmt") -= dblPreClose
                                         strODChrgs = DsAdjChrgs.GetXml()
                                     End If
                                     ' strODChrgs is the appropriation XML that FnAppendAdjChrgs

@@ -281,11 +281,12 @@ Partial Public Class OM_BillsDepDetls_BRS
                                     ' The first charge's overdue amount is computed on the realised
                                     ' amount net of that charge. For example, 10000 realised with a
                                     ' 150 charge passes "9850". Each later charge is taken from the
-                                    ' main head of the previous result, so the adjustments accumulate.
+                                    ' main head of the previous result, so the adjustments accumulate,
+                                    ' unless FnAppendAdjChrgs takes it as already added.
                                     If introw = 0 Then
                                         StrODAmt = objdal1.FnGetODAmt(strunqid, CStr(dsnew.Tables(0).Rows(Me.j).Item("AcctID")), CStr(dsnew.Tables(0).Rows(Me.j).Item("PrdID")), CStr(dsnew.Tables(0).Rows(Me.j).Item("BRID_BRS_tInstrAcctLink")), CStr(dblAcctRealzAmt - dblPreClose), CStr(dsnew.Tables(0).Rows(Me.j).Item("OprtnId")), strBusnDt, CStr(ds.Tables(0).Rows(Me.i).Item("InstrStatDt")), CStr(dsnew.Tables(0).Rows(Me.j).Item("OprType")))
                                     Else
-                                        dsChrg.Tables(0).Select("MainHead = 'Y'")(0).Item("OptnAmt") -= dblPreClose
+                                        If dsChrg.Tables(0).Select("OverDueAmt = '" & dblPreClose & "' AND OptnTypeID = '" & dsout.Tables(0).Rows(0).Item("OptnTypeID") & "'").Length = 0 Then dsChrg.Tables(0).Select("MainHead = 'Y'")(0).Item("OptnAmt") -= dblPreClose
                                         StrODAmt = dsChrg.GetXml()
                                     End If
 

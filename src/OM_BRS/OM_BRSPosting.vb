@@ -336,13 +336,14 @@ Partial Public Class OM_BRSPosting
                                             ' realised amount before the overdue split is requested.
                                             ' Example: realised 10000 with a charge of 250 asks
                                             ' FnGetODAmt to split 9750. Each later charge is taken
-                                            ' from the main head of the previous result.
+                                            ' from the main head of the previous result, unless
+                                            ' FnAppendAdjChrgs takes it as already added.
                                             dsChrg = ObjChrgCal.FnChrgRoutine(strunqid, dsnew.Tables(0).Rows(j).Item("PrdID"), DsByPrd.Tables(0).Rows(lngChrgRows).Item("PrdChrgID"), DsByPrd.Tables(0).Rows(lngChrgRows).Item("Amt"), DsByPrd.Tables(0).Rows(lngChrgRows).Item("Yrs"), DsByPrd.Tables(0).Rows(lngChrgRows).Item("Mnths"), DsByPrd.Tables(0).Rows(lngChrgRows).Item("Days"), DsByPrd.Tables(0).Rows(lngChrgRows).Item("CalcDays"))
                                             dblPreClose = CDbl(dsChrg.Tables(0).Rows(0).Item("ChrgAmt"))
                                             If lngChrgRows = 0 Then
                                                 strApprXML = objdal.FnGetODAmt(strunqid, dsnew.Tables(0).Rows(j).Item("AcctID"), dsnew.Tables(0).Rows(j).Item("PrdID"), dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink"), dblAcctRealzAmt - dblPreClose, dsnew.Tables(0).Rows(j).Item("OprtnId"), strBusnDt, ds.Tables(0).Rows(i).Item("InstrStatDt"), dsnew.Tables(0).Rows(j).Item("OprType"))
                                             Else
-                                                dsApprd.Tables(0).Select("MainHead = 'Y'")(0).Item("OptnAmt") -= dblPreClose
+                                                If dsApprd.Tables(0).Select("OverDueAmt = '" & dblPreClose & "' AND OptnTypeID = '" & dsChrg.Tables(0).Rows(0).Item("OptnTypeID") & "'").Length = 0 Then dsApprd.Tables(0).Select("MainHead = 'Y'")(0).Item("OptnAmt") -= dblPreClose
                                                 strApprXML = dsApprd.GetXml()
                                             End If
                                             ' FnAppendAdjChrgs folds the recalculated charge into

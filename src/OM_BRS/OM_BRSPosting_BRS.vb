@@ -338,12 +338,13 @@ Partial Public Class OM_BRSPosting_BRS
                                             ' Each charge's amount is taken as the pre-close
                                             ' amount. The first is deducted from the realised
                                             ' amount before the appropriation is fetched, each
-                                            ' later one from the main head of the previous result.
+                                            ' later one from the main head of the previous result
+                                            ' unless FnAppendAdjChrgs takes it as already added.
                                             dblPreClose = CType(AdjChrgs.Tables(0).Rows(0)("ChrgAmt"), Double)
                                             If intChrg = 0 Then
                                                 strPreClsApprXml = objdal.FnGetODAmt(strunqid, CType(dsnew.Tables(0).Rows(j)("AcctID"), String), CType(dsnew.Tables(0).Rows(j)("PrdID"), String), CType(dsnew.Tables(0).Rows(j)("BRID_BRS_tInstrAcctLink"), String), CType(dblAcctRealzAmt - dblPreClose, String), CType(dsnew.Tables(0).Rows(j)("OprtnId"), String), strBusnDt, CType(ds.Tables(0).Rows(i)("InstrStatDt"), String), CType(dsnew.Tables(0).Rows(j)("OprType"), String))
                                             Else
-                                                dsApprRec.Tables(0).Select("MainHead = 'Y'")(0).Item("OptnAmt") -= dblPreClose
+                                                If dsApprRec.Tables(0).Select("OverDueAmt = '" & dblPreClose & "' AND OptnTypeID = '" & AdjChrgs.Tables(0).Rows(0).Item("OptnTypeID") & "'").Length = 0 Then dsApprRec.Tables(0).Select("MainHead = 'Y'")(0).Item("OptnAmt") -= dblPreClose
                                                 strPreClsApprXml = dsApprRec.GetXml()
                                             End If
                                             dsApprRec = FnAppendAdjChrgs(strunqid, DsChrgs, intChrg, CType(dsnew.Tables(0).Rows(j)("PrdID"), String), strPreClsApprXml)

@@ -193,10 +193,12 @@ Partial Public Class OM_BRSPosting_CCC
                                             dsChrgsAmt = ObjChrgCal.FnChrgRoutine(strunqid, dsnew.Tables(0).Rows(j)("PrdID"), dsChrgs.Tables(0).Rows(intChrg)("PrdChrgID"), dsChrgs.Tables(0).Rows(intChrg)("Amt"), dsChrgs.Tables(0).Rows(intChrg)("Yrs"), dsChrgs.Tables(0).Rows(intChrg)("Mnths"), dsChrgs.Tables(0).Rows(intChrg)("Days"), dsChrgs.Tables(0).Rows(intChrg)("CalcDays"))
                                             dblPreClose = dsChrgsAmt.Tables(0).Rows(0)("ChrgAmt")
 
+                                            ' A later charge is taken from the main head of the previous
+                                            ' result, unless FnAppendAdjChrgs takes it as already added.
                                             If intChrg = 0 Then
                                                 StrOverDueAmt = objdal.FnGetODAmt(strunqid, dsnew.Tables(0).Rows(j)("AcctID"), dsnew.Tables(0).Rows(j)("PrdID"), dsnew.Tables(0).Rows(j)("BRID_BRS_tInstrAcctLink"), dblAcctRealzAmt - dblPreClose, dsnew.Tables(0).Rows(j)("OprtnId"), strBusnDt, ds.Tables(0).Rows(i)("InstrStatDt"), dsnew.Tables(0).Rows(j)("OprType"))
                                             Else
-                                                dsApprAdded.Tables(0).Select("MainHead = 'Y'")(0).Item("OptnAmt") -= dblPreClose
+                                                If dsApprAdded.Tables(0).Select("OverDueAmt = '" & dblPreClose & "' AND OptnTypeID = '" & dsChrgsAmt.Tables(0).Rows(0).Item("OptnTypeID") & "'").Length = 0 Then dsApprAdded.Tables(0).Select("MainHead = 'Y'")(0).Item("OptnAmt") -= dblPreClose
                                                 StrOverDueAmt = dsApprAdded.GetXml()
                                             End If
                                             dsApprAdded = FnAppendAdjChrgs(strunqid, dsChrgs, intChrg, dsnew.Tables(0).Rows(j)("PrdID"), StrOverDueAmt)

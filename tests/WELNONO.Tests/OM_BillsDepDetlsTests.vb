@@ -347,7 +347,8 @@ Public Class OM_BillsDepDetlsTests
     <InlineData("OM_BillsDepDetls_BRS")>
     Public Sub PostingAddsTheProductChargesAndTheCommission(ByVal strClass As String)
         Dim objB As Bill = NewBill()
-        Sql("INSERT INTO SAM_tPrdChrg VALUES (@p0, @p1, @p2, 'BCHK', '2026-01-01', 50, 0, 0, 0, 0, '3'), (@p3, @p1, @p2, 'BCHK', '2026-01-01', 30, 0, 0, 0, 0, '3')", NewKey("G"), objB.SBPrd, objB.Opr, NewKey("H"))
+        ' The second 50 is taken as already added (the charge head then owes 50).
+        Sql("INSERT INTO SAM_tPrdChrg VALUES (@p0, @p1, @p2, 'BCHK', '2026-01-01', 50, 0, 0, 0, 0, '3'), (@p3, @p1, @p2, 'BCHK', '2026-01-01', 50, 0, 0, 0, 0, '3'), (@p4, @p1, @p2, 'BCHK', '2026-01-01', 30, 0, 0, 0, 0, '3')", NewKey("G"), objB.SBPrd, objB.Opr, NewKey("H"), NewKey("I"))
         Sql("INSERT IGNORE INTO BRS_tCommSetup VALUES ('BRSComm', 1, '', 'BRSCOMM', 'COMM', 'Debit', 'BRS', '3', 'Commission', 'BRSCLR', 'Bills clearing', 'BCHK', 'Collection', 'D', 'JV', 'Commission'), " &
             "('BRSComm', 2, 'GLCOMM', 'COMMINC', 'COMM', 'Credit', 'GL', '3', 'Commission', 'COMMINC', 'Commission income', 'BCHK', 'Collection', 'C', 'JV', 'Commission')")
         Dim arrRtn() As String = Post(strClass, objB, Grid(objB, strComm:="100"))
