@@ -128,11 +128,13 @@ Partial Public Class OM_BillsDepDetls
                 ds.Tables(0).Columns.Remove("hdnaccdet")
                 For i = 0 To dsdataGrid.Tables(0).Rows.Count - 1
                     Dim strData As String
+                    ' Only the last grid row carries the account XML; the other rows are skipped.
+                    If IsDBNull(dsdataGrid.Tables(0).Rows(i).Item("hdnaccdet")) Then Continue For
                     strData = dsdataGrid.Tables(0).Rows(i).Item("hdnaccdet")
                     strData = Replace(strData, "&quot;", """")
                     objDataSet = objthedll.FnXMLToDS(strData, "")
-                    If i = 0 Then
-                        ' The first grid row's account dataset becomes dsnew; each later row
+                    If dsnew.Tables.Count = 0 Then
+                        ' The first account dataset read becomes dsnew; each later one
                         ' appends its rows to the ITEMDET table.
                         dsnew = objDataSet.Copy
                     Else
@@ -202,7 +204,7 @@ Partial Public Class OM_BillsDepDetls
                     InstrNo = ds.Tables(0).Rows(i).Item("InstrNo")
                     strOptnCode = dsnew.Tables(0).Rows(j).Item("OprtnId")
                     intFirstBRDID = ds.Tables(0).Rows(i).Item("BRDID")
-                    intNxtBRDID = ds.Tables(0).Rows(i).Item("BRDID")
+                    intNxtBRDID = dsnew.Tables(0).Rows(j).Item("BRDID_BRS_tInstrAcctLink")
                     dblAcctRealzAmt = dsnew.Tables(0).Rows(j).Item("AcctRealzAmt")
                     bln = True
                     If intFirstBRDID = intNxtBRDID Then

@@ -170,11 +170,13 @@ Partial Public Class OM_BillsDepDetls_BRS
 
                 For Me.i = 0 To dsGrid.Tables(0).Rows.Count - 1
                     Dim item1 As String
+                    ' Only the last grid row carries the account XML; the other rows are skipped.
+                    If IsDBNull(dsGrid.Tables(0).Rows(Me.i).Item("hdnaccdet")) Then Continue For
                     item1 = CStr(dsGrid.Tables(0).Rows(Me.i).Item("hdnaccdet"))
                     item1 = Replace(item1, "&quot;", """")
                     dsDtl = objthedll.FnXMLToDS(item1, "")
-                    ' The first row's XML supplies dsnew whole, including its table layout.
-                    If (Me.i = 0) Then
+                    ' The first XML read supplies dsnew whole, including its table layout.
+                    If (dsnew.Tables.Count = 0) Then
 
                         dsnew = dsDtl.Copy
 
@@ -251,7 +253,7 @@ Partial Public Class OM_BillsDepDetls_BRS
                     Dim StrInstrNo2 As Integer
 
                     StrInstrNo1 = CInt(ds.Tables(0).Rows(Me.i).Item("BRDID"))
-                    StrInstrNo2 = CInt(ds.Tables(0).Rows(Me.i).Item("BRDID"))
+                    StrInstrNo2 = CInt(dsnew.Tables(0).Rows(Me.j).Item("BRDID_BRS_tInstrAcctLink"))
 
                     dblAcctRealzAmt = CDbl(dsnew.Tables(0).Rows(Me.j).Item("AcctRealzAmt"))
 

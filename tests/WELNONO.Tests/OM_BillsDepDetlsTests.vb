@@ -345,6 +345,19 @@ Public Class OM_BillsDepDetlsTests
     <Theory>
     <InlineData("OM_BillsDepDetls")>
     <InlineData("OM_BillsDepDetls_BRS")>
+    Public Sub TwoBillsInTheGridArePostedEachToItsOwnAccount(ByVal strClass As String)
+        Dim objB As Bill = NewBill()
+        Dim strNo As String = "", strSB As String = ""
+        Dim strOther As String = AddBill(objB, "001", "2026-12-10", strNo, strSB)
+        Dim strAccts As String = Accts(objB).Replace("</NewDataSet>", "<ITEMDET BRDID_BRS_tInstrAcctLink=""" & strOther & """ BRID_BRS_tInstrAcctLink=""001"" PrdID=""" & objB.SBPrd & """ AcctID=""" & strSB & """ OprtnID=""" & objB.Opr & """ AcctRealzAmt=""10000"" /></NewDataSet>")
+        Dim arrRtn() As String = Screen(strClass).FnPostSetToDB(Req("P", "MAKER", Tables(objB, "<NewDataSet>" & Row(objB.BRDID, objB.InstrNo) & Row(strOther, strNo) & "</NewDataSet>", strAccts)), False)
+        Assert.Equal("-1", arrRtn(0))
+        Assert.Equal("1|1", Scalar("SELECT CONCAT(SUM(AcctID = @p0), '|', SUM(AcctID = @p1)) FROM INT_tInstLdgrHdr WHERE AcctID IN (@p0, @p1)", objB.SBAcct, strSB))
+    End Sub
+
+    <Theory>
+    <InlineData("OM_BillsDepDetls")>
+    <InlineData("OM_BillsDepDetls_BRS")>
     Public Sub PostingAddsTheProductChargesAndTheCommission(ByVal strClass As String)
         Dim objB As Bill = NewBill()
         ' The second 50 is taken as already added (the charge head then owes 50).
