@@ -1958,6 +1958,7 @@ Partial Public Class OM_BRSPosting
             Throw
         Finally
             objDATxn.FuncCloseConnection(strunqid)
+            ProcClearDS(ds)
         End Try
     End Function
 

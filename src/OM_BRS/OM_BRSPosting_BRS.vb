@@ -1955,6 +1955,7 @@ Partial Public Class OM_BRSPosting_BRS
             Throw
         Finally
             objDATxn.FuncCloseConnection(strunqid)
+            ProcClearDS(ds)
         End Try
     End Function
 

@@ -1574,6 +1574,7 @@ TRID:
             Throw
         Finally
             objDATxn.FuncCloseConnection(strunqid)
+            ProcClearDS(ds)
         End Try
     End Function
 

@@ -58,10 +58,11 @@ Public Class OM_BRSPostingTests
         Return Activator.CreateInstance(GetType(OM_BRSPosting).Assembly.GetType("WELNONO.OM_BRS." & strClass))
     End Function
 
-    ''' <summary>Picks the instrument (UI event) and posts the grid that the pick built (mode E).</summary>
+    ''' <summary>Picks the instrument (UI event) and posts the grid that the pick built (mode E), on one screen.</summary>
     Private Shared Function Post(ByVal strClass As String, ByVal objI As Instr) As String()
-        Dim arrGrid() As String = Screen(strClass).FnCallFrmUIEvent(Req("E", "MAKER", Tables(objI), "BRSMPost"), "Multiselect", "OnChange", False)
-        Return Screen(strClass).FnSetToDB(arrGrid(1), False)
+        Dim objScreen As Object = Screen(strClass)
+        Dim arrGrid() As String = objScreen.FnCallFrmUIEvent(Req("E", "MAKER", Tables(objI), "BRSMPost"), "Multiselect", "OnChange", False)
+        Return objScreen.FnSetToDB(arrGrid(1), False)
     End Function
 
     Private Shared Function GrpOf(ByVal objI As Instr) As String
