@@ -61,6 +61,9 @@ Public Class OM_BRSCudnRegTests
         strGrid = Cell(Reply(Fetch("H", Tables("5", "", Scalar("SELECT MAX(PKID) FROM DEP_tInstruInvStatus_H WHERE BrID = @p0", strBr)))(1)), "TBLCONTROL", "Gridxml_GrdXml")
         Assert.Contains("InstrAmt=""7000.00""", strGrid)
         Assert.DoesNotContain("5000", strGrid)
+        Dim arrNone() As String = Fetch("H", Tables("5", "", "-5"))
+        Assert.Equal("0", arrNone(0))
+        Assert.Contains("ID=""P019""", arrNone(1))
     End Sub
 
     <Fact>
