@@ -141,6 +141,7 @@ Public Class OM_ECSFileGeneration
             strECSID = ds.Tables(0).Rows(0)("EcsID")
             Select Case strmode
                 Case "N"
+                    strProcessingDate = dsobj.Tables("TBLCONTROL").Rows(0)("ProcessDt")
 
                     StrLclRet = objdal.FnFtchECSAcct(strunqid, strOpBrId, strSpncrBnkNme, strFromChqDt, strToChqDt)
 

@@ -56,10 +56,11 @@ Public Class OM_ECSFileGenerationTests
         Dim strBrID As String = Branch()
         Dim strNext As String = CStr(New Random().Next(1000, 999999))
         Sql("INSERT INTO TT_tSequence (Purpose, BrID, NextVal) VALUES ('ECSID', '', @p0) ON DUPLICATE KEY UPDATE NextVal = @p0", strNext)
-        Dim arrRtn() As String = New OM_ECSFileGeneration().FnFetchFrmDB(FileReq("N", Key(strBrID, "", "2026-12-01", "2026-12-15", "SBI")))
+        Dim arrRtn() As String = New OM_ECSFileGeneration().FnFetchFrmDB(FileReq("N", Key(strBrID, "", "2026-12-01", "2026-12-15", "SBI") & "<ProcessDt>2026-12-16</ProcessDt>"))
         Assert.Equal("-1", arrRtn(0))
         Dim ds As DataSet = Reply(arrRtn(1))
         Assert.Equal(strNext, Cell(ds, "TBLCONTROL", "ECSID"))
+        Assert.Equal("2026-12-16", Cell(ds, "TBLCONTROL", "ProcessDt"))
         Assert.Equal("SBI", Cell(ds, "TBLCONTROL", "SpncrBnkNme"))
         Dim dtGrid As DataTable = Grid(Cell(ds, "TBLCONTROL", "DataGrid1"))
         Assert.Equal(1, dtGrid.Rows.Count)
@@ -70,7 +71,7 @@ Public Class OM_ECSFileGenerationTests
 
     <Fact>
     Public Sub NewFetchWithoutAccountsIsReported()
-        Dim arrRtn() As String = New OM_ECSFileGeneration().FnFetchFrmDB(FileReq("N", Key(Branch(), "", "2026-12-01", "2026-12-15", "AXIS")))
+        Dim arrRtn() As String = New OM_ECSFileGeneration().FnFetchFrmDB(FileReq("N", Key(Branch(), "", "2026-12-01", "2026-12-15", "AXIS") & "<ProcessDt />"))
         Assert.Equal("1", arrRtn(0))
         Assert.Contains("ID=""V017""", arrRtn(1))
     End Sub
