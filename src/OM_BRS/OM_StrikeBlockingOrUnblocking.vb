@@ -164,6 +164,8 @@ Public Class OM_StrikeBlockingOrUnblocking
             strscreenxml = objthedll.FnDSToXML(dsobj)
             Select Case strmode
                 Case "ZC"
+                    objDATxn.FuncBeginTransaction(strunqid, IsolationLevel.ReadCommitted)
+                    TxnFlag = True
                     ds = objthedll.FnXMLToDS(strscreenxml, "")
                     dsnew = ds.Copy
                     ' The OM task table is dropped from the copy, so only screen data tables reach
@@ -359,6 +361,7 @@ Public Class OM_StrikeBlockingOrUnblocking
             Dim ds As New DataSet
             Dim RetString(2) As String
             ds.DataSetName = "DETAIL"
+            FnAssgnEvToStr(strxml, colnEntVar, dsobj)
             objxmlmsg.FuncGetXMLString(strxml, colnEntVar, ds, StrErrMsg, _ScrXmlSchema)
             objDATxn.FuncCreateConnection(strunqid, strconn)
             ds.Tables("BRS_tOWClrEntryHdr").Rows(0).Item("Lodgementdate") = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBusnsDt")
