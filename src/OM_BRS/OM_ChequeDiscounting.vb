@@ -396,6 +396,7 @@ Public Class OM_ChequeDiscounting
         Try
             Dim dsinit As New DataSet, StrLclRet(2) As String
             dsinit.DataSetName = "DETAIL"
+            FnAssgnEvToStr(strxml, colnEntVar, dsobj)
             objxmlmsg.FuncGetXMLString(strxml, colnEntVar, dsinit, StrErrMsg, _ScrXmlSchema)
             objDATxn.FuncCreateConnection(strunqid, strconn)
             dsinit.Tables("BRS_tOWClrEntryHdr").Rows(0).Item("Lodgementdate") = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBusnsDt")

@@ -1077,6 +1077,7 @@ Public Class OM_IW_EntryScreen
 
             dsGrid = New DataSet
             dsGrid.DataSetName = "DETAIL"
+            FnAssgnEvToStr(strxml, colnEntVar, dsobj)
             objxmlmsg.FuncGetXMLString(strxml, colnEntVar, dsGrid, StrErrMsg, _ScrXmlSchema)
             objDATxn.FuncCreateConnection(strunqid, strconn)
 
