@@ -43,6 +43,7 @@ Partial Public Class OM_BillsDepDetls
             strApprXML = "-1"
             DsApp = New DataSet
             DsAdjChrgs = New DataSet
+            dsnew = New DataSet
 #End Region
             'Assign xml values to the dataset
             FnAssgnEvToStr(XMLStr, colnEntVar, dsobj)

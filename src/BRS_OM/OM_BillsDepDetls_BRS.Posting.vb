@@ -166,7 +166,7 @@ Partial Public Class OM_BillsDepDetls_BRS
             If Not Me.ds.Tables(0).Columns.Contains("hdnaccdet") Then
             Else
                 Me.ds.Tables(0).Columns.Remove("hdnaccdet")
-
+                dsnew = New DataSet
 
                 For Me.i = 0 To dsGrid.Tables(0).Rows.Count - 1
                     Dim item1 As String

@@ -350,7 +350,13 @@ Public Class OM_BillsDepDetlsTests
         Dim strNo As String = "", strSB As String = ""
         Dim strOther As String = AddBill(objB, "001", "2026-12-10", strNo, strSB)
         Dim strAccts As String = Accts(objB).Replace("</NewDataSet>", "<ITEMDET BRDID_BRS_tInstrAcctLink=""" & strOther & """ BRID_BRS_tInstrAcctLink=""001"" PrdID=""" & objB.SBPrd & """ AcctID=""" & strSB & """ OprtnID=""" & objB.Opr & """ AcctRealzAmt=""10000"" /></NewDataSet>")
-        Dim arrRtn() As String = Screen(strClass).FnPostSetToDB(Req("P", "MAKER", Tables(objB, "<NewDataSet>" & Row(objB.BRDID, objB.InstrNo) & Row(strOther, strNo) & "</NewDataSet>", strAccts)), False)
+        Dim strTables As String = Tables(objB, "<NewDataSet>" & Row(objB.BRDID, objB.InstrNo) & Row(strOther, strNo) & "</NewDataSet>", strAccts)
+        ' The checker approves the deposit and then posts it on the same screen.
+        Dim strMnu As String = ApprovalMenu()
+        SetToDB(strClass, "MC", "MAKER", strTables, strMnu)
+        Dim objScreen As Object = Screen(strClass)
+        Assert.Equal("-1", CStr(objScreen.FnSetToDB(Req("A", "CHECKER", strTables, strMnu), False)(0)))
+        Dim arrRtn() As String = objScreen.FnPostSetToDB(Req("P", "CHECKER", strTables, strMnu), False)
         Assert.Equal("-1", arrRtn(0))
         Assert.Equal("1|1", Scalar("SELECT CONCAT(SUM(AcctID = @p0), '|', SUM(AcctID = @p1)) FROM INT_tInstLdgrHdr WHERE AcctID IN (@p0, @p1)", objB.SBAcct, strSB))
     End Sub
